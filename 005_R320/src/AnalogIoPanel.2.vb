@@ -1,0 +1,4 @@
+Partial Public Class AnalogIoPanel
+    Inherits System.Windows.Controls.UserControl
+
+End Class

@@ -1,0 +1,53 @@
+Partial Class MaintenancePanel
+    Inherits System.Windows.Controls.UserControl
+
+    Friend WithEvents Sensor2Co2DItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor2OdoItem As System.Windows.Controls.MenuItem
+    Friend WithEvents txtSensor2 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSensor2 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSens2 As System.Windows.Controls.TextBlock
+    Friend WithEvents btnSensor3 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents mnuSensor3 As System.Windows.Controls.ContextMenu
+    Friend WithEvents mnuS3none As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3PhAItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3PhDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3Ph1Item As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3RedoxAItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3RedoxDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3DoDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3Co2DItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor3OdoItem As System.Windows.Controls.MenuItem
+    Friend WithEvents txtSensor3 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSensor3 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSens3 As System.Windows.Controls.TextBlock
+    Friend WithEvents btnSensor4 As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents mnuSensor4 As System.Windows.Controls.ContextMenu
+    Friend WithEvents mnuS4none As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4DoAItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4DoDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4RedoxDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4Co2DItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4PhDItem As System.Windows.Controls.MenuItem
+    Friend WithEvents Sensor4OdoItem As System.Windows.Controls.MenuItem
+    Friend WithEvents txtSensor4 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSensor4 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblSens4 As System.Windows.Controls.TextBlock
+    Friend WithEvents btnOptpH As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents txtOptpH As System.Windows.Controls.TextBlock
+    Friend WithEvents lblOptpH As System.Windows.Controls.TextBlock
+    Friend WithEvents lblOpt As System.Windows.Controls.TextBlock
+    Friend WithEvents lblExP1 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblExP2 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblPmp4 As System.Windows.Controls.TextBlock
+    Friend WithEvents lblPmp1 As System.Windows.Controls.TextBlock
+    Friend WithEvents btnExP1Asgn As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents mnuExP1Asgn As System.Windows.Controls.ContextMenu
+    Friend WithEvents mnuEx1No As System.Windows.Controls.MenuItem
+    Friend WithEvents mnuEx1Yes As System.Windows.Controls.MenuItem
+    Friend WithEvents txtExP1Asgn As System.Windows.Controls.TextBlock
+    Friend WithEvents lblExP1Asgn As System.Windows.Controls.TextBlock
+    Friend WithEvents btnExP2Asgn As System.Windows.Controls.Primitives.ToggleButton
+    Friend WithEvents mnuExP2Asgn As System.Windows.Controls.ContextMenu
+    Friend WithEvents mnuEx2No As System.Windows.Controls.MenuItem
+    Friend WithEvents mnuEx2Yes As System.Windows.Controls.MenuItem
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class MaintenancePanel
+    Inherits System.Windows.Controls.UserControl
+
+End Class

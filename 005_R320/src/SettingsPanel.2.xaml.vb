@@ -1,0 +1,270 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.IO
+Imports System.IO.Ports
+Imports System.Timers
+Imports System.Net
+Imports System.Management
+Imports System.Windows
+
+Partial Public Class SettingsPanel
+    Inherits System.Windows.Controls.UserControl
+
+    '-------------------------------------------------------------------------------
+    '- IP/Subnet/Gateway VARIABLES
+    '-------------------------------------------------------------------------------
+
+    '-------------------------------------------------------------------------------
+    '- CONTROLS
+    '-------------------------------------------------------------------------------
+
+    '-------------------------------------------------------------------------------
+    '- EVENTS
+    '-------------------------------------------------------------------------------
+
+    Private Sub btnIP_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnIP.Click
+
+        Try
+
+            EditIPString("IP")
+
+            ' The label turns red after EditIPString returns. Errors inside it are caught there
+            ' and do not reach this Catch.
+            lblIP.Foreground = FindResource("bkRed")
+            ' Resetting IsChecked keeps the toggle button from staying pressed after the keyboard
+            ' closes.
+            btnIP.IsChecked = False
+
+        Catch ex As Exception
+
+            If debugMsg_Popup = True Then MsgBox(ex.ToString())
+            EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString())
+
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Edits one field of msIPString, which holds "IP|mask|gateway". Param "IP" edits the first
+    ''' field and "MSK" the second. Any other value edits the third.
+    ''' </summary>
+    Private Sub EditIPString(Param As String)
+
+        Dim str As String
+        Dim compstr As String
+        Dim comppos As Integer
+
+        Dim IPAddress As String
+        Dim Subnet As String
+
+        Dim sNewString As String
+
+        Dim substr As String
+        Dim itmp As Integer
+        Dim isSubstrNumeric As Boolean
+
+        Try
+
+
+            str = msIPString
+            compstr = ""
+            IPAddress = ""
+            Subnet = ""
+
+            ' Splits on "|". For "x|y|z", comppos is 2, Left takes "x" and Right keeps the last 5
+            ' - 2 = 3 characters, "y|z".
+            comppos = InStr(str, "|")
+            ' A string with no "|" or with "|" first goes whole into compstr, and both later
+            ' fields start empty.
+            If comppos > 1 Then
+                compstr = Left(str, comppos - 1)         ' grab the first part of the string
+                str = Right(str, Len(str) - comppos)     ' remove first part into another variable
+
+                comppos = InStr(str, "|")                    ' look for the next separator
+                ' compstr ends up holding the first field, IPAddress the second and Subnet the
+                ' third. These are the fields for IP, MSK and the gateway, whatever the variable
+                ' names suggest.
+                If comppos > 1 Then
+                    IPAddress = Left(str, comppos - 1)       ' grab the first part of the separated string
+                    Subnet = Right(str, Len(str) - comppos)  ' remove first part into another variable
+                Else
+                    IPAddress = str
+                    Subnet = ""
+                End If
+
+            Else
+                compstr = str
+                IPAddress = ""
+                Subnet = ""
+            End If
+
+            '--- POPUP THE KEYBOARD
+            Dim kbd As WinKbd
+            ' The keyboard opens with the current value of the field being edited.
+            If Param = "IP" Then
+                kbd = New WinKbd("IP Address", compstr, WinKbd.KeyboardMode.VALUE)
+            Else
+                If Param = "MSK" Then
+                    kbd = New WinKbd("Subnet Mask", IPAddress, WinKbd.KeyboardMode.VALUE)
+                Else
+                    kbd = New WinKbd("Default Gateway", Subnet, WinKbd.KeyboardMode.VALUE)
+                End If
+            End If
+
+            ' On cancel, msIPString and the shown text stay unchanged.
+            If kbd.ShowDialog() = False Then Exit Sub
+
+            Dim response As String = kbd.ReturnValue
+
+            '--- CHECK I AM GETTING A VALID IP ADDRESS
+            str = response
+            ' The response must be four parts split by dots, each numeric and from 0 to 255. A
+            ' missing part or an empty part before a dot makes comppos 0 or 1, and the check
+            ' fails.
+            comppos = InStr(str, ".")
+            If comppos > 1 Then
+                substr = Left(str, comppos - 1)
+                If IsNumeric(substr) = True Then
+                    ' Option Strict Off makes this an implicit string to Integer conversion. A
+                    ' part too large for Integer throws, and the Catch logs it instead of showing
+                    ' the message.
+                    itmp = substr
+                    If itmp >= 0 And itmp < 256 Then
+                        str = Right(str, Len(str) - comppos)
+                        comppos = InStr(str, ".")
+                        If comppos > 1 Then
+                            substr = Left(str, comppos - 1)
+                            If IsNumeric(substr) = True Then
+                                itmp = substr
+                                If itmp >= 0 And itmp < 256 Then
+                                    str = Right(str, Len(str) - comppos)
+                                    comppos = InStr(str, ".")
+                                    If comppos > 1 Then
+                                        substr = Left(str, comppos - 1)
+                                        If IsNumeric(substr) = True Then
+                                            itmp = substr
+                                            If itmp >= 0 And itmp < 256 Then
+                                                ' The fourth part is everything after the third dot.
+                                                substr = Right(str, Len(str) - comppos)
+                                                If IsNumeric(substr) = True Then
+                                                    itmp = substr
+                                                    If itmp >= 0 And itmp < 256 Then
+                                                        isSubstrNumeric = True
+                                                    Else
+                                                        isSubstrNumeric = False
+                                                    End If
+                                                Else
+                                                    isSubstrNumeric = False
+                                                End If
+                                            Else
+                                                isSubstrNumeric = False
+                                            End If
+                                        Else
+                                            isSubstrNumeric = False
+                                        End If
+                                    Else
+                                        isSubstrNumeric = False
+                                    End If
+                                Else
+                                    isSubstrNumeric = False
+                                End If
+                            Else
+                                isSubstrNumeric = False
+                            End If
+                        End If
+                    Else
+                        isSubstrNumeric = False
+                    End If
+                Else
+                    isSubstrNumeric = False
+                End If
+            Else
+                isSubstrNumeric = False
+            End If
+
+            ' On a bad entry, the message is shown and nothing is stored or displayed.
+            If isSubstrNumeric = False Then
+                MsgBox("Enter a valid dotted IP Address.", WinPopupMsg.MessageType.OK, Nothing)
+            Else
+                ' The two fields not being edited are written back unchanged. The result always
+                ' has three fields and two separators, even if msIPString had fewer.
+                If Param = "IP" Then
+                    sNewString = response & "|" & IPAddress & "|" & Subnet
+                Else
+                    If Param = "MSK" Then
+                        sNewString = compstr & "|" & response & "|" & Subnet
+                    Else
+                        sNewString = compstr & "|" & IPAddress & "|" & response
+                    End If
+                End If
+
+                ' msIPString is replaced only after the response passes the check.
+                msIPString = sNewString
+
+                If Param = "IP" Then
+                    txtIP.Text = response
+                Else
+                    If Param = "MSK" Then
+                        txtMSK.Text = response
+                    Else
+                        ' Only "DG" updates txtDG. Any other unknown Param has already rewritten
+                        ' the third field but changes no text.
+                        If Param = "DG" Then
+                            txtDG.Text = response
+                        End If
+                    End If
+                End If
+
+                ' Cleared only on an accepted value.
+                mbUpdateIP = False
+            End If
+
+        Catch ex As Exception
+            ' The method name written to the log is EditIPString, so errors here and in the click
+            ' handlers can be told apart.
+            If debugMsg_Popup = True Then MsgBox(ex.ToString())
+            EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString())
+        End Try
+
+    End Sub
+
+    Private Sub btnDG_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnDG.Click
+
+        Try
+
+            EditIPString("DG")
+
+            ' Same sequence as btnIP_Click, for the third field.
+            lblDG.Foreground = FindResource("bkRed")
+            btnDG.IsChecked = False
+
+        Catch ex As Exception
+
+            If debugMsg_Popup = True Then MsgBox(ex.ToString())
+            EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString())
+
+        End Try
+
+    End Sub
+
+    Private Sub btnMSK_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnMSK.Click
+
+        Try
+
+            EditIPString("MSK")
+
+            ' Same sequence as btnIP_Click, for the second field.
+            lblMSK.Foreground = FindResource("bkRed")
+            btnMSK.IsChecked = False
+
+        Catch ex As Exception
+
+            If debugMsg_Popup = True Then MsgBox(ex.ToString())
+            EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString())
+
+        End Try
+
+    End Sub
+
+End Class

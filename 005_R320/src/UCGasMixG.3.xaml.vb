@@ -1,0 +1,3 @@
+Partial Public Class GasMixPanel
+    Inherits System.Windows.Controls.UserControl
+End Class

@@ -1,0 +1,3 @@
+Partial Public Class TrendView : Inherits System.Windows.Controls.UserControl
+
+End Class
