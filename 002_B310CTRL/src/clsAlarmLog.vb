@@ -59,6 +59,12 @@ Public Class clsAlarmLog
                                         moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_DEVLO)
                                     ElseIf sVal = "Pwr Restored" Then
                                         moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_PWR)
+                                    ElseIf sVal = "Probe Dry" Then
+                                        moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_LVLDRY)
+                                    ElseIf sVal = "Probe Wet" Then
+                                        moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_LVLWET)
+                                    ElseIf sVal = "File Corrupt" Then
+                                        moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_FLCRPT)
                                     Else
                                         moAlarms(i).SetAlmType(clsB310Loop.AlarmSource.AL_NONE)
                                     End If

@@ -385,10 +385,10 @@ Public Class clsB310ControlBus
             miTMFCCfgModNum = ModNum
             mbReConfig = True
             If NewNum = 8 Then        'The tmfc is going to be moved to the control hardware
-                objController.Item(ModNum).SetActive(False)
+                objController.HdwModules(ModNum).SetActive(False)
             Else
                 If NewNum = 8 Then
-                    NewHardware.Item(10).SetActive(False)
+                    NewHardware.HdwModules(10).SetActive(False)
                 End If
             End If
         End If
@@ -769,7 +769,7 @@ Public Class clsB310ControlBus
                     moTMFCCommThrd.Start()
                 Else        'Mark all connected tmfc modules as INACTIVE
                     For Ind = 10 To 14
-                        If objController.Item(Ind) IsNot Nothing Then objController.Item(Ind).SetActive(False)
+                        If objController.HdwModules(Ind) IsNot Nothing Then objController.HdwModules(Ind).SetActive(False)
                     Next Ind
                 End If
                 If ActivityLog.Logger IsNot Nothing Then ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, clsQUAVOVEXEventLogger.LogTargets.FILE, "Leaving clsControlBus - OpenComm")
@@ -1435,12 +1435,12 @@ Public Class clsB310ControlBus
                     ' module 4 on, and module 3 outputs 0 to 3 and module 4 output 14 off. The
                     ' 5-second sleep gives it time to start before it is probed.
                     If objController.SpargeConfig = "CCFG1" Then
-                        objController.Item(4).SetSPWM(13, 1000, 1000)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 1000)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
                         ' Probes addresses 0 to 31 and takes the first that answers. A controller
                         ' already at 0 passes at once. One at any other address is moved to 0 and
@@ -1453,12 +1453,12 @@ Public Class clsB310ControlBus
                             If Ind = 0 Then
                                 objController.SpargeConfig = "CCFG1PASS"
                             Else
-                                DoTMFCFunction(32, 0, Ind, objController.Item(10), objRSTMFC)
+                                DoTMFCFunction(32, 0, Ind, objController.HdwModules(10), objRSTMFC)
                                 System.Threading.Thread.Sleep(500)
-                                DoTMFCFunction(33, 0, 0, objController.Item(10), objRSTMFC)
+                                DoTMFCFunction(33, 0, 0, objController.HdwModules(10), objRSTMFC)
                                 ' The new-hardware copy of the sparge entry is marked inactive so
                                 ' it is not polled at its old address.
-                                objNewHardware.Item(10).SetActive(False)
+                                objNewHardware.HdwModules(10).SetActive(False)
                                 System.Threading.Thread.Sleep(500)
                                 If IsTMFCResponding(0, objRSTMFC) Then
                                     objController.SpargeConfig = "CCFG1PASS"
@@ -1468,21 +1468,21 @@ Public Class clsB310ControlBus
                             End If
                         End If
                     ElseIf objController.SpargeConfig = "SCFG1" Then
-                        objController.Item(4).SetSPWM(13, 1000, 1000)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 1000)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
                         ' The SCFG steps assume the controller was left at address 0 by the
                         ' matching CCFG step and move it to its working address. SCFG1 moves it to
                         ' 4, SCFG2 to 5, SCFG3 to 6 and SCFG4 to 7. These are the addresses
                         ' RefreshTMFCData probes for entries 10 to 13.
-                        DoTMFCFunction(32, 4, 0, objController.Item(10), objRSTMFC)
+                        DoTMFCFunction(32, 4, 0, objController.HdwModules(10), objRSTMFC)
                         System.Threading.Thread.Sleep(500)
-                        DoTMFCFunction(33, 4, 0, objController.Item(10), objRSTMFC)
-                        objNewHardware.Item(10).SetActive(False)
+                        DoTMFCFunction(33, 4, 0, objController.HdwModules(10), objRSTMFC)
+                        objNewHardware.HdwModules(10).SetActive(False)
                         System.Threading.Thread.Sleep(500)
                         If IsTMFCResponding(4, objRSTMFC) Then
                             objController.SpargeConfig = "SCFG1PASS"
@@ -1490,12 +1490,12 @@ Public Class clsB310ControlBus
                             objController.SpargeConfig = "SCFG1FAIL"
                         End If
                     ElseIf objController.SpargeConfig = "CCFG2" Then
-                        objController.Item(3).SetSPWM(3, 0, 2000)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 2000)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
                         Ind = FindRespondingTMFC(-1)
                         If Ind = -1 Then
@@ -1504,10 +1504,10 @@ Public Class clsB310ControlBus
                             If Ind = 0 Then
                                 objController.SpargeConfig = "CCFG2PASS"
                             Else
-                                DoTMFCFunction(32, 0, Ind, objController.Item(10), objRSTMFC)
+                                DoTMFCFunction(32, 0, Ind, objController.HdwModules(10), objRSTMFC)
                                 System.Threading.Thread.Sleep(500)
-                                DoTMFCFunction(33, 0, 0, objController.Item(10), objRSTMFC)
-                                objNewHardware.Item(10).SetActive(False)
+                                DoTMFCFunction(33, 0, 0, objController.HdwModules(10), objRSTMFC)
+                                objNewHardware.HdwModules(10).SetActive(False)
                                 System.Threading.Thread.Sleep(500)
                                 If IsTMFCResponding(0, objRSTMFC) Then
                                     objController.SpargeConfig = "CCFG2PASS"
@@ -1517,17 +1517,17 @@ Public Class clsB310ControlBus
                             End If
                         End If
                     ElseIf objController.SpargeConfig = "SCFG2" Then
-                        objController.Item(3).SetSPWM(3, 0, 2000)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 2000)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
-                        DoTMFCFunction(32, 5, 0, objController.Item(10), objRSTMFC)
+                        DoTMFCFunction(32, 5, 0, objController.HdwModules(10), objRSTMFC)
                         System.Threading.Thread.Sleep(500)
-                        DoTMFCFunction(33, 5, 0, objController.Item(10), objRSTMFC)
-                        objNewHardware.Item(10).SetActive(False)
+                        DoTMFCFunction(33, 5, 0, objController.HdwModules(10), objRSTMFC)
+                        objNewHardware.HdwModules(10).SetActive(False)
                         System.Threading.Thread.Sleep(500)
                         If IsTMFCResponding(5, objRSTMFC) Then
                             objController.SpargeConfig = "SCFG2PASS"
@@ -1535,12 +1535,12 @@ Public Class clsB310ControlBus
                             objController.SpargeConfig = "SCFG2FAIL"
                         End If
                     ElseIf objController.SpargeConfig = "CCFG3" Then
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 2000)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 2000)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
                         Ind = FindRespondingTMFC(-1)
                         If Ind = -1 Then
@@ -1549,10 +1549,10 @@ Public Class clsB310ControlBus
                             If Ind = 0 Then
                                 objController.SpargeConfig = "CCFG3PASS"
                             Else
-                                DoTMFCFunction(32, 0, Ind, objController.Item(10), objRSTMFC)
+                                DoTMFCFunction(32, 0, Ind, objController.HdwModules(10), objRSTMFC)
                                 System.Threading.Thread.Sleep(500)
-                                DoTMFCFunction(33, 0, 0, objController.Item(10), objRSTMFC)
-                                objNewHardware.Item(10).SetActive(False)
+                                DoTMFCFunction(33, 0, 0, objController.HdwModules(10), objRSTMFC)
+                                objNewHardware.HdwModules(10).SetActive(False)
                                 System.Threading.Thread.Sleep(500)
                                 If IsTMFCResponding(0, objRSTMFC) Then
                                     objController.SpargeConfig = "CCFG3PASS"
@@ -1562,17 +1562,17 @@ Public Class clsB310ControlBus
                             End If
                         End If
                     ElseIf objController.SpargeConfig = "SCFG3" Then
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 2000)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 2000)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
-                        DoTMFCFunction(32, 6, 0, objController.Item(10), objRSTMFC)
+                        DoTMFCFunction(32, 6, 0, objController.HdwModules(10), objRSTMFC)
                         System.Threading.Thread.Sleep(500)
-                        DoTMFCFunction(33, 6, 0, objController.Item(10), objRSTMFC)
-                        objNewHardware.Item(10).SetActive(False)
+                        DoTMFCFunction(33, 6, 0, objController.HdwModules(10), objRSTMFC)
+                        objNewHardware.HdwModules(10).SetActive(False)
                         System.Threading.Thread.Sleep(500)
                         If IsTMFCResponding(6, objRSTMFC) Then
                             objController.SpargeConfig = "SCFG3PASS"
@@ -1580,12 +1580,12 @@ Public Class clsB310ControlBus
                             objController.SpargeConfig = "SCFG3FAIL"
                         End If
                     ElseIf objController.SpargeConfig = "CCFG4" Then
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(1, 0, 2000)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(1, 0, 2000)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
                         Ind = FindRespondingTMFC(-1)
                         If Ind = -1 Then
@@ -1594,10 +1594,10 @@ Public Class clsB310ControlBus
                             If Ind = 0 Then
                                 objController.SpargeConfig = "CCFG4PASS"
                             Else
-                                DoTMFCFunction(32, 0, Ind, objController.Item(10), objRSTMFC)
+                                DoTMFCFunction(32, 0, Ind, objController.HdwModules(10), objRSTMFC)
                                 System.Threading.Thread.Sleep(500)
-                                DoTMFCFunction(33, 0, 0, objController.Item(10), objRSTMFC)
-                                objNewHardware.Item(10).SetActive(False)
+                                DoTMFCFunction(33, 0, 0, objController.HdwModules(10), objRSTMFC)
+                                objNewHardware.HdwModules(10).SetActive(False)
                                 System.Threading.Thread.Sleep(500)
                                 If IsTMFCResponding(0, objRSTMFC) Then
                                     objController.SpargeConfig = "CCFG4PASS"
@@ -1607,17 +1607,17 @@ Public Class clsB310ControlBus
                             End If
                         End If
                     ElseIf objController.SpargeConfig = "SCFG4" Then
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(1, 0, 2000)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
-                        objController.Item(4).SetSPWM(14, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(1, 0, 2000)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 0)
                         System.Threading.Thread.Sleep(5000)
-                        DoTMFCFunction(32, 7, 0, objController.Item(10), objRSTMFC)
+                        DoTMFCFunction(32, 7, 0, objController.HdwModules(10), objRSTMFC)
                         System.Threading.Thread.Sleep(500)
-                        DoTMFCFunction(33, 7, 0, objController.Item(10), objRSTMFC)
-                        objNewHardware.Item(10).SetActive(False)
+                        DoTMFCFunction(33, 7, 0, objController.HdwModules(10), objRSTMFC)
+                        objNewHardware.HdwModules(10).SetActive(False)
                         System.Threading.Thread.Sleep(500)
                         If IsTMFCResponding(7, objRSTMFC) Then
                             objController.SpargeConfig = "SCFG4PASS"
@@ -1625,12 +1625,12 @@ Public Class clsB310ControlBus
                             objController.SpargeConfig = "SCFG4FAIL"
                         End If
                     ElseIf objController.SpargeConfig = "CCFGOVL" Then
-                        objController.Item(4).SetSPWM(14, 1000, 1000)
-                        objController.Item(3).SetSPWM(1, 0, 0)
-                        objController.Item(3).SetSPWM(2, 0, 0)
-                        objController.Item(3).SetSPWM(3, 0, 0)
-                        objController.Item(4).SetSPWM(13, 1000, 0)
-                        objController.Item(3).SetSPWM(0, 0, 0)
+                        objController.HdwModules(4).SetSPWM(14, 1000, 1000)
+                        objController.HdwModules(3).SetSPWM(1, 0, 0)
+                        objController.HdwModules(3).SetSPWM(2, 0, 0)
+                        objController.HdwModules(3).SetSPWM(3, 0, 0)
+                        objController.HdwModules(4).SetSPWM(13, 1000, 0)
+                        objController.HdwModules(3).SetSPWM(0, 0, 0)
                         System.Threading.Thread.Sleep(5000)
                         Ind = FindRespondingTMFC(-1)
                         ' The overlay controller's working address is 8. Finding it already at 8
@@ -1640,10 +1640,10 @@ Public Class clsB310ControlBus
                             objController.SpargeConfig = "CCFGOPASS"
                         Else
                             If Ind <> -1 Then
-                                DoTMFCFunction(32, 8, Ind, objController.Item(14), objRSTMFC)
+                                DoTMFCFunction(32, 8, Ind, objController.HdwModules(14), objRSTMFC)
                                 System.Threading.Thread.Sleep(500)
-                                DoTMFCFunction(33, 8, 0, objController.Item(14), objRSTMFC)
-                                objNewHardware.Item(14).SetActive(False)
+                                DoTMFCFunction(33, 8, 0, objController.HdwModules(14), objRSTMFC)
+                                objNewHardware.HdwModules(14).SetActive(False)
                                 System.Threading.Thread.Sleep(500)
                                 If IsTMFCResponding(8, objRSTMFC) Then
                                     objController.SpargeConfig = "CCFGOPASS"
@@ -1694,20 +1694,20 @@ Public Class clsB310ControlBus
         Dim objHdw As clsB310HdwModule
         Try
             If mbTestMode Then
-                objHdw = objController.Item(miTestHdwMod)       'get info from a specific module
+                objHdw = objController.HdwModules(miTestHdwMod)       'get info from a specific module
                 DoModbusFunction(0, 0, objHdw)
             Else
                 For Ind = 0 To 5
                     If StopThrd Or mbCommPauseReq Then Exit Sub
-                    objHdw = objController.Item(Ind)
+                    objHdw = objController.HdwModules(Ind)
                     DoModbusFunction(0, 0, objHdw)
                     System.Threading.Thread.Sleep(10)
                 Next Ind
                 If StopThrd Or mbCommPauseReq Then Exit Sub
-                objHdw = objController.Item(8)
+                objHdw = objController.HdwModules(8)
                 DoModbusFunction(0, 0, objHdw)
                 System.Threading.Thread.Sleep(10)
-                objHdw = objController.Item(9)
+                objHdw = objController.HdwModules(9)
                 For Ind = 0 To 3
                     If StopThrd Or mbCommPauseReq Then Exit Sub
                     DoModbusFunction(0, Ind, objHdw)
@@ -1718,13 +1718,13 @@ Public Class clsB310ControlBus
                 If StopThrd Then Exit Sub
 
 
-                objHdw = objNewHardware.Item(8)
+                objHdw = objNewHardware.HdwModules(8)
                 DoModbusFunction(0, 8, objHdw)
                 System.Threading.Thread.Sleep(10)
-                objHdw = objNewHardware.Item(8)
+                objHdw = objNewHardware.HdwModules(8)
                 ' The text No info available marks a module that has not answered. Answering only
                 ' on the new hardware starts a readdress of that module from bus 8 to bus 0.
-                If objHdw.ModInfo <> "No info available" And objController.Item(8).ModInfo = "No info available" Then
+                If objHdw.ModInfo <> "No info available" And objController.HdwModules(8).ModInfo = "No info available" Then
                     'The module answered on the new hardware but not on the old one, so it
                     'moved from one control bus to the other.
                     System.Threading.Thread.Sleep(100)
@@ -1748,14 +1748,14 @@ Public Class clsB310ControlBus
         Dim objHdw As clsB310HdwModule
         Try
             If mbTestMode Then
-                objHdw = objController.Item(miTestHdwMod)       'get info from a specific module
+                objHdw = objController.HdwModules(miTestHdwMod)       'get info from a specific module
                 DoModbusFunction(1, 0, objHdw)
                 Exit Sub
             End If
 
             For Ind = 0 To 5
                 If StopThrd And Not mbCommPauseReq Then Exit Sub
-                objHdw = objController.Item(Ind)
+                objHdw = objController.HdwModules(Ind)
                 If objHdw.Active And objHdw.HasInputs Then
                     DoModbusFunction(1, 0, objHdw)
                     System.Threading.Thread.Sleep(10)
@@ -1763,13 +1763,13 @@ Public Class clsB310ControlBus
             Next Ind
 
             If StopThrd And Not mbCommPauseReq Then Exit Sub
-            objHdw = objController.Item(8)
+            objHdw = objController.HdwModules(8)
             If objHdw.Active And objHdw.HasInputs Then
                 DoModbusFunction(1, 0, objHdw)
                 System.Threading.Thread.Sleep(10)
             End If
 
-            objHdw = objController.Item(9)
+            objHdw = objController.HdwModules(9)
             For Ind = 0 To 3        'Updates requests for calibration of D.O. modules and their turn on times
                 If objHdw.Active And objHdw.ISMProbeTemplateID(Ind) = 31 Then
                     DoModbusFunction(1, Ind, objHdw)
@@ -1795,7 +1795,7 @@ Public Class clsB310ControlBus
         Dim aiWriteReg() As Integer
         Try
             If mbTestMode Then
-                objHdw = objController.Item(miTestHdwMod)       'get info from a specific module
+                objHdw = objController.HdwModules(miTestHdwMod)       'get info from a specific module
                 If objHdw.ModType = 1 Then
                     If objHdw.Outputs(1) = 255 Then DoModbusFunction(2, 0, objHdw)
                 Else
@@ -1806,7 +1806,7 @@ Public Class clsB310ControlBus
 
             For Ind = 0 To 5
                 If StopThrd And Not mbCommPauseReq Then Exit Sub
-                objHdw = objController.Item(Ind)
+                objHdw = objController.HdwModules(Ind)
                 If objHdw.Active And objHdw.HasOutputs And Ind < 8 Then
                     ' For module type 1, Outputs(1) = 255 marks a pending write. DoModbusFunction
                     ' sets it back to 0 after a good reply, so the same outputs are not resent
@@ -1820,7 +1820,7 @@ Public Class clsB310ControlBus
                 End If
             Next Ind
 
-            objHdw = objController.Item(8)
+            objHdw = objController.HdwModules(8)
             ' A pending pressure calibration takes priority. A register write waits until the
             ' calibration has gone out.
             If objHdw.Active And objHdw.SendCal(0) Then    'verify pressure zero
@@ -1840,7 +1840,7 @@ Public Class clsB310ControlBus
                 End If
             End If
 
-            objHdw = objController.Item(9)
+            objHdw = objController.HdwModules(9)
             For Ind = 0 To 3
                 If objHdw.Active And objHdw.ISMProbeTemplateID(Ind) = 31 And objHdw.SendCal(Ind) Then
                     DoModbusFunction(2, Ind, objHdw)
@@ -1883,13 +1883,13 @@ Public Class clsB310ControlBus
             ' marked active and has its firmware data read up to three times. One that does not
             ' answer is marked inactive.
             If objController.SpargeConfig = "DISCOVER" Then
-                objController.Item(3).SetSPWM(1, 0, 2000)     'Setup for discovery of sparge tmfcs
-                objController.Item(3).SetSPWM(2, 0, 2000)
-                objController.Item(3).SetSPWM(3, 0, 2000)
-                objController.Item(4).SetSPWM(13, 1000, 1000)
-                objController.Item(4).SetSPWM(14, 1000, 1000)
+                objController.HdwModules(3).SetSPWM(1, 0, 2000)     'Setup for discovery of sparge tmfcs
+                objController.HdwModules(3).SetSPWM(2, 0, 2000)
+                objController.HdwModules(3).SetSPWM(3, 0, 2000)
+                objController.HdwModules(4).SetSPWM(13, 1000, 1000)
+                objController.HdwModules(4).SetSPWM(14, 1000, 1000)
                 System.Threading.Thread.Sleep(5000)
-                objHdw = objController.Item(10)
+                objHdw = objController.HdwModules(10)
                 If IsTMFCResponding(4, objTMFC) Then      'tmfc 1
                     objHdw.SetActive(True)
                     Ind = 0
@@ -1933,7 +1933,7 @@ Public Class clsB310ControlBus
                 End If
 
 
-                objHdw = objController.Item(11)
+                objHdw = objController.HdwModules(11)
                 If IsTMFCResponding(5, objTMFC) Then      'tmfc 2
                     objHdw.SetActive(True)
                     Ind = 0
@@ -1950,7 +1950,7 @@ Public Class clsB310ControlBus
                 Else
                     objHdw.SetActive(False)
                 End If
-                objHdw = objController.Item(12)
+                objHdw = objController.HdwModules(12)
                 If IsTMFCResponding(6, objTMFC) Then      'tmfc 3
                     objHdw.SetActive(True)
                     Ind = 0
@@ -1967,7 +1967,7 @@ Public Class clsB310ControlBus
                 Else
                     objHdw.SetActive(False)
                 End If
-                objHdw = objController.Item(13)
+                objHdw = objController.HdwModules(13)
                 If IsTMFCResponding(7, objTMFC) Then      'tmfc 4
                     objHdw.SetActive(True)
                     Ind = 0
@@ -1985,15 +1985,15 @@ Public Class clsB310ControlBus
                     objHdw.SetActive(False)
                 End If
 
-                objController.Item(3).SetSPWM(1, 0, 0)        'Removed ISSP PWM signals and 28V before the Ovly TMF is polled.
-                objController.Item(3).SetSPWM(2, 0, 0)        'This is because the ISSP PWM signals can confuse the Ovly tmfc
-                objController.Item(3).SetSPWM(3, 0, 0)
-                objController.Item(4).SetSPWM(13, 1000, 0)
+                objController.HdwModules(3).SetSPWM(1, 0, 0)        'Removed ISSP PWM signals and 28V before the Ovly TMF is polled.
+                objController.HdwModules(3).SetSPWM(2, 0, 0)        'This is because the ISSP PWM signals can confuse the Ovly tmfc
+                objController.HdwModules(3).SetSPWM(3, 0, 0)
+                objController.HdwModules(4).SetSPWM(13, 1000, 0)
                 ' The overlay controller at address 8 is probed only after the sparge signals are
                 ' dropped and a 1-second settle.
                 System.Threading.Thread.Sleep(1000)
 
-                objHdw = objController.Item(14)                             'tmfc5
+                objHdw = objController.HdwModules(14)                             'tmfc5
                 If IsTMFCResponding(8, objTMFC) Then
 
                     objHdw.SetActive(True)
@@ -2034,24 +2034,24 @@ Public Class clsB310ControlBus
                 ' The count string only advances when every earlier entry is active. Entries 10,
                 ' 11 and 12 active give 3TMFC. Entries 11 and 12 without 10 leave it empty. Each
                 ' active sparge entry also gets its supply output turned back on.
-                If objController.Item(10).Active Then
-                    objController.Item(4).SetSPWM(13, 1000, 1000)
+                If objController.HdwModules(10).Active Then
+                    objController.HdwModules(4).SetSPWM(13, 1000, 1000)
                     TmpStr = "1TMFC"
                 End If
-                If objController.Item(11).Active Then
-                    objController.Item(3).SetSPWM(3, 0, 2000)
+                If objController.HdwModules(11).Active Then
+                    objController.HdwModules(3).SetSPWM(3, 0, 2000)
                     If TmpStr = "1TMFC" Then
                         TmpStr = "2TMFC"
                     End If
                 End If
-                If objController.Item(12).Active Then
-                    objController.Item(3).SetSPWM(2, 0, 2000)
+                If objController.HdwModules(12).Active Then
+                    objController.HdwModules(3).SetSPWM(2, 0, 2000)
                     If TmpStr = "2TMFC" Then
                         TmpStr = "3TMFC"
                     End If
                 End If
-                If objController.Item(13).Active Then
-                    objController.Item(3).SetSPWM(1, 0, 2000)
+                If objController.HdwModules(13).Active Then
+                    objController.HdwModules(3).SetSPWM(1, 0, 2000)
                     If TmpStr = "3TMFC" Then
                         TmpStr = "4TMFC"
                     End If
@@ -2066,7 +2066,7 @@ Public Class clsB310ControlBus
                     objController.SpargeConfig = "FAULT"
                 End If
 
-                If Not objController.Item(14).Active Then objController.Item(4).SetSPWM(14, 1000, 0) 'Added Ovly sig to 28V after Ovly TMFC is polled.
+                If Not objController.HdwModules(14).Active Then objController.HdwModules(4).SetSPWM(14, 1000, 0) 'Added Ovly sig to 28V after Ovly TMFC is polled.
             End If
 
         Catch ex As Exception
@@ -2081,7 +2081,7 @@ Public Class clsB310ControlBus
                 ' pause is also requested.
                 If StopThrd Or StopTMFCThrd Or mbReConfig And Not mbCommPauseReq Then Exit For
                 ChanNum = TMFChw - 10 + 4               'Translate the hardware array subscript to the Address of the tmfc controller
-                objHdw = objController.Item(TMFChw)
+                objHdw = objController.HdwModules(TMFChw)
                 If objHdw.Active And objHdw.HasInputs Then
                     DoTMFCFunction(1, ChanNum, 0, objHdw, objTMFC)
                     System.Threading.Thread.Sleep(20)
@@ -2100,7 +2100,7 @@ Public Class clsB310ControlBus
                 For TMFChw = 10 To 14
                     If StopThrd Or StopTMFCThrd Or mbReConfig And Not mbCommPauseReq Then Exit For
                     ChanNum = TMFChw - 10 + 4               'Translate the hardware array subscript to the Address of the tmfc controller
-                    objHdw = objController.Item(TMFChw)
+                    objHdw = objController.HdwModules(TMFChw)
                     If objHdw.Active And objHdw.HasOutputs Then
                         DoTMFCFunction(2, ChanNum, 0, objHdw, objTMFC)
                         System.Threading.Thread.Sleep(20)
@@ -2117,7 +2117,7 @@ Public Class clsB310ControlBus
                 For TMFChw = 10 To 14
                     If StopThrd Or StopTMFCThrd Or mbReConfig And Not mbCommPauseReq Then Exit For
                     ChanNum = TMFChw - 10 + 4               'Translate the hardware array subscript to the Address of the tmfc controller
-                    objHdw = objController.Item(TMFChw)
+                    objHdw = objController.HdwModules(TMFChw)
                     If objHdw.Active Then
                         ' The temperature is divided by 4.683 before it is stored. For example, a
                         ' reading of 46.83 gives 10. A failed read returns 0 and stores 0.
@@ -2570,9 +2570,9 @@ Public Class clsB310ControlBus
         Try
             If StopThrd Then Exit Sub
             If OldNum = 0 Then
-                objHdw = objController.Item(ModNum)
+                objHdw = objController.HdwModules(ModNum)
             ElseIf OldNum = 8 Then
-                objHdw = objNewHardware.Item(ModNum)
+                objHdw = objNewHardware.HdwModules(ModNum)
             Else
                 objHdw = Nothing
             End If

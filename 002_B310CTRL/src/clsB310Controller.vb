@@ -1388,8 +1388,8 @@ Public Class clsB310Controller
                 ' ControlTimerInterval setter is what starts it.
                 objControlTmr = New Threading.Timer(tmrCBack, moStateObj, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 moStateObj.TmrRef = objControlTmr
-                ' 502 is the standard Modbus TCP port.
-                moTCPModbus = New clsTCPModbus(Me, 502)
+                ' 502 is the standard Modbus TCP port; the environment variable B310_MODBUS_PORT may name another.
+                moTCPModbus = New clsTCPModbus(Me, CInt(If(Environment.GetEnvironmentVariable("B310_MODBUS_PORT"), "502")))
                 moAlmLog = New clsAlarmLog(moCtrlBus.ActiveDir & "AlarmLog.xml", moCtrlBus.ActiveDir, Me)
                 ' A missing or unreadable alarm log file is logged as an empty log, and
                 ' construction continues.
@@ -1615,7 +1615,7 @@ Public Class clsB310Controller
     ' FUNCTION: SetActive - Friend Sub which is called to activate or deactivate
     ' the controller
     Friend Sub SetActive(Active As Boolean)
-
+        mbActive = Active
     End Sub
     ' Sub: ControlTimer - Private Sub that is called from the timer when the control
     ' thread is run.  Dispatches the pre-control functions for level detection, 
@@ -2252,6 +2252,7 @@ Public Class clsB310Controller
             moCtrlCfg("TMFCType") = moCtrlBus.TMFCType
         ElseIf Item = ItemType.TMFC1SN Then
             msTMFC1SerNum = CStr(Value)
+            moCtrlCfg("TMFC1SerialNum") = msTMFC1SerNum
         ElseIf Item = ItemType.TMFC2SN Then
             msTMFC2SerNum = CStr(Value)
             moCtrlCfg("TMFC2SerialNum") = msTMFC2SerNum
@@ -2988,6 +2989,42 @@ Public Class clsB310Controller
         O2Enrh
         GMOn
         Gas4
+    End Enum
+
+    ' Gas mixing modes as the sparge and overlay mix code names them; the numbers are those of
+    ' GasMixMode / OvlyMixMode (GasMixMd), which clsTCPModbus sets to 4 when a gas loop is switched.
+    Public Enum OvlyMixModes
+        MM_MIX_OFF = 0
+        MM_MIX_PH_CASC_TO_PID = 1
+        MM_MIX_NH3_NON_CASC = 2
+        MM_MIX_O2_ENRICH = 3
+        MM_MIX_QUAVOVEX_LINK = 4
+        MM_MIX_PH_CASC_TO_PID_N2 = 5
+    End Enum
+
+    ' Loop numbers of the sparge solenoid gas loops (LoopNumber GASFLOW2 to GASFLOW4).
+    Public Enum SolLpCnst
+        SC_O2 = 15
+        SC_N2 = 16
+        SC_CO2 = 17
+    End Enum
+
+    ' Loop numbers of the overlay gas loops (LoopNumber OVLYGAS1 to OVLYGAS4).
+    Public Enum GasLpCnst
+        GC_AIR = 19
+        GC_O2 = 20
+        GC_N2 = 21
+        GC_CO2 = 22
+    End Enum
+
+    ' Hardware module index that takes the optical pH calibration buffer (module type 8).
+    Public Enum AnalogLpCnst
+        AC_ANALOG = 8
+    End Enum
+
+    ' SendCal flag index of the optical pH calibration.
+    Public Enum AnalogLp_Cal_Type
+        pH = 0
     End Enum
 
 

@@ -210,7 +210,7 @@ Partial Public Class clsB310Loop
             mMutex.WaitOne()
             mbOnTime1En = value
             mMutex.ReleaseMutex()
-            moLoopCfg("LoopOnTime1Enable") = value
+            moLoopCfg("LoopOnTime1Enabled") = value
         End Set
     End Property
 
@@ -222,7 +222,7 @@ Partial Public Class clsB310Loop
             mMutex.WaitOne()
             mbOnTime2En = value
             mMutex.ReleaseMutex()
-            moLoopCfg("LoopOnTime2Enable") = value
+            moLoopCfg("LoopOnTime2Enabled") = value
         End Set
     End Property
 

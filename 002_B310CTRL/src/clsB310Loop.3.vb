@@ -56,7 +56,7 @@ Partial Public Class clsB310Loop
                             ElseIf meLpType = clsB310Loop.LpType.LT_FS_PUMP Then
                                 mfCurrVal = CSng(mfOutPcnt * mdPumpFlow * 60.0)
                             ElseIf meLpType = clsB310Loop.LpType.LT_VSPUMP Then
-                                If miCalibrationMode = clsB310Loop.CalibrationMode.CO_FULLSTROKE Then
+                                If miCalibrationMode = clsB310Loop.CalMode.CO_FULLSTROKE Then
                                     mfCurrVal = CSng(mfOutPcnt * mdPumpFlow * 60.0)
                                 Else
                                     ' Two-segment pump curve. Up to mfOnMdScale percent, flow

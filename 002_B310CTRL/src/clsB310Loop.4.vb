@@ -281,7 +281,7 @@ Partial Public Class clsB310Loop
                         miTempPrimeDelay = 0
                     End If
                     ' set current value for transmitter purposes
-                    If Me.meInType = InType.IT_ANA Then
+                    If Me.meInType = InType.IT_ANALOG Then
                         ' An analog-input loop reports 0 while off.
                         mfCurrVal = 0
                     End If
@@ -315,7 +315,7 @@ Partial Public Class clsB310Loop
                         ElseIf mfOutPcnt < lfMinOut Then
                             mfOutPcnt = lfMinOut
                         End If
-                        If Me.meInType = InType.IT_ANA Then
+                        If Me.meInType = InType.IT_ANALOG Then
                             ' set current values for transmitter purposes
                             mfCurrVal = mfOutPcnt
                         End If
@@ -335,7 +335,7 @@ Partial Public Class clsB310Loop
                         mfOutPcnt = lfMinOut
                     End If
                     ' set current values for transmitter purposes
-                    If Me.meInType = InType.IT_ANA Then
+                    If Me.meInType = InType.IT_ANALOG Then
                         mfCurrVal = mfOutPcnt
                     End If
                 Case ContMode.CM_MIX
@@ -516,7 +516,7 @@ Partial Public Class clsB310Loop
 
 
                     ' mode determines conditions under which the fould goes on or of
-                    If Me.meInType = InType.IT_ANA Then
+                    If Me.meInType = InType.IT_ANALOG Then
                         ' FOAM, WET_ON and LVL3_WET pump while their switch is set. LVL2_DRY and
                         ' WET_OFF pump while it is clear. Non-analog inputs keep the previous
                         ' output, clamped below.

@@ -574,12 +574,12 @@ Partial Public Class clsB310Loop
             SendBuff(10) = CType(CInt(MeasTemp) Mod 256, Byte)
             SendBuff(11) = CType(CInt(MeasTemp) \ 256, Byte)
 
-            ' Nothing is sent when no analog loop exists. The buffer is loaded before the SendCal
+            ' Nothing is sent when the module does not exist. The buffer is loaded before the SendCal
             ' flag is raised.
-            If Not moController.Loops(clsB310Controller.AnalogLpCnst.AC_ANALOG) Is Nothing Then
-                moController.Loops(clsB310Controller.AnalogLpCnst.AC_ANALOG).SetOutputs(SendBuff)
+            If Not moController.HdwModules(clsB310Controller.AnalogLpCnst.AC_ANALOG) Is Nothing Then
+                moController.HdwModules(clsB310Controller.AnalogLpCnst.AC_ANALOG).SetOutputs(SendBuff)
 
-                moController.Loops(clsB310Controller.AnalogLpCnst.AC_ANALOG).SendCal(clsB310Controller.AnalogLp_Cal_Type.pH) = True
+                moController.HdwModules(clsB310Controller.AnalogLpCnst.AC_ANALOG).SendCal(clsB310Controller.AnalogLp_Cal_Type.pH) = True
             End If
 
         Catch ex As Exception

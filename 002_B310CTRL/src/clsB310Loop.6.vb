@@ -82,7 +82,7 @@ Partial Public Class clsB310Loop
         Dim hwMod As clsB310HdwModule
 
         Try
-            hwMod = moController.Item(Me.miOutAModule)
+            hwMod = moController.HdwModules(Me.miOutAModule)
             Select Case Me.meOutTypeA
                 Case OutType.OT_SERIAL
                     'this routine moves and controls the so0ftware.
@@ -127,15 +127,15 @@ Partial Public Class clsB310Loop
                         ' These module numbers are not channels of hwMod. Each maps to a fixed
                         ' SPWM channel on module 3 or 4 that is set before the flow command.
                         If miOutAModule = 10 Then
-                            CType(moController.Item(4), clsB310HdwModule).SetSPWM(13, 1000, 1000)
+                            CType(moController.HdwModules(4), clsB310HdwModule).SetSPWM(13, 1000, 1000)
                         ElseIf miOutAModule = 11 Then
-                            CType(moController.Item(3), clsB310HdwModule).SetSPWM(3, 0, 2000)
+                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(3, 0, 2000)
                         ElseIf miOutAModule = 12 Then
-                            CType(moController.Item(3), clsB310HdwModule).SetSPWM(2, 0, 2000)
+                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(2, 0, 2000)
                         ElseIf miOutAModule = 13 Then
-                            CType(moController.Item(3), clsB310HdwModule).SetSPWM(1, 0, 2000)
+                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(1, 0, 2000)
                         ElseIf miOutAModule = 14 Then
-                            CType(moController.Item(4), clsB310HdwModule).SetSPWM(14, 1000, 1000)
+                            CType(moController.HdwModules(4), clsB310HdwModule).SetSPWM(14, 1000, 1000)
                         End If
                         'B310_3(10) = STIR CONTROL (MASTER = 6 SLAVE=12)
                         'B310_4(10) = SLAVE = 13 MASTER = 7
@@ -148,23 +148,23 @@ Partial Public Class clsB310Loop
                                 If moController.Loops(16).OutPercent = 0 Then
                                     hwMod.SetDigTMFCOut(mfTransOutA)
                                     If mfTransOutA > 0 Then
-                                        moController.Item(3).SetSPWM(1, 0, 2000)
+                                        moController.HdwModules(3).SetSPWM(1, 0, 2000)
 
                                     Else
-                                        moController.Item(3).SetSPWM(1, 0, 0)
+                                        moController.HdwModules(3).SetSPWM(1, 0, 0)
                                     End If
-                                    moController.Item(3).SetSPWM(0, 0, 0)
+                                    moController.HdwModules(3).SetSPWM(0, 0, 0)
                                 End If
                             ElseIf miLpNumber = 16 Then
                                 If moController.Loops(15).OutPercent = 0 Then
                                     hwMod.SetDigTMFCOut(mfTransOutA)
                                     If mfTransOutA > 0 Then
-                                        moController.Item(3).SetSPWM(0, 0, 2000)
+                                        moController.HdwModules(3).SetSPWM(0, 0, 2000)
 
                                     Else
-                                        moController.Item(3).SetSPWM(0, 0, 0)
+                                        moController.HdwModules(3).SetSPWM(0, 0, 0)
                                     End If
-                                    moController.Item(3).SetSPWM(1, 0, 0)
+                                    moController.HdwModules(3).SetSPWM(1, 0, 0)
                                 End If
                             Else
                                 hwMod.SetDigTMFCOut(mfTransOutA)
@@ -228,7 +228,7 @@ Partial Public Class clsB310Loop
                                     iAgitBoost = moController.Loops(6).AgitBoostStart
 
                                     If iAgitBoost > 0 Then
-                                        moController.Item(0).SetSPWM(9, 26265, 0)
+                                        moController.HdwModules(0).SetSPWM(9, 26265, 0)
                                         If iAgitBoost = 1 Then 'min
 
                                             hwMod.SetPMP13MinMax(128, 1059)
@@ -243,12 +243,12 @@ Partial Public Class clsB310Loop
                                             hwMod.SetPMP4MinMax(172, 1403)
                                         End If
                                     Else
-                                        moController.Item(0).SetSPWM(9, 0, 0)
+                                        moController.HdwModules(0).SetSPWM(9, 0, 0)
                                     End If
                                 ElseIf Me.moController.Loops(9).AgitBoostStart = 2 Then
-                                    moController.Item(0).SetSPWM(9, 21930, 0)
+                                    moController.HdwModules(0).SetSPWM(9, 21930, 0)
                                 Else
-                                    moController.Item(0).SetSPWM(9, 0, 0)
+                                    moController.HdwModules(0).SetSPWM(9, 0, 0)
                                 End If
                             ElseIf miOutADev = 6 Or miOutADev = 7 Then
                                 iVal = (mfTransOutA * 0.64 + 16) * 40.95
@@ -274,7 +274,7 @@ Partial Public Class clsB310Loop
                                     iAgitBoost = moController.Loops(6).AgitBoostStart
 
                                     If iAgitBoost > 0 Then
-                                        moController.Item(0).SetSPWM(9, 26265, 0)
+                                        moController.HdwModules(0).SetSPWM(9, 26265, 0)
                                         If iAgitBoost = 1 Then 'min
 
                                             hwMod.SetPMP13MinMax(128, 1059)
@@ -288,17 +288,17 @@ Partial Public Class clsB310Loop
                                             hwMod.SetPMP4MinMax(172, 1403)
                                         End If
                                     Else
-                                        moController.Item(0).SetSPWM(9, 0, 0)
+                                        moController.HdwModules(0).SetSPWM(9, 0, 0)
                                     End If
                                 ElseIf Me.moController.Loops(9).AgitBoostStart = 2 Then
-                                    moController.Item(0).SetSPWM(9, 21930, 0)
+                                    moController.HdwModules(0).SetSPWM(9, 21930, 0)
                                 Else
-                                    moController.Item(0).SetSPWM(9, 0, 0)
+                                    moController.HdwModules(0).SetSPWM(9, 0, 0)
                                 End If
                             End If
 
 
-                            If meLpType = LpType.LT_HEATER Then
+                            If meLpType = LpType.LT_TEMP Then
                                 ' UCase makes the match case-insensitive. Channel 3 is written on
                                 ' every heater update before the shutdown check, so it is set even
                                 ' while the heater duty is forced to 0.
@@ -322,7 +322,7 @@ Partial Public Class clsB310Loop
             End Select
 
             'this next code selects the hardware module and sends output B
-            hwMod = moController.Item(Me.miOutBModule)
+            hwMod = moController.HdwModules(Me.miOutBModule)
             Select Case Me.meOutTypeB
                 Case OutType.OT_FPWM
                     ' Output B scales FPWM by 10.23 (100 gives 1023) and never inverts, unlike

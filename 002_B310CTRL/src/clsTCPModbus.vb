@@ -1262,9 +1262,9 @@ Public Class clsTCPModbus
                             Case clsB310Loop.PumpAsgn.ASGN_LV3ADD
                                 Mode = clsB310Loop.ContMode.CM_WET_OFF
                             Case clsB310Loop.PumpAsgn.ASGN_VOLHRV
-                                Mode = clsB310Loop.ContMode.CM_VOL_HR_ON
+                                Mode = clsB310Loop.ContMode.CM_VOLHRV
                             Case clsB310Loop.PumpAsgn.ASGN_VOLADD
-                                Mode = clsB310Loop.ContMode.CM_VOL_AD_ON
+                                Mode = clsB310Loop.ContMode.CM_VOLADD
                         End Select
                     Case clsB310Loop.LpType.LT_AUXANALOG, clsB310Loop.LpType.LT_AUXOUT
                         Mode = clsB310Loop.ContMode.CM_MANUAL

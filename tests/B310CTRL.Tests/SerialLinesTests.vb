@@ -1,0 +1,148 @@
+Imports System.Reflection
+
+''' <summary>
+''' The device stand-in (stubs/devices/start.sh) at the far end of socat pty pairs COM1 (module bus),
+''' COM2 (TMFC line), COM24 (ASCII instrument) and COM25 (Modbus RTU instrument) in a run folder of
+''' its own; a second control bus opens them there, as 001 does in its run folder. The test host runs
+''' with the pty shim preloaded (obj/test.runsettings).
+''' </summary>
+Public Class DeviceRun
+    Implements IDisposable
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "b310ctrl_dev_" & Process.GetCurrentProcess().Id) & Path.DirectorySeparatorChar
+    Public ReadOnly Bus As clsB310ControlBus
+    Private ReadOnly msOldDir As String = Environment.CurrentDirectory
+
+    Public Const Settings As String = "busport 1" & vbLf & "tmfcport 2" & vbLf &
+        "module 00 Base Power     03.00" & vbLf & "in 00 4 w 0" & vbLf &
+        "module 20 Base Level   1.00" & vbLf & "in 20 0 w 1" & vbLf &
+        "module 50 Main Analog  1.00" & vbLf & "in 50 0 w 2048" & vbLf &
+        "tmfc 4 name=SPARGE1 flow=1.5 temp=25 range=20 qfactor=1 model=8 id=1001 rev=1.2.0.0" & vbLf &
+        "ascii 24 ""R\r"" ""\r+12.30\r""" & vbLf &
+        "modbus 25 1" & vbLf & "hreg 25 100 f 12.5" & vbLf
+
+    Public Sub New()
+        Ctl()       ' the shared controller first, on its own Modbus TCP port
+        Directory.CreateDirectory(Dir)
+        File.WriteAllText(Dir & "devices.txt", Settings)
+        Dim sStart As String = Path.Combine(RepoDir(), "stubs/devices/start.sh")
+        Dim oP As Process = Process.Start(New ProcessStartInfo("sh", """" & sStart & """ """ & Dir & """") With {.UseShellExecute = False})
+        oP.WaitForExit(120000)
+        Environment.CurrentDirectory = Dir          ' the controller opens "COMn" in its working folder
+        Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
+        oL.Start() : Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(CType(oL.LocalEndpoint, Net.IPEndPoint).Port)) : oL.Stop()
+        Bus = New clsB310ControlBus(1, 38400, Dir, "", False, 2)
+        ' valve setpoints go to the TMFCs one minute after start-up
+        GetType(clsB310ControlBus).GetField("mdStartUpTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Bus, DateTime.Now.AddMinutes(-2))
+    End Sub
+
+    Public Function StateOf(sKey As String) As String
+        If Not File.Exists(Dir & "devices.state") Then Return Nothing
+        For Each sLine As String In File.ReadAllLines(Dir & "devices.state")
+            If sLine.StartsWith(sKey & " = ") Then Return sLine.Substring(sKey.Length + 3)
+        Next
+        Return Nothing
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Bus.Dispose()
+        Environment.CurrentDirectory = msOldDir
+        For Each sPid As String In File.ReadAllLines(Dir & "devices.pids")
+            Try
+                Process.GetProcessById(CInt(sPid)).Kill()
+            Catch ex As Exception
+            End Try
+        Next
+        Threading.Thread.Sleep(200)
+        Directory.Delete(Dir, True)
+    End Sub
+End Class
+
+<Collection("B310")>
+Public Class SerialLinesTests
+    Implements IClassFixture(Of DeviceRun)
+    Private ReadOnly D As DeviceRun
+
+    Public Sub New(oRun As DeviceRun)
+        D = oRun
+    End Sub
+
+    ' Job 1: the poll thread reads module info and inputs of each module present and sends its outputs.
+    <Fact>
+    Public Sub ModuleBusPollReadsInfoAndInputsAndSendsOutputs()
+        Dim oC = D.Bus.Controller
+        Assert.True(WaitFor(Function() oC.HdwModules(5).Active AndAlso oC.HdwModules(5).AnalogIn(0) = 2048, 10000))
+        Assert.Equal("Base Power     03.00", oC.HdwModules(0).ModInfo)
+        Assert.Equal(44, oC.HdwModules(0).Outputs.Length)        ' firmware 03 grows the output buffer
+        Assert.True(oC.HdwModules(2).Active)
+        Assert.Equal(0, oC.HdwModules(2).DigitalIn(0))           ' a level probe reads wet (1) while its input word is 0
+        Assert.Equal(1, oC.HdwModules(2).DigitalIn(1))
+        Assert.False(oC.HdwModules(4).Active)                    ' not present: no reply
+        ' a PV changed at the device reaches the module
+        File.WriteAllText(D.Dir & "devices.txt", DeviceRun.Settings.Replace("in 50 0 w 2048", "in 50 0 w 3000"))
+        Assert.True(WaitFor(Function() oC.HdwModules(5).AnalogIn(0) = 3000, 10000))
+        ' an output set on a module goes out on the bus: SPWM 5 of the base module is words 8 (period) and 9 (width)
+        oC.HdwModules(0).SetSPWM(5, 2000, 1000)
+        Assert.True(WaitFor(Function() D.StateOf("outw 00") IsNot Nothing AndAlso D.StateOf("outw 00").Split(" "c).Skip(8).Take(2).SequenceEqual({"2000", "1000"}), 10000), D.StateOf("outw 00"))
+    End Sub
+
+    ' Job 2: discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints.
+    <Fact>
+    Public Sub TmfcDiscoveryPollAndSetpoint()
+        Dim oC = D.Bus.Controller
+        oC.ChangeCtrlConfigItem(clsB310Controller.ItemType.TMFCTP, "Burkert")
+        Assert.True(WaitFor(Function() oC.SpargeConfig = "1TMFC", 30000), oC.SpargeConfig)
+        Assert.True(oC.HdwModules(10).Active)
+        Assert.False(oC.HdwModules(11).Active)
+        Assert.Equal(20.0F, oC.TMFCRange)
+        Assert.True(WaitFor(Function() oC.HdwModules(10).DigTMFCIn = 1.5F, 10000), CStr(oC.HdwModules(10).DigTMFCIn))
+        oC.HdwModules(10).SetDigTMFCOut(0.75F)
+        Assert.True(WaitFor(Function() D.StateOf("tmfc 4 sp") = "0.75", 10000), D.StateOf("tmfc 4 sp"))
+    End Sub
+
+    ' Job 6: a serial loop reads its PV from the instrument that the shipped DCF file (ASCII) describes.
+    <Fact>
+    Public Sub SerialLoopReadsItsInstrumentThroughTheDcfFile()
+        Dim sDcf As String = D.Dir & "C/NBSCTL/SerialCfg/M1297-1210.DCF"
+        Directory.CreateDirectory(Path.GetDirectoryName(sDcf))
+        File.Copy(Path.Combine(RepoDir(), "002_B310CTRL/SerialCfg/M1297-1210.DCF"), sDcf)
+        Dim oC = D.Bus.Controller
+        Dim oLp = oC.Loops(30)
+        For Each kv In New String() {"LoopType", "7", "InputType", "8", "InputDevice", "1", "FilterGain", "1", "FilterBand", "0",
+                                     "SetpointHighLimit", "100", "ControlMode", "0", "Active", "True"}.Select(Function(x, i) New With {x, i}).GroupBy(Function(a) a.i \ 2)
+            oLp.LoopConfig.Add(kv.First().x, kv.Last().x)
+        Next
+        oLp.InitConfig()
+        oC.PauseControlThread = False
+        Try
+            Assert.True(WaitFor(Function() oLp.CurrValue = 12.3F, 15000), CStr(oLp.CurrValue))
+            Assert.Equal(0, oLp.SerialDriverStatus)
+        Finally
+            oLp.ChangeConfigItem("Active", "False")
+            oLp.CloseSerialPortDriver()
+        End Try
+    End Sub
+
+    ' Job 6: a Modbus RTU instrument described by a DCF file: FLOAT read (FC03) and command (FC10).
+    <Fact>
+    Public Sub ModbusInstrumentFromDcfFile()
+        File.WriteAllText(D.Dir & "modbus.dcf", String.Join(vbCrLf, "[Comm Parameters]", "CommSettings=9600,8,1,N", "CharSpace=0",
+            "[Driver]", "DriverID=T2", "Protocol=Modbus", "DeviceAddress=1",
+            "[Param1]", "ReqAddress=7", "[Param0]", "ReqString=R", "ReqAddress=100", "ReqDataType=FLOAT", "CmdString=W", "CmdAddress=200", "CmdDataType=FLOAT",
+            "Timeout=500", "UpdateInterval=1"))
+        Dim oM As New clsSerialDevice(D.Dir & "modbus.dcf", 0, 25)
+        Try
+            Assert.Equal("Modbus", oM.SSType)
+            Assert.True(WaitFor(Function() oM.PV = 12.5F, 10000), CStr(oM.PV))
+            oM.SendCmd(42.5F)
+            Assert.True(WaitFor(Function() D.StateOf("com 25 reg 200") IsNot Nothing AndAlso D.StateOf("com 25 reg 200").EndsWith("(float 42.5)"), 10000), D.StateOf("com 25 reg 200"))
+        Finally
+            oM.CloseDevice()
+        End Try
+        ' a file without a protocol opens no port
+        File.WriteAllText(D.Dir & "bad.dcf", "[Comm Parameters]" & vbCrLf & "CommSettings=9600,8,1,N" & vbCrLf & "[Param0]" & vbCrLf & "ReqString=""R""")
+        Dim oB As New clsSerialDevice(D.Dir & "bad.dcf", 0, 25)
+        Assert.Equal(1, oB.Status)
+        oB.CloseDevice()
+    End Sub
+
+End Class
