@@ -212,7 +212,7 @@ namespace MakeIISVDirWA
                 string dirName = loadedAssembly.Location;
                 // Cuts the file name from the executable path, e.g. "C:\Tools\MakeIISVDirWA.exe"
                 // becomes "C:\Tools".
-                string standardPath = dirName.Substring(0, dirName.LastIndexOf ("\\"));
+                string standardPath = dirName.Substring(0, dirName.LastIndexOf (Path.DirectorySeparatorChar));
                 tbPath.Text = standardPath;
             }
             CreateIISVirtualDirectory(tbName.Text, tbPath.Text, true);
@@ -241,7 +241,7 @@ namespace MakeIISVDirWA
 
                     Microsoft.Web.Administration.ServerManager s = new Microsoft.Web.Administration.ServerManager();
                     Microsoft.Web.Administration.Application myApp = s.Sites["Default Web Site"].Applications[appPath];
-                    Microsoft.Web.Administration.VirtualDirectory vDir = myApp.VirtualDirectories[tbPath.Text];
+                    Microsoft.Web.Administration.VirtualDirectory vDir = myApp.VirtualDirectories[appPath];
                     myApp.VirtualDirectories.Remove (vDir);
                     s.Sites["Default Web Site"].Applications.Remove (myApp);
                     // Nothing is written to the server configuration until this call.
@@ -266,11 +266,11 @@ namespace MakeIISVDirWA
         {
         	 Assembly loadedAssembly = Assembly.GetExecutingAssembly();
              string dirName = loadedAssembly.Location;
-             string standardPath = dirName.Substring(0, dirName.LastIndexOf ("\\"));
+             string standardPath = dirName.Substring(0, dirName.LastIndexOf (Path.DirectorySeparatorChar));
              String defaultPath = standardPath;
 		     // Takes the last folder name as the default name, e.g. "C:\Tools\MyApp" gives
 		     // "MyApp".
-		     string defaultName = defaultPath.Substring (defaultPath. LastIndexOf ("\\") + 1);
+		     string defaultName = defaultPath.Substring (defaultPath. LastIndexOf (Path.DirectorySeparatorChar) + 1);
         	 tbPath.Text = defaultPath;
         	 tbName.Text = defaultName;
         	 // Shows "IIS Version 0" when the version can't be read.

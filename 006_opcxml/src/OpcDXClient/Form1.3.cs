@@ -253,7 +253,7 @@ namespace OpcDXClient
 						srv.SubscriptionCancel(sd.SubscriptionHandle, ref reqHandle);
 						statusBarAccess.Text = "";
 						cbSelHandle.Items.Remove(sd.SubscriptionHandle);
-						cbSelHandle.SelectedIndex = 0;
+						cbSelHandle.SelectedIndex = cbSelHandle.Items.Count > 0 ? 0 : -1;
 						SubscrDefs.Remove(sd);
 						clSubsHandles.Items.Remove(sd.SubscriptionHandle);		//remove handle from refresh checked listbox
 						break;
@@ -267,7 +267,7 @@ namespace OpcDXClient
 				// The local entry is removed even when the service call failed, so a handle the
 				// server rejects does not stay listed.
 				cbSelHandle.Items.Remove(sd.SubscriptionHandle);
-				cbSelHandle.SelectedIndex = 0;
+				cbSelHandle.SelectedIndex = cbSelHandle.Items.Count > 0 ? 0 : -1;
 				SubscrDefs.Remove(sd);
 				clSubsHandles.Items.Remove(sd.SubscriptionHandle);		//remove handle from refresh checked listbox
 			}
@@ -397,7 +397,7 @@ namespace OpcDXClient
 
 				string outtxt = "";
 				outtxt += "Server State: \t\t"			+ reply.ServerState.ToString() + "\r\n";
-				outtxt += "Client request at: \t\t"		+ RefreshAsyncState.ToString() + "\r\n";
+				outtxt += "Client request at: \t\t"		+ ar.AsyncState.ToString() + "\r\n";
 				outtxt += "Server received at: \t\t"	+ MsTimeString(reply.RcvTime) + "\r\n";
 				outtxt += "Server replied at: \t\t"		+ MsTimeString(reply.ReplyTime) + "\r\n";
 				outtxt +=  "Client received reply at: \t" + MsTimeString(dend) + "\r\n";
@@ -624,7 +624,7 @@ namespace OpcDXClient
 				PropertyReplyList [] properties;
 				OPCError [] errorlist;
 				srv = CreateServerInstance();
-				lvRefresh.Items.Clear();
+				lvProperties.Items.Clear();
 
 				ReplyBase reply;
 				reply = srv.GetProperties(itemIds, propids, Options.config.LocaleID, Options.config.ClientHandle, 

@@ -349,7 +349,7 @@ namespace xmldanet.xmlda
     
     #region Internal Methods
     /// <summary>
-    /// asyncState is ignored; the delegate is the async state, and the polled items, invalid
+    /// asyncState is the caller's (XmlDaDataBind.RefreshReply checks it); the polled items, invalid
     /// handles, errors and overflow flag come back only through EndInvoke.
     /// </summary>
     internal IAsyncResult beginPoll(
@@ -377,7 +377,7 @@ namespace xmldanet.xmlda
 			   out  Errors, 
 			   out  DataBufferOverflow,
 			   callback, 
-			   a 
+			   asyncState 
 			   );
     }
 
