@@ -100,7 +100,7 @@ Partial Public Class MaintenancePanel
         btnMotor.IsChecked = False
     End Sub
 
-    Private Sub mnuESM60A_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuESM60A.Click
+    Private Sub mnuESM60A_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Esm60AItem.Click
         ' Set the motor type
         btnMotor.IsChecked = False
 
@@ -108,7 +108,7 @@ Partial Public Class MaintenancePanel
         bVesselEdit = True
         mbDirty = True
     End Sub
-    Private Sub mnuESM80C_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnuESM80C.Click
+    Private Sub mnuESM80C_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Esm80CItem.Click
         ' Set the motor type
         btnMotor.IsChecked = False
 

@@ -82,7 +82,7 @@ Partial Public Class CalibrationPanel
         If meLpType = clsBF315Loop.LpType.LT_DO Or meLpType = clsBF315Loop.LpType.LT_DGDO Or meLpType = clsBF315Loop.LpType.LT_SSDO Then
             ' While Auto Cal is idle, choosing a loop other than AutoCalLpNum resets its options.
             ' While it runs, the start button is hidden on the loop being calibrated.
-            If _unit.AutoCalState = clsBF315Unit.AutoCalStates.ACS_IDLE Then ' initialize flag(s) for Auto Cal
+            If _unit.AutoCalState = AutoCalState.CAL_IDLE Then ' initialize flag(s) for Auto Cal
                 mbDoAutoCal = False
                 If _selectedLoop <> _unit.AutoCalLpNum Then
                     btnCalAll.Visibility = Windows.Visibility.Hidden ' hide Cal All button until we know that availability

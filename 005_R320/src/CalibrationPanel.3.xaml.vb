@@ -196,7 +196,7 @@ Partial Public Class CalibrationPanel
 
                     ' Display agitation SP
                     d = _unit.AutoCalAgitSP
-                    s2 = Format(d, 0)
+                    s2 = Microsoft.VisualBasic.Format(d, 0)
                     txtAgit.Text = s2
                     lblAgitUnit.Text = "RPM"
                     btnAgitSP.IsEnabled = True

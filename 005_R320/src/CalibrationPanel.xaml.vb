@@ -12,46 +12,6 @@ Partial Public Class CalibrationPanel
 
     Private meInType As clsBF315Loop.InType
 
-    Friend WithEvents UCCalibrate As CalibrationPanel
-    Friend WithEvents MainGrid As System.Windows.Controls.Grid
-    Friend WithEvents btnDefCal As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents grdTComp As System.Windows.Controls.Grid
-    Friend WithEvents lblTComp As System.Windows.Controls.TextBlock
-    Friend WithEvents optTComp As System.Windows.Controls.CheckBox
-    Friend WithEvents rectSlope As System.Windows.Shapes.Rectangle
-    Friend WithEvents txtSlope As System.Windows.Controls.TextBlock
-    Friend WithEvents recStable As System.Windows.Shapes.Rectangle
-    Friend WithEvents grdSHealth As System.Windows.Controls.Grid
-    Friend WithEvents recSHealth As System.Windows.Shapes.Rectangle
-    Friend WithEvents btnCalTemp As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtCalTemp As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalTemp As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalSlope As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtCalSlope As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalSlope As System.Windows.Controls.TextBlock
-    Friend WithEvents pnlCalMain As System.Windows.Controls.Grid
-    Friend WithEvents lblSens As System.Windows.Controls.TextBlock
-    Friend WithEvents rectErr As System.Windows.Shapes.Rectangle
-    Friend WithEvents lblErr As System.Windows.Controls.TextBlock
-    Friend WithEvents rectMT As System.Windows.Shapes.Rectangle
-    Friend WithEvents txtMT As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalOff As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtCalOff As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalOff As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP1 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lblCalP1 As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP2 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lblCalP2 As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP3 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lblCalP3 As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP4 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lblCalP4 As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP5 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents lblCalP5 As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalP6 As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalP7 As System.Windows.Controls.TextBlock
-    Friend WithEvents txtCalP8 As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalP8 As System.Windows.Controls.TextBlock
 
     ''' <summary>
     ''' Compute T/C Multiplier for dissolved oxygen

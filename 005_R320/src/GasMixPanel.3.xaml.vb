@@ -19,9 +19,9 @@ Partial Public Class GasMixPanel
             ' Turning O2 off also clears the mix mode when the current mix contains O2, or in
             ' overlay, or with a single TMFC. Otherwise a mix without O2 (for example Air/N2) is
             ' kept.
-            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_N2_CO2 Or _
-               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_CO2 Or _
-               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2 Or _
+            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Or _
+               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
+               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Or _
                mbOvly Or _analyzerUnit.NumTMFCs <= 1 Then
                 SetGasMixMode(clsBF315Unit.GasMixMd.GMOff)
             End If
@@ -52,12 +52,12 @@ Partial Public Class GasMixPanel
     Private Sub btnO2Mix_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnO2Mix.Click
         If btnO2Mix.IsChecked Then
             If mbOvly = False Then
-                ' Modes without O2 (GMOff, On, GMAir_N2) are refused. The button is unchecked
+                ' Modes without O2 (GMOff, On, NitrogenEnriched) are refused. The button is unchecked
                 ' again and Exit Sub skips the loop-mode change, so the controller keeps its
                 ' current mode.
                 If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMOff Or _
                    _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.[On] Or _
-                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_N2 Then
+                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                     btnO2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"
@@ -93,10 +93,10 @@ Partial Public Class GasMixPanel
     Private Sub btnN2Off_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnN2Off.Click
         If btnN2Off.IsChecked Then
             SetGasLoopMode(clsBF315Loop.ContMode.CM_OFF, clsBF315Loop.LoopNumber.GASFLOW3)
-            ' N2 off clears the mix when the mix contains N2 (GMAir_O2_N2_CO2 or GMAir_N2), in
+            ' N2 off clears the mix when the mix contains N2 (FourGas or NitrogenEnriched), in
             ' overlay, or with a single TMFC.
-            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_N2_CO2 Or _
-               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_N2 Or _
+            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Or _
+               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Or _
                mbOvly Or _analyzerUnit.NumTMFCs <= 1 Then
                 SetGasMixMode(clsBF315Unit.GasMixMd.GMOff)
             End If
@@ -121,11 +121,11 @@ Partial Public Class GasMixPanel
     Private Sub btnN2Mix_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnN2Mix.Click
         If btnN2Mix.IsChecked Then
             If mbOvly = False Then
-                ' Modes without N2 refuse an N2 mix: GMOff, On, GMAir_O2_CO2 and GMAir_O2.
+                ' Modes without N2 refuse an N2 mix: GMOff, On, ThreeGas and OxygenEnriched.
                 If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMOff Or _
                    _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.[On] Or _
-                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_CO2 Or _
-                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2 Then
+                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
+                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                     btnN2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"
@@ -140,8 +140,8 @@ Partial Public Class GasMixPanel
                 ' The overlay check uses the same list as the normal check.
                 If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMOff Or _
                    _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.[On] Or _
-                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMAir_O2_CO2 Or _
-                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMAir_O2 Then
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                     btnN2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"
@@ -162,10 +162,10 @@ Partial Public Class GasMixPanel
     Private Sub btnCO2Off_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCO2Off.Click
         If btnCO2Off.IsChecked Then
             SetGasLoopMode(clsBF315Loop.ContMode.CM_OFF, clsBF315Loop.LoopNumber.GASFLOW4)
-            ' CO2 off clears the mix when the mix contains CO2 (GMAir_O2_N2_CO2 or GMAir_O2_CO2),
+            ' CO2 off clears the mix when the mix contains CO2 (FourGas or ThreeGas),
             ' in overlay, or with a single TMFC.
-            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_N2_CO2 Or _
-               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2_CO2 Or _
+            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Or _
+               _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
                mbOvly Or _analyzerUnit.NumTMFCs <= 1 Then
                 SetGasMixMode(clsBF315Unit.GasMixMd.GMOff)
             End If
@@ -190,11 +190,11 @@ Partial Public Class GasMixPanel
     Private Sub btnCO2Mix_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCO2Mix.Click
         If btnCO2Mix.IsChecked Then
             If mbOvly = False Then
-                ' Modes without CO2 refuse a CO2 mix: GMOff, On, GMAir_N2 and GMAir_O2.
+                ' Modes without CO2 refuse a CO2 mix: GMOff, On, NitrogenEnriched and OxygenEnriched.
                 If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMOff Or _
                    _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.[On] Or _
-                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_N2 Or _
-                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAir_O2 Then
+                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Or _
+                   _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                     btnCO2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"
@@ -208,8 +208,8 @@ Partial Public Class GasMixPanel
             Else
                 If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMOff Or _
                    _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.[On] Or _
-                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMAir_N2 Or _
-                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMAir_O2 Then
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Or _
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                     btnCO2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"

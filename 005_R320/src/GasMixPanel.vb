@@ -412,7 +412,7 @@ Partial Public Class GasMixPanel
                 End Select
             Next index
 
-        ElseIf Mode = clsBF315Unit.GasMixMd.NoGMix Then
+        ElseIf Mode = clsBF315Unit.GasMixMd.GMOff Then
 
             ' With several TMFCs on the main page, only the gases whose Mix button is checked are
             ' turned off here, and the others keep their mode. IsChecked is a nullable Boolean, so
@@ -449,7 +449,7 @@ Partial Public Class GasMixPanel
                 btnCO2Off.IsChecked = True
             End If
 
-            ' Only NoGMix and On clear all four mode selector buttons. The mix modes leave them as
+            ' Only GMOff and On clear all four mode selector buttons. The mix modes leave them as
             ' they are.
             btn4Gas.IsChecked = False
             btn3Gas.IsChecked = False

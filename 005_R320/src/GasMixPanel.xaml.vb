@@ -25,16 +25,6 @@ Partial Public Class GasMixPanel
 
 #Region " WPF CONTROLS "
 
-    Friend WithEvents lblN2P100 As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents imgN2Bar As Global.System.Windows.Controls.Image
-    Friend WithEvents rectN2Bar As Global.System.Windows.Shapes.Rectangle
-    Friend WithEvents imgN2Out As Global.System.Windows.Controls.Image
-    Friend WithEvents txtN2Out As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents imgN2PV As Global.System.Windows.Controls.Image
-    Friend WithEvents txtN2PV As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents txtN2UN As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents btnN2LoLim As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtN2LoLim As Global.System.Windows.Controls.TextBlock
 #End Region
 
 End Class

@@ -691,7 +691,7 @@ Public Class MainWindow
                     For aLoop As Short = 0 To 31
                         ' One popup opens for every loop that has an alarm but no acknowledgement.
                         ' It comes back on later ticks until AckAlarm is set.
-                        If ServerUnits(unitnum).Loops(aLoop).AlarmStatus <> alarm.none And ServerUnits(unitnum).Loops(aLoop).AckAlarm = False Then
+                        If ServerUnits(unitnum).Loops(aLoop).AlarmStatus <> AlarmSource.AL_NONE And ServerUnits(unitnum).Loops(aLoop).AckAlarm = False Then
 
                             Dim Popup As New WinAlarmIndicator(ServerUnits(unitnum), aLoop)
                             Popup.AlarmMsg = LocRM.GetString(ServerUnits(unitnum).Loops(aLoop).AlarmStatus.ToString) & " " & ServerUnits(unitnum).UnitName.ToString & " : " & LocRM.GetString("sLoop") & " - " & ServerUnits(unitnum).Loops(aLoop).AliasName
@@ -1243,10 +1243,10 @@ Public Class MainWindow
             Call ShowButtonActive(ScreenName.None)
             Dim uc As UserControl
 
-            ' These range tests rely on the order of the LoopNumber values. Agitator through
-            ' GasO2Valve share the sparge gas panel, GasO2Added2 through GasCO2Added the overlay
-            ' panel, and pumps 4 to 9 the pump gauge.
-            If LpNum >= clsBF315Loop.LoopNumber.Agitator And LpNum <= clsBF315Loop.LoopNumber.GasO2Valve Then ' GAS FLOW, Agitator included
+            ' These range tests rely on the order of the LoopNumber values. GASFLOW through
+            ' GASFLOW4 share the sparge gas panel, OVLYFLOW through OVLYGAS4 the overlay
+            ' panel, and PUMP1 to PUMP6 the pump gauge.
+            If LpNum >= clsBF315Loop.LoopNumber.GASFLOW And LpNum <= clsBF315Loop.LoopNumber.GASFLOW4 Then ' GAS FLOW
 
                 ' Gas panels are cached in slots 13 and 14 and stay bound to the unit they were
                 ' first built for. Pump and loop gauges are built new on each call.
@@ -1258,7 +1258,7 @@ Public Class MainWindow
                 End If
                 lblViewName.Content = unit.UnitName & " - " & LocRM.GetString("sDispGasSpargehdr")
 
-            ElseIf LpNum >= clsBF315Loop.LoopNumber.GasO2Added2 And LpNum <= clsBF315Loop.LoopNumber.GasCO2Added Then
+            ElseIf LpNum >= clsBF315Loop.LoopNumber.OVLYFLOW And LpNum <= clsBF315Loop.LoopNumber.OVLYGAS4 Then
 
 
                 If frmArry(14) Is Nothing Then
@@ -1269,7 +1269,7 @@ Public Class MainWindow
                 End If
                 lblViewName.Content = unit.UnitName & " - " & LocRM.GetString("sDispGasOverlayhdr")
 
-            ElseIf LpNum >= clsBF315Loop.LoopNumber.PeristalticPump4 And LpNum <= clsBF315Loop.LoopNumber.PeristalticPump9 Then
+            ElseIf LpNum >= clsBF315Loop.LoopNumber.PUMP1 And LpNum <= clsBF315Loop.LoopNumber.PUMP6 Then
 
 
                 uc = New UCPumpGauge(unit, LpNum)
@@ -2119,7 +2119,7 @@ Public Class MainWindow
         ' DoWork runs on a worker thread, so the popup is created through the window's dispatcher.
         Try
             'First Show a Dialog Please Wait
-            Me.btnParallelView.Dispatcher.BeginInvoke(New Action(AddressOf ShowWait), Windows.Threading.DispatcherPriority.Input)
+            Me.btnParallelView.Dispatcher.BeginInvoke(New System.Action(AddressOf ShowWait), Windows.Threading.DispatcherPriority.Input)
         Catch ex As Exception
             If debugMsg_Popup = True Then MsgBox(ex.ToString)
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & MethodBase.GetCurrentMethod.Name & " - " & ex.ToString)
@@ -2201,7 +2201,7 @@ Public Class MainWindow
                 PopupMsgSingle.Message = LocRM.GetString("sPlsWait")
                 PopupMsgSingle.WindowStartupLocation = WindowStartupLocation.CenterScreen
                 PopupMsgSingle.Show()
-                btnZoom.Dispatcher.BeginInvoke(New Action(AddressOf SingleView), Windows.Threading.DispatcherPriority.Normal)
+                btnZoom.Dispatcher.BeginInvoke(New System.Action(AddressOf SingleView), Windows.Threading.DispatcherPriority.Normal)
             Else
                 ' A disconnected selection leaves without refreshing the privilege state.
                 Exit Sub

@@ -17,16 +17,16 @@ Partial Class MaintenancePanel
             Dim dLow As Double
             Dim dVal As Double
 
-            i = clsBF315Loop.LpId.LT_FLOWRATE
+            i = clsBF315Loop.LoopNumber.GASFLOW
             moLoop = _bf315Unit.Loops(i)
             dHigh = moLoop.SPHighLimit
             dLow = moLoop.SPLowLimit
             dVal = moLoop.CurrValue
 
-            If _bf315Unit.Loops(clsBF315Loop.LpId.LT_FLOWRATE).AliasName = "" Then
+            If _bf315Unit.Loops(clsBF315Loop.LoopNumber.GASFLOW).AliasName = "" Then
                 Exit Sub
             End If
-            If _bf315Unit.HdwModActive(clsBF315Unit.eHwMod.hwMpuTemp) = False Then
+            If _bf315Unit.HdwModActive(0) = False Then
                 ocDiagParams.Item(CInt(itemIndex)).Status(DiagParameters.eHealth.eUAvailable) 'disable
             ElseIf dVal < dLow Or dVal > dHigh Then
                 ocDiagParams.Item(CInt(itemIndex)).Status(DiagParameters.eHealth.eUFault)
@@ -40,7 +40,7 @@ Partial Class MaintenancePanel
     End Sub
     Private Function RefreshOpticalPH(ByVal itemIndex As Object) As Object
         Try
-            Dim lIndex As Integer = clsBF315Loop.LpId.LT_OPTICALPH ' added for international demo - optical ph sensor 
+            Dim lIndex As Integer = clsBF315Loop.LoopNumber.PHOPTICAL ' added for international demo - optical ph sensor 
             moLoop = _bf315Unit.Loops(lIndex)                       ' added for international demo - optical ph sensor
             If moLoop.LoopType <> clsBF315Loop.LpType.LT_NONE Then
                 ocDiagParams.Item(CInt(itemIndex)).Status(moLoop.SensorHealth)
@@ -54,7 +54,7 @@ Partial Class MaintenancePanel
     End Function
     Private Sub RefreshTemp(ByVal itemIndex As Object)
         Try
-            moLoop = _bf315Unit.Loops(clsBF315Loop.LpId.LT_TEMP)
+            moLoop = _bf315Unit.Loops(clsBF315Loop.LoopNumber.TEMP)
             ocDiagParams.Item(CInt(itemIndex)).Status(moLoop.SensorHealth)
         Catch ex As Exception
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE,
@@ -63,7 +63,7 @@ Partial Class MaintenancePanel
     End Sub
     Private Sub RefreshAgit(ByVal itemIndex As Object)
         Try
-            moLoop = _bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit)
+            moLoop = _bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION)
             ocDiagParams.Item(CInt(itemIndex)).Status(moLoop.SensorHealth)
         Catch ex As Exception
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE,
@@ -105,7 +105,7 @@ Partial Class MaintenancePanel
                 End If
             End If
             mbDiagDirty = True
-            _bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit).LoopOnTime1Enabled = chkMaint1.IsChecked
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION).LoopOnTime1Enabled = chkMaint1.IsChecked
         Catch ex As Exception
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE,
                               "Method- " & MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)
@@ -142,7 +142,7 @@ Partial Class MaintenancePanel
                 oStatus.Maint2Enabled = False
             End If
             mbDiagDirty = True
-            _bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit).LoopOnTime2Enabled = chkMaint2.IsChecked
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION).LoopOnTime2Enabled = chkMaint2.IsChecked
         Catch ex As Exception
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE,
                               "Method- " & MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)
@@ -150,7 +150,7 @@ Partial Class MaintenancePanel
     End Sub
 
     Private Function GetFirmwareVer() As Integer
-        mFirmwareVer = _bf315Unit.HdwModInfo(clsBF315Unit.eHwMod.hwCPU)
+        mFirmwareVer = _bf315Unit.HdwModInfo(0)
         Dim tstr1 As String = Mid(mFirmwareVer, 13, 2)
         Dim tstr2 As String = Mid(mFirmwareVer, 16, 2)
         If IsNumeric(tstr2) Then iFirmwareRev = Convert.ToInt16(tstr2)
@@ -172,7 +172,7 @@ Partial Class MaintenancePanel
         btnRstMaint1.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
             _bf315Unit.Loops(0).LoopOnTime1 = CType(0, Double)
-            lblMaint1Val.Text = Format(_bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit).LoopOnTime1, "##0.0")
+            lblMaint1Val.Text = Format(_bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION).LoopOnTime1, "##0.0")
             _bf315Unit.Maint1AlarmState = 1
             _bf315Unit.DelayTmr1Ack = 1
             _bf315Unit.DelayTmr1 = 15
@@ -183,8 +183,8 @@ Partial Class MaintenancePanel
     Private Sub btnRstMaint2_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRstMaint2.Click
         btnRstMaint2.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
-            _bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit).LoopOnTime2 = CType(0, Double)
-            lblMaint2Val.Text = Format(_bf315Unit.Loops(clsBF315Loop.LpId.Lt_Agit).LoopOnTime2, "##0.0")
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION).LoopOnTime2 = CType(0, Double)
+            lblMaint2Val.Text = Format(_bf315Unit.Loops(clsBF315Loop.LoopNumber.AGITATION).LoopOnTime2, "##0.0")
             _bf315Unit.Maint2AlarmState = 1
             _bf315Unit.DelayTmr2Ack = 1
             _bf315Unit.DelayTmr2 = 15
@@ -294,8 +294,8 @@ Partial Class MaintenancePanel
     Private Sub BtnRstPump1_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRstPump1.Click
         btnRstPump1.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC1).LoopOnTime1 = CType(0, Double)
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC1).MaintAlarmState = 1
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS1).LoopOnTime1 = CType(0, Double)
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS1).MaintAlarmState = 1
             lblPump1RunTime.Text = Format(0, "##0.0")
             _bf315Unit.DelayTmr2 = 15
         End If
@@ -304,8 +304,8 @@ Partial Class MaintenancePanel
     Private Sub BtnRstPump2_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRstPump2.Click
         btnRstPump2.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC2).LoopOnTime1 = CType(0, Double)
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC2).MaintAlarmState = 1
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS2).LoopOnTime1 = CType(0, Double)
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS2).MaintAlarmState = 1
             lblPump2RunTime.Text = Format(0, "##0.0")
             _bf315Unit.DelayTmr2 = 15
         End If
@@ -314,8 +314,8 @@ Partial Class MaintenancePanel
     Private Sub BtnRstPump3_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRstPump3.Click
         btnRstPump3.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC3).LoopOnTime1 = CType(0, Double)
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC3).MaintAlarmState = 1
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS3).LoopOnTime1 = CType(0, Double)
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS3).MaintAlarmState = 1
             lblPump3RunTime.Text = Format(0, "##0.0")
             _bf315Unit.DelayTmr2 = 15
         End If
@@ -324,8 +324,8 @@ Partial Class MaintenancePanel
     Private Sub BtnRstPump4_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRstPump4.Click
         btnRstPump4.IsChecked = True
         If MsgBox(LocRM.GetString("sResetTot"), WinPopupMsg.MessageType.OKCancel) = MessageBoxResult.OK Then
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC4).LoopOnTime1 = CType(0, Double)
-            _bf315Unit.Loops(clsBF315Loop.LpId.LT_OTMFC4).MaintAlarmState = 1
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS4).LoopOnTime1 = CType(0, Double)
+            _bf315Unit.Loops(clsBF315Loop.LoopNumber.OVLYGAS4).MaintAlarmState = 1
             lblPump4RunTime.Text = Format(0, "##0.0")
             _bf315Unit.DelayTmr2 = 15
         End If

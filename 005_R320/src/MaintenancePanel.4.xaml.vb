@@ -319,7 +319,7 @@ Partial Public Class MaintenancePanel
     Private Sub btnCal_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCal.Checked
         Try
             If WRITEDRIVE = "D:\" Then
-                Shell("C:\Program Files\Elo TouchSystems\EloVa.exe", AppWinStyle.NormalFocus, True)
+                Interaction.Shell("C:\Program Files\Elo TouchSystems\EloVa.exe", AppWinStyle.NormalFocus, True)
             End If
         Catch ex As Exception
             MsgBox("Error in ELO Cal: " + ex.ToString)

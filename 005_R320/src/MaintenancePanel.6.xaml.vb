@@ -37,7 +37,7 @@ Partial Public Class MaintenancePanel
             sfi.WriteLine("R320 Service Information " & System.DateTime.Now)
             sfi.WriteLine()
             sfi.WriteLine("M1379-1203 " & ClientVersion)
-            sfi.WriteLine(SoftwareVersion)
+            sfi.WriteLine(_bf315Unit.SoftwareVersion)
 
             wkstring = ""
             Try
@@ -52,11 +52,11 @@ Partial Public Class MaintenancePanel
 
             End Try
             sfi.WriteLine(wkstring)
-            sfi.WriteLine(HdwModInfo(0))
-            sfi.WriteLine(HdwModInfo(5))
-            sfi.WriteLine(HdwModInfo(1))
+            sfi.WriteLine(_bf315Unit.HdwModInfo(0))
+            sfi.WriteLine(_bf315Unit.HdwModInfo(5))
+            sfi.WriteLine(_bf315Unit.HdwModInfo(1))
             sfi.WriteLine()
-            Dim rawstat As Integer = HdwModRawInput(4, 4)
+            Dim rawstat As Integer = _bf315Unit.HdwModRawInput(4, 4)
             ' Bits 8 and up hold the supply voltage in tenths of a volt, offset by 120. For
             ' example, a high byte of 120 gives (120 + 120) / 10 = 24.0 V. The low bits are status
             ' flags, tested below.
@@ -75,11 +75,11 @@ Partial Public Class MaintenancePanel
                 sfi.WriteLine("Agit Motor Status: Fault")
             End If
             ' Values other than 1 to 3 write no pump type line.
-            If (Loops(6).AgitBoostStart = 1) Then
+            If (_bf315Unit.Loops(6).AgitBoostStart = 1) Then
                 sfi.WriteLine("Pump Type: 3x P0480-1125 WM 25RPM")
-            ElseIf (Loops(6).AgitBoostStart = 2) Then
+            ElseIf (_bf315Unit.Loops(6).AgitBoostStart = 2) Then
                 sfi.WriteLine("Pump Type: 4x P0480-1124 WM 100RPM")
-            ElseIf (Loops(6).AgitBoostStart = 3) Then
+            ElseIf (_bf315Unit.Loops(6).AgitBoostStart = 3) Then
                 sfi.WriteLine("Pump Type: 3x 1390801400 MK 25RPM")
             End If
             If ((rawstat And 8) <> 0) Then
@@ -94,57 +94,57 @@ Partial Public Class MaintenancePanel
             End If
             sfi.WriteLine()
             ' The controller reports temperature in tenths of a degree, so 253 prints as 25.3.
-            sfi.WriteLine("TMFC1 Max Int Temp: " & (CSng(HdwModRawInput(10, 4)) / 10.0).ToString("F1"))
+            sfi.WriteLine("TMFC1 Max Int Temp: " & (CSng(_bf315Unit.HdwModRawInput(10, 4)) / 10.0).ToString("F1"))
             ' Word 6 gives the first two fields: its low byte printed as a character, then its
             ' high byte as a number. Word 7 gives the last two fields, low byte then high byte.
             ' For example, 577 (2*256+65) and 769 (3*256+1) print as "A.2.1.3".
-            sfi.WriteLine("TMFC1 Software Rev: " & Chr(HdwModRawInput(10, 6) Mod 256) & "." & (HdwModRawInput(10, 6) \ 256) & "." & (HdwModRawInput(10, 7) Mod 256) & "." & (HdwModRawInput(10, 7) \ 256))
+            sfi.WriteLine("TMFC1 Software Rev: " & Chr(_bf315Unit.HdwModRawInput(10, 6) Mod 256) & "." & (_bf315Unit.HdwModRawInput(10, 6) \ 256) & "." & (_bf315Unit.HdwModRawInput(10, 7) Mod 256) & "." & (_bf315Unit.HdwModRawInput(10, 7) \ 256))
             ' Any count above 1 writes both the row 11 and row 12 controllers. Row 13 is written
             ' only when the count is exactly 4.
-            If (NumTMFCs > 1) Then
-                sfi.WriteLine("TMFC2 Max Int Temp: " & (CSng(HdwModRawInput(11, 4)) / 10.0).ToString("F1"))
-                sfi.WriteLine("TMFC2 Software Rev: " & Chr(HdwModRawInput(11, 6) Mod 256) & "." & (HdwModRawInput(11, 6) \ 256) & "." & (HdwModRawInput(11, 7) Mod 256) & "." & (HdwModRawInput(11, 7) \ 256))
-                sfi.WriteLine("TMFC3 Max Int Temp: " & (CSng(HdwModRawInput(12, 4)) / 10.0).ToString("F1"))
-                sfi.WriteLine("TMFC3 Software Rev: " & Chr(HdwModRawInput(12, 6) Mod 256) & "." & (HdwModRawInput(12, 6) \ 256) & "." & (HdwModRawInput(12, 7) Mod 256) & "." & (HdwModRawInput(12, 7) \ 256))
+            If (_bf315Unit.NumTMFCs > 1) Then
+                sfi.WriteLine("TMFC2 Max Int Temp: " & (CSng(_bf315Unit.HdwModRawInput(11, 4)) / 10.0).ToString("F1"))
+                sfi.WriteLine("TMFC2 Software Rev: " & Chr(_bf315Unit.HdwModRawInput(11, 6) Mod 256) & "." & (_bf315Unit.HdwModRawInput(11, 6) \ 256) & "." & (_bf315Unit.HdwModRawInput(11, 7) Mod 256) & "." & (_bf315Unit.HdwModRawInput(11, 7) \ 256))
+                sfi.WriteLine("TMFC3 Max Int Temp: " & (CSng(_bf315Unit.HdwModRawInput(12, 4)) / 10.0).ToString("F1"))
+                sfi.WriteLine("TMFC3 Software Rev: " & Chr(_bf315Unit.HdwModRawInput(12, 6) Mod 256) & "." & (_bf315Unit.HdwModRawInput(12, 6) \ 256) & "." & (_bf315Unit.HdwModRawInput(12, 7) Mod 256) & "." & (_bf315Unit.HdwModRawInput(12, 7) \ 256))
             End If
-            If (NumTMFCs = 4) Then
-                sfi.WriteLine("TMFC4 Max Int Temp: " & (CSng(HdwModRawInput(13, 4)) / 10.0).ToString("F1"))
-                sfi.WriteLine("TMFC4 Software Rev: " & Chr(HdwModRawInput(13, 6) Mod 256) & "." & (HdwModRawInput(13, 6) \ 256) & "." & (HdwModRawInput(13, 7) Mod 256) & "." & (HdwModRawInput(13, 7) \ 256))
+            If (_bf315Unit.NumTMFCs = 4) Then
+                sfi.WriteLine("TMFC4 Max Int Temp: " & (CSng(_bf315Unit.HdwModRawInput(13, 4)) / 10.0).ToString("F1"))
+                sfi.WriteLine("TMFC4 Software Rev: " & Chr(_bf315Unit.HdwModRawInput(13, 6) Mod 256) & "." & (_bf315Unit.HdwModRawInput(13, 6) \ 256) & "." & (_bf315Unit.HdwModRawInput(13, 7) Mod 256) & "." & (_bf315Unit.HdwModRawInput(13, 7) \ 256))
             End If
-            If (OverlayTMFC = True) Then
-                sfi.WriteLine("OvlyTMFC Max Int Temp: " & (CSng(HdwModRawInput(14, 4)) / 10.0).ToString("F1"))
-                sfi.WriteLine("OvlyTMFC Software Rev: " & Chr(HdwModRawInput(14, 6) Mod 256) & "." & (HdwModRawInput(14, 6) \ 256) & "." & (HdwModRawInput(14, 7) Mod 256) & "." & (HdwModRawInput(14, 7) \ 256))
+            If (_bf315Unit.OverlayTMFC = True) Then
+                sfi.WriteLine("OvlyTMFC Max Int Temp: " & (CSng(_bf315Unit.HdwModRawInput(14, 4)) / 10.0).ToString("F1"))
+                sfi.WriteLine("OvlyTMFC Software Rev: " & Chr(_bf315Unit.HdwModRawInput(14, 6) Mod 256) & "." & (_bf315Unit.HdwModRawInput(14, 6) \ 256) & "." & (_bf315Unit.HdwModRawInput(14, 7) Mod 256) & "." & (_bf315Unit.HdwModRawInput(14, 7) \ 256))
             End If
             sfi.WriteLine()
             ' These are raw converter counts, written unscaled.
-            sfi.WriteLine("Analog Input1: " & HdwModRawInput(5, 0))
-            sfi.WriteLine("Analog Input2: " & HdwModRawInput(5, 1))
-            sfi.WriteLine("Analog Input3: " & HdwModRawInput(5, 2))
-            sfi.WriteLine("Analog Input4: " & HdwModRawInput(5, 3))
-            sfi.WriteLine("RTD Counts: " & HdwModRawInput(5, 4))
-            sfi.WriteLine("Cal Counts: " & HdwModRawInput(5, 5))
-            sfi.WriteLine("Scale Counts: " & HdwModRawInput(5, 6))
-            sfi.WriteLine("Analog pH1: " & HdwModRawInput(1, 0))
-            sfi.WriteLine("Analog DO1: " & HdwModRawInput(1, 1))
-            sfi.WriteLine("Analog pH2: " & HdwModRawInput(1, 2))
-            sfi.WriteLine("Analog DO2: " & HdwModRawInput(1, 3))
-            sfi.WriteLine("Circ Temp: " & (CSng(HdwModRawInput(0, 3)) / 10).ToString("F1"))
+            sfi.WriteLine("Analog Input1: " & _bf315Unit.HdwModRawInput(5, 0))
+            sfi.WriteLine("Analog Input2: " & _bf315Unit.HdwModRawInput(5, 1))
+            sfi.WriteLine("Analog Input3: " & _bf315Unit.HdwModRawInput(5, 2))
+            sfi.WriteLine("Analog Input4: " & _bf315Unit.HdwModRawInput(5, 3))
+            sfi.WriteLine("RTD Counts: " & _bf315Unit.HdwModRawInput(5, 4))
+            sfi.WriteLine("Cal Counts: " & _bf315Unit.HdwModRawInput(5, 5))
+            sfi.WriteLine("Scale Counts: " & _bf315Unit.HdwModRawInput(5, 6))
+            sfi.WriteLine("Analog pH1: " & _bf315Unit.HdwModRawInput(1, 0))
+            sfi.WriteLine("Analog DO1: " & _bf315Unit.HdwModRawInput(1, 1))
+            sfi.WriteLine("Analog pH2: " & _bf315Unit.HdwModRawInput(1, 2))
+            sfi.WriteLine("Analog DO2: " & _bf315Unit.HdwModRawInput(1, 3))
+            sfi.WriteLine("Circ Temp: " & (CSng(_bf315Unit.HdwModRawInput(0, 3)) / 10).ToString("F1"))
             sfi.WriteLine()
-            sfi.WriteLine("Level 1 Sensitivity: " & HdwModOutPct(2, 0).ToString("F1"))
+            sfi.WriteLine("Level 1 Sensitivity: " & _bf315Unit.HdwModOutPct(2, 0).ToString("F1"))
             ' A raw value of 0 means inactive; any other value counts as active.
-            If (HdwModRawInput(2, 0) = 0) Then
+            If (_bf315Unit.HdwModRawInput(2, 0) = 0) Then
                 sfi.WriteLine("Level 1: Inactive")
             Else
                 sfi.WriteLine("Level 1: Active")
             End If
-            sfi.WriteLine("Level 2 Sensitivity: " & HdwModOutPct(2, 1).ToString("F1"))
-            If (HdwModRawInput(2, 1) = 0) Then
+            sfi.WriteLine("Level 2 Sensitivity: " & _bf315Unit.HdwModOutPct(2, 1).ToString("F1"))
+            If (_bf315Unit.HdwModRawInput(2, 1) = 0) Then
                 sfi.WriteLine("Level 2: Inactive")
             Else
                 sfi.WriteLine("Level 2: Active")
             End If
-            sfi.WriteLine("Level 3 Sensitivity: " & HdwModOutPct(2, 2).ToString("F1"))
-            If (HdwModRawInput(2, 2) = 0) Then
+            sfi.WriteLine("Level 3 Sensitivity: " & _bf315Unit.HdwModOutPct(2, 2).ToString("F1"))
+            If (_bf315Unit.HdwModRawInput(2, 2) = 0) Then
                 sfi.WriteLine("Level 3: Inactive")
             Else
                 sfi.WriteLine("Level 3: Active")
@@ -156,14 +156,14 @@ Partial Public Class MaintenancePanel
             For i = 0 To 14
                 ' Pads each name to 25 columns so the status fields line up. Space throws on a
                 ' negative count, so no module name may be longer than 25 characters.
-                wkstring = HdwModuleNames(i) & ":" & Space(25 - Len(HdwModuleNames(i)))
-                If (HdwModActive(i) = True) Then
+                wkstring = _bf315Unit.HdwModName(i) & ":" & Space(25 - Len(_bf315Unit.HdwModName(i)))
+                If (_bf315Unit.HdwModActive(i) = True) Then
                     wkstring = wkstring & "Active     "
                 Else
                     wkstring = wkstring & "Inactive   "
                 End If
-                wkstring = wkstring & "Good: " & HdwModGoodCount(i) & "   "
-                wkstring = wkstring & "Errors: " & HdwModErrCount(i)
+                wkstring = wkstring & "Good: " & _bf315Unit.HdwModGoodCount(i) & "   "
+                wkstring = wkstring & "Errors: " & _bf315Unit.HdwModErrCount(i)
                 sfi.WriteLine(wkstring)
             Next
             sfi.Flush()
@@ -175,14 +175,14 @@ Partial Public Class MaintenancePanel
 
             ' Names are compared case-insensitively. If they match, the files are read from the
             ' local ACTIVE folder; otherwise they come over the network share at IPaddress.
-            If UCase(AliasName) = UCase(MachName) Then
+            If UCase(_bf315Unit.AliasName) = UCase(MachName) Then
                 If Directory.Exists(WRITEDRIVE & "ACTIVE\") Then
                     TargetPath = WRITEDRIVE & "ACTIVE\"
                     CopyFilesRecursive(TargetPath, drive)
                 End If
             Else
-                If Directory.Exists("\\" & IPaddress & "\ACTIVE\") Then
-                    TargetPath = "\\" & IPaddress & "\ACTIVE\"
+                If Directory.Exists("\\" & _bf315Unit.IPaddress & "\ACTIVE\") Then
+                    TargetPath = "\\" & _bf315Unit.IPaddress & "\ACTIVE\"
                     CopyFilesRecursive(TargetPath, drive)
                     ' A remote ACTIVE share does not contain the report just written locally, so
                     ' it is copied across separately. In the local branch, the report already sits
@@ -204,7 +204,7 @@ Partial Public Class MaintenancePanel
         If (System.IO.File.Exists("C:\NBSCTL\LanroRo.exe")) Then
             ' Wait is False, so the click returns at once while the utility keeps running. If the
             ' file is missing, nothing is launched.
-            Call Shell("C:\NBSCTL\LanroRo.exe ", AppWinStyle.NormalFocus, False)
+            Call Interaction.Shell("C:\NBSCTL\LanroRo.exe ", AppWinStyle.NormalFocus, False)
         End If
         btnUtility.IsChecked = False
     End Sub
@@ -247,10 +247,10 @@ Partial Public Class MaintenancePanel
         VesselTypeChanged()
     End Sub
 
-    Private Sub mnu3F_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles mnu3F.Click
+    Private Sub mnu3F_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Size3FItem.Click
 
         VSize = 3.5
-        txtVesselSize.Text = mnu3F.Header
+        txtVesselSize.Text = Size3FItem.Header
         bVesselEdit = True
         bVesselChg = True
         mbDirty = True
@@ -315,7 +315,7 @@ Partial Public Class MaintenancePanel
             lblIP.Foreground = Me.FindResource("bkRed")
             btnIP.IsChecked = False
             MsgBox(LocRM.GetString("sChgIP"))
-            IPString = msIPString
+            _bf315Unit.IPString = msIPString
             ' The message is acknowledged and IPString is assigned before this pause, so the UI
             ' thread is frozen for 10 seconds after the user confirms.
             Thread.Sleep(10000)
@@ -472,7 +472,7 @@ Partial Public Class MaintenancePanel
         lblDG.Foreground = Me.FindResource("bkRed")
         btnDG.IsChecked = False
         MsgBox(LocRM.GetString("sChgIP"))
-        IPString = msIPString
+        _bf315Unit.IPString = msIPString
         Thread.Sleep(10000)
     End Sub
 
@@ -485,7 +485,7 @@ Partial Public Class MaintenancePanel
         lblMSK.Foreground = Me.FindResource("bkRed")
         btnMSK.IsChecked = False
         MsgBox(LocRM.GetString("sChgIP"))
-        IPString = msIPString
+        _bf315Unit.IPString = msIPString
         Thread.Sleep(10000)
 
     End Sub
@@ -511,7 +511,7 @@ Partial Public Class MaintenancePanel
         btnDG.Visibility = Windows.Visibility.Hidden
         mbUpdateIP = False
         MsgBox(LocRM.GetString("sChgIP"))
-        IPString = msIPString
+        _bf315Unit.IPString = msIPString
         Thread.Sleep(10000)
     End Sub
 
@@ -535,7 +535,7 @@ Partial Public Class MaintenancePanel
         End If
         EditIPString("DG")
         MsgBox(LocRM.GetString("sChgIP"))
-        IPString = msIPString
+        _bf315Unit.IPString = msIPString
         Thread.Sleep(10000)
     End Sub
 
@@ -544,7 +544,7 @@ Partial Public Class MaintenancePanel
         btnDiscTMFC.IsChecked = False
         ' This only sets the request value. The toggle is released first so the button does not
         ' stay pressed.
-        SpargeConfig = "DISCOVER"
+        _bf315Unit.SpargeConfig = "DISCOVER"
     End Sub
 
 

@@ -16,7 +16,7 @@ Partial Public Class MaintenancePanel
     Private DateTimeEditFlag As Boolean = False
     Private TimerTickCount As Integer = 0
     Private RecipeEditFlag As Boolean = False
-    Private _servicePanel As R320Svc = Nothing
+    Private _servicePanel As AnalogIoPanel = Nothing
     Private CfgWriteDelay As Integer = 0
     Private ReadOnly TmrCallback As EventHandler
     Private ReadOnly Tmr1 As DispatcherTimer

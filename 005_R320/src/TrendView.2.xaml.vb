@@ -187,7 +187,6 @@ Partial Public Class TrendView
             Dim xNow As Date
             Dim LastDate As Date
 
-            Dim arr_dlogData() As DLogData
             Dim DPS As Long = _plantUnit.DLogReadInterval
 
             ' Zoom mode scales against the zoom limits and normal mode against the trend limits.

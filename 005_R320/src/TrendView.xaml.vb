@@ -186,9 +186,9 @@ Partial Public Class TrendView
         Dim asFiles() As String = Nothing
         Dim p As Integer = 0
         For n = 0 To 11
-            ' Only Loop1 up to, but not including, AnalogIn1 counts as a configured slot; -1 marks
+            ' Only the loops AGITATION to USERDEFINED8 count as a configured slot; -1 marks
             ' an empty one.
-            If miTrendLoop(n) >= clsBF315Loop.LoopNumber.Loop1 And miTrendLoop(n) < clsBF315Loop.LoopNumber.AnalogIn1 Then
+            If miTrendLoop(n) >= clsBF315Loop.LoopNumber.AGITATION And miTrendLoop(n) <= clsBF315Loop.LoopNumber.USERDEFINED8 Then
                 ReDim Preserve asFiles(p)
                 If mbTrendPV(n) Then
                     ' File names are 1-based: loop 0 gives Loop1.PVDataLog. Returns Nothing when
@@ -212,7 +212,7 @@ Partial Public Class TrendView
         ' Unchecking at once lets the toggle act as a push button, so the next click raises
         ' Checked again.
         btnSetup(Pos).IsChecked = False
-        If miTrendLoop(Pos) >= clsBF315Loop.LoopNumber.Loop1 And miTrendLoop(Pos) < clsBF315Loop.LoopNumber.AnalogIn1 Then
+        If miTrendLoop(Pos) >= clsBF315Loop.LoopNumber.AGITATION And miTrendLoop(Pos) <= clsBF315Loop.LoopNumber.USERDEFINED8 Then
             winTrend.LoopNum = miTrendLoop(Pos)
             winTrend.DispHigh = mfTrendHigh(Pos)
             winTrend.DispLow = mfTrendLow(Pos)
@@ -233,7 +233,7 @@ Partial Public Class TrendView
         winTrend.ShowDialog()
 
         If winTrend.Cancel = False Then
-            If winTrend.LoopNum >= clsBF315Loop.LoopNumber.Loop1 And winTrend.LoopNum < clsBF315Loop.LoopNumber.AnalogIn1 Then
+            If winTrend.LoopNum >= clsBF315Loop.LoopNumber.AGITATION And winTrend.LoopNum <= clsBF315Loop.LoopNumber.USERDEFINED8 Then
                 miTrendLoop(Pos) = winTrend.LoopNum
                 mfTrendHigh(Pos) = winTrend.DispHigh
                 mfTrendLow(Pos) = winTrend.DispLow
@@ -435,7 +435,7 @@ Partial Public Class TrendView
             For n = 0 To 11
                 ' Axis modes index slots 0 to iLoopCount - 1, so they assume configured loops fill
                 ' the lowest slots without gaps.
-                If miTrendLoop(n) >= clsBF315Loop.LoopNumber.Loop1 And miTrendLoop(n) < clsBF315Loop.LoopNumber.AnalogIn1 Then iLoopCount += 1
+                If miTrendLoop(n) >= clsBF315Loop.LoopNumber.AGITATION And miTrendLoop(n) <= clsBF315Loop.LoopNumber.USERDEFINED8 Then iLoopCount += 1
                 mbDrawLoop(n) = False
                 ' -1,-1 marks no previous point, so the first sample of each trace after a redraw
                 ' starts a new line.

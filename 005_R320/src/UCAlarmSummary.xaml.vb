@@ -959,7 +959,7 @@ Partial Public Class AlarmSummaryControl
                                     ' A loop alarm is listed only while the unit also reports that
                                     ' loop in alarm. An entry still open in the log is hidden once
                                     ' the loop's AlarmStatus is ALARM_NONE.
-                                    If mo315Unit.Loops(iItem).AlarmStatus <> clsBF315Loop.LpAlarm.ALARM_NONE And txtNormalTimestamp = "none" Then
+                                    If mo315Unit.Loops(iItem).AlarmStatus <> clsBF315Loop.AlarmSource.AL_NONE And txtNormalTimestamp = "none" Then
                                         Dim row As New AlarmStatus()
                                         row.LpName = txtLoopId
                                         row.AlarmType = txtAlarmType

@@ -109,7 +109,7 @@ Partial Public Class SettingsPanel
                 Next
             End If
 
-            lblBrowse.Content = PublicData.LocRM().GetString("sServers")
+            lblBrowse.Content = PublicData.LocRM.GetString("sServers")
             Me.InvalidateVisual()
         Catch ex As Exception
             ' Errors are always logged to file. The popup is shown only when debug popups are on.
@@ -288,7 +288,7 @@ Partial Public Class SettingsPanel
             Popup = New WinPopupMsg()
             Popup.CanButton = True
             Popup.Header = ""
-            Popup.Message = PublicData.LocRM().GetString("sWait")
+            Popup.Message = PublicData.LocRM.GetString("sWait")
             Popup.WindowStartupLocation = WindowStartupLocation.CenterScreen
             ' The worker starts before ShowDialog because the dialog blocks this handler until it
             ' closes.
@@ -303,7 +303,7 @@ Partial Public Class SettingsPanel
                 ' Popup is replaced here so the Close call in RunWorkerCompleted shuts this
                 ' "please wait" popup once the cancelled search ends.
                 Popup = New WinPopupMsg()
-                Popup.Message = PublicData.LocRM().GetString("sPlsWait")
+                Popup.Message = PublicData.LocRM.GetString("sPlsWait")
                 Popup.WindowStartupLocation = WindowStartupLocation.CenterScreen
                 Popup.Show()
                 ' CancelAsync only sets the worker's CancellationPending, which the shown code

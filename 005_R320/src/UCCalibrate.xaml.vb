@@ -15,39 +15,6 @@ Partial Public Class CalibrationPanel
     Private mbDoAutoCal As Boolean = False         '*** to let UC update status area
     Private polProbeTypeCalAll As Boolean = False
 
-    Friend WithEvents lblLoops As System.Windows.Controls.TextBlock
-    Friend WithEvents CalLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents rectPV As System.Windows.Shapes.Rectangle
-    Friend WithEvents PvText As System.Windows.Controls.TextBlock
-    Friend WithEvents PvLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents rectRaw As System.Windows.Shapes.Rectangle
-    Friend WithEvents lblRaw As System.Windows.Controls.TextBlock
-    Friend WithEvents lblSlope As System.Windows.Controls.TextBlock
-    Friend WithEvents lblStable As System.Windows.Controls.TextBlock
-    Friend WithEvents lblSHealth As System.Windows.Controls.TextBlock
-    Friend WithEvents lblCalAll As System.Windows.Controls.TextBlock
-    Friend WithEvents txtErr As System.Windows.Controls.TextBlock
-    Friend WithEvents ProbeTempLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents rectZS As System.Windows.Shapes.Rectangle
-    Friend WithEvents ZeroStdText As System.Windows.Controls.TextBlock
-    Friend WithEvents ZeroStdLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents rectOff As System.Windows.Shapes.Rectangle
-    Friend WithEvents txtOffset As System.Windows.Controls.TextBlock
-    Friend WithEvents lblOffset As System.Windows.Controls.TextBlock
-    Friend WithEvents btnCalP8 As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btnC2pHZero As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents MethodLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents lblStatus As System.Windows.Controls.TextBlock
-    Friend WithEvents lblZero As System.Windows.Controls.TextBlock
-    Friend WithEvents lblTemp As System.Windows.Controls.TextBlock
-    Friend WithEvents FlowRateLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents PolarLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents lblAgit As System.Windows.Controls.TextBlock
-    Friend WithEvents InVesselLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents lblOutV As System.Windows.Controls.TextBlock
-    Friend WithEvents AtmosphLabel As System.Windows.Controls.TextBlock
-    Friend WithEvents lblElec As System.Windows.Controls.TextBlock
-    Friend WithEvents N2Label As System.Windows.Controls.TextBlock
 
     Public Sub New(Unit As clsBF315Unit)
 
@@ -56,7 +23,7 @@ Partial Public Class CalibrationPanel
         _unit = Unit
         ' The base name must match the embedded resource in MainWindow's assembly, or every
         ' GetString call below throws.
-        _resourceManager = New Resources.ResourceManager("R320.CalibRes", GetType(MainWindow).Assembly)
+        _resourceManager = New System.Resources.ResourceManager("R320.CalibRes", GetType(MainWindow).Assembly)
 
         ' -1 means no loop is selected yet.
         _selectedLoop = -1
@@ -77,7 +44,7 @@ Partial Public Class CalibrationPanel
 
         ' Set points are copied only when a previous auto-calibration has finished, so values
         ' entered during a run in progress are not overwritten.
-        If _unit.AutoCalState = clsBF315Unit.ENUM_AUTOCAL_STATE.eDONE Then
+        If _unit.AutoCalState = AutoCalState.CAL_DONE Then
             Dim SPstr As String
             Dim SPnum As Double
 
@@ -120,7 +87,7 @@ Partial Public Class CalibrationPanel
     ''' of raising an error.
     ''' </summary>
     Private Sub LocalizeText()
-        Dim State As clsBF315Unit.ENUM_AUTOCAL_STATE
+        Dim State As AutoCalState
         State = _unit.AutoCalState
 
         lblLoops.Text = _resourceManager.GetString("sLoops")

@@ -29,27 +29,27 @@ Partial Public Class GasMixPanel
         ' In overlay only the overlay total flow takes NumDP; the four overlay gas loops are
         ' always held at one decimal place.
         If mbOvly Then
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYFLOW).DecimalPlaces = NumDP
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS1).DecimalPlaces = 1
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS2).DecimalPlaces = 1
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS3).DecimalPlaces = 1
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS4).DecimalPlaces = 1
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYFLOW).DecimalPlaces = NumDP
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS1).DecimalPlaces = 1
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS2).DecimalPlaces = 1
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS3).DecimalPlaces = 1
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS4).DecimalPlaces = 1
 
         Else
-            _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW).DecimalPlaces = NumDP
+            _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW).DecimalPlaces = NumDP
             ' The individual gas loops follow NumDP only with more than one TMFC; with one or none
             ' they stay at one decimal place.
             If _analyzerUnit.NumTMFCs > 1 Then
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).DecimalPlaces = NumDP
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW2).DecimalPlaces = NumDP
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW3).DecimalPlaces = NumDP
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW4).DecimalPlaces = NumDP
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).DecimalPlaces = NumDP
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW2).DecimalPlaces = NumDP
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW3).DecimalPlaces = NumDP
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW4).DecimalPlaces = NumDP
 
             Else
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).DecimalPlaces = 1
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW2).DecimalPlaces = 1
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW3).DecimalPlaces = 1
-                _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW4).DecimalPlaces = 1
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).DecimalPlaces = 1
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW2).DecimalPlaces = 1
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW3).DecimalPlaces = 1
+                _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW4).DecimalPlaces = 1
             End If
         End If
         ' Refresh runs last so the screen shows the loops with their new decimal places.
@@ -66,7 +66,7 @@ Partial Public Class GasMixPanel
         If mbOvly = False Then
 
             ' Reject if cascade is on
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).CascadeEnable _
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).CascadeEnable _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched _
@@ -127,7 +127,7 @@ Partial Public Class GasMixPanel
     Private Sub btnGasSP_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnGasSP.Click
         If mbOvly = False Then
             ' Reject if cascade is on
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW).CascadeEnable Then
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW).CascadeEnable Then
                 Dim P As New WinPopupMsg With {.Header = "R320", .Message = _resourceStrings.GetString("sGM_CascOn"), .OKButton = True}
                 Dim loc As Point = btnGasSP.PointToScreen(New Point(-30, 10))
                 P.Left = loc.X : P.Top = loc.Y
@@ -137,7 +137,7 @@ Partial Public Class GasMixPanel
             DoChangeSPDialog(txtGasSP, clsBF315Loop.LoopNumber.GASFLOW)
         Else
             ' In overlay a cascaded loop is refused silently, with no popup.
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYFLOW).CascadeEnable Then
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYFLOW).CascadeEnable Then
                 btnGasSP.IsChecked = False : Exit Sub
             End If
             DoChangeSPDialog(txtGasSP, clsBF315Loop.LoopNumber.OVLYFLOW)
@@ -166,7 +166,7 @@ Partial Public Class GasMixPanel
     Private Sub btnO2SP_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnO2SP.Click
         If mbOvly = False Then
             ' Reject if cascade is on
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW2).CascadeEnable _
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW2).CascadeEnable _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched _
@@ -180,7 +180,7 @@ Partial Public Class GasMixPanel
             End If
             DoChangeSPDialog(txtO2SP, clsBF315Loop.LoopNumber.GASFLOW2)
         Else
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS2).CascadeEnable Then
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS2).CascadeEnable Then
                 btnO2SP.IsChecked = False : Exit Sub
             End If
             DoChangeSPDialog(txtO2SP, clsBF315Loop.LoopNumber.OVLYGAS2)
@@ -210,7 +210,7 @@ Partial Public Class GasMixPanel
     Private Sub btnCO2SP_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnCO2SP.Click
         If mbOvly = False Then
             ' Reject if cascade is on
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW4).CascadeEnable _
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW4).CascadeEnable _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched _
@@ -223,7 +223,7 @@ Partial Public Class GasMixPanel
             End If
             DoChangeSPDialog(txtCO2SP, clsBF315Loop.LoopNumber.GASFLOW4)
         Else
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS4).CascadeEnable Then
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS4).CascadeEnable Then
                 btnCO2SP.IsChecked = False : Exit Sub
             End If
             DoChangeSPDialog(txtCO2SP, clsBF315Loop.LoopNumber.OVLYGAS4)
@@ -252,7 +252,7 @@ Partial Public Class GasMixPanel
     Private Sub btnN2SP_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnN2SP.Click
         If mbOvly = False Then
             ' Reject if cascade is on
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW3).CascadeEnable _
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW3).CascadeEnable _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas _
                 Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched _
@@ -266,7 +266,7 @@ Partial Public Class GasMixPanel
             End If
             DoChangeSPDialog(txtN2SP, clsBF315Loop.LoopNumber.GASFLOW3)
         Else
-            If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYGAS3).CascadeEnable Then
+            If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYGAS3).CascadeEnable Then
                 btnN2SP.IsChecked = False : Exit Sub
             End If
             DoChangeSPDialog(txtN2SP, clsBF315Loop.LoopNumber.OVLYGAS3)
@@ -382,9 +382,9 @@ Partial Public Class GasMixPanel
         Num.SetExistingValue(lblCombFlow.Text & " " & lblCmbMax.Text, _analyzerUnit.MixTotalFlow)
         If mbOvly Then
             ' Each branch uses the current minimum as the lower bound for the new maximum.
-            Num.SetLimits(_analyzerUnit.MinOvlyFlow, _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.OVLYFLOW).SPHighLimit)
+            Num.SetLimits(_analyzerUnit.MinOvlyFlow, _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYFLOW).SPHighLimit)
         ElseIf _analyzerUnit.NumTMFCs = 1 Then
-            Num.SetLimits(_analyzerUnit.MinMixFlow, _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW).SPHighLimit)
+            Num.SetLimits(_analyzerUnit.MinMixFlow, _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW).SPHighLimit)
 
         ElseIf CheckMultiLowFlowTMFCDrawer() Then
             If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas _
@@ -405,7 +405,7 @@ Partial Public Class GasMixPanel
                 End If
             End If
         Else
-            Num.SetLimits(_analyzerUnit.MinMixFlow, _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).SPHighLimit)
+            Num.SetLimits(_analyzerUnit.MinMixFlow, _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).SPHighLimit)
         End If
         If Num.ShowDialog() Then
             Dim NewValue As Single = Num.ReturnValue
@@ -421,18 +421,18 @@ Partial Public Class GasMixPanel
                     ' 0 and the new maximum is always accepted.
                     Dim SumSP As Double = 0
                     If CheckMultiLowFlowTMFCDrawer() Then
-                        With _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1)
+                        With _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1)
                             ' Only loops that are on with a positive setpoint count toward the
                             ' total. Loops that are off, mixing or at zero are ignored.
                             If .ControlMode = clsBF315Loop.ContMode.CM_ON And .SetPoint > 0 Then SumSP += .SetPoint
                         End With
-                        With _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW2)
+                        With _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW2)
                             If .ControlMode = clsBF315Loop.ContMode.CM_ON And .SetPoint > 0 Then SumSP += .SetPoint
                         End With
-                        With _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW3)
+                        With _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW3)
                             If .ControlMode = clsBF315Loop.ContMode.CM_ON And .SetPoint > 0 Then SumSP += .SetPoint
                         End With
-                        With _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW4)
+                        With _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW4)
                             If .ControlMode = clsBF315Loop.ContMode.CM_ON And .SetPoint > 0 Then SumSP += .SetPoint
                         End With
                     End If
@@ -476,13 +476,13 @@ Partial Public Class GasMixPanel
     ''' </summary>
     Public Function GetManualGasOnCount() As Integer
         Dim NumGasManualOn As Integer = 0
-        If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).ControlMode = clsBF315Loop.ContMode.CM_ON _
+        If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).ControlMode = clsBF315Loop.ContMode.CM_ON _
             Then NumGasManualOn = NumGasManualOn + 1
-        If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW2).ControlMode = clsBF315Loop.ContMode.CM_ON _
+        If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW2).ControlMode = clsBF315Loop.ContMode.CM_ON _
             Then NumGasManualOn = NumGasManualOn + 1
-        If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW3).ControlMode = clsBF315Loop.ContMode.CM_ON _
+        If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW3).ControlMode = clsBF315Loop.ContMode.CM_ON _
             Then NumGasManualOn = NumGasManualOn + 1
-        If _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW4).ControlMode = clsBF315Loop.ContMode.CM_ON _
+        If _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW4).ControlMode = clsBF315Loop.ContMode.CM_ON _
             Then NumGasManualOn = NumGasManualOn + 1
         Return NumGasManualOn
     End Function
@@ -581,7 +581,7 @@ Partial Public Class GasMixPanel
                         Or (NumGasManualOn = 1 And OffOn = "On") Then
                     _analyzerUnit.MixTotalFlow = _analyzerUnit.FactoryDefSPHighLim(clsBF315Loop.LpType.LT_ANALOG, clsBF315Loop.LoopNumber.GASFLOW1)
                 ElseIf NumGasManualOn = 2 And _analyzerUnit.MixTotalFlow > 2.0 Then
-                    _analyzerUnit.MixTotalFlow = 2.ToString("F" & _analyzerUnit.Loops(clsBF315Unit.Loop_Enum.GASFLOW1).DecimalPlaces)
+                    _analyzerUnit.MixTotalFlow = 2.ToString("F" & _analyzerUnit.Loops(clsBF315Loop.LoopNumber.GASFLOW1).DecimalPlaces)
                 End If
             End If
         End If
@@ -615,9 +615,9 @@ Partial Public Class GasMixPanel
     Private Sub btnAirMix_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnAirMix.Click
         If btnAirMix.IsChecked = True Then
             If mbOvly = False Then
-                ' Mix needs a mix mode chosen first. With the mode off or GMAny, Mix is unchecked
+                ' Mix needs a mix mode chosen first. With the mode off or On, Mix is unchecked
                 ' and refused before any loop change.
-                If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMOff Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMAny Then
+                If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.GMOff Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.On Then
                     btnAirMix.IsChecked = False
 
                     Dim P As New WinPopupMsg With {.Header = "R320", .Message = _resourceStrings.GetString("sGM_SelMx"), .OKButton = True}
@@ -628,7 +628,7 @@ Partial Public Class GasMixPanel
                     Exit Sub
                 End If
             Else
-                If _analyzerUnit.OvlyMixMode = clsBF315Unit.OvlyMixMd.OvlyOff Or _analyzerUnit.OvlyMixMode = clsBF315Unit.OvlyMixMd.OvlyAny Then
+                If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMOff Or _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.On Then
                     btnAirMix.IsChecked = False
 
                     Dim P As New WinPopupMsg With {.Header = "R320", .Message = _resourceStrings.GetString("sGM_SelMx"), .OKButton = True}

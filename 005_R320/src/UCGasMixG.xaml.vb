@@ -19,13 +19,6 @@ Partial Public Class GasMixPanel
     Private mbTmrStart As Boolean = False
     Private DVDividers As DrawingVisual
 
-    Friend WithEvents UCGasMixG As GasMixPanel
-    Friend WithEvents MainGrid As Grid
-    Friend WithEvents lblN2Limits As TextBlock
-    Friend WithEvents lblN2M100 As TextBlock
-    Friend WithEvents lblN2Out As TextBlock
-    Friend WithEvents lblN2PV As TextBlock
-    Friend WithEvents lblN2LoLim As TextBlock
 
     ''' <summary>
     ''' Ovly selects overlay mode: loops 18 to 22 instead of 13 to 17, and the fixed five-row

@@ -75,7 +75,7 @@ Public Class UCLoopGauge
         Catch ex As Exception
             ' Any failure is shown and, when a logger exists, written to file. The timer keeps
             ' running.
-            PublicData.MsgBox(ex.Message, WinPopupMsg.MessageType.[Error], "ERROR:LoopGauge-Timer")
+            PublicData.MsgBox(ex.Message, WinPopupMsg.MessageType.OK, "ERROR:LoopGauge-Timer")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -481,7 +481,7 @@ Public Class UCLoopGauge
             btnSP.IsChecked = False
 
         Catch ex As System.Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-LblSetptClick")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-LblSetptClick")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -507,7 +507,7 @@ Public Class UCLoopGauge
             End If
 
         Catch ex As System.Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-LblSetptLowLimitClick")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-LblSetptLowLimitClick")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -537,7 +537,7 @@ Public Class UCLoopGauge
             End If
 
         Catch ex As System.Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-LblSetHignLimitClick")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-LblSetHignLimitClick")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -697,7 +697,7 @@ Public Class UCLoopGauge
 
             btnProp.IsChecked = False
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-btnProp_Click")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-btnProp_Click")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -720,7 +720,7 @@ Public Class UCLoopGauge
             btnIntegral.IsChecked = False
 
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-btnIntegral_Click")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-btnIntegral_Click")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -742,7 +742,7 @@ Public Class UCLoopGauge
 
             btnDerivative.IsChecked = False
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-btnDerivative_Click")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-btnDerivative_Click")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -957,7 +957,7 @@ Public Class UCLoopGauge
 
             btnDeadband.IsChecked = False
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-btnIntegral_Click")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-btnIntegral_Click")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If
@@ -978,7 +978,7 @@ Public Class UCLoopGauge
 
             btnNorm.IsChecked = False
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.[Error], "ERROR:Loop-btnIntegral_Click")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Loop-btnIntegral_Click")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             End If

@@ -9,101 +9,53 @@ Partial Public Class MaintenancePanel
     ''' </summary>
     Private Const DateOffset As Integer = 1960
 
-    Friend WithEvents UCSetup As MaintenancePanel
 
-    Friend WithEvents MainGrid As System.Windows.Controls.Grid
 
-    Friend WithEvents pnlSoftware As System.Windows.Controls.Grid
 
-    Friend WithEvents pnlSw As System.Windows.Controls.Grid
 
-    Friend WithEvents Software As System.Windows.Controls.Canvas
 
-    Friend WithEvents btnMaint As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtMaint As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnExport As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtExport As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnFactoryReset As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtFactoryReset As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnCustomKey As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents imgCustomKey As System.Windows.Controls.Image
 
-    Friend WithEvents btnUpdate As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtUpdate As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnUtility As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtUtility As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lstRefresh As System.Windows.Controls.ListBox
 
-    Friend WithEvents Refresh_list As System.Windows.Controls.Canvas
 
-    Friend WithEvents btnRefresh As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents imgSearch As System.Windows.Controls.Image
 
-    Friend WithEvents lblUpdates As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lblVersion As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtVersion As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lblType As System.Windows.Controls.Label
 
-    Friend WithEvents pnlLang As System.Windows.Controls.Grid
 
-    Friend WithEvents rectLang As System.Windows.Controls.Image
 
-    Friend WithEvents btnLang As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents mnuLang As System.Windows.Controls.ContextMenu
 
-    Friend WithEvents mnuEng As System.Windows.Controls.MenuItem
 
-    Friend WithEvents mnuFr As System.Windows.Controls.MenuItem
 
-    Friend WithEvents mnuGer As System.Windows.Controls.MenuItem
 
-    Friend WithEvents mnuChi As System.Windows.Controls.MenuItem
 
-    Friend WithEvents mnuSpa As System.Windows.Controls.MenuItem
 
-    Friend WithEvents mnuIta As System.Windows.Controls.MenuItem
 
-    Friend WithEvents txtLang As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lblLang As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnCal As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtCal As System.Windows.Controls.TextBlock
 
-    Friend WithEvents pnldateTime As System.Windows.Controls.Grid
 
-    Friend WithEvents rectDateTime As System.Windows.Controls.Image
 
-    Friend WithEvents lblDate As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnDate As System.Windows.Controls.Primitives.ToggleButton
 
-    Friend WithEvents txtDate As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lblColon As System.Windows.Controls.TextBlock
 
-    Friend WithEvents lblTime As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtVesselType As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtVesselSize As System.Windows.Controls.TextBlock
 
     ''' <summary>
     ''' Accepts only 9-digit codes whose check digits match their embedded date and which are 0 to 7

@@ -395,7 +395,7 @@ Public Class SynopticView
 
             counter += 1
 
-            Threading.Thread.Sleep(1000)
+            System.Threading.Thread.Sleep(1000)
 
             If counter > 5 Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod.Name & " - Synoptic screen waiting on refreshstatus property.")
@@ -549,7 +549,7 @@ Public Class SynopticView
 
                     ' For the agitation loop (index 0), manual mode stops the impeller animation
                     ' and any other mode starts it. The impeller image stays visible either way.
-                    If BF315Unit.Loops(i).ControlMode = clsBF315Loop.ControlMode.MANUAL Then
+                    If BF315Unit.Loops(i).ControlMode = clsBF315Loop.ContMode.CM_MANUAL Then
                         lstButtons(i).IsChecked = False
 
                         If i = 0 Then
@@ -570,7 +570,7 @@ Public Class SynopticView
                     ' This runs after the manual/auto check so an alarm always wins. IsChecked =
                     ' Nothing puts the toggle in its indeterminate third state, which replaces the
                     ' on/off state set above.
-                    If BF315Unit.Loops(i).AlarmStatus <> clsBF315Loop.AlarmStatus.OK Then
+                    If BF315Unit.Loops(i).AlarmStatus <> clsBF315Loop.AlarmSource.AL_NONE Then
 
                         lstButtons(i).IsChecked = Nothing
 
@@ -653,7 +653,7 @@ Public Class SynopticView
 
         Try
 
-            If SingleView = True And PublicData.CurrentPrivilegeLevel <> clsValidation.UserLevelId.SERVICE And PublicData.OITLocked.Count = 0 Then
+            If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                 RaiseEvent GaugeEvnt(BF315Unit, LpNum)
             Else
                 RaiseEvent ChildEvnt(BF315Unit)

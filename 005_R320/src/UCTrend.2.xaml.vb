@@ -595,84 +595,84 @@ Partial Public Class TrendView
     ''' no OIT locks, and for a loop index from 0 to 31.
     ''' </summary>
     Private Sub rect1_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect1.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(0) >= 0 And miTrendLoop(0) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(0))
             End If
         End If
     End Sub
     Private Sub rect2_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect2.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(1) >= 0 And miTrendLoop(1) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(1))
             End If
         End If
     End Sub
     Private Sub rect3_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect3.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(2) >= 0 And miTrendLoop(2) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(2))
             End If
         End If
     End Sub
     Private Sub rect4_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect4.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(3) >= 0 And miTrendLoop(3) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(3))
             End If
         End If
     End Sub
     Private Sub rect5_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect5.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(4) >= 0 And miTrendLoop(4) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(4))
             End If
         End If
     End Sub
     Private Sub rect6_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect6.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(5) >= 0 And miTrendLoop(5) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(5))
             End If
         End If
     End Sub
     Private Sub rect7_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect7.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(6) >= 0 And miTrendLoop(6) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(6))
             End If
         End If
     End Sub
     Private Sub rect8_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect8.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(7) >= 0 And miTrendLoop(7) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(7))
             End If
         End If
     End Sub
     Private Sub rect9_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect9.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(8) >= 0 And miTrendLoop(8) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(8))
             End If
         End If
     End Sub
     Private Sub rect10_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect10.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(9) >= 0 And miTrendLoop(9) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(9))
             End If
         End If
     End Sub
     Private Sub rect11_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect11.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(10) >= 0 And miTrendLoop(10) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(10))
             End If
         End If
     End Sub
     Private Sub rect12_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles rect12.MouseLeftButtonUp
-        If mbSingleView = True And Not CurrentPrivilegeLevel = UserLevel.CLevel And OITLocked.Count = 0 Then
+        If mbSingleView = True And Not CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And OITLocked.Count = 0 Then
             If miTrendLoop(11) >= 0 And miTrendLoop(11) < 32 Then
                 RaiseEvent GaugeEvnt(_plantUnit, miTrendLoop(11))
             End If

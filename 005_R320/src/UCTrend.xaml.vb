@@ -23,7 +23,7 @@ Partial Public Class TrendView
     Public WithEvents Tmr1 As Threading.DispatcherTimer
     Private TmrCallback As EventHandler
     Private mbTimerFlag As Boolean = False
-    Private WithEvents Popup As MsgPopup
+    Private WithEvents Popup As WinPopupMsg
 
     Public Event ChildEvnt As ChildEvntEventHandler
     Public Event GaugeEvnt As GaugeEvntEventHandler
@@ -136,16 +136,16 @@ Partial Public Class TrendView
 
         For idx As Integer = 0 To 11
             'Note "can1" indexed idx=0
-            canSetup(idx) = Me.FindName("can" & CStr(idx + 1))
+            canSetup(idx) = Me.FindName(If(idx < 7, "can", "ChannelCanvas") & CStr(idx + 1))
             btnSetup(idx) = Me.FindName("btnSet" & CStr(idx + 1))
             txtSetup(idx) = Me.FindName("txtSet" & CStr(idx + 1))
             imgRect(idx) = Me.FindName("rect" & CStr(idx + 1))
 
-            lblTPV(idx) = Me.FindName("lblPV" & CStr(idx + 1))
-            txtTPV(idx) = Me.FindName("txtPV" & CStr(idx + 1))
-            lblTSP(idx) = Me.FindName("lblSP" & CStr(idx + 1))
+            lblTPV(idx) = Me.FindName(If(idx < 6, "lblPV", "ProcessValueLabel") & CStr(idx + 1))
+            txtTPV(idx) = Me.FindName(If(idx < 6, "txtPV", "ProcessValueText") & CStr(idx + 1))
+            lblTSP(idx) = Me.FindName(If(idx < 6, "lblSP", "SetpointLabel") & CStr(idx + 1))
             txtTSP(idx) = Me.FindName("txtSP" & CStr(idx + 1))
-            lblTOU(idx) = Me.FindName("lblOU" & CStr(idx + 1))
+            lblTOU(idx) = Me.FindName(If(idx < 6, "lblOU", "OutputLabel") & CStr(idx + 1))
             txtTOU(idx) = Me.FindName("txtOU" & CStr(idx + 1))
         Next
 

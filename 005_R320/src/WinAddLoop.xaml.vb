@@ -78,7 +78,7 @@ Partial Public Class WinAddLoop
 
             ' Closing the keyboard without OK leaves the name unchanged. The toggle is unchecked
             ' on both paths so it does not stay latched.
-            Dim wKbd As New WinKbd(LocRM.GetString("LPNM"), "", WinKbd.KEYBDTYPE.VALUE)
+            Dim wKbd As New WinKbd(LocRM.GetString("LPNM"), "", WinKbd.KeyboardMode.VALUE)
             If Not wKbd.ShowDialog() Then
                 btnLpName.IsChecked = False
                 Return
@@ -148,7 +148,7 @@ Partial Public Class WinAddLoop
                 btnAuxIO.IsChecked = True
                 SelectPosition(mLoop.InputDevice + 1)
 
-            ElseIf (mLoop.LoopType = clsBF315Loop.LpType.LT_PIDLOOP) And (mLoop.OutputModuleA = 5) Then
+            ElseIf (mLoop.LoopType = clsBF315Loop.LpType.LT_ANALOG) And (mLoop.OutputModuleA = 5) Then
                 ChkPosition(1)
                 SelectPosition(mLoop.InputDevice + 1)
             End If
@@ -916,7 +916,7 @@ Partial Public Class WinAddLoop
     Private Sub btnUnits_Checked(sender As Object, e As RoutedEventArgs) Handles btnUnits.Checked
         Try
 
-            Dim wKbd As New WinKbd(LocRM.GetString("sUN"), "", WinKbd.KEYBDTYPE.VALUE)
+            Dim wKbd As New WinKbd(LocRM.GetString("sUN"), "", WinKbd.KeyboardMode.VALUE)
             If Not wKbd.ShowDialog() Then
                 btnUnits.IsChecked = False
                 Return

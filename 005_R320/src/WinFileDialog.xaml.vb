@@ -97,7 +97,7 @@ Partial Public Class WinFileDialog
             Next
         Catch exp As Exception
             PublicData.MsgBox(exp.Message + vbCrLf + vbCrLf + exp.StackTrace, _
-                   WinPopupMsg.MessageType.ErrorMsg, "ERROR:File-FillDrives")
+                   WinPopupMsg.MessageType.OK, "ERROR:File-FillDrives")
         End Try
     End Sub
 
@@ -137,7 +137,7 @@ Partial Public Class WinFileDialog
             Catch exp As Exception
             End Try
         Catch exp As Exception
-            PublicData.MsgBox(exp.Message, WinPopupMsg.MessageType.ErrorMsg, "ERROR:Directory")
+            PublicData.MsgBox(exp.Message, WinPopupMsg.MessageType.OK, "ERROR:Directory")
         End Try
 
     End Sub

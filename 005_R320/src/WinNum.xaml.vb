@@ -30,7 +30,7 @@ Public Class WinNum
 
             lblVal.Content = m_ValueString
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.ERR, "ERROR:InNumber-SetExistingValue")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:InNumber-SetExistingValue")
             If PublicData.EvLogger IsNot Nothing Then PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
         End Try
 
@@ -42,7 +42,7 @@ Public Class WinNum
             m_LowLim = iLow
             m_HighLim = iHigh
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.ERR, "ERROR:InNumber-SetLimits")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:InNumber-SetLimits")
             If PublicData.EvLogger IsNot Nothing Then PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
         End Try
     End Sub
@@ -160,7 +160,7 @@ Public Class WinNum
             End If
             TestLimits = dRetVal
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.ERR, "ERROR:InNumber-TestLimits")
+            PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:InNumber-TestLimits")
             If PublicData.EvLogger IsNot Nothing Then PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)
             ' A failure here returns 0, which then becomes the dialog's result.
             TestLimits = 0

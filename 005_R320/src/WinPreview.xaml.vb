@@ -276,15 +276,15 @@ Partial Public Class WinPreview
             ' example, "0|30|X;2.5|37|STEP;" gives DecEFT {0, 2.5}, ProSP {30, 37} and Action
             ' {"X", "STEP"}.
             Do While TabPos > 1
-                Delay = Left(ProfileString, TabPos - 1)
+                Delay = Microsoft.VisualBasic.Left(ProfileString, TabPos - 1)
                 ProfileString = Right(ProfileString, Len(ProfileString) - TabPos)
                 TabPos = InStr(ProfileString, "|")
                 If TabPos > 1 Then
-                    SP = Left(ProfileString, TabPos - 1)
+                    SP = Microsoft.VisualBasic.Left(ProfileString, TabPos - 1)
                     ProfileString = Right(ProfileString, Len(ProfileString) - TabPos)
                     TabPos = InStr(ProfileString, ";")
                     If TabPos > 1 Then
-                        Act = Left(ProfileString, TabPos - 1)
+                        Act = Microsoft.VisualBasic.Left(ProfileString, TabPos - 1)
                         ProfileString = Right(ProfileString, Len(ProfileString) - TabPos)
                         If IsNumericUS(Delay) And IsNumericUS(SP) Then
                             If i = 0 Then

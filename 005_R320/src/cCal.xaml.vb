@@ -15,7 +15,7 @@ Partial Public Class CalibrationPanel
 
 #Region " Properties - Accessors "
 
-    Dim _resourceManager As Resources.ResourceManager
+    Dim _resourceManager As System.Resources.ResourceManager
     Dim _unit As clsBF315Unit
     Dim _selectedLoop As Integer
     Dim meLpType As clsBF315Loop.LpType
@@ -26,45 +26,6 @@ Partial Public Class CalibrationPanel
     ''' </summary>
     Private Const NUM_LOOPS As Integer = 32
 
-    Friend WithEvents lstLoops As ListBox
-    Friend WithEvents btnZero As ToggleButton
-    Friend WithEvents btnSpan As ToggleButton
-    Friend WithEvents btnStd As ToggleButton
-    Friend WithEvents txtRaw As TextBlock
-    Friend WithEvents grdStable As Grid
-    Friend WithEvents btnAutoCal As ToggleButton
-    Friend WithEvents btnCalAll As ToggleButton
-    Friend WithEvents optCalAll As CheckBox
-    Friend WithEvents btnSavPre As ToggleButton
-    Friend WithEvents btnCanPre As ToggleButton
-    Friend WithEvents txtCalP1 As TextBlock
-    Friend WithEvents txtCalP2 As TextBlock
-    Friend WithEvents txtCalP3 As TextBlock
-    Friend WithEvents txtCalP4 As TextBlock
-    Friend WithEvents txtCalP5 As TextBlock
-    Friend WithEvents btnCalP6 As ToggleButton
-    Friend WithEvents txtCalP6 As TextBlock
-    Friend WithEvents btnCalP7 As ToggleButton
-    Friend WithEvents txtCalP7 As TextBlock
-    Friend WithEvents btnC2pHSpan As ToggleButton
-    Friend WithEvents pnlAutoCal As Grid
-    Friend WithEvents optElec As CheckBox
-    Friend WithEvents optN2 As CheckBox
-    Friend WithEvents btnTempSP As ToggleButton
-    Friend WithEvents txtTemp As TextBlock
-    Friend WithEvents btnGasSP As ToggleButton
-    Friend WithEvents txtGas As TextBlock
-    Friend WithEvents btnPolTime As ToggleButton
-    Friend WithEvents txtPol As TextBlock
-    Friend WithEvents btnAgitSP As ToggleButton
-    Friend WithEvents txtAgit As TextBlock
-    Friend WithEvents btnCancel As ToggleButton
-    Friend WithEvents btnOK As ToggleButton
-    Friend WithEvents btnCalFac As ToggleButton
-    Friend WithEvents txtCalFac As TextBlock
-    Friend WithEvents btnCalFacL As ToggleButton
-    Friend WithEvents txtCalFacL As TextBlock
-    Friend WithEvents btnDefCalFac As ToggleButton
 
 #End Region 'Properties - Accessors
 
@@ -92,7 +53,7 @@ Partial Public Class CalibrationPanel
             Select Case meLpType
                 ' Only SOLLETRO2 loops take a span here. For other types mbFreeze is still set and
                 ' cleared, but nothing is stored.
-                Case clsBF315Loop.LpType.LT_SOLLETRO2
+                Case clsBF315Loop.LpType.LT_SSPH
                     myWinNum.SetExistingValue("Set Span", txtCalP4.Text)
                     myWinNum.SetLimits(2, 12)
                     If myWinNum.ShowDialog = True Then
@@ -206,7 +167,7 @@ Partial Public Class CalibrationPanel
     ''' </summary>
     Private Function GetISMFWRev() As Long
         Dim ismFWRev As String
-        ismFWRev = _unit.HdwModInfo(clsBF315Module.eType.ISM)
+        ismFWRev = _unit.HdwModInfo(1)
         ismFWRev = Microsoft.VisualBasic.Right(ismFWRev, 10)
         ismFWRev = Microsoft.VisualBasic.Left(ismFWRev, 2) + Mid(ismFWRev, 4, 2) + Microsoft.VisualBasic.Right(ismFWRev, 4)
 
@@ -474,7 +435,7 @@ Partial Public Class CalibrationPanel
         Catch ex As Exception
             ' Any failure is shown to the operator and, when a logger exists, also written to the
             ' log file.
-            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.Critical, "ERROR:AutoCal-Do-btnAgitSPClick")
+            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:AutoCal-Do-btnAgitSPClick")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message + ex.StackTrace)
             End If
@@ -499,7 +460,7 @@ Partial Public Class CalibrationPanel
             refreshAutoCal()
             miRefreshDelay = 3
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.Critical, "ERROR:AutoCal-Do-btnTempSP")
+            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:AutoCal-Do-btnTempSP")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message + ex.StackTrace)
             End If
@@ -536,7 +497,7 @@ Partial Public Class CalibrationPanel
             refreshAutoCal()
             miRefreshDelay = 3
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.Critical, "ERROR:AutoCal-Do-btnGasSP")
+            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:AutoCal-Do-btnGasSP")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message + ex.StackTrace)
             End If
@@ -594,7 +555,7 @@ Partial Public Class CalibrationPanel
             refreshAutoCal()
             miRefreshDelay = 3
         Catch ex As Exception
-            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.Critical, "ERROR:AutoCal-Do-btnPolTime")
+            PublicData.MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:AutoCal-Do-btnPolTime")
             If PublicData.EvLogger IsNot Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message + ex.StackTrace)
             End If

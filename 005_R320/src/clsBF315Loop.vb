@@ -2886,7 +2886,7 @@ Public Class clsBF315Loop
             If ip < 32 Then Sensitivity = fValue
         Catch ex As Exception
             PublicData.MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace _
-                    , WinPopupMsg.MessageType.vbCritical, "ERROR:Module1-ChgSensitivity")
+                    , WinPopupMsg.MessageType.OK, "ERROR:Module1-ChgSensitivity")
             ' Logging is skipped when no logger exists; the message box is still shown.
             If PublicData.EvLogger IsNot Nothing Then PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR _
                                     , clsQUAVOVEXEventLogger.LogTargets.FILE, ex.Message & ex.StackTrace)

@@ -324,11 +324,6 @@ Partial Public Class clsBF315Unit
     Dim Tmfc4SerialNumber As String = ""   'TMFC4 serial number /w revision                                                           20181206
 
     Dim msSpargeConfig As String = ""        '20180504
-    Public ReadOnly Property SpargeConfig As String
-        Get
-            Return msSpargeConfig
-        End Get
-    End Property
     Dim msDriveMotor As String = ""          'HGM or IMG 20191216
 
     Private mbReboot As Boolean = False          'True if the next control logic cycle should load the BF315 as a boot load to support reconnection
@@ -337,14 +332,6 @@ Partial Public Class clsBF315Unit
     Private miUpdateCount As Integer = 0
     Private miNumUserPorts As Integer = 0              'Stores number of active user ports on demand in V9.1 and later versions
 
-    Public UnitName As String = ""
-    Public AliasName As String = ""
-    Public MacAddress As String = ""
-    Public IPaddress As String = ""
-    Public GroupNumber As Integer = 0
-    Public OPCServerName As String = ""
-    Public PVDefault As Integer = 1
-    Public SVDefault As Integer = 1
 
     'Set up parameters for pre-maintenance time periods  20130805
 

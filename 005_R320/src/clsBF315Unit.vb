@@ -133,7 +133,7 @@ Partial Public Class clsBF315Unit
 
 #Region "Communications Paremeters"
     'Communication Parameters
-    Private _UnitName As String
+    Private _UnitName As String = ""
     Public Property UnitName() As String
         Get
             Return _UnitName
@@ -143,7 +143,7 @@ Partial Public Class clsBF315Unit
         End Set
     End Property
 
-    Private _AliasName As String
+    Private _AliasName As String = ""
     Public Property AliasName() As String
         Get
             Return _AliasName
@@ -153,7 +153,7 @@ Partial Public Class clsBF315Unit
         End Set
     End Property
 
-    Private _MacAddress As String
+    Private _MacAddress As String = ""
     Public Property MacAddress() As String
         Get
             Return _MacAddress
@@ -162,7 +162,7 @@ Partial Public Class clsBF315Unit
             _MacAddress = value
         End Set
     End Property
-    Private _IPaddress As String
+    Private _IPaddress As String = ""
     Public Property IPaddress() As String
         Get
             Return _IPaddress
@@ -182,7 +182,7 @@ Partial Public Class clsBF315Unit
         End Set
     End Property
 
-    Private _OPCServerName As String
+    Private _OPCServerName As String = ""
     Public Property OPCServerName() As String
         Get
             Return _OPCServerName
@@ -192,7 +192,7 @@ Partial Public Class clsBF315Unit
         End Set
     End Property
 
-    Private _PVDefault As Integer
+    Private _PVDefault As Integer = 1
     Public Property PVDefault() As Integer
         Get
             Return _PVDefault
@@ -202,7 +202,7 @@ Partial Public Class clsBF315Unit
         End Set
     End Property
 
-    Private _SVDefault As Integer
+    Private _SVDefault As Integer = 1
     Public Property SVDefault() As Integer
         Get
             Return _SVDefault
@@ -441,7 +441,6 @@ Partial Public Class clsBF315Unit
     ''' Also shared by all units. A ManualResetEvent stays signaled until Reset is called, so after
     ''' one connection succeeds a later wait returns at once unless it is reset first.
     ''' </summary>
-    Public Shared socketConnected As ManualResetEvent = New ManualResetEvent(False)  'Signal to tell when connected to IPAddress.
 
     ''' <summary>
     ''' Shared flag: it holds the last socket state set by any unit, not by this instance alone.

@@ -15,10 +15,6 @@ Partial Public Class MaintenancePanel
     ''' </summary>
     Private msIPString As String
 
-    Friend WithEvents tabHardware As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btnCanSet As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btnDHCP As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtDHCP As System.Windows.Controls.TextBlock
 
 #Region "BatchForm Functions"
 
@@ -36,17 +32,17 @@ Partial Public Class MaintenancePanel
             .SetItemVal("EnableCalibration", "True")
 
             ' The output action is the same for both inputs, so it is set before the branch.
-            .SetItemVal("OutputAction", CStr(clsBF315Loop.IOAction.iatBRxCol))
+            .SetItemVal("OutputAction", CStr(clsBF315Loop.Action.AC_DIRECT))
             If DevAsgn < 4 Then 'Main IO is redox provision
                 .SetItemVal("LoopType", CStr(clsBF315Loop.LpType.LT_REDOX))
-                .SetItemVal("InputType", CStr(clsBF315Loop.IOType.iotAnalogIn))
+                .SetItemVal("InputType", CStr(clsBF315Loop.InType.IT_PH))
                 .SetItemVal("InputModule", "1")
                 .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "1200")
                 .SetItemVal("CascadeLowLimit", "-1200")
             ElseIf DevAsgn < 8 Then 'DaugtherBoard IO is redox provision
                 .SetItemVal("LoopType", CStr(LpType.LT_DGRX))
-                .SetItemVal("InputType", CStr(clsBF315Loop.IOType.iotODAnalogBoost))
+                .SetItemVal("InputType", CStr(clsBF315Loop.InType.IT_ISM))
                 .SetItemVal("InputModule", "1")
                 .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "1200")
@@ -138,9 +134,9 @@ Partial Public Class MaintenancePanel
             .SetItemVal("DecimalPlaces", "1")
             .SetItemVal("EnableCalibration", "True")
 
-            .SetItemVal("OutputAction", CStr(clsBF315Loop.IOAction.iatNO))
+            .SetItemVal("OutputAction", CStr(clsBF315Loop.Action.AC_DIRECT))
             .SetItemVal("LoopType", CStr(clsBF315Loop.LpType.LT_DGC2))
-            .SetItemVal("InputType", CStr(clsBF315Loop.IOType.iotODAnalogBoost))
+            .SetItemVal("InputType", CStr(clsBF315Loop.InType.IT_ISM))
             .SetItemVal("InputModule", "1")
             .SetItemVal("InputDevice", CStr(DevAsgn))
             .SetItemVal("CascadeHighLimit", "100")
@@ -352,7 +348,7 @@ Partial Public Class MaintenancePanel
             ' Each module 9 channel 0–3 that has the optical DO template gets its own row,
             ' numbered 1–4, and every such row shows module 9's counts.
             For ListIndex = 0 To 3
-                If _bf315Unit.ProbeTemplateID(9, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_OPTO_DO Then
+                If _bf315Unit.ProbeTemplateID(9, ListIndex) = 31 Then
                     lstHardware.Items.Add("Opt DO" & CStr(ListIndex + 1) & ControlChars.Tab & "    " & "Active " & TempText)
                 End If
             Next ListIndex
@@ -458,11 +454,11 @@ Partial Public Class MaintenancePanel
 
             For ListIndex = 4 To 7
 
-                If _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_pH Then
+                If _bf315Unit.ProbeTemplateID(1, ListIndex) = 1 Then
                     lstHardware.Items.Add("ISM pH " & ControlChars.Tab & "    " & "Active ")
-                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_RDO Then
+                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = 3 Then
                     lstHardware.Items.Add("ISM DO " & ControlChars.Tab & "    " & "Active ")
-                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_pCO2 Then
+                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = 9 Then
                     lstHardware.Items.Add("ISM CO2 " & ControlChars.Tab & "    " & "Active ")
                 End If
 

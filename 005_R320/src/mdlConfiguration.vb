@@ -70,7 +70,7 @@ Module mdlConfiguration
             oStream = Nothing
 
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-ReadTextFile")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-ReadTextFile")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If
@@ -100,7 +100,7 @@ Module mdlConfiguration
             'Find start of loop
             i = InStr(sUnitSection, sTemp)
             If i = 0 Then
-                PublicData.MsgBox("Invalid Filename!", WinPopupMsg.MessageType.Error, "ERROR - Loop Section Not Found")
+                PublicData.MsgBox("Invalid Filename!", WinPopupMsg.MessageType.OK, "ERROR - Loop Section Not Found")
                 GetLoopSection = ""
                 Exit Function
             End If
@@ -108,7 +108,7 @@ Module mdlConfiguration
             'Figure loop length
             ii = InStr(i + 1, sUnitSection, sTemp)
             If ii = 0 Then
-                PublicData.MsgBox("Invalid Filename!", WinPopupMsg.MessageType.Error, "ERROR - Loop Section Not Found")
+                PublicData.MsgBox("Invalid Filename!", WinPopupMsg.MessageType.OK, "ERROR - Loop Section Not Found")
                 GetLoopSection = ""
                 Exit Function
             End If
@@ -116,7 +116,7 @@ Module mdlConfiguration
             'eliminate section header
             sText = Mid(sText, 7)
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-GetLoopSection")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-GetLoopSection")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If
@@ -139,7 +139,7 @@ Module mdlConfiguration
             sTemp = GetString(GetLoopSection(ReadTextFile(PublicData.WRITEDRIVE + "Active\CONTROL" & iUnit & ".CFG"), iLoop), sSection)
 
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-GetDBValue")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-GetDBValue")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If
@@ -208,7 +208,7 @@ Module mdlConfiguration
                 End If
             End If
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-SaveDBValue")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-SaveDBValue")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If
@@ -255,7 +255,7 @@ Module mdlConfiguration
             End If
             oFile = Nothing
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-WriteTextFile")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-WriteTextFile")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If
@@ -311,7 +311,7 @@ Module mdlConfiguration
                 End If
             Loop While sText <> ""
         Catch E As Exception
-            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.Error, "ERROR:Module1-GetString")
+            PublicData.MsgBox(E.Message & vbCrLf & vbCrLf & E.StackTrace, WinPopupMsg.MessageType.OK, "ERROR:Module1-GetString")
             If Not PublicData.EvLogger Is Nothing Then
                 PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, E.Message + E.StackTrace)
             End If

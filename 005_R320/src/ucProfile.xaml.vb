@@ -16,7 +16,7 @@ Partial Public Class ProfileControl
     Private miLpNum
     Private ocParams As Collections.ObjectModel.ObservableCollection(Of ProfileParameters)
     Private lcvParams As ListCollectionView
-    Private locCas As Resources.ResourceManager
+    Private locCas As System.Resources.ResourceManager
 
     Private DVStatic As DrawingVisual           ' Preview profile
     Private DVTraces As DrawingVisual          ' Actual profiles
@@ -418,7 +418,7 @@ Partial Public Class ProfileControl
 
         ' Pop Data input window and collect new value
         Dim EnterNum As New WinNum(sender)
-        EnterNum.SetExistingValue(Setpoint:=sender.Content.Text)
+        EnterNum.SetExistingValue("Setpoint", sender.Content.Text)
         EnterNum.SetLimits(mo315Unit.Loops(miLpNum).SPLowLimit, mo315Unit.Loops(miLpNum).SPHighLimit)
         If EnterNum.ShowDialog Then   ' Check for cancel
             dgvPro.BeginEdit()                  ' Only update setpoint
@@ -583,7 +583,7 @@ Partial Public Class ProfileControl
         mo315Unit = Unit
         ocParams = New Collections.ObjectModel.ObservableCollection(Of ProfileParameters)
         lcvParams = New ListCollectionView(ocParams)
-        locCas = New Resources.ResourceManager("R320.CascRes", GetType(MainWindow).Assembly)
+        locCas = New System.Resources.ResourceManager("R320.CascRes", GetType(MainWindow).Assembly)
 
         ' create a dispatch timer for animation control
         TmrCallback = New System.EventHandler(AddressOf Tmr_Tick)

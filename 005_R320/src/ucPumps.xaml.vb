@@ -376,7 +376,7 @@ Partial Public Class PumpsSummaryControl
                 ' Setpoint entry needs single view, a real loop, a privilege level other than Off,
                 ' and an empty OITLocked list. The setpoint is sent only when the dialog returns
                 ' True.
-                If SingleView And DirectCast(item, LoopParameters).LpId >= 0 And Not PublicData.CurrentPrivilegeLevel = PrivilegeLevel.Off And PublicData.OITLocked.Count = 0 Then
+                If SingleView And DirectCast(item, LoopParameters).LpId >= 0 And Not PublicData.CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     Dim WN As New WinNum(sender, False, False)
                     If WN.ShowDialog Then
                         Dim Amount As Single = WN.ReturnValue
@@ -445,7 +445,7 @@ Partial Public Class PumpsSummaryControl
                 Dim Indx = parent.ItemContainerGenerator.IndexFromContainer(Row)
                 Dim item As Object = Row.Item
 
-                If SingleView And DirectCast(item, LoopParameters).LpId >= 0 And Not PublicData.CurrentPrivilegeLevel = PrivilegeLevel.Off And PublicData.OITLocked.Count = 0 Then
+                If SingleView And DirectCast(item, LoopParameters).LpId >= 0 And Not PublicData.CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     Dim LoopNum As clsBF315Loop.LoopNumber = DirectCast(item, LoopParameters).LpId
                     LpNumOfContextMenu = LoopNum
                     ' A pump loop (6 to 11) with a calibrated flow rate of zero is refused before
@@ -556,7 +556,7 @@ Partial Public Class PumpsSummaryControl
 
                 ' Unlike the other handlers, this checks only view and privilege, not LpId, before
                 ' recording the loop number.
-                If SingleView And Not PublicData.CurrentPrivilegeLevel = PrivilegeLevel.Off And PublicData.OITLocked.Count = 0 Then
+                If SingleView And Not PublicData.CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     Dim LoopNum As clsBF315Loop.LoopNumber = DirectCast(item, LoopParameters).LpId
                     LpNumOfContextMenu = LoopNum
                     e.Handled = True
@@ -578,7 +578,7 @@ Partial Public Class PumpsSummaryControl
     ''' </summary>
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
         Try
-            If SingleView And Not PublicData.CurrentPrivilegeLevel = PrivilegeLevel.Off And PublicData.OITLocked.Count = 0 Then
+            If SingleView And Not PublicData.CurrentPrivilegeLevel = USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                 Dim loop_ As Integer = DirectCast(sender, ToggleButton).CommandParameter
                 If loop_ >= 0 Then
                     DirectCast(sender, ToggleButton).IsChecked = False

@@ -1,5 +1,4 @@
 Imports R320
-Namespace Global.ControlConfiguration
 Partial Public Class TrendView
     Inherits System.Windows.Controls.UserControl
 
@@ -10,4 +9,3 @@ Partial Public Class TrendView
     Public Delegate Sub GaugeEvntEventHandler(unit As clsBF315Unit, LpNum As clsBF315Loop.LoopNumber)
 
 End Class
-End Namespace

@@ -18,7 +18,7 @@ Imports System.Net.Sockets
 Imports Microsoft.VisualBasic.DateAndTime
 
 Imports xmldanet
-Namespace Global.ControlConfiguration
+Namespace Global.R320
 Partial Public Class clsBF315Unit
     Implements IDisposable
     '=================================================================================================
@@ -99,43 +99,43 @@ Partial Public Class clsBF315Unit
                         ' controller-wide TMFC state instead.
                         If Md < 15 Then
                             Select Case It
-                                Case ItemType.NM
+                                Case ItemType.HardwareModuleName
                                     msHdwName(Md) = srl.Items(i).Value
-                                Case ItemType.IN
+                                Case ItemType.HDWMODINFO
                                     msHdwInfo(Md) = srl.Items(i).Value
-                                Case ItemType.TY
+                                Case ItemType.HardwareModuleType
                                     miHdwType(Md) = srl.Items(i).Value
-                                Case ItemType.AC
+                                Case ItemType.HDWMODACT
                                     mbHdwAct(Md) = srl.Items(i).Value
-                                Case ItemType.NG
+                                Case ItemType.HardwareModuleGood
                                     miHdwGood(Md) = srl.Items(i).Value
-                                Case ItemType.NE
+                                Case ItemType.HDWMODERR
                                     miHdwErr(Md) = srl.Items(i).Value
-                                Case ItemType.TC
+                                Case ItemType.HardwareModuleTmfc
                                     msHdwTMFC(Md) = srl.Items(i).Value
-                                Case ItemType.MT
+                                Case ItemType.HardwareTmfcModel
                                     miHdwTMFCModel(Md) = srl.Items(i).Value
-                                Case ItemType.TI
+                                Case ItemType.HardwareTmfcId
                                     miHdwTMFCDevID(Md) = srl.Items(i).Value
-                                Case ItemType.TD
+                                Case ItemType.HardwareTmfcTurnDown
                                     mfHdwTMFCTurnDn(Md) = srl.Items(i).Value
-                                Case ItemType.CS
+                                Case ItemType.HardwareTmfcCalPoint
                                     mfHdwTMFCCalPress(Md) = srl.Items(i).Value
                                 ' Raw inputs use eight consecutive item types, giving input index
                                 ' 0 to 7.
-                                Case ItemType.RI1 To ItemType.RI1 + 7
-                                    miRawInput(Md, It - ItemType.RI1) = srl.Items(i).Value
-                                Case ItemType.P1 To NumItemsPerMod
-                                    mfHdwOutPct(Md, It - ItemType.P1) = srl.Items(i).Value
+                                Case ItemType.HDWRAWIN1 To ItemType.HDWRAWIN1 + 7
+                                    miRawInput(Md, It - ItemType.HDWRAWIN1) = srl.Items(i).Value
+                                Case ItemType.HDWDEV1OUT To NumItemsPerMod
+                                    mfHdwOutPct(Md, It - ItemType.HDWDEV1OUT) = srl.Items(i).Value
                                 ' Output overrides use 16 consecutive item types, matching devices
                                 ' 0 to 15 in WriteOutputOverride.
-                                Case ItemType.MO1 To ItemType.MO1 + 15
-                                    mlHdwOutOvr(Md, It - ItemType.MO1) = srl.Items(i).Value
-                                Case ItemType.PN
+                                Case ItemType.HardwareDevice1Override To ItemType.HardwareDevice1Override + 15
+                                    mlHdwOutOvr(Md, It - ItemType.HardwareDevice1Override) = srl.Items(i).Value
+                                Case ItemType.HardwareProbeInfo
                                     ' Only modules 1 and 9 carry ISM probe info and calibration
                                     ' arrays.
                                     If (Md = 1 Or Md = 9) Then ParseISMProbeInfo(Md, srl.Items(i).Value)
-                                Case ItemType.PC
+                                Case ItemType.HardwareProbeCal
                                     If (Not srl.Items(i).Value Is Nothing And (Md = 1 Or Md = 9)) Then
                                         Dim dCalTemp As Double() = srl.Items(i).Value
                                         ' Module 1 sends 8 doubles per probe for 4 probes, so at
@@ -185,7 +185,7 @@ Partial Public Class clsBF315Unit
                                             Next
                                         End If
                                     End If
-                                Case ItemType.PR
+                                Case ItemType.HDWPRECAL
                                     ' Only module 8 carries the six PreSens calibration constants.
                                     ' They are narrowed to Single.
                                     If Not srl.Items(i).Value Is Nothing And Md = 8 Then
@@ -281,7 +281,7 @@ Partial Public Class clsBF315Unit
             ex.ToString()
         End Try
     End Sub
-    Default Public ReadOnly Property Loops(ByVal Index As Integer) As clsBF315Loop
+    Public ReadOnly Property Loops(ByVal Index As Integer) As clsBF315Loop
         Get
             ' Loops 0 to 31 are valid, and any other index gives Nothing instead of an exception.
             If Index < 0 Or Index > 31 Then
@@ -404,7 +404,7 @@ Partial Public Class clsBF315Unit
                 Case "TMFCAsgn"
                     If ModNum < 16 Then
                         ItmNm = msCtrlName & ".HdwMod" & CStr(ModNum + 1) & ".TMFCAsgn"
-                        Itm = ModNum + 256 * ItemType.TC
+                        Itm = ModNum + 256 * ItemType.HardwareModuleTmfc
                     ElseIf ModNum = 31 Then
                         ItmNm = msCtrlName & ".NewTMFC.TMFCAsgn"
                     Else
@@ -412,7 +412,7 @@ Partial Public Class clsBF315Unit
                     End If
                 Case "OutOvr"
                     ItmNm = msCtrlName & ".HdwMod" & CStr(ModNum + 1) & ".OutOvr." & "Dev" & CStr(DevNum + 1)
-                    Itm = ModNum + 256 * (ItemType.MO1 + DevNum)
+                    Itm = ModNum + 256 * (ItemType.HardwareDevice1Override + DevNum)
                     ' Output overrides skip the Select and go straight to queuing with the name
                     ' built from the 1-based module and device.
                     GoTo WriteHdwDone
@@ -443,7 +443,7 @@ Partial Public Class clsBF315Unit
                         ' The calibration arrays built here replace the value passed in, so
                         ' callers only need the name PrbCalData.
                         ItmNm = msCtrlName & ".HdwMod" & CStr(ModNum + 1) & ".ISMProbeCalArray"
-                        Itm = ModNum + 256 * ItemType.PC
+                        Itm = ModNum + 256 * ItemType.HardwareProbeCal
                     ElseIf ModNum = 8 Then
                         Dim NewVal(5) As Double
                         For i As Integer = 0 To 3
@@ -456,7 +456,7 @@ Partial Public Class clsBF315Unit
                         Next
                         value = NewVal
                         ItmNm = msCtrlName & ".HdwMod" & CStr(ModNum + 1) & ".PresensCalData"
-                        Itm = ModNum + 256 * ItemType.PR
+                        Itm = ModNum + 256 * ItemType.HDWPRECAL
                     ElseIf ModNum = 9 Then
                         ' Module 9 is written with a fixed stride of 14 (56 doubles). Slots 12 and
                         ' 13 carry the calibration value and action, while the read side maps the
@@ -481,7 +481,7 @@ Partial Public Class clsBF315Unit
                         'write item name as ISMProbeCalArray, ModNumetc.
                         value = NewVal
                         ItmNm = msCtrlName & ".HdwMod" & CStr(ModNum + 1) & ".ISMProbeCalArray"
-                        Itm = ModNum + 256 * ItemType.PC
+                        Itm = ModNum + 256 * ItemType.HardwareProbeCal
                     End If
             End Select
 WriteHdwDone:

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports xmldanet
 Imports System.IO
 
-Namespace Global.ControlConfiguration
+Namespace Global.R320
 Partial Public Class clsBF315Unit : Implements IDisposable
     ''' <summary>
     ''' Each writable setting is held three ways: the private field read by the getter, a text entry
@@ -11,86 +11,6 @@ Partial Public Class clsBF315Unit : Implements IDisposable
     ''' setter that skips one of the three leaves the getter, the stored configuration and the panel
     ''' out of step.
     ''' </summary>
-    Private _server As XmlServer
-    Private mbLevel1 As Boolean ' Level 1 Alarm Action Active
-    Private Level1AlarmModeSetting As String ' Level 1 Alarm Mode
-    Private Level1AudibleSetting As Boolean ' Level 1 Alarm Audible
-    Private miLvl1SDMask As Long ' Level 1 Alarm Shutdown Mask
-    Private Level1AckSetting As Boolean ' Level 1 Alarm Acknowledge
-    Private mbLvl1Notify As Boolean ' Level 1 Alarm Notify
-    Private mbLevel2 As Boolean ' Level 2 Alarm Action Active
-    Private Level2AlarmModeSetting As String ' Level 2 Alarm Mode
-    Private Level2AudibleSetting As Boolean ' Level 2 Alarm Audible
-    Private miLvl2SDMask As Long ' Level 2 Alarm Shutdown Mask
-    Private Level2AckSetting As Boolean ' Level 2 Alarm Acknowledge
-    Private mbLvl2Notify As Boolean ' Level 2 Alarm Notify
-    Private mbLevel3 As Boolean ' Level 3 Alarm Action Active
-    Private Level3AlarmModeSetting As String ' Level 3 Alarm Mode
-    Private Level3AudibleSetting As Boolean ' Level 3 Alarm Audible
-    Private miLvl3SDMask As Long ' Level 3 Alarm Shutdown Mask
-    Private Level3AckSetting As Boolean ' Level 3 Alarm Acknowledge
-    Private mbLvl3Notify As Boolean ' Level 3 Alarm Notify
-    Private mfLvl1Sens As Single ' Level 1 Sensitivity
-    Private mfLvl2Sens As Single ' Level 2 Sensitivity
-    Private mfLvl3Sens As Single ' Level 3 Sensitivity
-    Private moFactDef As Dictionary(Of String, String) 'Factory Defaults Configuration Dictionary
-
-    Private msTrendConfig As String 'Trend line configuration
-    Private moLoops() As clsBF315Loop 'Loop references
-    Private _controlConfig As Dictionary(Of String, Object) 'Control configuration values
-    Private miDLogSamp As Integer 'Data Log Sample Rate
-    Private miUnitType As Integer 'mimic of panel enumeration mode. 0 for unconfigured
-    Private mfVesselSize As Single 'mimic of panel vessel size configuration
-    Private msReactorMode As String 'This is the configured mode the reactor is in, Disabled, Steady, Fermentation
-    Private msActiveRecipeFile As String 'This is the ActiveRecipe running
-    Private mdActiveRcpChgDate As DateTime 'Date to specify when the Active Recipe was activated, if the configured date is later.
-    Private msSaveRecipeFile As String 'This is the Recipe to save current configuration to
-    Private msRecipeList As String 'String value tab delimited of available recipe files
-    Private msStoredRecipeFile As String 'This is the selected Recipe from available recipe files to save or load
-    Private miGasMixMode As Integer 'mimic of panel enumeration value 0 for unconfigured
-    Private miOvlyMixMode As Integer 'Mimic of panel enumeration value 0 for unconfigured
-    Private mfMaxFlow As Single 'mimic max flow panel configuration
-    Private mfMinFlow As Single 'mimic min flow panel configuration
-    Private mfMaxOvly As Single 'Overlay max flow panel configuration
-    Private mfMinOvly As Single 'Overlay min flow panel configuration
-    Private mbOvlMix As Boolean 'oveylay mix option selected
-    Private OverlayTmfcEnabled As Boolean 'oveylay TMFC is present
-    Private miGasMixCycle As Integer 'PAM cycle time
-    Private miGasMixOff As Integer 'PAM off time
-    Private msTMFCType As String 'TMFC type (parker(s) or alicat(a) 
-    Private mbOITLocked As Boolean 'OIT Lock Option selected
-    Private mbScaleOption As Boolean 'Weight scale option selected
-    Private ExhaustHeaterOn As Boolean 'Exhaust Heater is Turned On
-    Private mbAuxpHMod As Boolean 'AuxpH module present
-    Private mbRedoxMode As Boolean 'Redox option selected
-    Private miOptopHSamp As Integer 'Optical pH sample rate
-    Private miNumTMFCs As Integer 'Number of Bronkhorst TMFC's connected
-    Private mfTMFCRange As Single 'TMFC Gas mix, full scale flow range
-    Private mfOvlyRange As Single 'Overlay TMFC, full scale flow range
-    Private msOvlySN As String 'Overlay TMFC serial num plug
-    Private Tmfc1SerialNumber As String 'TMFC 1 serial num plug
-    Private Tmfc2SerialNumber As String 'TMFC 2 serial num plug
-    Private Tmfc3SerialNumber As String 'TMFC 3 serial num plug
-    Private Tmfc4SerialNumber As String 'TMFC 4 serial num plug
-    Private msSpargeConfig As String 'Sparge Configuration 
-    Private msDriveMotor As String 'Drive Motor Present
-    Private msVesselType As String 'Type of reactor vessel
-    Private msDriveType As String 'Type of Drive 
-    Private msTempControl As String 'Type of Temperature Control
-    Private miGasMixPer As Integer 'Percent that the gas mix has completed
-    Private miGasOvlyMixPer As Integer 'Percent that the Overlay gas mix has completed
-    Private mfCO2Out As Single 'mass flow output total CO2 loops
-    Private mfO2Out As Single 'mass flow output total O2 loops
-    Private mfN2Out As Single 'mass flow output total N2 loops
-    Private mbReboot As Boolean 'Request to reboot connected OIT panel
-    Private mbPurgeAlmLog As Boolean 'Request to purge the alarm log on OIT panel
-    Private miNumUserPorts As Integer 'Number of User Serial Ports available
-    Private msClientList As String 'string of client connect/disconnect to/from this server.
-    Private mfHeaterHighLimit As Single 'heater high interlock limit
-    Private mfHeaterLowLimit As Single 'heater low interlock limit
-    Private mfHeaterLowReset As Single 'interlock temp to re-enable after triped low
-    Private mdGasModeChgDate As DateTime 'date of last gas mix mode change
-    Private mdOvlyModeChgDate As DateTime 'date of last overlay mode change
 
 #Region "UI Configurable Items"
     ReadOnly Property ClientConnectionList() As String

@@ -2,7 +2,7 @@ Imports R320
 Imports System.IO                           'Imported to support file operations
 Imports System.Xml                          'Imported to support XML configuration file
 
-Namespace Global.ControlConfiguration
+Namespace Global.R320
 Partial Public Class clsBF315Unit                    'CLASS DEFINITION FOR A BioFlo 315 DEVICE (UNIT)
     Implements IDisposable
 

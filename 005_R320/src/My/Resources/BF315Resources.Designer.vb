@@ -23,7 +23,7 @@ Namespace My.Resources
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("BF315Client.BF315Resources", GetType(BF315Resources).Assembly)
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("R320.BF315Resources", GetType(BF315Resources).Assembly)
                     resourceMan = temp
                 End If
                 Return resourceMan

@@ -1,0 +1,26 @@
+Imports System.Xml
+
+''' <summary>
+''' The controller configuration that the maintenance panel's save job builds with clsControlCfgBuilder.
+''' </summary>
+Public Class ConfigBuilderTests
+
+    <Fact>
+    Public Sub ControllerConfigIsWrittenAsKeyValueItems()
+        Dim cfg As New clsControlCfgBuilder
+        cfg.SetItemVal("VesselSize", "10")
+        cfg.SetItemVal("OITLocked", CStr(True))
+        cfg.SetItemVal("NewItem", "a<b")
+
+        Dim text As String = cfg.ToXmlString()
+        Assert.EndsWith("</CONTROLLER_CONFIG>" & vbCrLf, text)
+        Dim doc As New XmlDocument
+        doc.LoadXml(text)
+        Dim items As XmlNodeList = doc.SelectNodes("/CONTROLLER_CONFIG/item")
+        Assert.Equal("UnitType", items(0).Attributes("key").Value)
+        Assert.Equal("10", doc.SelectSingleNode("//item[@key='VesselSize']").Attributes("value").Value)
+        Assert.Equal("True", cfg.GetItemVal("OITLocked"))
+        Assert.Equal("a<b", doc.SelectSingleNode("//item[@key='NewItem']").Attributes("value").Value)
+        Assert.Equal("", cfg.GetItemVal("NoSuchItem"))
+    End Sub
+End Class

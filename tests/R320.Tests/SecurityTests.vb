@@ -1,0 +1,83 @@
+Imports System.IO
+
+''' <summary>
+''' Logon, new user, change password and security on/off, through clsSecurity and clsUserInfo on
+''' Active\SecurityInfo.dat under PublicData.WRITEDRIVE, as MainWindow and the settings panel use them.
+''' </summary>
+Public Class SecurityTests
+    Implements IDisposable
+
+    Private ReadOnly mDir As String
+
+    Public Sub New()
+        mDir = Path.Combine(Path.GetTempPath(), "r320sec" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(Path.Combine(mDir, "Active"))
+        PublicData.WRITEDRIVE = mDir
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mDir, True)
+    End Sub
+
+    Private ReadOnly Property DatFile As String
+        Get
+            Return PublicData.WRITEDRIVE & "Active\SecurityInfo.dat"
+        End Get
+    End Property
+
+    <Fact>
+    Public Sub LogonAndChangePasswordGoThroughSecurityInfoDat()
+        ' First start: no file, the default Admin is logged on and security is off.
+        Dim sec As New clsSecurity
+        Assert.False(sec.Enabled)
+        Assert.Equal(0, sec.CurrentUser.PrivilegeLevel)
+
+        ' Adding a user (security tab) writes every user as a 64-byte record.
+        sec.AddUser("bob", "pw1", PublicData.PRIV.OPERATOR)
+        Dim bytes As Byte() = File.ReadAllBytes(DatFile)
+        Assert.Equal(2 * 64, bytes.Length)
+        Assert.Equal(CByte(Asc("B") + 128), bytes(64))
+        Assert.Equal(CByte(20 + 128), bytes(64 + 48))
+
+        ' Next start reads the file: security is on and nobody is logged on.
+        sec = New clsSecurity
+        Assert.True(sec.Enabled)
+        Assert.Null(sec.CurrentUser)
+        Assert.Null(sec.Logon("bob", "wrong"))
+        Dim user As clsUserInfo = sec.Logon("Bob", "pw1")
+        Assert.NotNull(user)
+        Assert.Equal(CInt(PublicData.USERLEVELS.OPERATOR), user.PrivilegeLevel)
+
+        ' Change password as MainWindow does it: AddUser with the same name and level.
+        sec.AddUser(user.UserName, "pw2", user.PrivilegeLevel)
+        sec = New clsSecurity
+        Assert.Null(sec.Logon("bob", "pw1"))
+        Assert.Equal("BOB", sec.Logon("bob", "pw2").UserName)
+        sec.LogOff()
+        Assert.Null(sec.CurrentUser)
+    End Sub
+
+    <Fact>
+    Public Sub SwitchingSecurityOffKeepsTheUsersInTheBackupFile()
+        Dim sec As New clsSecurity
+        sec.AddUser("ann", "pw", PublicData.PRIV.SUPERVISOR)
+        sec = New clsSecurity
+        ' Only an administrator may switch security; a supervisor's attempt changes nothing.
+        sec.Logon("ann", "pw")
+        sec.Enabled = False
+        Assert.True(sec.Enabled)
+        Assert.True(File.Exists(DatFile))
+
+        sec.Logon("admin", "ADMIN")
+        sec.Enabled = False
+        Assert.False(File.Exists(DatFile))
+        Assert.True(File.Exists(PublicData.WRITEDRIVE & "Active\SecurityInfo.bak"))
+        Assert.False(New clsSecurity().Enabled)
+
+        sec.Enabled = True
+        Assert.True(File.Exists(DatFile))
+        Dim again As New clsSecurity
+        Assert.True(again.Enabled)
+        Assert.Equal(CInt(PublicData.PRIV.SUPERVISOR), again.Logon("ann", "pw").PrivilegeLevel)
+    End Sub
+End Class
