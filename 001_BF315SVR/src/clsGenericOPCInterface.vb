@@ -269,10 +269,10 @@ Public Class clsGenericOPCInterface
                             Return CInt(goLoops(ndx).SerialDriverStatus)
 
                         Case 78
-                            Return CInt(gobjLogger.DataLogStart)
+                            Return gobjLogger.DataLogStart
 
                         Case 79
-                            Return CInt(gobjLogger.DataLogEnd)
+                            Return gobjLogger.DataLogEnd
 
                         Case 81
                             Return CInt(gobjLogger.RetrieveInterval)
@@ -281,7 +281,7 @@ Public Class clsGenericOPCInterface
                             Return CInt(gobjLogger.LogInterval)
 
                         Case 24
-                            Dim ImportFile As String = WRITEDRIVE + "Active\CtrlConfig.cfg"
+                            Dim ImportFile As String = WRITEDRIVE + "Active\CtrlConfig.Cfg"
                             Dim impConfig As New clsXmlConfig(ImportFile)
                             Return impConfig.ReadConfigFile
 
@@ -451,7 +451,7 @@ Public Class clsGenericOPCInterface
 
 
                         Case 118 'Alarm Active
-                            Return CInt(objController.EFTStartDate)
+                            Return objController.EFTStartDate
 
                         Case 122
                             Return CSng(objController.EFT)
@@ -722,7 +722,7 @@ Public Class clsGenericOPCInterface
     Function GetClientVersion() As String
         Dim fvi As System.Diagnostics.FileVersionInfo
         Try
-            fvi = System.Diagnostics.FileVersionInfo.GetVersionInfo("C:\NBSCTL\R320GUI\R320.exe")
+            fvi = System.Diagnostics.FileVersionInfo.GetVersionInfo(DrivePath("C:\") & "NBSCTL\R320GUI\R320.exe")
             Return fvi.FileVersion
         Catch ex As Exception
             Return "No Info Available"
@@ -919,7 +919,7 @@ Public Class clsGenericOPCInterface
                     MainForm.RequestCfgWrite(5)
                     Return True
                 ElseIf reg = 120 Then ' IP Address
-                    objController.ChangeCtrlConfigItem(B310CTRL.clsB310Controller.ItemType.IPAddress, Value)
+                    objController.ChangeCtrlConfigItem(B310CTRL.clsB310Controller.ItemType.IPADDR, Value)
                     Threading.Thread.Sleep(500)
                     MainForm.RebootSBC()
                     While True : End While
@@ -1067,10 +1067,10 @@ Public Class clsGenericOPCInterface
                     OPCSvr.CfgChanged = True
 
                 ElseIf reg = 24 And ndx = 0 Then
-                    Dim ImportFile As String = WRITEDRIVE + "Active\CtrlConfig.cfg"
+                    Dim ImportFile As String = WRITEDRIVE + "Active\CtrlConfig.Cfg"
                     Dim impConfig As New clsXmlConfig(ImportFile)
                     impConfig.WriteConfigFile(CStr(Value))
-                    ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                    ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                     OPCSvr.CfgChanged = True
 
                 ElseIf reg >= 51 And reg <= 66 Then
@@ -1090,11 +1090,11 @@ Public Class clsGenericOPCInterface
                             gCtrlCfg("ActiveRecipeFile") = ""
                             Dim OridnaryCfg As New clsXmlConfig("")
                             OridnaryCfg.CfgFileCopy(gsDefFile, WRITEDRIVE + "Active\CtrlConfig.Cfg")
-                            ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                            ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             objController.ChangeCtrlConfigItem(23, I)
                             objUnitLED.UnitNum = I
                             objUnitLED.DecPtOn = False
-                            Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                            Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             SaveXMLFile.WriteConfig()
                             OPCSvr.CfgChanged = True
                         Catch ex As Exception
@@ -1107,11 +1107,11 @@ Public Class clsGenericOPCInterface
                             gCtrlCfg("ActiveRecipeFile") = CStr(Value)
                             Dim C As New clsXmlConfig("")
                             C.CfgFileCopy(WRITEDRIVE + "Active\" + CStr(Value) + ".rcp", WRITEDRIVE + "Active\CtrlConfig.Cfg")
-                            ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                            ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             objController.ChangeCtrlConfigItem(23, I)
                             objUnitLED.UnitNum = I
                             objUnitLED.DecPtOn = False
-                            Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                            Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             SaveXMLFile.WriteConfig()
                             OPCSvr.CfgChanged = True
                         Catch ex As Exception
@@ -1124,7 +1124,7 @@ Public Class clsGenericOPCInterface
                     If Value <> "" AndAlso RecipePathInActive(CStr(Value)) Then
                         gCtrlCfg("SaveRecipeFile") = CStr(Value)
                         gCtrlCfg("ActiveRecipeFile") = CStr(Value)
-                        Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.CFG")
+                        Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                         SaveXMLFile.WriteConfig()
                         Try
                             Dim C As New clsXmlConfig("")

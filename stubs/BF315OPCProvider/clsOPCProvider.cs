@@ -137,29 +137,15 @@ namespace BF315OPCProvider
             }
         }
 
-        /// <summary>Items whose names start with Prefix (all for null or ""), with access rights and
-        /// the type of the value each one holds now (the device is read once for it).</summary>
-        public clsOPCItemInfo[] Browse(string Prefix)
-        {
-            var result = new List<clsOPCItemInfo>();
-            foreach (string n in GetItemNames(Prefix))
-            {
-                Item it = Find(n);
-                if (it == null) continue;
-                object v = null;
-                try { v = it.Device != null ? it.Device.ReadValue(it.Handle) : null; } catch (Exception) { v = null; }
-                result.Add(new clsOPCItemInfo { Name = it.Name, Handle = it.Handle, AccessRights = it.Access, Kind = it.Kind, DataType = v == null ? "System.Object" : v.GetType().FullName });
-            }
-            return result.ToArray();
-        }
-
+        /// <summary>An item's access rights, kind and the type of the value it holds now (the
+        /// device is read once for it); null for an unknown name.</summary>
         public clsOPCItemInfo GetItemInfo(string Name)
         {
             Item it = Find(Name);
             if (it == null) return null;
-            clsOPCItemInfo[] one = Browse(it.Name);
-            foreach (clsOPCItemInfo i in one) if (string.Equals(i.Name, it.Name, StringComparison.OrdinalIgnoreCase)) return i;
-            return null;
+            object v = null;
+            try { v = it.Device != null ? ToVariant(it.Device.ReadValue(it.Handle)) : null; } catch (Exception) { v = null; }
+            return new clsOPCItemInfo { Name = it.Name, Handle = it.Handle, AccessRights = it.Access, Kind = it.Kind, DataType = v == null ? "System.Object" : v.GetType().FullName };
         }
 
         /// <summary>Reads one item from its device: value, quality and the time it last changed.</summary>
@@ -171,7 +157,7 @@ namespace BF315OPCProvider
             if ((it.Access & OPC_READABLE) == 0) { r.Result = OPC_E_BADRIGHTS; return r; }
             try
             {
-                r.Value = it.Device.ReadValue(it.Handle);
+                r.Value = ToVariant(it.Device.ReadValue(it.Handle));
                 r.Quality = it.Device.GetQuality(it.Handle);
                 lock (it)
                 {
@@ -185,13 +171,6 @@ namespace BF315OPCProvider
                 r.Value = null;
                 r.Result = E_FAIL;
             }
-            return r;
-        }
-
-        public clsOPCItemValue[] ReadItems(string[] Names)
-        {
-            var r = new clsOPCItemValue[Names == null ? 0 : Names.Length];
-            for (int i = 0; i < r.Length; i++) r[i] = ReadItem(Names[i]);
             return r;
         }
 
@@ -215,11 +194,10 @@ namespace BF315OPCProvider
             }
         }
 
-        public int[] WriteItems(string[] Names, object[] Values)
+        /// <summary>What an OPC DA server hands a client is a VARIANT: an enum goes as its number.</summary>
+        private static object ToVariant(object v)
         {
-            var r = new int[Names == null ? 0 : Names.Length];
-            for (int i = 0; i < r.Length; i++) r[i] = WriteItem(Names[i], Values != null && i < Values.Length ? Values[i] : null);
-            return r;
+            return v is Enum ? Convert.ChangeType(v, Enum.GetUnderlyingType(v.GetType())) : v;
         }
 
         private static bool SameValue(object a, object b)

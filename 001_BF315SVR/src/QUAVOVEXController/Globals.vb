@@ -52,6 +52,7 @@ Module Globals
     ''' Upper bound is 31, so there are 32 loops, indexed 0 to 31.
     ''' </summary>
     Public goLoops(31) As clsB310Loop
+    Public Const MAXLOOPS As Integer = 32
     Public DefaultStart As Boolean = False
     Public gsDefFile As String = ""
     Public miStartSecs As Long = 0

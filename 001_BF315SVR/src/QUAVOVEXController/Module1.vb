@@ -855,7 +855,7 @@ Module Module1
             If IsDate(sTmp) Then
                 dtTmp = sTmp
             End If
-            objController.ChangeCtrlConfigItem(clsB310Controller.ItemType.UnitRunTimeChanged, dtTmp)
+            objController.ChangeCtrlConfigItem(clsB310Controller.ItemType.UNITRT, dtTmp)
         Catch ex As Exception
         End Try
 
@@ -1018,10 +1018,7 @@ Module Module1
                 sh = stream.SafeFileHandle
                 ivalue = sh.DangerousGetHandle.ToInt32
                 FlushFileBuffers(ivalue)
-                ' The handle is closed before the stream.
-                If sh.IsClosed = False Then
-                    sh.Close()
-                End If
+                ' Closing the stream closes its handle.
                 stream.Close()
             End If
         Catch ex As Exception
@@ -1307,7 +1304,7 @@ Module Module1
             ' The SUSI library is initialised only when WRITEDRIVE is "D:\". Otherwise mbIOInit
             ' stays False, and UnitNum and DecPtOn only store their values without touching any
             ' pins.
-            If WRITEDRIVE = "D:\" Then   ' SBC only
+            If WRITEDRIVE = DrivePath("D:\") Then   ' SBC only
                 mbIOInit = SusiDllInit()
             End If
             If mbIOInit Then

@@ -41,7 +41,7 @@ Public Class clsDataLogger
             End If
 
             mLogCount += 1
-            If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DebugInform, clsQUAVOVEXEventLogger.LogTargets.Console, "DataLogger TimerElapsed")
+            If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.Console, "DataLogger TimerElapsed")
             If moLoops IsNot Nothing Then
 
                 mMutex.WaitOne()
@@ -54,13 +54,13 @@ Public Class clsDataLogger
                             moDataArray(I).LogData()
                         End If
                     Catch ex As Exception
-                        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ErrorEncountered, clsQUAVOVEXEventLogger.LogTargets.Console, ex.Message + ex.StackTrace)
+                        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.Console, ex.Message + ex.StackTrace)
                     End Try
                 Next
 
                 mMutex.ReleaseMutex()
                 mbDataLoggerFlag = False
-                If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DebugInform, clsQUAVOVEXEventLogger.LogTargets.Console, "DataLogger TimerElapsed Exit")
+                If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.Console, "DataLogger TimerElapsed Exit")
 
             End If
         End If
@@ -68,7 +68,7 @@ Public Class clsDataLogger
     End Sub
 
     Public Sub New(ByRef Loops() As B310CTRL.clsB310Loop)
-        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DebugInform, clsQUAVOVEXEventLogger.LogTargets.Console, "New clsDataLogger")
+        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.Console, "New clsDataLogger")
         mMutex = New System.Threading.Mutex
         moLoops = Loops
         mLogCount = 0
@@ -92,7 +92,7 @@ Public Class clsDataLogger
         mDLogTmr = New System.Threading.Timer(tmrCall, moTmrState, 500, 500)
     End Sub
     Public Sub New(ByRef Loops() As B310CTRL.clsB310Loop, ByVal Test As Boolean)
-        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DebugInform, clsQUAVOVEXEventLogger.LogTargets.Console, "New clsDataLogger")
+        If Not (EvLogger Is Nothing) Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.Console, "New clsDataLogger")
         mMutex = New System.Threading.Mutex
         moLoops = Loops
         mLogCount = 0
@@ -254,7 +254,7 @@ Public Class clsDataLogger
                     Return Nothing
                 End If
             Catch ex As Exception
-                If Not EvLogger Is Nothing Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ErrorEncountered, clsQUAVOVEXEventLogger.LogTargets.Console, ex.Message + ex.StackTrace)
+                If Not EvLogger Is Nothing Then EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.Console, ex.Message + ex.StackTrace)
                 Return Nothing
             End Try
         End Get

@@ -47,16 +47,16 @@ Public Class frmMain
         ' Initialize storage location for SCADA
         Try
             If Module1.GetSBCType = "DevDebug" Then
-                WRITEDRIVE = "C:\"
+                WRITEDRIVE = DrivePath("C:\")
             Else
-                WRITEDRIVE = "D:\"
+                WRITEDRIVE = DrivePath("D:\")
             End If
 
             'Configure the comm ports for the QUAVOVEX control bus and Datalink
             Dim BUSPORT As Integer = 1
             Dim DLPORT As Integer = 2
-            If System.IO.File.Exists(WRITEDRIVE & "ACTIVE\ComPorts.txt") Then
-                Dim sr As New System.IO.StreamReader(WRITEDRIVE & "ACTIVE\ComPorts.txt")
+            If System.IO.File.Exists(WRITEDRIVE & "Active\ComPorts.txt") Then
+                Dim sr As New System.IO.StreamReader(WRITEDRIVE & "Active\ComPorts.txt")
                 Dim sPorts As String = sr.ReadLine()
                 If Not sPorts = "" Then
                     Dim IndA As Integer = InStr(sPorts, ",")
@@ -102,16 +102,16 @@ Public Class frmMain
 
             EvLogger = New clsQUAVOVEXEventLogger(WRITEDRIVE & "Active\EventLog.log", "NBSCTRL event log")
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Information, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     "frmMain Created")
             End If
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Information, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     "R320 Server version: " & VERSION & ", November 17, 2022")
             End If
-            EvLogger.FilterLevel = clsQUAVOVEXEventLogger.LogType.Error
+            EvLogger.FilterLevel = clsQUAVOVEXEventLogger.LogType.ERR
 
             'instantiate the control bus and the controller
             If objControlBus IsNot Nothing Then
@@ -138,7 +138,7 @@ Public Class frmMain
                 Next
                 'Copy the default controller config file into the active configuration directory
                 'if it doesn't exist there yet
-                gsDefFile = "C:\NBSCTL\Locked\BF315CTRLCONFIG.DEF"
+                gsDefFile = DrivePath("C:\") & "NBSCTL\Locked\BF315CTRLCONFIG.DEF"
                 If UCase(Dir(WRITEDRIVE & "Active\CtrlConfig.Cfg")) <> UCase("CtrlConfig.Cfg") Then
                     DefaultStart = True
                     Dim objXmlCfg As New clsXmlConfig("")
@@ -147,7 +147,7 @@ Public Class frmMain
 
                 'Use the config in the active directory to set the unit factory defaults and to set which plugs are loops and 
                 'which degas
-                ReadXMLConfigFile(WRITEDRIVE & "Active\CtrlConfig.CFG")
+                ReadXMLConfigFile(WRITEDRIVE & "Active\CtrlConfig.Cfg")
 
                 'Get the EWF overlay size if present
                 Dim OverlaySize As Long = GetEwfOverlaySize()
@@ -159,7 +159,7 @@ Public Class frmMain
             End If
 
             'Write the config file to active
-            Dim objconfig As clsXmlConfig = New clsXmlConfig(WRITEDRIVE & "Active\CtrlConfig.CFG")
+            Dim objconfig As clsXmlConfig = New clsXmlConfig(WRITEDRIVE & "Active\CtrlConfig.Cfg")
             objconfig.WriteConfig()
 
             'Initialize the remoting communication channel so the OPC additions will work
@@ -185,8 +185,8 @@ Public Class frmMain
             End Try
 
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.UserAction, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     "frmMain Controls Setup")
             End If
 
@@ -195,8 +195,8 @@ Public Class frmMain
 
         Catch ex As Exception
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Error, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     ex.Message & ex.StackTrace)
             End If
         End Try
@@ -712,8 +712,8 @@ Public Class frmMain
             Timer1.Enabled = True
         Catch ex As Exception
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Error, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     ex.Message & ex.StackTrace)
             End If
         End Try
@@ -723,8 +723,8 @@ Public Class frmMain
 
         Try
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.UserAction, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     "frmMain Closing")
             End If
 
@@ -744,8 +744,8 @@ Public Class frmMain
             End If
         Catch ex As Exception
             If EvLogger IsNot Nothing Then
-                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Error, _
-                    clsQUAVOVEXEventLogger.LogTargets.Server, _
+                EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, _
+                    clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                     ex.Message & ex.StackTrace)
             End If
         End Try
@@ -770,18 +770,18 @@ Public Class frmMain
                 For iLoop As Integer = 0 To 31
                     If objController.Loops(iLoop).Active Then
                         Dim flSpan As Double
-                        If objController.Loops(iLoop).InputType = clsB310Loop.InType.Pump Then
+                        If objController.Loops(iLoop).InputType = clsB310Loop.InType.IT_NONE Then
                             TotVal = objController.Loops(iLoop).OutPercent
-                            If objController.Loops(iLoop).LoopType = clsB310Loop.LpType.Stir Then
+                            If objController.Loops(iLoop).LoopType = clsB310Loop.LpType.LT_GAS Then
                                 TotVal /= 100.0!
                                 flSpan = objController.Loops(13).CurrValue / 60
-                            ElseIf objController.Loops(iLoop).LoopType = clsB310Loop.LpType.Circ Then
+                            ElseIf objController.Loops(iLoop).LoopType = clsB310Loop.LpType.LT_GASOVLY Then
                                 TotVal /= 100.0!
                                 flSpan = objController.Loops(18).CurrValue / 60
                             Else
                                 flSpan = objController.Loops(iLoop).PumpCalFlowRate
                             End If
-                            If objController.Loops(iLoop).LoopType = clsB310Loop.LpType.Batch Then
+                            If objController.Loops(iLoop).LoopType = clsB310Loop.LpType.LT_VSPUMP Then
                                 ' 08 Jul 2021 - fixing total flow calculation for gas batch
                                 Dim OnModeScale As Single = objController.Loops(iLoop).OnModeScale
                                 Dim CalSpanGain As Single = objController.Loops(iLoop).CalSpanGain
@@ -823,7 +823,7 @@ Public Class frmMain
             If miCfgChangeCount > 0 Then
                 miCfgChangeCount -= 1
                 If miCfgChangeCount = 0 Then
-                    Dim objconfig As clsXmlConfig = New clsXmlConfig(WRITEDRIVE & "Active\CtrlConfig.CFG")
+                    Dim objconfig As clsXmlConfig = New clsXmlConfig(WRITEDRIVE & "Active\CtrlConfig.Cfg")
                     objconfig.WriteConfig()
                 End If
             End If
@@ -883,7 +883,7 @@ Public Class frmMain
             'Delete the CtrlConfig.cfg and ScaleUpCfg.xml files from the Active directory.
             'Let the default CtrlConfig.cfg be used on startup to get up and running
             Dim sFileName As String
-            sFileName = WRITEDRIVE & "Active\CtrlConfig.cfg"
+            sFileName = WRITEDRIVE & "Active\CtrlConfig.Cfg"
             If System.IO.File.Exists(sFileName) Then
                 System.IO.File.Delete(sFileName)
             End If
@@ -1092,8 +1092,8 @@ Public Class frmMain
             If pool IsNot Nothing Then
                 If pool.ManagedRuntimeVersion = "v2.0" Then
                     If EvLogger IsNot Nothing Then
-                        EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.Information, _
-                            clsQUAVOVEXEventLogger.LogTargets.Server, _
+                        EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, _
+                            clsQUAVOVEXEventLogger.LogTargets.SERVER_EVENT_LOG, _
                             "frmMain IIS version 2.0 found")
                     End If
                 End If
