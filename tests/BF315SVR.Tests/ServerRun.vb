@@ -100,8 +100,6 @@ Public Class ServerRun
         Dim oCp As Process = Process.Start(New ProcessStartInfo("cp", "-r """ & Path.Combine(RepoDir(), "001_BF315SVR/data") & "/."" """ & sDir & """") With {.UseShellExecute = False})
         Directory.CreateDirectory(sDir)
         oCp.WaitForExit()
-        ' the example settings of the stand-in, with an RTD count that reads about 25 degrees
-        File.WriteAllText(sDir & "devices.txt", File.ReadAllText(Path.Combine(RepoDir(), "stubs/devices/devices.txt")).Replace("in 50 8 w 1000 ", "in 50 8 w 46730 "))
         Dim oP As Process = Process.Start(New ProcessStartInfo("sh", """" & Path.Combine(RepoDir(), "stubs/devices/start.sh") & """ """ & sDir & """") With {.UseShellExecute = False})
         oP.WaitForExit(120000)
         Return sDir
