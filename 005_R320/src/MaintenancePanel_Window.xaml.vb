@@ -440,7 +440,8 @@ Partial Public Class MaintenancePanel
     End Sub
 
     Private Sub SaveSettings()
-
+        ' The language picked in the menu (btnLang.Tag) is the one LocalizeForm applies at the next start.
+        If btnLang.Tag IsNot Nothing Then MainIni.Language = btnLang.Tag
         BuildConfigFile()
 
     End Sub

@@ -62,8 +62,25 @@ Partial Public Module PublicData
         Lvl3WetAlarm = 41
     End Enum
 
+    ''' <summary>
+    ''' The settings MainWindow reads at start: the language that LocalizeForm applies, kept in
+    ''' Active\R320.ini as "Language=n" (English when the file or the line is missing).
+    ''' </summary>
     Public Class IniSettings
-        Public Language As LanguageSelection = LanguageSelection.English
+        Public Property Language As LanguageSelection
+            Get
+                Dim f As String = WRITEDRIVE & "Active\R320.ini"
+                If IO.File.Exists(f) Then
+                    For Each line As String In IO.File.ReadAllLines(f)
+                        If line.StartsWith("Language=") Then Return CType(CInt(Val(line.Substring(9))), LanguageSelection)
+                    Next
+                End If
+                Return LanguageSelection.English
+            End Get
+            Set(ByVal value As LanguageSelection)
+                IO.File.WriteAllText(WRITEDRIVE & "Active\R320.ini", "Language=" & CInt(value) & vbCrLf)
+            End Set
+        End Property
     End Class
 
     Public LocRM As ResourceManager

@@ -8,24 +8,31 @@ Imports System.Runtime.Remoting.Channels.Tcp
 Imports System.Threading
 Imports BF315OPCProvider
 
+' The tests share globals of PublicData (WRITEDRIVE, ServerUnits, EvLogger): one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
-''' clsBF315Unit as a client of a unit's XML-DA service: http://address/R320XMLSvr/opcxmldaserver.asmx
-''' served by the IIS stand-in, whose web service reaches an OPC DA item table that this test serves
-''' over Remoting (as the unit's server does).
+''' A unit as the GUI sees it: http://address/R320XMLSvr/opcxmldaserver.asmx served by the IIS
+''' stand-in, whose web service reaches an OPC DA item table that this fixture serves over Remoting
+''' (as the unit's server does), and one clsBF315Unit connected to it. Shared by the "R320 unit" tests.
 ''' </summary>
-<Collection("R320 unit")>
-Public Class UnitXmlDaTests
+Public Class UnitService
     Implements IDisposable
 
-    Private ReadOnly UnitAddress As String = "127.0." & New Random().Next(1, 255) & "." & New Random().Next(2, 255)
+    Public ReadOnly UnitAddress As String = "127.0." & New Random().Next(1, 255) & "." & New Random().Next(2, 255)
 
-    ''' <summary>The unit's items: values by handle, writes recorded.</summary>
-    Private Class ItemTable
+    ''' <summary>
+    ''' The unit's items: values by handle, writes recorded. Counters (the modules' GoodCount) rise
+    ''' with every read, as the module bus counts its polls.
+    ''' </summary>
+    Public Class ItemTable
         Inherits OPCDeviceInterface
         Public ReadOnly Values As New Hashtable
         Public ReadOnly Written As New Hashtable
+        Public ReadOnly Counters As New HashSet(Of Long)
         Public Overrides Function ReadValue(ByVal Handle As Long) As Object
             SyncLock Values
+                If Counters.Contains(Handle) Then Values(Handle) = CInt(Values(Handle)) + 1
                 Return Values(Handle)
             End SyncLock
         End Function
@@ -38,17 +45,96 @@ Public Class UnitXmlDaTests
         End Function
     End Class
 
-    Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "r320xmlda" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "r320xmlda" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Table As New ItemTable
+    ''' <summary>Handles of the served items by item name.</summary>
+    Public ReadOnly ItemHandles As New Dictionary(Of String, Long)
+    Public ReadOnly Unit As clsBF315Unit
+    Private mFirst As clsBF315Unit
     Private mIis As Process
     Private mChannel As TcpChannel
 
     Public Sub New()
-        Directory.CreateDirectory(mDir)
-        PublicData.EvLogger = New clsQUAVOVEXEventLogger(Path.Combine(mDir, "ClientEventLog.log"), "R320 test - ")
+        Directory.CreateDirectory(Dir)
+        PublicData.EvLogger = New clsQUAVOVEXEventLogger(Path.Combine(Dir, "ClientEventLog.log"), "R320 test - ")
         PublicData.EvLogger.FilterLevel = clsQUAVOVEXEventLogger.LogType.DEBUG
+
+        Dim prov As clsOPCProvider = New clsOPCConnection().Provider
+        AddItem(prov, "BF315.SoftwareVersion", 1L, "V9.9 test")
+        AddItem(prov, "BF315.Loop1.SP", 2L, 30.0F)
+        ' The controller configuration file, as the unit's server hands it out.
+        AddItem(prov, "BF315.ConfigFile", 3L, New clsControlCfgBuilder().ToXmlString())
+        StartWebService(ServeItems())
+
+        ' The unit's server registers every item the unit subscribes to; here the names are
+        ' taken from the subscription lists of a first unit, with the defaults of the
+        ' configuration, and the unit the tests use subscribes to them once they all exist.
+        mFirst = New clsBF315Unit(UnitAddress, "Quavovex.BF315.1")
+        Dim first As clsBF315Unit = mFirst
+        Dim t0 As Date = Date.Now.AddSeconds(20)
+        Dim defaults As New clsControlCfgBuilder
+        Dim handle As Long = 100
+        For Each grp As String In {"moUnitCfgGrp", "moLoopCfgGrp", "moTMFCHdwGrp", "moStatGrp"}
+            Dim fld = GetType(clsBF315Unit).GetField(grp, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Do While fld.GetValue(first) Is Nothing And Date.Now < t0
+                Thread.Sleep(100)
+            Loop
+            For Each it As xmldanet.xmlda.SubscribeRequestItem In CType(fld.GetValue(first), xmldanet.xmlda.SubscribeRequestItemList).Items
+                If Not prov.ItemExists(it.ItemName) Then
+                    handle += 1
+                    Dim v As String = defaults.GetItemVal(it.ItemName.Substring(6))
+                    AddItem(prov, it.ItemName, handle, If(v = "", "0", v))
+                End If
+            Next
+        Next
+        Unit = New clsBF315Unit(UnitAddress, "Quavovex.BF315.1")
+        WaitConnected()
+    End Sub
+
+    ''' <summary>Waits up to 60 s for the unit to be connected (after an outage it reconnects by itself).</summary>
+    Public Sub WaitConnected()
+        Dim t As Date = Date.Now.AddSeconds(60)
+        Do Until Unit.Connected Or Date.Now > t
+            Thread.Sleep(200)
+        Loop
+    End Sub
+
+    Private Sub AddItem(ByVal prov As clsOPCProvider, ByVal name As String, ByVal handle As Long, ByVal value As Object)
+        Table.Values(handle) = value
+        ItemHandles(name) = handle
+        If name.EndsWith(".GoodCount") Then Table.Counters.Add(handle)
+        prov.AddItem(name, handle, 3, Table)
+    End Sub
+
+    Public ReadOnly Property Log As String
+        Get
+            Return File.ReadAllText(Path.Combine(Dir, "ClientEventLog.log"))
+        End Get
+    End Property
+
+    ''' <summary>The value written to the item, or Nothing when no write came within 20 s.</summary>
+    Public Function WaitWritten(ByVal name As String) As Object
+        Dim h As Long = ItemHandles(name)
+        Dim t As Date = Date.Now.AddSeconds(20)
+        Do Until Date.Now > t
+            SyncLock Table.Values
+                If Table.Written.ContainsKey(h) Then Return Table.Written(h)
+            End SyncLock
+            Thread.Sleep(200)
+        Loop
+        Return Nothing
+    End Function
+
+    ''' <summary>Sets the item's value as the unit's server would.</summary>
+    Public Sub SetValue(ByVal name As String, ByVal value As Object)
+        SyncLock Table.Values
+            Table.Values(ItemHandles(name)) = value
+        End SyncLock
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Unit IsNot Nothing Then Unit.Dispose()
+        If mFirst IsNot Nothing Then mFirst.Dispose()
         If mIis IsNot Nothing Then
             Try
                 mIis.Kill()
@@ -58,12 +144,12 @@ Public Class UnitXmlDaTests
         End If
         If mChannel IsNot Nothing Then ChannelServices.UnregisterChannel(mChannel)
         Try
-            Directory.Delete(mDir, True)
+            Directory.Delete(Dir, True)
         Catch ex As Exception
         End Try
     End Sub
 
-    Private Function ServeItems(ByVal table As ItemTable) As Integer
+    Private Function ServeItems() As Integer
         Dim props As New Hashtable
         props("port") = 0
         props("bindTo") = "127.0.0.1"
@@ -77,7 +163,7 @@ Public Class UnitXmlDaTests
 
     Private Sub StartWebService(ByVal opcPort As Integer)
         Dim here As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim iis As String = Path.Combine(mDir, "iis")
+        Dim iis As String = Path.Combine(Dir, "iis")
         Directory.CreateDirectory(iis)
         For Each f As String In {"IIS.exe", "xmldanet.dll", "OPCDA.NET.dll", "BF315OPCProvider.dll"}
             File.Copy(Path.Combine(here, f), Path.Combine(iis, f))
@@ -87,19 +173,19 @@ Public Class UnitXmlDaTests
             "<add key=""Address"" value=""" & UnitAddress & """/><add key=""Port"" value=""80""/>" &
             "<add key=""OpcDaServerUrl"" value=""opcda://127.0.0.1/BF315OPCProvider""/>" &
             "</appSettings></configuration>")
-        Dim app As String = Path.Combine(mDir, "R320XMLSvr")
+        Dim app As String = Path.Combine(Dir, "R320XMLSvr")
         Directory.CreateDirectory(app)
         File.Copy(FindRepoFile("006_opcxml/src/opcxml/OpcXmlDaServer.asmx"), Path.Combine(app, "OpcXmlDaServer.asmx"))
-        File.WriteAllText(Path.Combine(mDir, "iis-state.xml"),
+        File.WriteAllText(Path.Combine(Dir, "iis-state.xml"),
             "<iis><site name=""Default Web Site""><application path=""/R320XMLSvr"" physicalPath=""" & app & """>" &
             "<virtualDirectory path=""/"" physicalPath=""" & app & """/></application></site></iis>")
 
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(iis, "IIS.exe") & """")
-        psi.WorkingDirectory = mDir
+        psi.WorkingDirectory = Dir
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
-        psi.EnvironmentVariables("IISSTUB_DIR") = mDir
+        psi.EnvironmentVariables("IISSTUB_DIR") = Dir
         psi.EnvironmentVariables("OPCDA_PORT") = CStr(opcPort)
         mIis = Process.Start(psi)
         mIis.BeginOutputReadLine()
@@ -124,64 +210,39 @@ Public Class UnitXmlDaTests
         Loop
         Return Path.Combine("/work/main", rel)
     End Function
+End Class
+
+<CollectionDefinition("R320 unit")>
+Public Class UnitCollection
+    Implements ICollectionFixture(Of UnitService)
+End Class
+
+''' <summary>
+''' clsBF315Unit as a client of a unit's XML-DA service (see UnitService).
+''' </summary>
+<Collection("R320 unit")>
+Public Class UnitXmlDaTests
+    Private ReadOnly mSvc As UnitService
+
+    Public Sub New(ByVal svc As UnitService)
+        mSvc = svc
+    End Sub
 
     <Fact>
     Public Sub UnitConnectsThroughTheXmlDaService()
-        Dim table As New ItemTable
-        Dim prov As clsOPCProvider = New clsOPCConnection().Provider
-        table.Values(1L) = "V9.9 test"
-        prov.AddItem("BF315.SoftwareVersion", 1L, 1, table)
-        table.Values(2L) = 30.0F
-        prov.AddItem("BF315.Loop1.SP", 2L, 3, table)
-        ' The controller configuration file, as the unit's server hands it out.
-        table.Values(3L) = New clsControlCfgBuilder().ToXmlString()
-        prov.AddItem("BF315.ConfigFile", 3L, 3, table)
-        StartWebService(ServeItems(table))
+        Dim unit As clsBF315Unit = mSvc.Unit
+        mSvc.WaitConnected()
+        Assert.True(unit.Connected, mSvc.Log)
 
-        Dim unit As New clsBF315Unit(UnitAddress, "Quavovex.BF315.1")
-        Try
-            ' The unit's server registers every item the unit subscribes to; here the names are
-            ' taken from the unit's own subscription lists, with the defaults of the configuration.
-            Dim t0 As Date = Date.Now.AddSeconds(20)
-            Dim defaults As New clsControlCfgBuilder
-            Dim handle As Long = 100
-            For Each grp As String In {"moUnitCfgGrp", "moLoopCfgGrp", "moTMFCHdwGrp", "moStatGrp"}
-                Dim fld = GetType(clsBF315Unit).GetField(grp, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                Do While fld.GetValue(unit) Is Nothing And Date.Now < t0
-                    Thread.Sleep(100)
-                Loop
-                For Each it As xmldanet.xmlda.SubscribeRequestItem In CType(fld.GetValue(unit), xmldanet.xmlda.SubscribeRequestItemList).Items
-                    If Not prov.ItemExists(it.ItemName) Then
-                        handle += 1
-                        Dim v As String = defaults.GetItemVal(it.ItemName.Substring(6))
-                        table.Values(handle) = If(v = "", "0", v)
-                        prov.AddItem(it.ItemName, handle, 3, table)
-                    End If
-                Next
-            Next
-            Dim t As Date = Date.Now.AddSeconds(40)
-            Do Until unit.Connected Or Date.Now > t
-                Thread.Sleep(200)
-            Loop
-            Assert.True(unit.Connected, File.ReadAllText(Path.Combine(mDir, "ClientEventLog.log")))
+        ' The unit configuration group (subscription and polled refresh) brings the version in.
+        Dim t As Date = Date.Now.AddSeconds(20)
+        Do Until unit.SoftwareVersion = "V9.9 test" Or Date.Now > t
+            Thread.Sleep(200)
+        Loop
+        Assert.Equal("V9.9 test", unit.SoftwareVersion)
 
-            ' The unit configuration group (subscription and polled refresh) brings the version in.
-            t = Date.Now.AddSeconds(20)
-            Do Until unit.SoftwareVersion = "V9.9 test" Or Date.Now > t
-                Thread.Sleep(200)
-            Loop
-            If unit.SoftwareVersion <> "V9.9 test" Then Console.WriteLine(File.ReadAllText(Path.Combine(mDir, "ClientEventLog.log")))
-            Assert.Equal("V9.9 test", unit.SoftwareVersion)
-
-            ' A setpoint entered on a screen is queued and written to the unit's loop item.
-            unit.Loops(0).SetPoint = 37.5F
-            t = Date.Now.AddSeconds(20)
-            Do Until table.Written.ContainsKey(2L) Or Date.Now > t
-                Thread.Sleep(200)
-            Loop
-            Assert.Equal(37.5F, CSng(table.Written(2L)))
-        Finally
-            unit.Dispose()
-        End Try
+        ' A setpoint entered on a screen is queued and written to the unit's loop item.
+        unit.Loops(0).SetPoint = 37.5F
+        Assert.Equal(37.5F, CSng(mSvc.WaitWritten("BF315.Loop1.SP")))
     End Sub
 End Class
