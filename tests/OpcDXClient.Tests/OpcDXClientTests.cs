@@ -1,21 +1,25 @@
 using System;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using Xunit;
+using xmldanet.Tests;
 
 namespace OpcDXClient.Tests
 {
 	// Drives the OpcDXClient main form as a user does: URL box, buttons, menus and dialogs.
-	public class OpcDXClientTests : IClassFixture<ServerFixture>, IDisposable
+	public class OpcDXClientTests : IClassFixture<OpcFixture>, IDisposable
 	{
-		readonly ServerFixture fx;
+		readonly OpcFixture fx;
 		readonly Form1 form;
 
-		public OpcDXClientTests(ServerFixture f)
+		public OpcDXClientTests(OpcFixture f)
 		{
 			fx = f;
+			// the client's options file goes into the fixture's folder
+			Environment.SetEnvironmentVariable("OPCDXCLIENT_OPTIONS", Path.Combine(fx.Dir, "OpcDXClient.options.xml"));
 			form = new Form1();
 			form.Show();
 			Application.DoEvents();
@@ -105,8 +109,8 @@ namespace OpcDXClient.Tests
 		[Fact]
 		public void ServerUrl_InProcessAndHttp_WithCredentials_GetStatus()
 		{
-			SelectUrl(ServerFixture.InProcUrl);
-			Assert.Equal(ServerFixture.InProcUrl, Form1.Options.config.ServiceURL);
+			SelectUrl(OpcFixture.InProcUrl);
+			Assert.Equal(OpcFixture.InProcUrl, Form1.Options.config.ServiceURL);
 			Click("buttGetStatus");
 			Assert.Contains("Server State :\trunning", Text("tbCmdSrvStatus"));
 
@@ -123,7 +127,7 @@ namespace OpcDXClient.Tests
 				ClickOk(d);
 			});
 			Assert.Equal(AuthenticationMode.Basic, Form1.ServerAccessCredentials.Mode);
-			SelectUrl(ServerFixture.InProcUrl);
+			SelectUrl(OpcFixture.InProcUrl);
 			Assert.EndsWith("?User=op&Password=pw", form.CreateServerInstance().Url);
 			Click("buttGetStatus");
 			Assert.Contains("Server State :\trunning", Text("tbCmdSrvStatus"));
@@ -132,7 +136,7 @@ namespace OpcDXClient.Tests
 		[Fact]
 		public void Read_ShowsValueQualityTime_AndItemErrors()
 		{
-			SelectUrl(ServerFixture.InProcUrl);
+			SelectUrl(OpcFixture.InProcUrl);
 			fx.Set(1, 37.0f);
 			ListView lv = Get<ListView>("lvRWData");
 			AddRow(lv, "BF315.Loop1.PV");
@@ -174,7 +178,7 @@ namespace OpcDXClient.Tests
 		[Fact]
 		public void Browse_FlatListsItems_TreeFillsItemListAndCopiesToReadList()
 		{
-			SelectUrl(ServerFixture.InProcUrl);
+			SelectUrl(OpcFixture.InProcUrl);
 			Get<CheckBox>("cbBrowseFullNames").Checked = true;
 			Click("buttBrowse");
 			string flat = Text("tbBrowse");
@@ -208,7 +212,7 @@ namespace OpcDXClient.Tests
 		[Fact]
 		public void Subscribe_PolledRefresh_AutoRefresh_CancelRefresh_CancelSubscription()
 		{
-			SelectUrl(ServerFixture.InProcUrl);
+			SelectUrl(OpcFixture.InProcUrl);
 			fx.Set(1, 37.0f);
 			AddRow(Get<ListView>("lvSubscriptionAdd"), "BF315.Loop1.PV");
 			Get<TextBox>("tbSamplingRate").Text = "100";
@@ -253,7 +257,7 @@ namespace OpcDXClient.Tests
 		[Fact]
 		public void GetProperties_OneRowPerProperty_ItemNamedOnce()
 		{
-			SelectUrl(ServerFixture.InProcUrl);
+			SelectUrl(OpcFixture.InProcUrl);
 			ListView lv = Get<ListView>("lvProperties");
 			AddRow(lv, "BF315.Loop1.SP");
 			AddRow(Get<ListView>("lvRefresh"), "kept");

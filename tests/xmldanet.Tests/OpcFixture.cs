@@ -18,6 +18,7 @@ namespace xmldanet.Tests
 	/// BF315OPCProvider stand-in served over .NET Remoting (as 001 serves it) with a few BF315.*
 	/// items on a device kept here; and the IIS stand-in (stubs/IIS, a child process) serving the
 	/// XML-DA web service from a virtual directory made through Microsoft.Web.Administration.
+	/// OpcDXClient.Tests builds this file too (a linked file) and serves its client from it.
 	/// </summary>
 	public class OpcFixture : IDisposable
 	{
@@ -63,7 +64,7 @@ namespace xmldanet.Tests
 			Add(p, "BF315.DLog.PV", 7, new float[] { 1.5f, 2.5f }, 1);
 
 			// IIS: state file with the virtual directory, as 004 makes it
-			Dir = Path.Combine(Path.GetTempPath(), "xmldanet-tests-" + Guid.NewGuid().ToString("N"));
+			Dir = Path.Combine(Path.GetTempPath(), typeof(OpcFixture).Assembly.GetName().Name + "-" + Guid.NewGuid().ToString("N"));
 			string site = Path.Combine(Dir, "R320XMLSvr");
 			string bin = Path.Combine(Dir, "iis");
 			Directory.CreateDirectory(site);

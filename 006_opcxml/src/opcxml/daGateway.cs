@@ -133,6 +133,35 @@ namespace opcxml
 			return o == null ? new RequestOptions() : o;
 		}
 
+		/// <summary>
+		/// A temporary OPC group (Read, Write) holding the items of the item IDs. g is set as soon as the
+		/// group stands, so the caller removes it even when adding the items fails.
+		/// </summary>
+		private OPCItemResult[] AddTempItems(string name, string[] ids, ref OpcGroup g)
+		{
+			Server().AddGroup(name, false, 0, 0, out g);
+			OPCItemDef[] defs = new OPCItemDef[ids.Length];
+			for (int i = 0; i < ids.Length; i++)
+				defs[i] = new OPCItemDef(ids[i], true, i);
+			OPCItemResult[] res;
+			g.AddItems(defs, out res);
+			if (WaitAfterAddItems > 0) Thread.Sleep(WaitAfterAddItems);
+			return res;
+		}
+
+		/// <summary>A failed Read or Write: the connection is dropped and each item (client handle) replies E_FAIL.</summary>
+		private void Failed(ReplyBase r, ReplyItemList RItemList, string[] handles, string localeID, ref OPCError[] Errors)
+		{
+			Release();
+			r.ServerState = serverState.commFault;
+			for (int i = 0; i < handles.Length; i++)
+			{
+				RItemList.Items[i] = new ItemValue();
+				RItemList.Items[i].ClientItemHandle = handles[i];
+				RItemList.Items[i].ResultID = OpcErrorCode.AddErrorID("E_FAIL", ref Errors, localeID);
+			}
+		}
+
 		// ------------------------------------------------------------------ GetStatus
 
 		public ReplyBase GetStatus(string LocaleID, string ClientRequestHandle, out ServerStatus Status)
@@ -179,17 +208,16 @@ namespace opcxml
 			RItemList = new ReplyItemList();
 			ReadRequestItem[] items = ItemList == null || ItemList.Items == null ? new ReadRequestItem[0] : ItemList.Items;
 			RItemList.Items = new ItemValue[items.Length];
+			string[] ids = new string[items.Length], handles = new string[items.Length];
+			for (int i = 0; i < items.Length; i++)
+			{
+				ids[i] = ItemID(items[i].ItemPath, ItemList.ItemPath, items[i].ItemName);
+				handles[i] = items[i].ClientItemHandle;
+			}
 			OpcGroup g = null;
 			try
 			{
-				OpcServer s = Server();
-				s.AddGroup("XmlDaRead", false, 0, 0, out g);
-				OPCItemDef[] defs = new OPCItemDef[items.Length];
-				for (int i = 0; i < items.Length; i++)
-					defs[i] = new OPCItemDef(ItemID(items[i].ItemPath, ItemList.ItemPath, items[i].ItemName), true, i);
-				OPCItemResult[] res;
-				g.AddItems(defs, out res);
-				if (WaitAfterAddItems > 0) Thread.Sleep(WaitAfterAddItems);
+				OPCItemResult[] res = AddTempItems("XmlDaRead", ids, ref g);
 				OPCDATASOURCE src = (ReadFromDevice || (ItemList.MaxAgeSpecified && ItemList.MaxAge == 0))
 					? OPCDATASOURCE.OPC_DS_DEVICE : OPCDATASOURCE.OPC_DS_CACHE;
 				for (int i = 0; i < items.Length; i++)
@@ -214,14 +242,7 @@ namespace opcxml
 			}
 			catch (Exception)
 			{
-				Release();
-				r.ServerState = serverState.commFault;
-				for (int i = 0; i < items.Length; i++)
-				{
-					RItemList.Items[i] = new ItemValue();
-					RItemList.Items[i].ClientItemHandle = items[i].ClientItemHandle;
-					RItemList.Items[i].ResultID = OpcErrorCode.AddErrorID("E_FAIL", ref Errors, Options.LocaleID);
-				}
+				Failed(r, RItemList, handles, Options.LocaleID, ref Errors);
 			}
 			finally
 			{
@@ -242,17 +263,16 @@ namespace opcxml
 			RItemList = new ReplyItemList();
 			ItemValue[] items = ItemList == null || ItemList.Items == null ? new ItemValue[0] : ItemList.Items;
 			RItemList.Items = new ItemValue[items.Length];
+			string[] ids = new string[items.Length], handles = new string[items.Length];
+			for (int i = 0; i < items.Length; i++)
+			{
+				ids[i] = ItemID(items[i].ItemPath, ItemList.ItemPath, items[i].ItemName);
+				handles[i] = items[i].ClientItemHandle;
+			}
 			OpcGroup g = null;
 			try
 			{
-				OpcServer s = Server();
-				s.AddGroup("XmlDaWrite", false, 0, 0, out g);
-				OPCItemDef[] defs = new OPCItemDef[items.Length];
-				for (int i = 0; i < items.Length; i++)
-					defs[i] = new OPCItemDef(ItemID(items[i].ItemPath, ItemList.ItemPath, items[i].ItemName), true, i);
-				OPCItemResult[] res;
-				g.AddItems(defs, out res);
-				if (WaitAfterAddItems > 0) Thread.Sleep(WaitAfterAddItems);
+				OPCItemResult[] res = AddTempItems("XmlDaWrite", ids, ref g);
 				for (int i = 0; i < items.Length; i++)
 				{
 					ItemValue v = new ItemValue();
@@ -281,14 +301,7 @@ namespace opcxml
 			}
 			catch (Exception)
 			{
-				Release();
-				r.ServerState = serverState.commFault;
-				for (int i = 0; i < items.Length; i++)
-				{
-					RItemList.Items[i] = new ItemValue();
-					RItemList.Items[i].ClientItemHandle = items[i].ClientItemHandle;
-					RItemList.Items[i].ResultID = OpcErrorCode.AddErrorID("E_FAIL", ref Errors, Options.LocaleID);
-				}
+				Failed(r, RItemList, handles, Options.LocaleID, ref Errors);
 			}
 			finally
 			{
