@@ -205,6 +205,11 @@ namespace xmldanet.Tests
 			Assert.Equal(newValue, v.Value);
 			Assert.Empty(invalid ?? new string[0]);
 
+			// nothing changed since: no reply list (the clients take a list as holding items)
+			ar = s.BeginSubscriptionPolledRefresh(Opt(), new[] { handle }, DateTime.MinValue, false, 0, false, null, s);
+			s.EndSubscriptionPolledRefresh(ar, out invalid, out pr, out errs, out overflow);
+			Assert.Empty(pr ?? new SubscribePolledRefreshReplyItemList[0]);
+
 			string crh = "0";
 			s.SubscriptionCancel(handle, ref crh);
 			s.SubscriptionPolledRefresh(Opt(), new[] { handle }, DateTime.MinValue, false, 0, true,

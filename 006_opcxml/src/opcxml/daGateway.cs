@@ -556,7 +556,9 @@ namespace opcxml
 					}
 				}
 				rl.Items = (ItemValue[])vals.ToArray(typeof(ItemValue));
-				replies.Add(rl);
+				// A subscription with no changed item gets no reply list: the clients take the
+				// first list they get as holding items (over SOAP an empty list arrives as null).
+				if (vals.Count > 0 || ReturnAllItems) replies.Add(rl);
 			}
 			RItemList = (SubscribePolledRefreshReplyItemList[])replies.ToArray(typeof(SubscribePolledRefreshReplyItemList));
 			InvalidServerSubHandles = (string[])invalid.ToArray(typeof(string));
