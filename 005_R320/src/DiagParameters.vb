@@ -17,7 +17,6 @@ Public Class DiagParameters
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Private ReadOnly _owner As MaintenancePanel
     Private miState As Integer
 
     Public Property LpId As Integer
@@ -26,7 +25,6 @@ Public Class DiagParameters
     Public Property Tag As String
 
     Public Sub New(owner As MaintenancePanel)
-        _owner = owner
     End Sub
 
     Public Sub Status(ByVal State As Integer)

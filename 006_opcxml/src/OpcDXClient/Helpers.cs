@@ -162,7 +162,7 @@ namespace OPCDX
 	public class Type
 	{
 		private const string Xsd = "http://www.w3.org/2001/XMLSchema";
-		private const string XmlDa = "http://opcfoundation.org/webservices/XMLDA/1.0/";
+		private const string XmlDa = OpcDXClient.PropertyNames.XmlDaNamespace;
 
 		public static XmlQualifiedName GetQName(System.Type t)
 		{

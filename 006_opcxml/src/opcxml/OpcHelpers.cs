@@ -10,7 +10,7 @@ namespace opcxml
 	/// </summary>
 	internal class OpcErrorCode
 	{
-		internal const string NS = "http://opcfoundation.org/webservices/XMLDA/1.0/";
+		internal const string NS = Ns.XMLDA;
 
 		private static object[,] Codes =
 			{

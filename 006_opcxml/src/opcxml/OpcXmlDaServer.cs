@@ -19,7 +19,7 @@ namespace opcxml
 	[WebServiceBinding(Name="ServiceSoap", Namespace=OpcXmlDaServer.NS)]
 	public class OpcXmlDaServer : WebService
 	{
-		internal const string NS = "http://opcfoundation.org/webservices/XMLDA/1.0/";
+		internal const string NS = Ns.XMLDA;
 
 		private static daGateway gateway = null;
 

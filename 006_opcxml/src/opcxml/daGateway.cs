@@ -107,7 +107,7 @@ namespace opcxml
 			return (path == null ? "" : path) + itemName;
 		}
 
-		private static object Fill(ItemValue v, RequestOptions o, string itemPath, string itemName, OPCItemState s,
+		private static void Fill(ItemValue v, RequestOptions o, string itemPath, string itemName, OPCItemState s,
 			ref OPCError[] Errors)
 		{
 			if (o.ReturnItemName) v.ItemName = itemName;
@@ -115,17 +115,15 @@ namespace opcxml
 			if (s.Error != ResultCode.S_OK)
 			{
 				v.ResultID = OpcErrorCode.AddErrorID(s.Error, ref Errors, o.LocaleID);
-				return null;
+				return;
 			}
 			v.Value = s.DataValue;
-			ItemValue tmp = v;
-			SubsHlp.HndQuality(s.Quality, ref tmp);
+			SubsHlp.HndQuality(s.Quality, ref v);
 			if (o.ReturnItemTime)
 			{
 				v.Timestamp = DateTime.FromFileTime(s.TimeStamp);
 				v.TimestampSpecified = true;
 			}
-			return v.Value;
 		}
 
 		private static RequestOptions Opt(RequestOptions o)

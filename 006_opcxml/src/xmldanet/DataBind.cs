@@ -131,7 +131,6 @@ namespace xmldanet
 	/// </summary>
 	internal class Subscription
 	{
-		private XmlDaDataBind owner;
 		private object sync = new object();
 
 		internal DataBindSubscription UserSubscription;
@@ -142,7 +141,6 @@ namespace xmldanet
 
 		internal Subscription(XmlDaDataBind binding)
 		{
-			owner = binding;
 		}
 
 		internal void Lock()
