@@ -722,7 +722,7 @@ Public Class clsGenericOPCInterface
     Function GetClientVersion() As String
         Dim fvi As System.Diagnostics.FileVersionInfo
         Try
-            fvi = System.Diagnostics.FileVersionInfo.GetVersionInfo(DrivePath("C:\") & "NBSCTL\R320GUI\R320.exe")
+            fvi = System.Diagnostics.FileVersionInfo.GetVersionInfo(B310CTRL.DrivePath("C:\") & "NBSCTL\R320GUI\R320.exe")
             Return fvi.FileVersion
         Catch ex As Exception
             Return "No Info Available"

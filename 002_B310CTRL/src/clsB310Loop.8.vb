@@ -662,9 +662,7 @@ Partial Public Class clsB310Loop
         ' Otherwise moSerDriver stays Nothing and the pause calls below do nothing. The port
         ' argument is the device number plus 23, so device 1 gives 24 and device 8 gives 31.
         If meLpType = LpType.LT_SERIAL AndAlso Not (miInpDev < 1 Or miInpDev > 8) Then
-            ' C:\ is the folder that the program's appSetting DriveC names (relative to its working folder), else the drive itself.
-            Dim sDriveC As String = System.Configuration.ConfigurationManager.AppSettings("DriveC")
-            moSerDriver = New clsSerialDevice(If(String.IsNullOrEmpty(sDriveC), "C:\", IO.Path.GetFullPath(sDriveC) & IO.Path.DirectorySeparatorChar) & "NBSCTL\SerialCfg\M1297-1210.DCF", 0, miInpDev + 23)
+            moSerDriver = New clsSerialDevice(DrivePath("C:\") & "NBSCTL\SerialCfg\M1297-1210.DCF", 0, miInpDev + 23)
         End If
     End Sub
 

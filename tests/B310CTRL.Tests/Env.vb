@@ -31,16 +31,20 @@ Friend Module Env
     Public Function Bus() As clsB310ControlBus
         If moBus Is Nothing Then
             Directory.CreateDirectory(RunDir)
-            ' a free port for the Modbus TCP server, so that another unit on this machine does not collide
-            Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
-            oL.Start() : ModbusPort = CType(oL.LocalEndpoint, Net.IPEndPoint).Port : oL.Stop()
-            Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(ModbusPort))
+            ModbusPort = UseFreeModbusPort()
             moLog = New clsQUAVOVEXEventLogger(RunDir & "EventLog.log", "B310CTRL tests ")
             moBus = New clsB310ControlBus(97, 38400, RunDir, "", False, 96)
             ' the controllers hold their outputs for the first minute after start-up
             GetType(clsB310ControlBus).GetField("mdStartUpTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(moBus, DateTime.Now.AddMinutes(-2))
         End If
         Return moBus
+    End Function
+
+    ''' <summary>A free port for the next controller's Modbus TCP server, so that another unit on this machine does not collide.</summary>
+    Public Function UseFreeModbusPort() As Integer
+        Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
+        oL.Start() : UseFreeModbusPort = CType(oL.LocalEndpoint, Net.IPEndPoint).Port : oL.Stop()
+        Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(UseFreeModbusPort))
     End Function
 
     Public Sub Cleanup()
@@ -63,7 +67,10 @@ Friend Module Env
 
     ''' <summary>Loads a loop's configuration as 001's config reader does, then InitConfig.</summary>
     Public Function SetupLoop(LpNum As Integer, ParamArray kv() As String) As clsB310Loop
-        Dim oLp As clsB310Loop = Ctl().Loops(LpNum)
+        Return SetupLoop(Ctl().Loops(LpNum), kv)
+    End Function
+
+    Public Function SetupLoop(oLp As clsB310Loop, ParamArray kv() As String) As clsB310Loop
         For i As Integer = 0 To kv.Length - 1 Step 2
             If oLp.LoopConfig.ContainsKey(kv(i)) Then oLp.LoopConfig(kv(i)) = kv(i + 1) Else oLp.LoopConfig.Add(kv(i), kv(i + 1))
         Next

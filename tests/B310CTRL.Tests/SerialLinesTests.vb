@@ -28,8 +28,7 @@ Public Class DeviceRun
         Dim oP As Process = Process.Start(New ProcessStartInfo("sh", """" & sStart & """ """ & Dir & """") With {.UseShellExecute = False})
         oP.WaitForExit(120000)
         Environment.CurrentDirectory = Dir          ' the controller opens "COMn" in its working folder
-        Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
-        oL.Start() : Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(CType(oL.LocalEndpoint, Net.IPEndPoint).Port)) : oL.Stop()
+        UseFreeModbusPort()
         Bus = New clsB310ControlBus(1, 38400, Dir, "", False, 2)
         ' valve setpoints go to the TMFCs one minute after start-up
         GetType(clsB310ControlBus).GetField("mdStartUpTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Bus, DateTime.Now.AddMinutes(-2))
@@ -106,12 +105,8 @@ Public Class SerialLinesTests
         Directory.CreateDirectory(Path.GetDirectoryName(sDcf))
         File.Copy(Path.Combine(RepoDir(), "002_B310CTRL/SerialCfg/M1297-1210.DCF"), sDcf)
         Dim oC = D.Bus.Controller
-        Dim oLp = oC.Loops(30)
-        For Each kv In New String() {"LoopType", "7", "InputType", "8", "InputDevice", "1", "FilterGain", "1", "FilterBand", "0",
-                                     "SetpointHighLimit", "100", "ControlMode", "0", "Active", "True"}.Select(Function(x, i) New With {x, i}).GroupBy(Function(a) a.i \ 2)
-            oLp.LoopConfig.Add(kv.First().x, kv.Last().x)
-        Next
-        oLp.InitConfig()
+        Dim oLp = SetupLoop(oC.Loops(30), "LoopType", "7", "InputType", "8", "InputDevice", "1", "FilterGain", "1", "FilterBand", "0",
+                            "SetpointHighLimit", "100", "ControlMode", "0", "Active", "True")
         oC.PauseControlThread = False
         Try
             Assert.True(WaitFor(Function() oLp.CurrValue = 12.3F, 15000), CStr(oLp.CurrValue))

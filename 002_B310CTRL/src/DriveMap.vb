@@ -1,10 +1,9 @@
-Namespace QUAVOVEXController
 ''' <summary>
 ''' Where the drives C:\ and D:\ that the code names lie: the appSettings "DriveC" and "DriveD" of
-''' BF315SVR.exe.config give a folder (relative to the working folder, the run folder); without the
-''' setting the drive itself is used, as on the unit.
+''' the program's .exe.config give a folder (relative to the working folder, the run folder); without
+''' the setting the drive itself is used, as on the unit.
 ''' </summary>
-Module DriveMap
+Public Module DriveMap
     Public Function DrivePath(ByVal Drive As String) As String
         Dim sPath As String = System.Configuration.ConfigurationManager.AppSettings("Drive" & Left(Drive, 1))
         If String.IsNullOrEmpty(sPath) Then Return Drive
@@ -13,4 +12,3 @@ Module DriveMap
         Return sPath
     End Function
 End Module
-End Namespace
