@@ -83,17 +83,7 @@ namespace OpcDXClient
 			Row("Wait after adding items (ms)", nudWaitAddItems, ref y);
 			chkReadFromDevice = new CheckBox();
 			Row("All reads from the device", chkReadFromDevice, ref y);
-			Button ok = new Button();
-			ok.Text = "OK";
-			ok.SetBounds(180, y + 10, 80, 24);
-			ok.Click += new EventHandler(ok_Click);
-			Button cancel = new Button();
-			cancel.Text = "Cancel";
-			cancel.SetBounds(270, y + 10, 80, 24);
-			cancel.DialogResult = DialogResult.Cancel;
-			Controls.AddRange(new Control[] { ok, cancel });
-			AcceptButton = ok;
-			CancelButton = cancel;
+			ItemDialog.AddOkCancel(this, 180, y + 10, new EventHandler(ok_Click));
 			ClientSize = new Size(360, y + 44);
 		}
 

@@ -51,17 +51,8 @@ namespace OpcDXClient
 			tbPassword = Field("Password", crd.Password, 90);
 			tbPassword.PasswordChar = '*';
 			tbDomain = Field("Domain", crd.Domain, 118);
-			Button ok = new Button();
-			ok.Text = "OK";
-			ok.SetBounds(140, 155, 80, 24);
-			ok.Click += new EventHandler(ok_Click);
-			Button cancel = new Button();
-			cancel.Text = "Cancel";
-			cancel.SetBounds(230, 155, 80, 24);
-			cancel.DialogResult = DialogResult.Cancel;
-			Controls.AddRange(new Control[] { rbIntegrated, rbBasic, ok, cancel });
-			AcceptButton = ok;
-			CancelButton = cancel;
+			Controls.AddRange(new Control[] { rbIntegrated, rbBasic });
+			ItemDialog.AddOkCancel(this, 140, 155, new EventHandler(ok_Click));
 		}
 
 		private TextBox Field(string text, string value, int y)

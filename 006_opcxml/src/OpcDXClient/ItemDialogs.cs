@@ -50,18 +50,24 @@ namespace OpcDXClient
 		// OK and Cancel below the fields
 		protected void Buttons()
 		{
+			AddOkCancel(this, 235, y + 6, new EventHandler(ok_Click));
+			ClientSize = new Size(415, y + 40);
+		}
+
+		/// <summary>The OK and Cancel buttons of the client's dialogs, side by side from x at y.</summary>
+		internal static void AddOkCancel(Form f, int x, int y, EventHandler okClick)
+		{
 			Button ok = new Button();
 			ok.Text = "OK";
-			ok.SetBounds(235, y + 6, 80, 24);
-			ok.Click += new EventHandler(ok_Click);
+			ok.SetBounds(x, y, 80, 24);
+			ok.Click += okClick;
 			Button cancel = new Button();
 			cancel.Text = "Cancel";
-			cancel.SetBounds(325, y + 6, 80, 24);
+			cancel.SetBounds(x + 90, y, 80, 24);
 			cancel.DialogResult = DialogResult.Cancel;
-			Controls.AddRange(new Control[] { ok, cancel });
-			AcceptButton = ok;
-			CancelButton = cancel;
-			ClientSize = new Size(415, y + 40);
+			f.Controls.AddRange(new Control[] { ok, cancel });
+			f.AcceptButton = ok;
+			f.CancelButton = cancel;
 		}
 
 		private void ok_Click(object sender, EventArgs e)
