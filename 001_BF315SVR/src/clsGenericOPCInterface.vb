@@ -311,7 +311,7 @@ Public Class clsGenericOPCInterface
                             For t As Integer = 0 To UBound(InFiles)
                                 Dim lpos As Integer = 1
                                 Dim sFile As String
-                                sFile = InFiles(t)
+                                sFile = IO.Path.GetFileName(InFiles(t))
                                 While lpos > 0
                                     lpos = InStr(sFile, "\")
                                     If lpos > 0 Then

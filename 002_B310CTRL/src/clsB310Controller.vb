@@ -1388,8 +1388,8 @@ Public Class clsB310Controller
                 ' ControlTimerInterval setter is what starts it.
                 objControlTmr = New Threading.Timer(tmrCBack, moStateObj, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 moStateObj.TmrRef = objControlTmr
-                ' 502 is the standard Modbus TCP port; the environment variable B310_MODBUS_PORT may name another.
-                moTCPModbus = New clsTCPModbus(Me, CInt(If(Environment.GetEnvironmentVariable("B310_MODBUS_PORT"), "502")))
+                ' 502 is the standard Modbus TCP port.
+                moTCPModbus = New clsTCPModbus(Me, 502)
                 moAlmLog = New clsAlarmLog(moCtrlBus.ActiveDir & "AlarmLog.xml", moCtrlBus.ActiveDir, Me)
                 ' A missing or unreadable alarm log file is logged as an empty log, and
                 ' construction continues.
@@ -1615,7 +1615,7 @@ Public Class clsB310Controller
     ' FUNCTION: SetActive - Friend Sub which is called to activate or deactivate
     ' the controller
     Friend Sub SetActive(Active As Boolean)
-        mbActive = Active
+
     End Sub
     ' Sub: ControlTimer - Private Sub that is called from the timer when the control
     ' thread is run.  Dispatches the pre-control functions for level detection, 

@@ -5,68 +5,50 @@ Partial Public Class AnalogIoPanel
 
     Private _moduleUnit As clsBF315Unit
 
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
 #Region "IO Overrides"
 
 #Region "Releases"
     Private Sub ReleaseAnOut0()
         ' &H100000000 is one past the 32-bit range and marks an output as released. Only values
         ' below it are rewritten, so a value already at or above it is left untouched.
-        If _moduleUnit.HdwModOutOverride(5, 0) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(5, 0) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 0) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 0) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseAnOut1()
-        If _moduleUnit.HdwModOutOverride(5, 1) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(5, 1) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 1) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 1) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseAnOut2()
-        If _moduleUnit.HdwModOutOverride(5, 2) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(5, 2) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 2) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 2) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseAnOut3()
-        If _moduleUnit.HdwModOutOverride(5, 3) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(5, 3) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 3) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMAnOutRack, 3) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseLvlOut1()
-        If _moduleUnit.HdwModOutOverride(2, 0) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(2, 0) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 0) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 0) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseLvlOut2()
-        If _moduleUnit.HdwModOutOverride(2, 1) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(2, 1) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 1) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 1) = &H100000000
         End If
     End Sub
 
     Private Sub ReleaseLvlOut3()
-        If _moduleUnit.HdwModOutOverride(2, 2) < &H100000000 Then
-            _moduleUnit.HdwModOutOverride(2, 2) = &H100000000
+        If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 2) < &H100000000 Then
+            _moduleUnit.HdwModOutOverride(M315DIOModule.ICMLvlOutRack, 2) = &H100000000
         End If
     End Sub
 
@@ -112,8 +94,8 @@ Partial Public Class AnalogIoPanel
         For Board = 0 To 3
             ' Unlike the analog release, any value other than the release marker is overwritten
             ' here.
-            If _moduleUnit.HdwModOutOverride(3, Board) <> &H100000000 Then
-                _moduleUnit.HdwModOutOverride(3, Board) = &H100000000
+            If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, Board) <> &H100000000 Then
+                _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, Board) = &H100000000
             End If
         Next
     End Sub
@@ -147,12 +129,12 @@ Partial Public Class AnalogIoPanel
                 If Num = X + 1 Then
                     ' A board is assigned only when its value differs, so boards already in the
                     ' requested state are not rewritten.
-                    If _moduleUnit.HdwModOutOverride(3, X) <> &H7D007D0 Then
-                        _moduleUnit.HdwModOutOverride(3, X) = &H7D007D0
+                    If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X) <> &H7D007D0 Then
+                        _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X) = &H7D007D0
                     End If
                 Else
-                    If _moduleUnit.HdwModOutOverride(3, X) <> &H7D00000 Then
-                        _moduleUnit.HdwModOutOverride(3, X) = &H7D00000
+                    If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X) <> &H7D00000 Then
+                        _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X) = &H7D00000
                     End If
                 End If
             Next
@@ -187,8 +169,8 @@ Partial Public Class AnalogIoPanel
         btnOvOff.IsChecked = False
 
         For Board = 0 To 3
-            If _moduleUnit.HdwModOutOverride(3, Board + 4) <> &H100000000 Then
-                _moduleUnit.HdwModOutOverride(3, Board + 4) = &H100000000
+            If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, Board + 4) <> &H100000000 Then
+                _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, Board + 4) = &H100000000
             End If
         Next
     End Sub
@@ -211,12 +193,12 @@ Partial Public Class AnalogIoPanel
             Dim i As Integer = Num - 1
             For X = 0 To 3
                 If i = X Then
-                    If _moduleUnit.HdwModOutOverride(3, X + 4) <> &H7D007D0 Then
-                        _moduleUnit.HdwModOutOverride(3, X + 4) = &H7D007D0
+                    If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X + 4) <> &H7D007D0 Then
+                        _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X + 4) = &H7D007D0
                     End If
                 Else
-                    If _moduleUnit.HdwModOutOverride(3, X + 4) <> &H7D00000 Then
-                        _moduleUnit.HdwModOutOverride(3, X + 4) = &H7D00000
+                    If _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X + 4) <> &H7D00000 Then
+                        _moduleUnit.HdwModOutOverride(M315DIOModule.ICMRelayOutRack, X + 4) = &H7D00000
                     End If
                 End If
             Next

@@ -12,7 +12,6 @@ Partial Public Class CalibrationPanel
 
     Private meInType As clsBF315Loop.InType
 
-
     ''' <summary>
     ''' Compute T/C Multiplier for dissolved oxygen
     ''' </summary>

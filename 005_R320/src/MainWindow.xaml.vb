@@ -1006,6 +1006,8 @@ Public Class MainWindow
             'Creates BioBlu50c 20SLPM Tank
             BioBlu50c20SLPM = True
         End If
+        ' The variant switch is on with a "Brooklyn=1" line in Active\R320.ini, read before LocalizeForm.
+        Brooklyn = MainIni.Brooklyn
 
         EvLogger = New clsQUAVOVEXEventLogger((WRITEDRIVE & "Active\ClientEventLog.log"), "R320Client - Version - " & ClientVersion & " -")
         EvLogger.FilterLevel = clsQUAVOVEXEventLogger.LogType.CRITICAL

@@ -26,7 +26,7 @@ Partial Class MaintenancePanel
             If _bf315Unit.Loops(clsBF315Loop.LoopNumber.GASFLOW).AliasName = "" Then
                 Exit Sub
             End If
-            If _bf315Unit.HdwModActive(0) = False Then
+            If _bf315Unit.HdwModActive(clsBF315Unit.eHwMod.hwMpuTemp) = False Then
                 ocDiagParams.Item(CInt(itemIndex)).Status(DiagParameters.eHealth.eUAvailable) 'disable
             ElseIf dVal < dLow Or dVal > dHigh Then
                 ocDiagParams.Item(CInt(itemIndex)).Status(DiagParameters.eHealth.eUFault)
@@ -150,7 +150,7 @@ Partial Class MaintenancePanel
     End Sub
 
     Private Function GetFirmwareVer() As Integer
-        mFirmwareVer = _bf315Unit.HdwModInfo(0)
+        mFirmwareVer = _bf315Unit.HdwModInfo(clsBF315Unit.eHwMod.hwCPU)
         Dim tstr1 As String = Mid(mFirmwareVer, 13, 2)
         Dim tstr2 As String = Mid(mFirmwareVer, 16, 2)
         If IsNumeric(tstr2) Then iFirmwareRev = Convert.ToInt16(tstr2)

@@ -63,28 +63,62 @@ Partial Public Module PublicData
     End Enum
 
     ''' <summary>
-    ''' The settings MainWindow reads at start: the language that LocalizeForm applies, kept in
-    ''' Active\R320.ini as "Language=n" (English when the file or the line is missing).
+    ''' Hardware modules whose outputs the service screen overrides and releases (HdwModOutOverride).
+    ''' </summary>
+    Public Enum M315DIOModule
+        ICMLvlOutRack = 2
+        ICMRelayOutRack = 3
+        ICMAnOutRack = 5
+    End Enum
+
+    Public Class clsBF315Module
+        ''' <summary>
+        ''' Hardware module numbers by type; the calibration panel reads the ISM module's info.
+        ''' </summary>
+        Public Enum eType
+            ISM = 1
+        End Enum
+    End Class
+
+    ''' <summary>
+    ''' The settings MainWindow reads at start, kept in Active\R320.ini: "Language=n", the language
+    ''' that LocalizeForm applies (English when the file or the line is missing), and "Brooklyn=1",
+    ''' which turns on PublicData.Brooklyn (off when the line is missing).
     ''' </summary>
     Public Class IniSettings
         Public Property Language As LanguageSelection
             Get
-                Dim f As String = WRITEDRIVE & "Active\R320.ini"
-                If IO.File.Exists(f) Then
-                    For Each line As String In IO.File.ReadAllLines(f)
-                        If line.StartsWith("Language=") Then Return CType(CInt(Val(line.Substring(9))), LanguageSelection)
-                    Next
-                End If
+                For Each line As String In Lines()
+                    If line.StartsWith("Language=") Then Return CType(CInt(Val(line.Substring(9))), LanguageSelection)
+                Next
                 Return LanguageSelection.English
             End Get
             Set(ByVal value As LanguageSelection)
-                IO.File.WriteAllText(WRITEDRIVE & "Active\R320.ini", "Language=" & CInt(value) & vbCrLf)
+                ' The file's other lines are kept.
+                Dim keep As List(Of String) = Lines().FindAll(Function(l) Not l.StartsWith("Language="))
+                keep.Insert(0, "Language=" & CInt(value))
+                IO.File.WriteAllLines(WRITEDRIVE & "Active\R320.ini", keep)
             End Set
         End Property
+
+        Public ReadOnly Property Brooklyn As Boolean
+            Get
+                Return Lines().Contains("Brooklyn=1")
+            End Get
+        End Property
+
+        Private Function Lines() As List(Of String)
+            Dim f As String = WRITEDRIVE & "Active\R320.ini"
+            If IO.File.Exists(f) Then Return New List(Of String)(IO.File.ReadAllLines(f))
+            Return New List(Of String)
+        End Function
     End Class
 
     Public LocRM As ResourceManager
     Public EvLogger As clsQUAVOVEXEventLogger
+    ''' <summary>
+    ''' The last clsQUAVOVEXEventLogger made (its New sets it), so EvLogger once MainWindow has started.
+    ''' </summary>
     Public Logger As clsQUAVOVEXEventLogger
     Public debugMsg_Popup As Boolean = False
     Public MainIni As New IniSettings

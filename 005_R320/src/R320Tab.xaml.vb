@@ -22,5 +22,4 @@ Partial Public Class AnalogIoPanel
     Private miTimerDelay As Integer
 #End Region
 
-
 End Class

@@ -15,7 +15,6 @@ Partial Public Class CalibrationPanel
     Private mbDoAutoCal As Boolean = False         '*** to let UC update status area
     Private polProbeTypeCalAll As Boolean = False
 
-
     Public Sub New(Unit As clsBF315Unit)
 
         ' This call is required by the designer.

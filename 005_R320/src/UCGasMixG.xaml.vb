@@ -19,7 +19,6 @@ Partial Public Class GasMixPanel
     Private mbTmrStart As Boolean = False
     Private DVDividers As DrawingVisual
 
-
     ''' <summary>
     ''' Ovly selects overlay mode: loops 18 to 22 instead of 13 to 17, and the fixed five-row
     ''' layout.

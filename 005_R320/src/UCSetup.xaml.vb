@@ -9,54 +9,6 @@ Partial Public Class MaintenancePanel
     ''' </summary>
     Private Const DateOffset As Integer = 1960
 
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
-
     ''' <summary>
     ''' Accepts only 9-digit codes whose check digits match their embedded date and which are 0 to 7
     ''' days old.

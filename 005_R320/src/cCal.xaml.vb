@@ -26,7 +26,6 @@ Partial Public Class CalibrationPanel
     ''' </summary>
     Private Const NUM_LOOPS As Integer = 32
 
-
 #End Region 'Properties - Accessors
 
 #Region " Event Handlers "
@@ -167,7 +166,7 @@ Partial Public Class CalibrationPanel
     ''' </summary>
     Private Function GetISMFWRev() As Long
         Dim ismFWRev As String
-        ismFWRev = _unit.HdwModInfo(1)
+        ismFWRev = _unit.HdwModInfo(clsBF315Module.eType.ISM)
         ismFWRev = Microsoft.VisualBasic.Right(ismFWRev, 10)
         ismFWRev = Microsoft.VisualBasic.Left(ismFWRev, 2) + Mid(ismFWRev, 4, 2) + Microsoft.VisualBasic.Right(ismFWRev, 4)
 

@@ -332,7 +332,6 @@ Partial Public Class clsBF315Unit
     Private miUpdateCount As Integer = 0
     Private miNumUserPorts As Integer = 0              'Stores number of active user ports on demand in V9.1 and later versions
 
-
     'Set up parameters for pre-maintenance time periods  20130805
 
     Dim mlPreMaintSP As Double = 360

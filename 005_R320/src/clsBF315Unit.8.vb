@@ -535,4 +535,59 @@ Partial Public Class clsBF315Unit
         DatalogProcessValue = 1000
         DLOGSP = 1001
     End Enum
+
+    ''' <summary>
+    ''' Hardware module numbers the maintenance screens pass to HdwModActive and HdwModInfo.
+    ''' </summary>
+    Public Enum HdwModuleId
+        MU_VA = 6
+        M_BL_OPTpH = 8
+    End Enum
+
+    ''' <summary>
+    ''' Module 0 as the diagnostics read it: its active flag for the MPU temperature check, its info for the
+    ''' firmware version.
+    ''' </summary>
+    Public Enum eHwMod
+        hwMpuTemp = 0
+        hwCPU = 0
+    End Enum
+
+    ''' <summary>
+    ''' First arguments of the probe calls (LPS_1 and LPS_9 are the modules that carry probes) and
+    ''' Loops() indices (LPS_2 to LPS_5 are the sensor loops, LPS_VOL the volume loop).
+    ''' </summary>
+    Public Enum LoopId
+        LPS_1 = 1
+        LPS_2 = 2
+        LPS_3 = 3
+        LPS_4 = 4
+        LPS_5 = 5
+        LPS_9 = 9
+        LPS_VOL = 12
+    End Enum
+
+    ''' <summary>
+    ''' Input (probe channel) numbers of a module for the probe calls.
+    ''' </summary>
+    Public Enum LoopInputNum
+        IN_0 = 0
+        IN_1 = 1
+        IN_2 = 2
+        IN_3 = 3
+        IN_4 = 4
+        IN_5 = 5
+        IN_6 = 6
+        IN_7 = 7
+    End Enum
+
+    ''' <summary>
+    ''' Probe template ids that ProbeTemplateID returns.
+    ''' </summary>
+    Public Enum PrbTmpl
+        pTmpl_ISM_pH = 1
+        pTmpl_ISM_RDO = 3
+        pTmpl_ISM_pCO2 = 9
+        pTmpl_OPTO_DO = 31
+    End Enum
 End Class

@@ -15,7 +15,6 @@ Partial Public Class MaintenancePanel
     ''' </summary>
     Private msIPString As String
 
-
 #Region "BatchForm Functions"
 
     ''' <summary>
@@ -348,7 +347,7 @@ Partial Public Class MaintenancePanel
             ' Each module 9 channel 0–3 that has the optical DO template gets its own row,
             ' numbered 1–4, and every such row shows module 9's counts.
             For ListIndex = 0 To 3
-                If _bf315Unit.ProbeTemplateID(9, ListIndex) = 31 Then
+                If _bf315Unit.ProbeTemplateID(9, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_OPTO_DO Then
                     lstHardware.Items.Add("Opt DO" & CStr(ListIndex + 1) & ControlChars.Tab & "    " & "Active " & TempText)
                 End If
             Next ListIndex
@@ -454,11 +453,11 @@ Partial Public Class MaintenancePanel
 
             For ListIndex = 4 To 7
 
-                If _bf315Unit.ProbeTemplateID(1, ListIndex) = 1 Then
+                If _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_pH Then
                     lstHardware.Items.Add("ISM pH " & ControlChars.Tab & "    " & "Active ")
-                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = 3 Then
+                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_RDO Then
                     lstHardware.Items.Add("ISM DO " & ControlChars.Tab & "    " & "Active ")
-                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = 9 Then
+                ElseIf _bf315Unit.ProbeTemplateID(1, ListIndex) = clsBF315Unit.PrbTmpl.pTmpl_ISM_pCO2 Then
                     lstHardware.Items.Add("ISM CO2 " & ControlChars.Tab & "    " & "Active ")
                 End If
 

@@ -14,11 +14,8 @@ namespace BF315OPCProvider
     public class clsOPCItemInfo
     {
         public string Name;
-        public long Handle;
         /// <summary>1 = readable, 2 = writeable, 3 = readable and writeable.</summary>
         public short AccessRights;
-        /// <summary>"Item", "CfgItem" or "DataArray" (AddItem, AddCfgItem, AddDataArry).</summary>
-        public string Kind;
         /// <summary>Full .NET type name of the value the device returns now ("System.Single",
         /// "System.String", "System.Double[]" ...); "System.Object" when the read gave nothing.</summary>
         public string DataType;
@@ -28,7 +25,6 @@ namespace BF315OPCProvider
     [Serializable]
     public class clsOPCItemValue
     {
-        public string Name;
         public object Value;
         /// <summary>OPC quality: 192 good, 0 bad.</summary>
         public short Quality;
@@ -53,7 +49,6 @@ namespace BF315OPCProvider
             public string Name;
             public long Handle;
             public short Access;
-            public string Kind;
             public OPCDeviceInterface Device;
             public object LastValue;
             public DateTime Timestamp = DateTime.Now;
@@ -69,11 +64,11 @@ namespace BF315OPCProvider
 
         // ---- server side: registration ----
 
-        public void AddItem(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device, "Item"); }
+        public void AddItem(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device); }
 
-        public void AddCfgItem(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device, "CfgItem"); }
+        public void AddCfgItem(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device); }
 
-        public void AddDataArry(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device, "DataArray"); }
+        public void AddDataArry(string Name, long Handle, int Access, OPCDeviceInterface Device) { Add(Name, Handle, Access, Device); }
 
         public void RemoveItem(string Name) { Remove(Name); }
 
@@ -93,13 +88,13 @@ namespace BF315OPCProvider
             set { mDLogChanged = value; }
         }
 
-        private static void Add(string name, long handle, int access, OPCDeviceInterface device, string kind)
+        private static void Add(string name, long handle, int access, OPCDeviceInterface device)
         {
             if (string.IsNullOrEmpty(name)) return;
             lock (TableLock)
             {
                 if (!Items.ContainsKey(name)) Order.Add(name);
-                Items[name] = new Item { Name = name, Handle = handle, Access = (short)access, Kind = kind, Device = device };
+                Items[name] = new Item { Name = name, Handle = handle, Access = (short)access, Device = device };
             }
         }
 
@@ -137,7 +132,7 @@ namespace BF315OPCProvider
             }
         }
 
-        /// <summary>An item's access rights, kind and the type of the value it holds now (the
+        /// <summary>An item's access rights and the type of the value it holds now (the
         /// device is read once for it); null for an unknown name.</summary>
         public clsOPCItemInfo GetItemInfo(string Name)
         {
@@ -145,13 +140,13 @@ namespace BF315OPCProvider
             if (it == null) return null;
             object v = null;
             try { v = it.Device != null ? ToVariant(it.Device.ReadValue(it.Handle)) : null; } catch (Exception) { v = null; }
-            return new clsOPCItemInfo { Name = it.Name, Handle = it.Handle, AccessRights = it.Access, Kind = it.Kind, DataType = v == null ? "System.Object" : v.GetType().FullName };
+            return new clsOPCItemInfo { Name = it.Name, AccessRights = it.Access, DataType = v == null ? "System.Object" : v.GetType().FullName };
         }
 
         /// <summary>Reads one item from its device: value, quality and the time it last changed.</summary>
         public clsOPCItemValue ReadItem(string Name)
         {
-            var r = new clsOPCItemValue { Name = Name, Timestamp = DateTime.Now, Quality = OPCDeviceInterface.QUALITY_BAD };
+            var r = new clsOPCItemValue { Timestamp = DateTime.Now, Quality = OPCDeviceInterface.QUALITY_BAD };
             Item it = Find(Name);
             if (it == null) { r.Result = OPC_E_UNKNOWNITEMID; return r; }
             if ((it.Access & OPC_READABLE) == 0) { r.Result = OPC_E_BADRIGHTS; return r; }

@@ -10,9 +10,7 @@
 // - Applications added to or removed from the state file are picked up within a second.
 // - Before an application starts, IIS.exe and the assemblies beside it (xmldanet, OPCDA.NET,
 //   BF315OPCProvider) are copied into its bin folder when missing or older.
-// Settings (IIS.exe.config appSettings): Address (127.0.0.1), Port (80), DriveRoot (folder that
-// holds the drives of Windows physical paths: C:\x is DriveRoot/C/x; empty = working directory),
-// OpcDaServerUrl (the OPC DA server of the XML-DA web service, handed on as OPCDA_SERVER_URL).
+// Settings (IIS.exe.config appSettings): Address (127.0.0.1), Port (80).
 using System;
 using System.Collections.Generic;
 using System.Configuration;
@@ -35,7 +33,6 @@ namespace IIS
 
 		private static Dictionary<string, App> apps = new Dictionary<string, App>(StringComparer.OrdinalIgnoreCase);
 		private static Dictionary<string, string> recycleCounts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-		private static string driveRoot;
 		private static object sync = new object();
 		private static Timer watch;
 
@@ -59,9 +56,6 @@ namespace IIS
 		{
 			string address = Setting("Address", "127.0.0.1");
 			string port = Setting("Port", "80");
-			driveRoot = Setting("DriveRoot", Directory.GetCurrentDirectory());
-			if (string.IsNullOrEmpty(Environment.GetEnvironmentVariable("OPCDA_SERVER_URL")))
-				Environment.SetEnvironmentVariable("OPCDA_SERVER_URL", Setting("OpcDaServerUrl", ""));
 
 			Refresh(null);
 			watch = new Timer(new TimerCallback(Refresh), null, 1000, 1000);
@@ -77,14 +71,6 @@ namespace IIS
 				HttpListenerContext ctx = listener.GetContext();
 				ThreadPool.QueueUserWorkItem(new WaitCallback(Handle), ctx);
 			}
-		}
-
-		/// <summary>A physical path of the state file as a path on this machine.</summary>
-		internal static string MapPath(string p)
-		{
-			if (p.Length >= 2 && p[1] == ':' && Char.IsLetter(p[0]))
-				p = System.IO.Path.Combine(driveRoot, p.Substring(0, 1).ToUpper()) + p.Substring(2).Replace('\\', '/');
-			return System.IO.Path.GetFullPath(p);
 		}
 
 		/// <summary>Reads the state file: applications and recycle counters of the pools.</summary>
@@ -108,7 +94,7 @@ namespace IIS
 				{
 					string phys = ae.GetAttribute("physicalPath");
 					if (phys == "") continue;
-					found[ae.GetAttribute("path").TrimEnd('/')] = MapPath(phys);
+					found[ae.GetAttribute("path").TrimEnd('/')] = System.IO.Path.GetFullPath(phys);
 				}
 				foreach (string p in new List<string>(apps.Keys))
 					if (!found.ContainsKey(p) || found[p] != apps[p].PhysicalPath)

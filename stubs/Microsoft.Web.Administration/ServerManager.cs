@@ -1,6 +1,6 @@
 // Stand-in for Microsoft.Web.Administration, the IIS configuration API (not available here).
 // It keeps what IIS would keep - sites, their applications and virtual directories, and the
-// application pools with their recycle count and last recycle time - in one XML state file,
+// application pools with their recycle count - in one XML state file,
 // which the IIS host stand-in (stubs/IIS) may read as well.
 // State file: %IISSTUB_DIR%/iis-state.xml; without IISSTUB_DIR, iis-state.xml in the current
 // working directory (the run folder). A missing file means a fresh IIS: the site
@@ -12,7 +12,7 @@
 //         <virtualDirectory path="/" physicalPath="..."/>
 //       </application>
 //     </site>
-//     <applicationPool name="DefaultAppPool" managedRuntimeVersion="v4.0" recycleCount="0" lastRecycle=""/>
+//     <applicationPool name="DefaultAppPool" managedRuntimeVersion="v4.0" recycleCount="0"/>
 //   </iis>
 // Only the members that the project's code calls are here. Changes to sites, applications and
 // virtual directories are written by CommitChanges; Recycle() takes effect at once, as in IIS.
@@ -108,7 +108,7 @@ namespace Microsoft.Web.Administration
             }
             doc.LoadXml("<iis><site name=\"Default Web Site\"><application path=\"/\" physicalPath=\"\">"
                 + "<virtualDirectory path=\"/\" physicalPath=\"\"/></application></site>"
-                + "<applicationPool name=\"DefaultAppPool\" managedRuntimeVersion=\"v4.0\" recycleCount=\"0\" lastRecycle=\"\"/></iis>");
+                + "<applicationPool name=\"DefaultAppPool\" managedRuntimeVersion=\"v4.0\" recycleCount=\"0\"/></iis>");
             return doc;
         }
 
@@ -246,8 +246,8 @@ namespace Microsoft.Web.Administration
 
         public string ManagedRuntimeVersion { get; private set; }
 
-        /// <summary>Recycles the pool at once: the state file's recycleCount goes up by one and
-        /// lastRecycle gets the time (UTC, round-trip format). The IIS host stand-in watches these.</summary>
+        /// <summary>Recycles the pool at once: the state file's recycleCount goes up by one. The IIS
+        /// host stand-in watches it.</summary>
         public void Recycle()
         {
             lock (typeof(ServerManager))
@@ -260,7 +260,6 @@ namespace Microsoft.Web.Administration
                 int count;
                 int.TryParse(pe.GetAttribute("recycleCount"), out count);
                 pe.SetAttribute("recycleCount", (count + 1).ToString());
-                pe.SetAttribute("lastRecycle", DateTime.UtcNow.ToString("o"));
                 ServerManager.Save(doc);
             }
         }

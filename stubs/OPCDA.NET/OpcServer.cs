@@ -2,14 +2,12 @@
 // server; there is no COM here, so OpcServer reaches the OPC DA server stand-in BF315OPCProvider
 // (clsOPCConnection served over .NET Remoting TCP) and reads, writes and browses the items the
 // unit's server registered there. Only the members the XML-DA gateway (opcxml) calls are here.
-// Settings (appSettings of the program's .config, else environment variables):
-//   OPCDA.NET.Host / OPCDA_HOST : host of the provider, overrides the host given to Connect
-//   OPCDA.NET.Port / OPCDA_PORT : TCP port of the provider's Remoting channel (default 4788)
-// The ProgID given to Connect is the Remoting URI of the provider ("BF315OPCProvider").
+// The provider's Remoting channel is on TCP port 4788, or on the port the environment variable
+// OPCDA_PORT names (the tests serve it on a free port). The ProgID given to Connect is the Remoting
+// URI of the provider ("BF315OPCProvider").
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Configuration;
 using System.Runtime.Remoting;
 using System.Runtime.Remoting.Channels;
 using System.Runtime.Remoting.Channels.Tcp;
@@ -22,10 +20,7 @@ namespace OPCDA.NET
 		public const int S_OK = 0;
 		public const int S_FALSE = 1;
 		public const int E_FAIL = unchecked((int)0x80004005);
-		public const int E_INVALIDARG = unchecked((int)0x80070057);
 		public const int OPC_E_INVALIDHANDLE = unchecked((int)0xC0040001);
-		public const int OPC_E_BADTYPE = unchecked((int)0xC0040004);
-		public const int OPC_E_BADRIGHTS = unchecked((int)0xC0040006);
 		public const int OPC_E_UNKNOWNITEMID = unchecked((int)0xC0040007);
 		public const int OPC_E_INVALID_PID = unchecked((int)0xC0040203);
 	}
@@ -48,11 +43,7 @@ namespace OPCDA.NET
 
 	public class SERVERSTATUS
 	{
-		public DateTime ftStartTime;
-		public DateTime ftCurrentTime;
 		public OPCSERVERSTATE eServerState;
-		public int dwGroupCount;
-		public string szVendorInfo;
 	}
 
 	/// <summary>One element of a browse: a branch (part of an item name up to a '.') or an item.</summary>
@@ -82,8 +73,6 @@ namespace OPCDA.NET
 	{
 		public int Error;
 		public int HandleServer;
-		public short CanonicalDataType;
-		public int AccessRights;
 	}
 
 	public class OPCItemState
@@ -99,8 +88,6 @@ namespace OPCDA.NET
 	public class OPCItemProperty
 	{
 		public int PropertyID;
-		public string Description;
-		public short DataType;
 	}
 
 	public class ItemPropertyData
@@ -112,8 +99,6 @@ namespace OPCDA.NET
 
 	public class DataChangeEventArgs : EventArgs
 	{
-		public int transactionID;
-		public int groupHandleClient;
 		public OPCItemState[] sts;
 	}
 
@@ -126,11 +111,7 @@ namespace OPCDA.NET
 	{
 		private static bool channelRegistered = false;
 		private clsOPCProvider provider = null;
-		private DateTime startTime;
 		private ArrayList groups = new ArrayList();
-
-		public string HostName;
-		public string ServerName;
 
 		internal clsOPCProvider Provider
 		{
@@ -141,28 +122,13 @@ namespace OPCDA.NET
 			}
 		}
 
-		public bool isConnectedDA
-		{
-			get { return provider != null; }
-		}
-
-		internal static string Setting(string key, string env)
-		{
-			string v = null;
-			try { v = ConfigurationManager.AppSettings[key]; } catch (Exception) { }
-			if (string.IsNullOrEmpty(v)) v = Environment.GetEnvironmentVariable(env);
-			return string.IsNullOrEmpty(v) ? null : v;
-		}
-
 		/// <summary>
 		/// Connects to the server ProgID on host (Remoting URI ProgID on the provider's TCP port).
 		/// </summary>
 		public int Connect(string host, string progId)
 		{
-			string h = Setting("OPCDA.NET.Host", "OPCDA_HOST");
-			if (h == null) h = (host == null || host == "") ? "127.0.0.1" : host;
-			string port = Setting("OPCDA.NET.Port", "OPCDA_PORT");
-			if (port == null) port = "4788";
+			string port = Environment.GetEnvironmentVariable("OPCDA_PORT");
+			if (string.IsNullOrEmpty(port)) port = "4788";
 			lock (typeof(OpcServer))
 			{
 				if (!channelRegistered)
@@ -174,14 +140,11 @@ namespace OPCDA.NET
 				}
 			}
 			clsOPCConnection conn = (clsOPCConnection)Activator.GetObject(typeof(clsOPCConnection),
-				"tcp://" + h + ":" + port + "/" + progId);
+				"tcp://" + host + ":" + port + "/" + progId);
 			clsOPCProvider p = conn.Provider;
 			if (p == null) return ResultCode.E_FAIL;
 			int n = p.ItemCount;	// reaches the server now, so a missing server fails here
 			provider = p;
-			HostName = h;
-			ServerName = progId;
-			startTime = DateTime.Now;
 			return ResultCode.S_OK;
 		}
 
@@ -194,10 +157,6 @@ namespace OPCDA.NET
 		public int GetStatus(out SERVERSTATUS status)
 		{
 			status = new SERVERSTATUS();
-			status.ftStartTime = startTime;
-			status.ftCurrentTime = DateTime.Now;
-			status.dwGroupCount = groups.Count;
-			status.szVendorInfo = "BF315OPCProvider";
 			try
 			{
 				int n = Provider.ItemCount;
@@ -217,7 +176,7 @@ namespace OPCDA.NET
 		/// </summary>
 		public int AddGroup(string groupName, bool setActive, int requestedUpdateRate, float deadband, out OpcGroup grp)
 		{
-			grp = new OpcGroup(this, groupName, setActive, requestedUpdateRate, deadband);
+			grp = new OpcGroup(this, setActive, requestedUpdateRate);
 			lock (groups) groups.Add(grp);
 			return ResultCode.S_OK;
 		}
@@ -262,17 +221,12 @@ namespace OPCDA.NET
 		public int QueryAvailableProperties(string itemID, out OPCItemProperty[] props)
 		{
 			props = new OPCItemProperty[0];
-			clsOPCItemInfo info = Provider.GetItemInfo(itemID);
-			if (info == null) return ResultCode.OPC_E_UNKNOWNITEMID;
-			string[] descr = { "Item Canonical DataType", "Item Value", "Item Quality", "Item Timestamp", "Item Access Rights" };
-			short[] types = { 2, VarType(info.DataType), 2, 7, 3 };
+			if (Provider.GetItemInfo(itemID) == null) return ResultCode.OPC_E_UNKNOWNITEMID;
 			props = new OPCItemProperty[5];
 			for (int i = 0; i < 5; i++)
 			{
 				props[i] = new OPCItemProperty();
 				props[i].PropertyID = i + 1;
-				props[i].Description = descr[i];
-				props[i].DataType = types[i];
 			}
 			return ResultCode.S_OK;
 		}
@@ -361,19 +315,14 @@ namespace OPCDA.NET
 		private bool active;
 		private int busy = 0;
 
-		public string Name;
 		public int UpdateRate;
-		public float PercentDeadband;
-		public int HandleClient;
 
 		public event DataChangeEventHandler DataChanged;
 
-		internal OpcGroup(OpcServer srv, string name, bool setActive, int rate, float deadband)
+		internal OpcGroup(OpcServer srv, bool setActive, int rate)
 		{
 			server = srv;
-			Name = name;
 			UpdateRate = rate < 50 ? 50 : rate;
-			PercentDeadband = deadband;
 			timer = new System.Threading.Timer(new System.Threading.TimerCallback(Check), null,
 				System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
 			Active = setActive;
@@ -414,8 +363,6 @@ namespace OPCDA.NET
 					results[i].HandleServer = nextHandle++;
 					items[results[i].HandleServer] = it;
 				}
-				results[i].CanonicalDataType = OpcServer.VarType(info.DataType);
-				results[i].AccessRights = info.AccessRights;
 			}
 			return ret;
 		}
@@ -516,7 +463,6 @@ namespace OPCDA.NET
 				if (changed.Count > 0 && h != null && active)
 				{
 					DataChangeEventArgs e = new DataChangeEventArgs();
-					e.groupHandleClient = HandleClient;
 					e.sts = changed.ToArray();
 					h(this, e);
 				}

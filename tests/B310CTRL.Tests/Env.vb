@@ -24,27 +24,18 @@ End Class
 ''' </summary>
 Friend Module Env
     Public ReadOnly RunDir As String = Path.Combine(Path.GetTempPath(), "b310ctrl_tests_" & Process.GetCurrentProcess().Id) & Path.DirectorySeparatorChar
-    Public ModbusPort As Integer
     Private moBus As clsB310ControlBus
     Private moLog As clsQUAVOVEXEventLogger
 
     Public Function Bus() As clsB310ControlBus
         If moBus Is Nothing Then
             Directory.CreateDirectory(RunDir)
-            ModbusPort = UseFreeModbusPort()
             moLog = New clsQUAVOVEXEventLogger(RunDir & "EventLog.log", "B310CTRL tests ")
             moBus = New clsB310ControlBus(97, 38400, RunDir, "", False, 96)
             ' the controllers hold their outputs for the first minute after start-up
             GetType(clsB310ControlBus).GetField("mdStartUpTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(moBus, DateTime.Now.AddMinutes(-2))
         End If
         Return moBus
-    End Function
-
-    ''' <summary>A free port for the next controller's Modbus TCP server, so that another unit on this machine does not collide.</summary>
-    Public Function UseFreeModbusPort() As Integer
-        Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
-        oL.Start() : UseFreeModbusPort = CType(oL.LocalEndpoint, Net.IPEndPoint).Port : oL.Stop()
-        Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(UseFreeModbusPort))
     End Function
 
     Public Sub Cleanup()

@@ -11,7 +11,7 @@ Public Class ModbusTcpTests
         For i As Integer = 1 To 60
             Try
                 Dim oCl As New TcpClient()
-                oCl.Connect(oAddr, ModbusPort)
+                oCl.Connect(oAddr, 502)
                 oCl.ReceiveTimeout = 3000
                 Return oCl
             Catch ex As SocketException

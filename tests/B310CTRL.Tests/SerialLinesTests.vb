@@ -21,15 +21,16 @@ Public Class DeviceRun
         "modbus 25 1" & vbLf & "hreg 25 100 f 12.5" & vbLf
 
     Public Sub New()
-        Ctl()       ' the shared controller first, on its own Modbus TCP port
+        Ctl()       ' the shared controller first: its Modbus TCP server holds port 502
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Dir & "devices.txt", Settings)
         Dim sStart As String = Path.Combine(RepoDir(), "stubs/devices/start.sh")
         Dim oP As Process = Process.Start(New ProcessStartInfo("sh", """" & sStart & """ """ & Dir & """") With {.UseShellExecute = False})
         oP.WaitForExit(120000)
         Environment.CurrentDirectory = Dir          ' the controller opens "COMn" in its working folder
-        UseFreeModbusPort()
         Bus = New clsB310ControlBus(1, 38400, Dir, "", False, 2)
+        ' this controller's own server would take 502 by turns with the shared one, and its Dispose leaves it running
+        CType(GetType(clsB310Controller).GetField("moTCPModbus", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Bus.Controller), IDisposable).Dispose()
         ' valve setpoints go to the TMFCs one minute after start-up
         GetType(clsB310ControlBus).GetField("mdStartUpTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Bus, DateTime.Now.AddMinutes(-2))
     End Sub
@@ -84,18 +85,34 @@ Public Class SerialLinesTests
         Assert.True(WaitFor(Function() D.StateOf("outw 00") IsNot Nothing AndAlso D.StateOf("outw 00").Split(" "c).Skip(8).Take(2).SequenceEqual({"2000", "1000"}), 10000), D.StateOf("outw 00"))
     End Sub
 
-    ' Job 2: discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints.
+    ' Job 2: discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints, on the shipped
+    ' factory defaults: their controller items and gas-flow loop, the TMFC type handed on as 001 does.
     <Fact>
     Public Sub TmfcDiscoveryPollAndSetpoint()
         Dim oC = D.Bus.Controller
-        oC.ChangeCtrlConfigItem(clsB310Controller.ItemType.TMFCTP, "Burkert")
+        Dim oDef As New Xml.XmlDocument()
+        oDef.Load(Path.Combine(RepoDir(), "001_BF315SVR/data/C/NBSCTL/Locked/BF315CTRLCONFIG.DEF"))
+        For Each oItem As Xml.XmlElement In oDef.SelectNodes("//CONTROLLER_CONFIG/item")
+            oC.CtrlConfig(oItem.GetAttribute("key")) = oItem.GetAttribute("value")
+        Next
+        D.Bus.TMFCType = oC.CtrlConfig("TMFCType")
+        For i As Integer = 10 To 14
+            oC.HdwModules(i).TMFCType = oC.CtrlConfig("TMFCType")
+        Next
+        Dim kv As New List(Of String)
+        For Each oItem As Xml.XmlElement In oDef.SelectNodes("//LOOP_CONFIG13/item")
+            kv.AddRange({oItem.GetAttribute("key"), oItem.GetAttribute("value")})
+        Next
         Assert.True(WaitFor(Function() oC.SpargeConfig = "1TMFC", 30000), oC.SpargeConfig)
         Assert.True(oC.HdwModules(10).Active)
         Assert.False(oC.HdwModules(11).Active)
         Assert.Equal(20.0F, oC.TMFCRange)
-        Assert.True(WaitFor(Function() oC.HdwModules(10).DigTMFCIn = 1.5F, 10000), CStr(oC.HdwModules(10).DigTMFCIn))
-        oC.HdwModules(10).SetDigTMFCOut(0.75F)
+        ' in manual the loop's output is its setpoint; the TMFC gets it, and the flow 1.5 reads 15 raw, PV 15 * 0.001 * OnModeScale 10
+        Dim oLp = SetupLoop(oC.Loops(13), kv.Concat({"ControlMode", "2", "Setpoint", "0.75"}).ToArray())
+        oC.PauseControlThread = False
         Assert.True(WaitFor(Function() D.StateOf("tmfc 4 sp") = "0.75", 10000), D.StateOf("tmfc 4 sp"))
+        Assert.True(WaitFor(Function() oLp.RawInput = 15, 10000), CStr(oLp.RawInput))
+        Assert.Equal(0.15F, oLp.CurrValue, 4)
     End Sub
 
     ' Job 6: a serial loop reads its PV from the instrument that the shipped DCF file (ASCII) describes.

@@ -23,7 +23,6 @@ Public Class ServerRun
 
     Public Sub New()
         Environment.CurrentDirectory = Dir          ' the server opens "COMn" and the drive folders in its working folder
-        Environment.SetEnvironmentVariable("B310_MODBUS_PORT", CStr(FreePort()))
         Dim oReady As New ManualResetEvent(False)
         Dim oUI As New Thread(Sub()
                                   Form = New BF315SVR.QUAVOVEXController.frmMain()
@@ -118,13 +117,6 @@ Public Class ServerRun
         Catch ex As IOException
         End Try
     End Sub
-
-    Public Shared Function FreePort() As Integer
-        Dim oL As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oL.Start()
-        FreePort = CType(oL.LocalEndpoint, Net.IPEndPoint).Port
-        oL.Stop()
-    End Function
 
     Public Shared Function WaitFor(Check As Func(Of Boolean), Optional TimeoutMs As Integer = 10000) As Boolean
         Dim t As DateTime = DateTime.Now.AddMilliseconds(TimeoutMs)

@@ -60,7 +60,7 @@ Public Class ServerTests
         S.Write("BF315.Loop3.SP", 6.8)
         S.Write("BF315.SaveRecipeFile", "Batch7")
         Assert.True(File.Exists(S.ActiveFile("Batch7.rcp")))
-        Assert.Contains("Batch7|", CStr(S.Read("BF315.RecipeList")))
+        Assert.Equal("Batch7|", S.Read("BF315.RecipeList"))
         Assert.Equal("Batch7", S.Read("BF315.ActiveRecipeFile"))
 
         S.Write("BF315.Loop3.SP", 7.2)
@@ -70,7 +70,7 @@ Public Class ServerTests
 
         S.Write("BF315.StoredRecipeFile", "Batch7|<Delete Recipe/>")
         Assert.False(File.Exists(S.ActiveFile("Batch7.rcp")))
-        Assert.DoesNotContain("Batch7|", CStr(S.Read("BF315.RecipeList")))
+        Assert.Equal("", S.Read("BF315.RecipeList"))
     End Sub
 
     ' Job 5: the PV/SP history of a loop over a window at an interval.

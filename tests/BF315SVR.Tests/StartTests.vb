@@ -7,7 +7,6 @@ Public Class StartTests
             Dim sExe As String = Path.Combine(Path.GetDirectoryName(GetType(ServerRun).Assembly.Location), "BF315SVR.exe")
             Dim oInfo As New ProcessStartInfo("mono", """" & sExe & """") With {.UseShellExecute = False, .WorkingDirectory = sDir,
                 .RedirectStandardOutput = True, .RedirectStandardError = True}
-            oInfo.EnvironmentVariables("B310_MODBUS_PORT") = CStr(ServerRun.FreePort())
             Dim oSvr As Process = Process.Start(oInfo)
             Dim oOut As New Text.StringBuilder
             Dim oAdd As DataReceivedEventHandler = Sub(o, e)

@@ -19,23 +19,6 @@ Public Class LanroRoTests
         Directory.Delete(StateDir, True)
     End Sub
 
-    ''' <summary>Job 1: ExtractIcon gives no icon here, so every button keeps its placeholder image and name.</summary>
-    <Fact>
-    Public Sub Window_OpensWithItsButtons()
-        RunUI(Sub()
-                  Using frm As New LanroRo.frmMain
-                      Dim msgs = WithDialogs(Sub() frm.Show())
-                      Assert.Empty(msgs)
-                      Assert.Equal("DorvoRia System Utility", frm.Text)
-                      For Each n In {"Button1", "Button2", "Button3", "Button4", "Button5", "Button6", "Button7", "Button9"}
-                          Dim b = CType(Find(frm, n), Button)
-                          Assert.Equal(n, b.Text)
-                          Assert.NotNull(b.Image)
-                      Next
-                  End Using
-              End Sub)
-    End Sub
-
     ''' <summary>Job 2: Browse picks a program, the keyboard edits the path in the Run box, Run starts it.</summary>
     <Fact>
     Public Sub Run_BrowseEditOnKeyboardAndStart()

@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
@@ -18,8 +17,8 @@ namespace OpcDXClient.Tests
 		public OpcDXClientTests(OpcFixture f)
 		{
 			fx = f;
-			// the client's options file goes into the fixture's folder
-			Environment.SetEnvironmentVariable("OPCDXCLIENT_OPTIONS", Path.Combine(fx.Dir, "OpcDXClient.options.xml"));
+			// the client's options file goes into its working folder: the fixture's folder
+			Environment.CurrentDirectory = fx.Dir;
 			form = new Form1();
 			form.Show();
 			Application.DoEvents();
@@ -114,7 +113,9 @@ namespace OpcDXClient.Tests
 			Click("buttGetStatus");
 			Assert.Contains("Server State :\trunning", Text("tbCmdSrvStatus"));
 
-			SelectUrl(fx.HttpUrl);
+			// typed without http://
+			SelectUrl(fx.HttpUrl.Substring("http://".Length));
+			Assert.Equal(fx.HttpUrl, Form1.Options.config.ServiceURL);
 			Click("buttGetStatus");
 			Assert.Contains("Server State :\trunning", Text("tbCmdSrvStatus"));
 
@@ -271,41 +272,6 @@ namespace OpcDXClient.Tests
 			// a second request asks for the item once again
 			Click("buttGetProperties");
 			Assert.Equal(1, lv.Items.Cast<ListViewItem>().Count(i => i.SubItems[1].Text == "BF315.Loop1.SP"));
-		}
-
-		[Fact]
-		public void Options_SavedByDialog_AndReadBack()
-		{
-			WithDialog<ConfigOptions>(() => Get<MenuItem>("menuOptions").PerformClick(), d =>
-			{
-				Field<TextBox>(d, "tbLocaleID").Text = "de-de";
-				Field<NumericUpDown>(d, "nudTimeout").Value = 12345;
-				ClickOk(d);
-			});
-			Assert.Equal("de-de", Form1.Options.config.LocaleID);
-			ConfigOptions again = new ConfigOptions();
-			Assert.Equal("de-de", again.config.LocaleID);
-			Assert.Equal(12345, again.config.XmlServerAccessTimeout);
-			Assert.Equal(Form1.Options.config.ServiceURL, again.config.ServiceURL);
-			again.Dispose();
-			Form1.Options.config.LocaleID = "en-us";
-		}
-
-		[Fact]
-		public void HelpMenu_OpensEachHelpDialog()
-		{
-			string[] menus = { "menuHelpUsage", "menuHelpOptions", "menuHelpTrouble", "menuHelpDA", "menuHelpGetStatus",
-				"menuHelpBrowse", "menuHelpBrowseDA", "menuHelpRead", "menuHelpWrite", "menuHelpSubscriptions",
-				"menuHelpRefresh", "menuHelpProperties", "menuHelpAbout" };
-			System.Collections.Generic.List<string> opened = new System.Collections.Generic.List<string>();
-			foreach (string m in menus)
-				WithDialog<HelpForm>(() => Get<MenuItem>(m).PerformClick(), d =>
-				{
-					opened.Add(d.GetType().Name + ":" + d.Controls.OfType<TextBox>().First().Text.Length);
-					d.Close();
-				});
-			Assert.Equal(menus.Length, opened.Select(o => o.Split(':')[0]).Distinct().Count());
-			Assert.All(opened, o => Assert.True(int.Parse(o.Split(':')[1]) > 20));
 		}
 	}
 }

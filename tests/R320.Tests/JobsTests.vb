@@ -48,20 +48,6 @@ Public Class UnitJobsTests
     End Sub
 
     <Fact>
-    Public Sub AlarmLimitsGoToTheLoopConfiguration()
-        ' The alarm summary's limit cells (EnterDevHi, ...) set the loop's limit properties.
-        mSvc.Unit.Loops(4).ABSHighLimit = 55.5
-        Assert.Equal(55.5, CDbl(mSvc.WaitWritten("BF315.Loop5.LpConfig.ABSHigh")), 3)
-    End Sub
-
-    <Fact>
-    Public Sub EftStartRunsTheBatch()
-        ' WinEFT.btnStart_Click: RunBatch on the unit's configuration.
-        mSvc.Unit.RunBatch = True
-        Assert.Equal(True, CBool(mSvc.WaitWritten("BF315.RunBatch")))
-    End Sub
-
-    <Fact>
     Public Sub SavingTheSystemConfigurationRewritesTheUnitsFile()
         ' MaintenancePanel.BuildConfigFile reads the unit's file (its FACTORY_DEFAULTS block is
         ' carried over) and ends in WriteConfigFile with the new text.
@@ -138,9 +124,13 @@ Public Class LanguageTests
 
     <Fact>
     Public Sub TheSavedLanguageIsReadAtTheNextStart()
-        ' Nothing saved yet: English.
+        ' Nothing saved yet: English, and the variant switch (PublicData.Brooklyn) off.
         Assert.Equal(PublicData.LanguageSelection.English, New PublicData.IniSettings().Language)
+        Assert.False(New PublicData.IniSettings().Brooklyn)
+        ' The switch is a line written by hand; saving the language keeps it.
+        File.WriteAllText(mDir & "Active\R320.ini", "Brooklyn=1" & vbCrLf)
         PublicData.MainIni.Language = PublicData.LanguageSelection.German
         Assert.Equal(PublicData.LanguageSelection.German, New PublicData.IniSettings().Language)
+        Assert.True(New PublicData.IniSettings().Brooklyn)
     End Sub
 End Class

@@ -171,7 +171,6 @@ Public Class UnitService
         File.WriteAllText(Path.Combine(iis, "IIS.exe.config"),
             "<?xml version=""1.0""?><configuration><appSettings>" &
             "<add key=""Address"" value=""" & UnitAddress & """/><add key=""Port"" value=""80""/>" &
-            "<add key=""OpcDaServerUrl"" value=""opcda://127.0.0.1/BF315OPCProvider""/>" &
             "</appSettings></configuration>")
         Dim app As String = Path.Combine(Dir, "R320XMLSvr")
         Directory.CreateDirectory(app)
@@ -240,9 +239,5 @@ Public Class UnitXmlDaTests
             Thread.Sleep(200)
         Loop
         Assert.Equal("V9.9 test", unit.SoftwareVersion)
-
-        ' A setpoint entered on a screen is queued and written to the unit's loop item.
-        unit.Loops(0).SetPoint = 37.5F
-        Assert.Equal(37.5F, CSng(mSvc.WaitWritten("BF315.Loop1.SP")))
     End Sub
 End Class

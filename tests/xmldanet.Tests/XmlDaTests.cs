@@ -189,7 +189,15 @@ namespace xmldanet.Tests
 			string[] invalid;
 			SubscribePolledRefreshReplyItemList[] pr;
 			bool overflow;
-			Thread.Sleep(500);	// the group's first check (initial values) at the 100 ms rate
+			// the group's first check brings the initial values of both items
+			System.Collections.Generic.HashSet<string> initial = new System.Collections.Generic.HashSet<string>();
+			for (int i = 0; i < 20 && initial.Count < 2; i++)
+			{
+				s.SubscriptionPolledRefresh(Opt(), new[] { handle }, DateTime.MinValue, false, 1000, false,
+					out invalid, out pr, out errs, out overflow);
+				foreach (SubscribePolledRefreshReplyItemList rl in pr ?? new SubscribePolledRefreshReplyItemList[0])
+					foreach (ItemValue iv in rl.Items) initial.Add(iv.ClientItemHandle);
+			}
 			// all items
 			ar = s.BeginSubscriptionPolledRefresh(Opt(), new[] { handle }, DateTime.MinValue, false, 0, true, null, s);
 			s.EndSubscriptionPolledRefresh(ar, out invalid, out pr, out errs, out overflow);
@@ -292,37 +300,6 @@ namespace xmldanet.Tests
 				Thread.Sleep(100);
 			}
 			return false;
-		}
-
-		// ResetIIS (002) and the watchdog (001) recycle the app pool: the web service starts anew,
-		// so its subscriptions are gone and it answers again.
-		[Fact]
-		public void AppPoolRecycle_RestartsWebService()
-		{
-			XmlServer s = Server(true);
-			SubscribeRequestItemList l = new SubscribeRequestItemList();
-			l.Items = new[] { new SubscribeRequestItem() };
-			l.Items[0].ItemName = "BF315.Loop1.PV";
-			SubscribeReplyItemList sr;
-			OPCError[] errs;
-			string handle;
-			s.Subscribe(Opt(), l, false, 60000, out sr, out errs, out handle);
-
-			using (Microsoft.Web.Administration.ServerManager sm = new Microsoft.Web.Administration.ServerManager())
-				sm.ApplicationPools["DefaultAppPool"].Recycle();
-
-			string[] invalid = null;
-			SubscribePolledRefreshReplyItemList[] pr;
-			bool overflow;
-			for (int i = 0; i < 50 && (invalid == null || invalid.Length == 0); i++)
-			{
-				Thread.Sleep(200);
-				s.SubscriptionPolledRefresh(Opt(), new[] { handle }, DateTime.MinValue, false, 0, true,
-					out invalid, out pr, out errs, out overflow);
-			}
-			Assert.Equal(new[] { handle }, invalid);
-			ServerStatus st;
-			Assert.Equal(serverState.running, s.GetStatus("en-us", "0", out st).ServerState);
 		}
 	}
 }

@@ -32,8 +32,7 @@ namespace OpcDXClient
 
 	/// <summary>
 	/// The Options dialog. The settings are read at start from OpcDXClient.options.xml in the
-	/// working folder (or from the file that the environment variable OPCDXCLIENT_OPTIONS names),
-	/// and persist() writes them back together with the URL list of the main form.
+	/// working folder, and persist() writes them back together with the URL list of the main form.
 	/// </summary>
 	public class ConfigOptions : Form
 	{
@@ -90,11 +89,7 @@ namespace OpcDXClient
 		/// <summary>The options file.</summary>
 		public static string FileName
 		{
-			get
-			{
-				string f = Environment.GetEnvironmentVariable("OPCDXCLIENT_OPTIONS");
-				return string.IsNullOrEmpty(f) ? Path.Combine(Directory.GetCurrentDirectory(), "OpcDXClient.options.xml") : f;
-			}
+			get { return Path.Combine(Directory.GetCurrentDirectory(), "OpcDXClient.options.xml"); }
 		}
 
 		/// <summary>Saves the options and the URL list of the main form.</summary>

@@ -411,8 +411,8 @@ namespace OpcDXClient
 			// Create a new server, when not existing. However, when the
 			// URL has been changed and there are subscriptions active, ask...
 			if(srv == null) {
-				srv = new XmlServer(this, cbServiceUrl.Text.Trim());
-				srv.Url = cbServiceUrl.Text.Trim();
+				srv = new XmlServer(this, GetServiceURL());
+				srv.Url = GetServiceURL();
 			}
 			else {
 				bool ok = false;
@@ -429,7 +429,7 @@ namespace OpcDXClient
 							if(btl != null) btl.Dispose();
 
 							srv.Dispose();
-							srv = new XmlServer(this, cbServiceUrl.Text.Trim());
+							srv = new XmlServer(this, GetServiceURL());
 						}	
 						else {
 							cbServiceUrl.Text = srv.Url;  // restore old value...							
@@ -451,7 +451,7 @@ namespace OpcDXClient
 			// trying to encode Username, password and domain, when using Basic authentication
 			string url = GetServiceURL();
 			bool udtcp = false;
-			NormalizeUrl(url);
+			NormalizeUrl(ref url);
 			if(!url.ToLower().StartsWith("http:") & !url.ToLower().StartsWith("net.tcp"))		// OPC specific network protocol ?
 			{
 				udtcp = true;
@@ -482,7 +482,7 @@ namespace OpcDXClient
 			}
 			return srv;
 		}
-		public void NormalizeUrl(string url)
+		public void NormalizeUrl(ref string url)
 		{
 			// User my have enterd the url minimized and teminated with asmx
 			if(url.ToLower().EndsWith(".asmx") && !url.ToLower().StartsWith("http:"))
@@ -553,7 +553,7 @@ namespace OpcDXClient
 
 					// check notation
 					string newUrl = cbServiceUrl.Text.Trim();
-					NormalizeUrl(newUrl);
+					NormalizeUrl(ref newUrl);
 					if(srv!=null) {
 						srv.Dispose();	// avoid too many connections later...
 						srv = null;

@@ -1,5 +1,4 @@
 using System;
-using System.Configuration;
 using System.Xml;
 using System.Xml.Serialization;
 using System.Web.Services;
@@ -11,9 +10,7 @@ namespace opcxml
 {
 	/// <summary>
 	/// The OPC XML-DA web service (OpcXmlDaServer.asmx): each XML-DA method is served by the
-	/// gateway to the unit's OPC DA server. The OPC DA server is named by the appSettings key
-	/// "OpcDaServerUrl" (web.config), else by the environment variable OPCDA_SERVER_URL, else
-	/// opcda://127.0.0.1/BF315OPCProvider.
+	/// gateway to the unit's OPC DA server (daGateway's default, BF315OPCProvider on 127.0.0.1).
 	/// </summary>
 	[WebService(Namespace=OpcXmlDaServer.NS, Name="Service")]
 	[WebServiceBinding(Name="ServiceSoap", Namespace=OpcXmlDaServer.NS)]
@@ -29,14 +26,7 @@ namespace opcxml
 			{
 				lock (typeof(OpcXmlDaServer))
 				{
-					if (gateway == null)
-					{
-						string url = null;
-						try { url = ConfigurationManager.AppSettings["OpcDaServerUrl"]; } catch (Exception) { }
-						if (url == null || url == "") url = Environment.GetEnvironmentVariable("OPCDA_SERVER_URL");
-						if (url == null || url == "") url = "opcda://127.0.0.1/BF315OPCProvider";
-						gateway = new daGateway(url);
-					}
+					if (gateway == null) gateway = new daGateway(null);
 					return gateway;
 				}
 			}

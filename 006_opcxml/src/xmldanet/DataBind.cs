@@ -38,12 +38,6 @@ namespace xmldanet
 			get { return parent.OwnerForm; }
 		}
 
-		public DataBindCallbackErrorEventHandler CallbackErrorHandler
-		{
-			get { return binding.UserCallbackErrorHandler; }
-			set { binding.UserCallbackErrorHandler = value; }
-		}
-
 		/// <summary>
 		/// Adds a binding and renews the server subscription.
 		/// </summary>
