@@ -553,7 +553,7 @@ namespace MakeIISVDirWA
             vDir.Properties["Path"][0] = path;
             vDir.Invoke("AppCreate2", new object[]{true});
             vDir.Properties["AppFriendlyName"][0] = name;
-            vDir.Properties["AccessWrite"][0] = true;
+            vDir.Properties["AccessWrite"][0] = false;
             vDir.Properties["AccessScript"][0] = true;
             vDir.CommitChanges();
 
