@@ -149,6 +149,11 @@ namespace OpcDXClient.Tests
 			Assert.NotEqual("", lv.Items[0].SubItems[5].Text);
 			Assert.Equal("", lv.Items[1].SubItems[2].Text);
 			Assert.StartsWith("E_", lv.Items[1].SubItems[3].Text);
+
+			// Clear Errors (the error column's menu) leaves quality and time in their columns
+			Get<MenuItem>("menuRWErrorClear").PerformClick();
+			Assert.Equal("", lv.Items[1].SubItems[3].Text);
+			Assert.Equal("good", lv.Items[0].SubItems[4].Text);
 		}
 
 		[Fact]
@@ -161,6 +166,7 @@ namespace OpcDXClient.Tests
 			dlg.Show();
 			Field<TextBox>(dlg, "tbValue").Text = "40.5";
 			Field<ComboBox>(dlg, "cbType").SelectedItem = "Single";
+			Field<ComboBox>(dlg, "cbQuality").Text = "good";
 			ClickOk(dlg);
 			dlg.Close();
 			Assert.Equal(40.5f, lw.Items[0].Tag);
@@ -169,6 +175,10 @@ namespace OpcDXClient.Tests
 			Assert.Contains("Server State:", Text("tbWriteResult"));
 			Assert.Equal("", lw.Items[0].SubItems[3].Text);
 			Assert.Equal(40.5, Convert.ToDouble(fx.Value(2)), 3);
+
+			// Clear Errors (the error column's menu) leaves the quality in its column
+			Get<MenuItem>("menuWErrorClear").PerformClick();
+			Assert.Equal("good", lw.Items[0].SubItems[4].Text);
 
 			ListView lr = Get<ListView>("lvRWData");
 			AddRow(lr, "BF315.Loop1.SP");

@@ -601,8 +601,7 @@ namespace OpcDXClient
             {
                 if (lvRWData.Items[i].SubItems.Count > 3)
                 {
-                    // Removing the error column shifts quality and timestamp left by one.
-                    lvRWData.Items[i].SubItems.RemoveAt(3);
+                    lvRWData.Items[i].SubItems[3].Text = "";
                 }
             }
 
@@ -671,7 +670,7 @@ namespace OpcDXClient
             {
                 if (lvWData.Items[i].SubItems.Count > 3)
                 {
-                    lvWData.Items[i].SubItems.RemoveAt(3);
+                    lvWData.Items[i].SubItems[3].Text = "";
                 }
             }
         }
