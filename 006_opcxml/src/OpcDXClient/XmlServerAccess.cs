@@ -38,6 +38,9 @@ namespace OpcDXClient
 		  // An empty start branch is sent as null so the server browses from the root.
 		  if (startBranch == "") startBranch = null;
 
+		  ArrayList all = new ArrayList();
+		  do
+		  {
 		  srv.Browse(
 		       null,
 		       "en-us",
@@ -58,11 +61,13 @@ namespace OpcDXClient
 
 		  // Any error aborts the whole browse and returns null, not a partial tree.
 		  if (err != null && err.Length > 0) return null;
+		  if (bel != null) all.AddRange(bel);
+		  } while (MoreElements && ct != null && ct != "");
 
 		  ArrayList br = new ArrayList();
 		  ArrayList it = new ArrayList();
 
-		  foreach (BrowseElement e in bel)
+		  foreach (BrowseElement e in all)
 		    if (e.IsItem) it.Add(e); else br.Add(e);
 
 		  // Branches fill the first slots and items follow, so branches list first in the tree.
@@ -91,7 +96,7 @@ namespace OpcDXClient
 		    {
 		      // Recurses depth first with one server call per branch that has children; an error
 		      // at any depth discards the whole tree.
-		      TreeNode[] t = BrowseTreeXml (be.ItemPath, out err);
+		      TreeNode[] t = BrowseTreeXml (be.ItemName, out err);
 		      if (err != null && err.Length > 0) return null;
 		      tn[x].Nodes.AddRange(t);
 		    }
