@@ -147,9 +147,8 @@ namespace opcxml
 
 					try 
 					{
-						// If this call throws, availProps stays null and the length read below
-						// throws too, which drops into the outer catch and marks every item as
-						// failed.
+						// If this call throws, availProps stays null and the item keeps its error
+						// reply while the remaining items are still processed.
 						res = Srv.QueryAvailableProperties(ii.ItemName, out availProps);
 
 						if (res != ResultCode.S_OK) 
@@ -158,6 +157,12 @@ namespace opcxml
 					catch 
 					{
 						PropertyList[n].ResultID = OpcErrorCode.AddErrorID("E_FAIL", ref Errors, Options.LocaleID);
+					}
+
+					if (availProps == null)
+					{
+						n++;
+						continue;
 					}
 
 					// Sized for the worst case where every available property is selected; only
