@@ -25,6 +25,7 @@ namespace opcxml
 
 		internal void Clear()
 		{
+			cnt = 0;
 			// An array grown past the initial size is replaced by a fresh one, shrinking it back;
 			// otherwise the slots are nulled in place.
 			if (data.Length > SizeInc)
