@@ -66,17 +66,8 @@ namespace xmldanet.Tests
 			// IIS: state file with the virtual directory, as 004 makes it
 			Dir = Path.Combine(Path.GetTempPath(), typeof(OpcFixture).Assembly.GetName().Name + "-" + Guid.NewGuid().ToString("N"));
 			string site = Path.Combine(Dir, "R320XMLSvr");
-			string bin = Path.Combine(Dir, "iis");
 			Directory.CreateDirectory(site);
-			Directory.CreateDirectory(bin);
-			string me = AppDomain.CurrentDomain.BaseDirectory;
-			File.Copy(Path.Combine(me, "OpcXmlDaServer.asmx"), Path.Combine(site, "OpcXmlDaServer.asmx"));
-			foreach (string f in new string[] { "IIS.exe", "xmldanet.dll", "OPCDA.NET.dll", "BF315OPCProvider.dll" })
-				File.Copy(Path.Combine(me, f), Path.Combine(bin, f));
-			int httpPort = FreePort();
-			File.WriteAllText(Path.Combine(bin, "IIS.exe.config"),
-				"<?xml version=\"1.0\"?><configuration><appSettings><add key=\"Port\" value=\"" + httpPort + "\"/>"
-				+ "</appSettings></configuration>");
+			File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OpcXmlDaServer.asmx"), Path.Combine(site, "OpcXmlDaServer.asmx"));
 			Environment.SetEnvironmentVariable("IISSTUB_DIR", Dir);
 			using (ServerManager sm = new ServerManager())
 			{
@@ -84,22 +75,36 @@ namespace xmldanet.Tests
 				app.VirtualDirectories.Add("/R320XMLSvr", site);
 				sm.CommitChanges();
 			}
+			int httpPort = FreePort();
+			iis = StartWebServer(httpPort);
+			HttpUrl = "http://127.0.0.1:" + httpPort + "/R320XMLSvr/opcxmldaserver.asmx";
+		}
 
+		/// <summary>The IIS stand-in (a child process) serving the state file's applications on the port.</summary>
+		public Process StartWebServer(int httpPort)
+		{
+			string bin = Path.Combine(Dir, "iis" + httpPort);
+			Directory.CreateDirectory(bin);
+			string me = AppDomain.CurrentDomain.BaseDirectory;
+			foreach (string f in new string[] { "IIS.exe", "xmldanet.dll", "OPCDA.NET.dll", "BF315OPCProvider.dll" })
+				File.Copy(Path.Combine(me, f), Path.Combine(bin, f));
+			File.WriteAllText(Path.Combine(bin, "IIS.exe.config"),
+				"<?xml version=\"1.0\"?><configuration><appSettings><add key=\"Port\" value=\"" + httpPort + "\"/>"
+				+ "</appSettings></configuration>");
 			ProcessStartInfo si = new ProcessStartInfo("mono", "\"" + Path.Combine(bin, "IIS.exe") + "\"");
 			si.WorkingDirectory = Dir;
 			si.UseShellExecute = false;
 			si.RedirectStandardOutput = true;
 			si.EnvironmentVariables["IISSTUB_DIR"] = Dir;
-			si.EnvironmentVariables["OPCDA_PORT"] = opcPort.ToString();
 			// ASP.NET's temporary files go below the test folder
-			Directory.CreateDirectory(Path.Combine(Dir, "tmp"));
-			si.EnvironmentVariables["TMPDIR"] = Path.Combine(Dir, "tmp");
-			iis = Process.Start(si);
+			Directory.CreateDirectory(Path.Combine(bin, "tmp"));
+			si.EnvironmentVariables["TMPDIR"] = Path.Combine(bin, "tmp");
+			Process p = Process.Start(si);
 			ManualResetEvent up = new ManualResetEvent(false);
-			iis.OutputDataReceived += (s, e) => { if (e.Data != null && e.Data.Contains("listening")) up.Set(); };
-			iis.BeginOutputReadLine();
+			p.OutputDataReceived += (s, e) => { if (e.Data != null && e.Data.Contains("listening")) up.Set(); };
+			p.BeginOutputReadLine();
 			up.WaitOne(20000);
-			HttpUrl = "http://127.0.0.1:" + httpPort + "/R320XMLSvr/opcxmldaserver.asmx";
+			return p;
 		}
 
 		private void Add(clsOPCProvider p, string name, long handle, object value, int access)

@@ -291,6 +291,55 @@ namespace xmldanet.Tests
 			}
 		}
 
+		public class Holder
+		{
+			public double[] Values { get; set; }
+		}
+
+		// A scalar item bound to an array property gets the value as the array's one element.
+		[Fact]
+		public void DataBind_ScalarToArrayProperty()
+		{
+			Holder h = new Holder();
+			DataBind db = new DataBind(Server(false), 200);
+			try
+			{
+				db.Add(new DataBindSubscription("BF315.Loop1.PV", h, "Values"));
+				for (int i = 0; i < 100 && h.Values == null; i++) Thread.Sleep(100);
+				Assert.Equal(new double[] { 37.0 }, h.Values);
+			}
+			finally
+			{
+				db.Dispose();
+			}
+		}
+
+		// With the web server not yet started, the binding keeps trying and shows the value once it
+		// answers.
+		[Fact]
+		public void DataBind_ServerStartedLater_ShowsValue()
+		{
+			int port = OpcFixture.FreePort();
+			UriBuilder url = new UriBuilder(fx.HttpUrl);
+			url.Port = port;
+			Holder h = new Holder();
+			DataBind db = new DataBind(new XmlServer(url.ToString()), 200);
+			System.Diagnostics.Process iis = null;
+			try
+			{
+				db.Add(new DataBindSubscription("BF315.Loop1.PV", h, "Values"));
+				Thread.Sleep(1000);
+				iis = fx.StartWebServer(port);
+				for (int i = 0; i < 300 && h.Values == null; i++) Thread.Sleep(100);
+				Assert.Equal(new double[] { 37.0 }, h.Values);
+			}
+			finally
+			{
+				db.Dispose();
+				if (iis != null) iis.Kill();
+			}
+		}
+
 		private static bool WaitText(Form f, TextBox tb, string text)
 		{
 			for (int i = 0; i < 100; i++)

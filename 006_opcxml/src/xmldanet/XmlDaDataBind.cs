@@ -244,6 +244,8 @@ namespace xmldanet
 			{
 				ret=GetItemValue(item);
 			}
+			quality=item.Quality;
+			timestamp=item.Timestamp;
 			item.Unlock();
 
 			return ret;
@@ -418,7 +420,7 @@ namespace xmldanet
 					// We have a server error, set quality of all subscribed signals to
 					// BadCommFailure.
 					//
-					if ( stopEvent==null && UpdateSubscriptionRequest==false )
+					if ( stopEvent==null && UpdateSubscriptionRequest==false && RefreshActiveCount>1 )
 					{
 						// Reset Quality to BadCommFailure
 						//
@@ -478,14 +480,24 @@ namespace xmldanet
 					// SubscribeToServer returns -1 only when the parent has no subscriptions. -2
 					// (server errors) does not end the thread, and the next pass runs with
 					// whatever handle the server returned.
-					if ( SubscribeToServer()==-1 )
+					try
 					{
-						// Connection error or odd Subscribe server reply.
-						// Leave polling thread.
+						if ( SubscribeToServer()==-1 )
+						{
+							// Connection error or odd Subscribe server reply.
+							// Leave polling thread.
+							//
+							pollThread=null;
+							return;
+						} // if
+					}
+					catch
+					{
+						// Server not reachable, wait and try again
 						//
-						pollThread=null;
-						return;
-					} // if
+						sleepEvent.WaitOne(5000,false);
+						continue;
+					}
 				} // if
 
 				if ( RefreshActiveCount<=1 )
@@ -633,7 +645,7 @@ namespace xmldanet
 			// A refresh reply is old if it not matches the current server
 			// subscription handle.
 			//
-			if ( !ar.AsyncState.Equals(srvSubscrHandle) )
+			if ( !object.Equals(ar.AsyncState,srvSubscrHandle) )
 			{
 				RefreshActiveCount--;
 				return;
@@ -1299,7 +1311,7 @@ namespace xmldanet
 								}
 								else
 								{
-									cTmp=Convert.ChangeType(cVal[i].Value,DestinationType);
+									cTmp=Convert.ChangeType(cVal[i].Value,DestinationElementType);
 									if ( x.Format!=null )
 									{
 										Transform(cSubscr,ref cTmp);
