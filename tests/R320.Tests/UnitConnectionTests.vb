@@ -6,7 +6,6 @@ Imports System.Net.Sockets
 ''' clsBF315Unit's connection job: with no XML-DA service answering, the retry thread asks the
 ''' unit's Modbus TCP server (port 502) to reset its web server (register 8193 = 57).
 ''' </summary>
-<Collection("R320 unit")>
 Public Class UnitConnectionTests
     Implements IDisposable
 
