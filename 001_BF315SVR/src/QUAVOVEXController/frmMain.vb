@@ -555,7 +555,7 @@ Public Class frmMain
     End Sub
 
     Private Sub AddNewTMFCItems(ByVal Ctrlr As String)
-        'VSTTV6W-371 - If the new TMFC is installed but the old TMFCs (156) are
+        'If the new TMFC is installed but the old TMFCs (156) are
         ' still present in the Hardware then the OPC properties to handle the new TMFC
         ' will be on the 'arbitrary' module index 31
         Dim iHnd As Long
