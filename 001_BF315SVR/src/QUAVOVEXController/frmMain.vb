@@ -762,10 +762,10 @@ Public Class frmMain
             If Not mdLastTotTime = CType("1/1/2000", Date) Then
                 Dim dNow As Date = Date.Now()
 
-                Dim flFuture As Single = dNow.Ticks - mdLastTotTime.Ticks
+                Dim flElapsedTicks As Single = dNow.Ticks - mdLastTotTime.Ticks
 
-                Dim flFilew8 As Single
-                flFilew8 = flFuture / 10000000 'convert to timespan in seconds
+                Dim flElapsedSecs As Single
+                flElapsedSecs = flElapsedTicks / 10000000 'convert to timespan in seconds
                 mdLastTotTime = Date.Now
                 For iLoop As Integer = 0 To 31
                     If objController.Loops(iLoop).Active Then
@@ -789,28 +789,28 @@ Public Class frmMain
                                 Dim PumpCalFlowRate As Single = CSng(objController.Loops(iLoop).PumpCalFlowRate)
                                 If CalibrationMode = 0 Or PumpCalFlowRate = 0 Then
                                     ' a different way of doing batch that does not yet exist
-                                    objController.Loops(iLoop).PumpTotalFlowRate += (flSpan * TotVal * flFilew8)
+                                    objController.Loops(iLoop).PumpTotalFlowRate += (flSpan * TotVal * flElapsedSecs)
                                 ElseIf OnModeScale > 0 And TotVal <= OnModeScale Then
-                                    objController.Loops(iLoop).PumpTotalFlowRate += (TotVal * CalSpanGain * flFilew8 / OnModeScale)
+                                    objController.Loops(iLoop).PumpTotalFlowRate += (TotVal * CalSpanGain * flElapsedSecs / OnModeScale)
                                 Else ' TotVal > OnModeScale
                                     ' run at full flow and at output adjusted flow for partial hold time
-                                    objController.Loops(iLoop).PumpTotalFlowRate += ((TotVal - OnModeScale) / (100.0 - OnModeScale) * (flSpan * 100.0 * flFilew8 - CalSpanGain * flFilew8) + CalSpanGain * flFilew8)
+                                    objController.Loops(iLoop).PumpTotalFlowRate += ((TotVal - OnModeScale) / (100.0 - OnModeScale) * (flSpan * 100.0 * flElapsedSecs - CalSpanGain * flElapsedSecs) + CalSpanGain * flElapsedSecs)
                                 End If
                             Else
-                                objController.Loops(iLoop).PumpTotalFlowRate += (flSpan * TotVal * flFilew8)
+                                objController.Loops(iLoop).PumpTotalFlowRate += (flSpan * TotVal * flElapsedSecs)
                             End If
                         ElseIf iLoop >= 13 And iLoop <= 18 Then
                             TotVal = objController.Loops(iLoop).CurrValue / 60.0
-                            objController.Loops(iLoop).PumpTotalFlowRate += (TotVal * flFilew8)
+                            objController.Loops(iLoop).PumpTotalFlowRate += (TotVal * flElapsedSecs)
                         End If
                         If objController.Loops(iLoop).LoopOnTime1Enable = True Then
                             If objController.Loops(iLoop).ControlMode <> 0 And objController.Loops(iLoop).SetPoint <> 0 Then
-                                objController.Loops(iLoop).LoopOnTime1 += flFilew8
+                                objController.Loops(iLoop).LoopOnTime1 += flElapsedSecs
                             End If
                         End If
                         If objController.Loops(iLoop).LoopOnTime2Enable = True Then
                             If objController.Loops(iLoop).ControlMode <> 0 And objController.Loops(iLoop).SetPoint <> 0 Then
-                                objController.Loops(iLoop).LoopOnTime2 += flFilew8
+                                objController.Loops(iLoop).LoopOnTime2 += flElapsedSecs
                             End If
                         End If
                     End If
