@@ -631,12 +631,12 @@ Public Class frmMain
         DisableEWF()
 
         'Get the pseudohandle for this process.  It should always be -1 but according to MS we should use this method to be safe
-        Dim CurrProcessToken As Integer = GetCurrentProcess()
+        Dim CurrProcessHandle As Integer = GetCurrentProcess()
         'Request process access rights to shutdown the system.  There is no way to get a system handle once it's been shutdown
         Dim hToken As Integer
-        If Not OpenProcessToken(CurrProcessToken, &H28, hToken) Then 'TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES
+        If Not OpenProcessToken(CurrProcessHandle, TOKEN_QUERY Or TOKEN_ADJUST_PRIVILEGES, hToken) Then
             'Failed to request token adjust privileges rights
-            CloseHandle(CurrProcessToken)
+            CloseHandle(CurrProcessHandle)
             Exit Sub
         End If
 
@@ -647,24 +647,24 @@ Public Class frmMain
         If Not LookupPrivilegeValue("", "SeShutdownPrivilege", tLuid) Then
             'Failed to GET the LUID
             CloseHandle(hToken)
-            CloseHandle(CurrProcessToken)
+            CloseHandle(CurrProcessHandle)
             Exit Sub
         End If
 
         'Prepare the structure for the adjust syscall
         tkp.PrivilegeCount = 1
         tkp.theLuid = tLuid
-        tkp.Attributes = 2 'SE_PRIVILEGE_ENABLED
+        tkp.Attributes = SE_PRIVILEGE_ENABLED
 
         'Request Adjust privilege for shutdown
         If Not AdjustTokenPrivileges(hToken, 0, tkp, 0, 0, 0) Then
             'Failed to adjust privileges
             CloseHandle(hToken)
-            CloseHandle(CurrProcessToken)
+            CloseHandle(CurrProcessHandle)
             Exit Sub
         Else
             'Shutdown the system at last! (reboot, forced)
-            ExitWindowsEx(6, 0)
+            ExitWindowsEx(EWX_REBOOT Or EWX_FORCE, 0)
         End If
 
 
