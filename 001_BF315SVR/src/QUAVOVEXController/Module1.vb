@@ -1233,7 +1233,7 @@ Module Module1
             BuildUnicodeArray("\\.\C:", ewfVolume)
 
             Dim lRet As Integer = EwfMgrOpenProtected(ewfVolume)
-            If lRet = -1 Then
+            If lRet = INVALID_HANDLE_VALUE Then
                 Return False
             End If
 
@@ -1260,19 +1260,19 @@ Module Module1
 
         Try
             Dim lRet As Integer = EwfMgrOpenOverlayStore(False)
-            If lRet = -1 Then
+            If lRet = INVALID_HANDLE_VALUE Then
                 ' -1 means the overlay store could not be opened; -2 (below) means any exception.
                 ' Callers can tell the two failures apart only by these values.
                 Return -1
             End If
 
-            Dim m1sPtr As IntPtr = EwfMgrGetOverlayStoreConfig(lRet)
+            Dim pStoreConfig As IntPtr = EwfMgrGetOverlayStoreConfig(lRet)
             ' The 64-bit volume size is read straight from byte offset 4 of the block the call
             ' returns, not through EWF_OVERLAY_STORE_CONFIG. The offset must match the layout of
             ' that native block. The block is released right after the read, so the pointer must
             ' not be used again.
-            Dim _VolSize As Long = Runtime.InteropServices.Marshal.ReadInt64(IntPtr.Add(m1sPtr, 4))
-            Runtime.InteropServices.Marshal.FreeHGlobal(m1sPtr)
+            Dim _VolSize As Long = Runtime.InteropServices.Marshal.ReadInt64(IntPtr.Add(pStoreConfig, 4))
+            Runtime.InteropServices.Marshal.FreeHGlobal(pStoreConfig)
             EwfMgrClose(lRet)
 
             Return _VolSize
