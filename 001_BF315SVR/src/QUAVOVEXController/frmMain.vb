@@ -150,8 +150,7 @@ Public Class frmMain
                 ReadXMLConfigFile(WRITEDRIVE & "Active\CtrlConfig.Cfg")
 
                 'Get the EWF overlay size if present
-                Dim OverlaySize As Long = GetEwfOverlaySize()
-                objController.EWFVolSize = OverlaySize
+                objController.EWFVolSize = GetEwfOverlaySize()
 
             Else
                 Me.Close()
