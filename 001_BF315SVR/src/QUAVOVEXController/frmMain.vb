@@ -362,7 +362,7 @@ Public Class frmMain
             OPCSvr.AddCfgItem(sCtrlr & ".EnablePMNotify", &HCB00, 3, DevIF)
 
             OPCSvr.AddCfgItem(sCtrlr & ".UnitFactDefault", &HD100, 3, DevIF)
-            objController.UnitFactDefault = 0 'Make sure this is set to the default state
+            objController.UnitFactDefault = UFDState.UFD_NONE 'Make sure this is set to the default state
 
             For HdwMod As Integer = 0 To 14
                 AddHdwModOPCItems(sCtrlr, HdwMod)
@@ -754,7 +754,7 @@ Public Class frmMain
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Dim TotVal As Double
         If miTimerTickCount Mod 12 = 0 Then
-            If objController.UnitFactDefault = 1 Then
+            If objController.UnitFactDefault = UFDState.UFD_ENABLED Then
                 DeleteUnitConfigurationFiles()
             End If
 
