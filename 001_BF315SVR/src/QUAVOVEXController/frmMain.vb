@@ -773,10 +773,10 @@ Public Class frmMain
                             TotVal = objController.Loops(iLoop).OutPercent
                             If objController.Loops(iLoop).LoopType = clsB310Loop.LpType.LT_GAS Then
                                 TotVal /= 100.0!
-                                flSpan = objController.Loops(13).CurrValue / 60
+                                flSpan = objController.Loops(clsB310Loop.LoopNumber.GASFLOW).CurrValue / 60
                             ElseIf objController.Loops(iLoop).LoopType = clsB310Loop.LpType.LT_GASOVLY Then
                                 TotVal /= 100.0!
-                                flSpan = objController.Loops(18).CurrValue / 60
+                                flSpan = objController.Loops(clsB310Loop.LoopNumber.OVLYFLOW).CurrValue / 60
                             Else
                                 flSpan = objController.Loops(iLoop).PumpCalFlowRate
                             End If
@@ -786,7 +786,7 @@ Public Class frmMain
                                 Dim CalSpanGain As Single = objController.Loops(iLoop).CalSpanGain
                                 Dim CalibrationMode As Integer = objController.Loops(iLoop).CalibrationMode
                                 Dim PumpCalFlowRate As Single = CSng(objController.Loops(iLoop).PumpCalFlowRate)
-                                If CalibrationMode = 0 Or PumpCalFlowRate = 0 Then
+                                If CalibrationMode = CALMODE.CAL_100 Or PumpCalFlowRate = 0 Then
                                     ' a different way of doing batch that does not yet exist
                                     objController.Loops(iLoop).PumpTotalFlowRate += (flSpan * TotVal * flElapsedSecs)
                                 ElseIf OnModeScale > 0 And TotVal <= OnModeScale Then
@@ -803,12 +803,12 @@ Public Class frmMain
                             objController.Loops(iLoop).PumpTotalFlowRate += (TotVal * flElapsedSecs)
                         End If
                         If objController.Loops(iLoop).LoopOnTime1Enable = True Then
-                            If objController.Loops(iLoop).ControlMode <> 0 And objController.Loops(iLoop).SetPoint <> 0 Then
+                            If objController.Loops(iLoop).ControlMode <> clsB310Loop.ContMode.CM_OFF And objController.Loops(iLoop).SetPoint <> 0 Then
                                 objController.Loops(iLoop).LoopOnTime1 += flElapsedSecs
                             End If
                         End If
                         If objController.Loops(iLoop).LoopOnTime2Enable = True Then
-                            If objController.Loops(iLoop).ControlMode <> 0 And objController.Loops(iLoop).SetPoint <> 0 Then
+                            If objController.Loops(iLoop).ControlMode <> clsB310Loop.ContMode.CM_OFF And objController.Loops(iLoop).SetPoint <> 0 Then
                                 objController.Loops(iLoop).LoopOnTime2 += flElapsedSecs
                             End If
                         End If
