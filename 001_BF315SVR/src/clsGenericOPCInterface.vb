@@ -1091,7 +1091,7 @@ Public Class clsGenericOPCInterface
                             Dim OridnaryCfg As New clsXmlConfig("")
                             OridnaryCfg.CfgFileCopy(gsDefFile, WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
-                            objController.ChangeCtrlConfigItem(23, I)
+                            objController.ChangeCtrlConfigItem(B310CTRL.clsB310Controller.ItemType.UNITNUM, I)
                             objUnitLED.UnitNum = I
                             objUnitLED.DecPtOn = False
                             Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.Cfg")
@@ -1108,7 +1108,7 @@ Public Class clsGenericOPCInterface
                             Dim C As New clsXmlConfig("")
                             C.CfgFileCopy(WRITEDRIVE + "Active\" + CStr(Value) + ".rcp", WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
-                            objController.ChangeCtrlConfigItem(23, I)
+                            objController.ChangeCtrlConfigItem(B310CTRL.clsB310Controller.ItemType.UNITNUM, I)
                             objUnitLED.UnitNum = I
                             objUnitLED.DecPtOn = False
                             Dim SaveXMLFile As New clsXmlConfig(WRITEDRIVE + "Active\CtrlConfig.Cfg")
