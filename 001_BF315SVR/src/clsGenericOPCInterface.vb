@@ -1088,8 +1088,8 @@ Public Class clsGenericOPCInterface
                             Dim I As Integer
                             I = objController.UnitNumber
                             gCtrlCfg("ActiveRecipeFile") = ""
-                            Dim OridnaryCfg As New clsXmlConfig("")
-                            OridnaryCfg.CfgFileCopy(gsDefFile, WRITEDRIVE + "Active\CtrlConfig.Cfg")
+                            Dim DefaultCfg As New clsXmlConfig("")
+                            DefaultCfg.CfgFileCopy(gsDefFile, WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             ReadXMLConfigFile(WRITEDRIVE + "Active\CtrlConfig.Cfg")
                             objController.ChangeCtrlConfigItem(B310CTRL.clsB310Controller.ItemType.UNITNUM, I)
                             objUnitLED.UnitNum = I
