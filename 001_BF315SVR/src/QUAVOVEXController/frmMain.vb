@@ -240,128 +240,128 @@ Public Class frmMain
                 DevIF = New clsGenericOPCInterface()  ' 06 May 2018 - rename class
             End If
 
-            OPCSvr.AddItem(sCtrlr & ".SoftwareVersion", &H1500, 1, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".ClientSWVersion", &HCD00, 1, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".UnitNumber", &H1700, 3, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".IPAddress", &H7800, 3, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".ServerDateTime", &H7900, 3, DevIF)
-            OPCSvr.AddDataArry(sCtrlr & ".DLogReadInterval", &H5100, 3, DevIF)
-            OPCSvr.AddDataArry(sCtrlr & ".DLogReadStart", &H4E00, 3, DevIF)
-            OPCSvr.AddDataArry(sCtrlr & ".DLogReadEnd", &H4F00, 3, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".DLogSampleRate", &H5000, 3, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".ConfigFile", &H1800, 3, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".AlarmLog", &H1900, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".UnitType", &H5200, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".VesselSize", &H5400, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".ReactorMode", &H5300, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".ActiveRecipeFile", &H7100, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".SaveRecipeFile", &H7200, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".RecipeList", &H7300, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".StoredRecipeFile", &H7400, 3, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".SoftwareVersion", &H1500, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".ClientSWVersion", &HCD00, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".UnitNumber", &H1700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".IPAddress", &H7800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".ServerDateTime", &H7900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddDataArry(sCtrlr & ".DLogReadInterval", &H5100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddDataArry(sCtrlr & ".DLogReadStart", &H4E00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddDataArry(sCtrlr & ".DLogReadEnd", &H4F00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".DLogSampleRate", &H5000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".ConfigFile", &H1800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".AlarmLog", &H1900, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UnitType", &H5200, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".VesselSize", &H5400, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".ReactorMode", &H5300, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".ActiveRecipeFile", &H7100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".SaveRecipeFile", &H7200, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".RecipeList", &H7300, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".StoredRecipeFile", &H7400, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".GasMixMode", &H5500, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".GasMixPeriod", &H6800, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".GasOvlyMixPeriod", &H6900, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".MaxMixFlow", &H5700, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".MinMixFlow", &H5800, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".MaxOvlyFlow", &HA000, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".MinOvlyFlow", &HA100, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OverlayMix", &H5900, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OverlayTMFC", &H5A00, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".GasMixCycleTime", &H5B00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".GasMixOffTime", &H5C00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFCType", &H5D00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFCRange", &H6A00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OvlyRange", &H6B00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFC1SerialNum", &H6C00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFC2SerialNum", &H6D00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFC3SerialNum", &H6E00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TMFC4SerialNum", &H6F00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OvlySerialNum", &H7000, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".GasMixMode", &H5500, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".GasMixPeriod", &H6800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".GasOvlyMixPeriod", &H6900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".MaxMixFlow", &H5700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".MinMixFlow", &H5800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".MaxOvlyFlow", &HA000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".MinOvlyFlow", &HA100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OverlayMix", &H5900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OverlayTMFC", &H5A00, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".GasMixCycleTime", &H5B00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".GasMixOffTime", &H5C00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFCType", &H5D00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFCRange", &H6A00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OvlyRange", &H6B00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFC1SerialNum", &H6C00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFC2SerialNum", &H6D00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFC3SerialNum", &H6E00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TMFC4SerialNum", &H6F00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OvlySerialNum", &H7000, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".OITLocked", &H5E00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OITLocked", &H5E00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".ScaleOption", &H5F00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".ExhaustHtrOn", &H6000, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AuxpHModule", &H6100, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".RedoxMode", &H6200, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OptopHSampleRate", &H6300, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".NumTMFCs", &H6400, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".SpargeConfig", &H9C00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".VesselType", &H6500, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".DriveType", &H6600, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".DriveMotor", &H9B00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".TempControl", &H6700, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Reboot", &H5600, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".OvlyMixMode", &H7500, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EFTStartTime", &H7600, 1, DevIF)
-            OPCSvr.AddItem(sCtrlr & ".EFT", &H7A00, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".RunBatch", &H7700, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailServer", &H7B00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailUser", &H7C00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailPassword", &H7D00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailSender", &H8000, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailToList", &H8100, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".SMSToList", &H8200, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailSecureLogon", &H7F00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EMailServerPort", &H7E00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".ScaleOption", &H5F00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".ExhaustHtrOn", &H6000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AuxpHModule", &H6100, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".RedoxMode", &H6200, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OptopHSampleRate", &H6300, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".NumTMFCs", &H6400, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".SpargeConfig", &H9C00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".VesselType", &H6500, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".DriveType", &H6600, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".DriveMotor", &H9B00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TempControl", &H6700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Reboot", &H5600, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".OvlyMixMode", &H7500, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EFTStartTime", &H7600, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddItem(sCtrlr & ".EFT", &H7A00, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".RunBatch", &H7700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailServer", &H7B00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailUser", &H7C00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailPassword", &H7D00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailSender", &H8000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailToList", &H8100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".SMSToList", &H8200, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailSecureLogon", &H7F00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EMailServerPort", &H7E00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1", &H8300, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1AlarmMode", &H8600, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1ShutDnMask", &H8900, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1Audible", &H8F00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1Notify", &HA800, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1AckAlarm", &H8C00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level1Sensitivity", &H9D00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1", &H8300, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1AlarmMode", &H8600, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1ShutDnMask", &H8900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1Audible", &H8F00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1Notify", &HA800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1AckAlarm", &H8C00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level1Sensitivity", &H9D00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2", &H8400, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2AlarmMode", &H8700, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2ShutDnMask", &H8A00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2Audible", &H9000, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2Notify", &HA900, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2AckAlarm", &H8D00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level2Sensitivity", &H9E00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2", &H8400, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2AlarmMode", &H8700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2ShutDnMask", &H8A00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2Audible", &H9000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2Notify", &HA900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2AckAlarm", &H8D00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level2Sensitivity", &H9E00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3", &H8500, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3AlarmMode", &H8800, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3ShutDnMask", &H8B00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3Audible", &H9100, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3Notify", &HAA00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3AckAlarm", &H8E00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".Level3Sensitivity", &H9F00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3", &H8500, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3AlarmMode", &H8800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3ShutDnMask", &H8B00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3Audible", &H9100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3Notify", &HAA00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3AckAlarm", &H8E00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".Level3Sensitivity", &H9F00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".PurgeAlarmLog", &H9200, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".UserSerialPorts", &HA200, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".ClientConnList", &HA300, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".RefreshConnection", &HA400, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".PurgeAlarmLog", &H9200, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UserSerialPorts", &HA200, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".ClientConnList", &HA300, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".RefreshConnection", &HA400, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".HeaterHighLimit", &HA500, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".HeaterLowLimit", &HA600, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".HeaterLowReset", &HA700, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".HeaterHighLimit", &HA500, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".HeaterLowLimit", &HA600, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".HeaterLowReset", &HA700, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".TrendConfig", &HAB00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".UnitRunTime", &HAD00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".TrendConfig", &HAB00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UnitRunTime", &HAD00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".EWFOvlyStatus", &H4B00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EWFOvlyStatus", &H4B00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCal100Mode", &HAF00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalZeroMode", &HAE00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalLpNum", &HB300, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalState", &HB100, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalFactor", &HB000, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalPolMins", &HB200, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalAgitSP", &HC500, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalFlowSP", &HC600, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalTempSP", &HC700, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalPhaseTime", &HCE00, 1, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalSubState", &HCF00, 1, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCal100Mode", &HAF00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalZeroMode", &HAE00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalLpNum", &HB300, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalState", &HB100, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalFactor", &HB000, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalPolMins", &HB200, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalAgitSP", &HC500, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalFlowSP", &HC600, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalTempSP", &HC700, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalPhaseTime", &HCE00, OPCAccess.READABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".AutoCalSubState", &HCF00, OPCAccess.READABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".UnitPMTime", &HC800, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".UserPMTime1", &HC900, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".UserPMTime2", &HCA00, 3, DevIF)
-            OPCSvr.AddCfgItem(sCtrlr & ".EnablePMNotify", &HCB00, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UnitPMTime", &HC800, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UserPMTime1", &HC900, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UserPMTime2", &HCA00, OPCAccess.READWRITEABLE, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".EnablePMNotify", &HCB00, OPCAccess.READWRITEABLE, DevIF)
 
-            OPCSvr.AddCfgItem(sCtrlr & ".UnitFactDefault", &HD100, 3, DevIF)
+            OPCSvr.AddCfgItem(sCtrlr & ".UnitFactDefault", &HD100, OPCAccess.READWRITEABLE, DevIF)
             objController.UnitFactDefault = UFDState.UFD_NONE 'Make sure this is set to the default state
 
             For HdwMod As Integer = 0 To 14
@@ -388,74 +388,74 @@ Public Class frmMain
 
             'Create the individual loop items
             iHnd = 1536 + iLoop
-            OPCSvr.AddItem(sLp & ".Name", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".Name", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 256 + iLoop
-            OPCSvr.AddItem(sLp & ".PV", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".PV", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 512 + iLoop
-            OPCSvr.AddItem(sLp & ".SP", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".SP", iHnd, OPCAccess.READWRITEABLE, DevIF)
             iHnd = 768 + iLoop
-            OPCSvr.AddItem(sLp & ".OU", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".OU", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 1024 + iLoop
-            OPCSvr.AddItem(sLp & ".Mode", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".Mode", iHnd, OPCAccess.READWRITEABLE, DevIF)
             iHnd = 1280 + iLoop
-            OPCSvr.AddItem(sLp & ".Units", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".Units", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 1792 + iLoop
-            OPCSvr.AddItem(sLp & ".RawInput", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".RawInput", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 2048 + iLoop
-            OPCSvr.AddItem(sLp & ".TotalFlow", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".TotalFlow", iHnd, OPCAccess.READWRITEABLE, DevIF)
 
             iHnd = 2304 + iLoop
-            OPCSvr.AddItem(sLp & ".AlarmStatus", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".AlarmStatus", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 2560 + iLoop
-            OPCSvr.AddItem(sLp & ".AckAlarm", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".AckAlarm", iHnd, OPCAccess.READWRITEABLE, DevIF)
 
             iHnd = 2816 + iLoop
-            OPCSvr.AddItem(sLp & ".AliasName", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".AliasName", iHnd, OPCAccess.READWRITEABLE, DevIF)
             iHnd = 3072 + iLoop
-            OPCSvr.AddItem(sLp & ".LoopType", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sLp & ".LoopType", iHnd, OPCAccess.READWRITEABLE, DevIF)
 
             iHnd = 3328 + iLoop
-            OPCSvr.AddItem(sLp & ".PVSlope", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".PVSlope", iHnd, OPCAccess.READABLE, DevIF)
 
             ' SCADA 320 additions
             iHnd = &HCC00 + iLoop
-            OPCSvr.AddItem(sLp & ".SerialDriverStatus", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".SerialDriverStatus", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = &HD000 + iLoop
-            OPCSvr.AddItem(sLp & ".Health", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sLp & ".Health", iHnd, OPCAccess.READABLE, DevIF)
 
             Try
                 For Each sKey As String In goLoops(iLoop).LoopConfig.Keys
                     iHnd = goLoops(iLoop).LoopConfig.Handle(sKey) + 300
                     iHnd = iHnd * 256 + iLoop
-                    OPCSvr.AddCfgItem(sLp & ".LpConfig." & sKey, iHnd, 3, DevIF)
+                    OPCSvr.AddCfgItem(sLp & ".LpConfig." & sKey, iHnd, OPCAccess.READWRITEABLE, DevIF)
                 Next
             Catch ex As Exception
             End Try
 
             'Add the Factory defaults for Kp, Ki, and Kd here
             iHnd = 3584 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryPGain", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryPGain", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 3840 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryIGain", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryIGain", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 4096 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryDGain", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryDGain", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 4352 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryNormConst", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryNormConst", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 4608 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryDeadBand", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactoryDeadBand", iHnd, OPCAccess.READABLE, DevIF)
             'Add a factory setpoint range limit on the SP.
             'These values set a boundary for SP values that will generate an "SP Outside Factory Range" alarm
             iHnd = 4864 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactorySPLowLimit", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactorySPLowLimit", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 5120 + iLoop
-            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactorySPHighLimit", iHnd, 1, DevIF)
+            OPCSvr.AddCfgItem(sLp & ".LpConfig.FactorySPHighLimit", iHnd, OPCAccess.READABLE, DevIF)
 
             iHnd = 256000 + iLoop
-            OPCSvr.AddDataArry(sLp & ".PVDataLog", iHnd, 1, DevIF)
+            OPCSvr.AddDataArry(sLp & ".PVDataLog", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 256256 + iLoop
-            OPCSvr.AddDataArry(sLp & ".SPDataLog", iHnd, 1, DevIF)
+            OPCSvr.AddDataArry(sLp & ".SPDataLog", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 44032 + iLoop
-            OPCSvr.AddDataArry(sLp & ".ResetFactoryDefaults", iHnd, 3, DevIF)
+            OPCSvr.AddDataArry(sLp & ".ResetFactoryDefaults", iHnd, OPCAccess.READWRITEABLE, DevIF)
         End If
     End Sub
 
@@ -470,83 +470,83 @@ Public Class frmMain
         If Not OPCSvr Is Nothing Then
             sPre = Ctrlr & ".HdwMod" & CStr(ModIndex + 1)
             iHnd = 6656 + ModIndex
-            OPCSvr.AddItem(sPre & ".Name", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Name", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7424 + ModIndex
-            OPCSvr.AddItem(sPre & ".Info", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Info", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7680 + ModIndex
-            OPCSvr.AddItem(sPre & ".Type", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Type", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7936 + ModIndex
-            OPCSvr.AddItem(sPre & ".Active", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Active", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 8192 + ModIndex
-            OPCSvr.AddItem(sPre & ".GoodCount", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".GoodCount", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 8448 + ModIndex
-            OPCSvr.AddItem(sPre & ".ErrCount", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".ErrCount", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 6912 + ModIndex
-            OPCSvr.AddItem(sPre & ".ISMProbeInfo", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".ISMProbeInfo", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7168 + ModIndex + 16
-            OPCSvr.AddItem(sPre & ".ISMProbeCalArray", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sPre & ".ISMProbeCalArray", iHnd, OPCAccess.READWRITEABLE, DevIF)
             iHnd = 17152 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCModelNumber", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCModelNumber", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 17408 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCDeviceID", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCDeviceID", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 17664 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCTurndownRatio", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCTurndownRatio", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 17920 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCCalPressure", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCCalPressure", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 18176 + ModIndex
-            OPCSvr.AddItem(sPre & ".PresensCalData", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sPre & ".PresensCalData", iHnd, OPCAccess.READWRITEABLE, DevIF)
 
             'Start adding the Module data items
             For i = 0 To 15
                 iHnd = 256 * (35 + i) + ModIndex
-                OPCSvr.AddItem(sPre & ".OutPct.Dev" & CStr(i + 1), iHnd, 1, DevIF)
+                OPCSvr.AddItem(sPre & ".OutPct.Dev" & CStr(i + 1), iHnd, OPCAccess.READABLE, DevIF)
                 iHnd = 256 * (51 + i) + ModIndex
-                OPCSvr.AddItem(sPre & ".OutOvr.Dev" & CStr(i + 1), iHnd, 3, DevIF)
+                OPCSvr.AddItem(sPre & ".OutOvr.Dev" & CStr(i + 1), iHnd, OPCAccess.READWRITEABLE, DevIF)
             Next
 
             'Start adding the sensor calibration data
             For i = 0 To 7
                 iHnd = 256 * (147 + i) + ModIndex
-                OPCSvr.AddItem(sPre & ".RawInp.Dev" & CStr(i + 1), iHnd, 1, DevIF)
+                OPCSvr.AddItem(sPre & ".RawInp.Dev" & CStr(i + 1), iHnd, OPCAccess.READABLE, DevIF)
             Next
 
             iHnd = 8704 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCAsgn", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCAsgn", iHnd, OPCAccess.READWRITEABLE, DevIF)
 
             If ModIndex = 1 Then 'This is the ISM module - Add the items for the 4 ISM sensors here
                 For Sensor As Integer = 0 To 3
                     iHnd = 46080 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalDate", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalDate", iHnd, OPCAccess.READWRITEABLE, DevIF)
                     For CalParam As Integer = 0 To 7
                         iHnd = 256 * (181 + CalParam) + ModIndex + Sensor * 64
-                        OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalParam" & CStr(CalParam), iHnd, 3, DevIF)
+                        OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalParam" & CStr(CalParam), iHnd, OPCAccess.READWRITEABLE, DevIF)
                     Next
                     iHnd = 50176 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalCommit", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalCommit", iHnd, OPCAccess.READWRITEABLE, DevIF)
                     iHnd = 19456 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalStart", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalStart", iHnd, OPCAccess.READWRITEABLE, DevIF)
                 Next
             ElseIf ModIndex = 8 Then 'Add the items for the OPT Module
                 For CalParam As Integer = 0 To 7
                     iHnd = 256 * (181 + CalParam) + ModIndex
-                    OPCSvr.AddItem(sPre & ".Sensor1CalParam" & CStr(CalParam), iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor1CalParam" & CStr(CalParam), iHnd, OPCAccess.READWRITEABLE, DevIF)
                 Next
                 iHnd = 50176 + ModIndex
-                OPCSvr.AddItem(sPre & ".Sensor1CalCommit", iHnd, 3, DevIF)
+                OPCSvr.AddItem(sPre & ".Sensor1CalCommit", iHnd, OPCAccess.READWRITEABLE, DevIF)
                 iHnd = 19456 + ModIndex
-                OPCSvr.AddItem(sPre & ".Sensor1CalStart", iHnd, 3, DevIF)
+                OPCSvr.AddItem(sPre & ".Sensor1CalStart", iHnd, OPCAccess.READWRITEABLE, DevIF)
             ElseIf ModIndex = 9 Then 'Add the items for the PH Module
                 For Sensor As Integer = 0 To 3
                     iHnd = 46080 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalDate", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalDate", iHnd, OPCAccess.READWRITEABLE, DevIF)
                     For CalParam As Integer = 0 To 14
                         iHnd = 256 * (181 + CalParam) + ModIndex + Sensor * 64
-                        OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalParam" & CStr(CalParam), iHnd, 3, DevIF)
+                        OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalParam" & CStr(CalParam), iHnd, OPCAccess.READWRITEABLE, DevIF)
                     Next
                     iHnd = 50176 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalCommit", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalCommit", iHnd, OPCAccess.READWRITEABLE, DevIF)
                     iHnd = 19456 + ModIndex + Sensor * 64
-                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalStart", iHnd, 3, DevIF)
+                    OPCSvr.AddItem(sPre & ".Sensor" & CStr(Sensor + 1) & "CalStart", iHnd, OPCAccess.READWRITEABLE, DevIF)
                 Next
             End If
         End If
@@ -568,16 +568,16 @@ Public Class frmMain
         If Not OPCSvr Is Nothing Then
             sPre = Ctrlr & ".NewTMFC"
             iHnd = 6656 + ModIndex
-            OPCSvr.AddItem(sPre & ".Name", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Name", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7424 + ModIndex
-            OPCSvr.AddItem(sPre & ".Info", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Info", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7680 + ModIndex
-            OPCSvr.AddItem(sPre & ".Type", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Type", iHnd, OPCAccess.READABLE, DevIF)
             iHnd = 7936 + ModIndex
-            OPCSvr.AddItem(sPre & ".Active", iHnd, 1, DevIF)
+            OPCSvr.AddItem(sPre & ".Active", iHnd, OPCAccess.READABLE, DevIF)
 
             iHnd = 8704 + ModIndex
-            OPCSvr.AddItem(sPre & ".TMFCAsgn", iHnd, 3, DevIF)
+            OPCSvr.AddItem(sPre & ".TMFCAsgn", iHnd, OPCAccess.READWRITEABLE, DevIF)
         End If
 
     End Sub
