@@ -954,10 +954,10 @@ Public Class clsGenericOPCInterface
                         MainForm.RequestCfgWrite(5)
                     End If
                 ElseIf reg = 8 Then ' total flow change
-                    Dim sngTotalFlow As Double
-                    sngTotalFlow = CDbl(Value)
-                    If goLoops(ndx).PumpTotalFlowRate <> sngTotalFlow Then
-                        goLoops(ndx).ChangeConfigItem("TotalFlow", sngTotalFlow)
+                    Dim dblTotalFlow As Double
+                    dblTotalFlow = CDbl(Value)
+                    If goLoops(ndx).PumpTotalFlowRate <> dblTotalFlow Then
+                        goLoops(ndx).ChangeConfigItem("TotalFlow", dblTotalFlow)
                         MainForm.RequestCfgWrite(5)
                     End If
 
