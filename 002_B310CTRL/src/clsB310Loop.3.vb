@@ -353,7 +353,7 @@ Partial Public Class clsB310Loop
                             ' The raw reading is corrected by the ratio of compensation at
                             ' calibration and current temperature, then the calibration offset is
                             ' removed.
-                            vRawNum = CInt(miRawInput) * vCalRatio / vReadRatio - oThisModule.ISMCalpAOffset(miInpDev)
+                            vRawNum = miRawInput * vCalRatio / vReadRatio - oThisModule.ISMCalpAOffset(miInpDev)
                             vPres = CalcWaterVaporPres(vCurTemp)
                             ' A zero slope reads as 0 instead of dividing by zero.
                             If vSlope = 0.0 Then

@@ -138,8 +138,8 @@ Partial Public Class clsB310Loop
                 'n2 pid output (%) ramped
                 'co2 pid output (%) same value as co2 solenoid
                 'for quick response use output var, torn for steady state
-                s_ph_sp = CSng(moController.PhOut)
-                s_do_sp = CSng(moController.DoOut)
+                s_ph_sp = moController.PhOut
+                s_do_sp = moController.DoOut
 
                 ' A negative pH output is read as CO2 demand. For example, PhOut -30 gives 30%
                 ' CO2, capped at Co2SpHiLim. A positive output gives no CO2.
@@ -222,8 +222,8 @@ Partial Public Class clsB310Loop
                 'do output (%) same value as o2 solenoid
                 'cO2 pid output (%) same value as co2 solenoid
                 'for quick response use output var, torn for steady state
-                s_ph_sp = CSng(moController.PhOut)
-                s_do_sp = CSng(moController.DoOut)
+                s_ph_sp = moController.PhOut
+                s_do_sp = moController.DoOut
 
                 If s_ph_sp < 0 Then 'calu_ph also in calibrate mode
                     co2_sp = -1 * s_ph_sp
@@ -353,8 +353,8 @@ Partial Public Class clsB310Loop
             Case clsB310Controller.OvlyMixModes.MM_MIX_PH_CASC_TO_PID
                 'pH measurement inversely coupled to co2 solenoid flow
                 'dO2 inversely coupled to o2 solenoid flow
-                s_ph_sp = CSng(moController.PhOut)
-                s_do_sp = CSng(moController.DoOut)
+                s_ph_sp = moController.PhOut
+                s_do_sp = moController.DoOut
 
                 'calc co2_sp based on this pH control
                 s_co2_sp = -1 * s_ph_sp
@@ -390,8 +390,8 @@ Partial Public Class clsB310Loop
                 'pH pid output (%) ramped
                 'dO2 output (%) same value as o2 solenoid
                 'cO2 pid output (%) same value as co2 solenoid
-                s_ph_sp = CSng(moController.PhOut)
-                s_do_sp = CSng(moController.DoOut)
+                s_ph_sp = moController.PhOut
+                s_do_sp = moController.DoOut
 
                 'calc co2_sp and n2_sp
                 'based on this pH control
@@ -445,7 +445,7 @@ Partial Public Class clsB310Loop
                 'dO2 uses n2 solenoid to directly control do
                 'dO2 pid output (%) same value as n2 solenoid
 
-                s_do_sp = CSng(moController.DoOut)
+                s_do_sp = moController.DoOut
 
                 s_n2_sp = -1 * s_do_sp
                 If s_n2_sp < 0 Then s_n2_sp = 0

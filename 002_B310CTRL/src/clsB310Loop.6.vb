@@ -127,15 +127,15 @@ Partial Public Class clsB310Loop
                         ' These module numbers are not channels of hwMod. Each maps to a fixed
                         ' SPWM channel on module 3 or 4 that is set before the flow command.
                         If miOutAModule = 10 Then
-                            CType(moController.HdwModules(4), clsB310HdwModule).SetSPWM(13, 1000, 1000)
+                            moController.HdwModules(4).SetSPWM(13, 1000, 1000)
                         ElseIf miOutAModule = 11 Then
-                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(3, 0, 2000)
+                            moController.HdwModules(3).SetSPWM(3, 0, 2000)
                         ElseIf miOutAModule = 12 Then
-                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(2, 0, 2000)
+                            moController.HdwModules(3).SetSPWM(2, 0, 2000)
                         ElseIf miOutAModule = 13 Then
-                            CType(moController.HdwModules(3), clsB310HdwModule).SetSPWM(1, 0, 2000)
+                            moController.HdwModules(3).SetSPWM(1, 0, 2000)
                         ElseIf miOutAModule = 14 Then
-                            CType(moController.HdwModules(4), clsB310HdwModule).SetSPWM(14, 1000, 1000)
+                            moController.HdwModules(4).SetSPWM(14, 1000, 1000)
                         End If
                         'B310_3(10) = STIR CONTROL (MASTER = 6 SLAVE=12)
                         'B310_4(10) = SLAVE = 13 MASTER = 7
@@ -201,7 +201,7 @@ Partial Public Class clsB310Loop
                         End Select
                     ElseIf Me.meLpType = LpType.LT_GASOVLY Then
                         'calculate the gas mix air PWM
-                        iVal = CInt(mfTransOutA) * CInt(moController.GasOvlyMixPeriod) \ 100
+                        iVal = CInt(mfTransOutA) * moController.GasOvlyMixPeriod \ 100
                         Select Case Me.miOutADev
                             Case 4
                                 moController.SetAirOvlyDuty(iVal)

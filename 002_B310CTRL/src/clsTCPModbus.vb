@@ -454,7 +454,7 @@ Public Class clsTCPModbus
                 l = ((Addr - 512) Mod 4) + 1
                 shTmp = moController.Loops(Chnl).Units
                 If Len(shTmp) < 4 Then
-                    shTmp = shTmp & Space(4 - CInt(Len(shTmp)))
+                    shTmp = shTmp & Space(4 - Len(shTmp))
                 End If
                 ReadRegister = Asc(Mid(shTmp, l, 1))
 
@@ -491,11 +491,11 @@ Public Class clsTCPModbus
 
                     If ix > 1 Then shTmp = Left(shTmp, ix - 1)
                     If Len(shTmp) < 16 Then
-                        shTmp = shTmp & Space(16 - CInt(Len(shTmp)))
+                        shTmp = shTmp & Space(16 - Len(shTmp))
                     End If
                 Else
                     shTmp = "NoLp" & Chnl
-                    shTmp = shTmp & Space(16 - CInt(Len(shTmp)))
+                    shTmp = shTmp & Space(16 - Len(shTmp))
                 End If
                 ReadRegister = Asc(Mid(shTmp, l, 1))
 
@@ -574,7 +574,7 @@ Public Class clsTCPModbus
                 End If
 
                 If Len(shTmp) < 8 Then
-                    shTmp = shTmp & Space(8 - CInt(Len(shTmp)))
+                    shTmp = shTmp & Space(8 - Len(shTmp))
                 End If
                 ReadRegister = Asc(Mid(shTmp, l, 1))
 
@@ -863,7 +863,7 @@ Public Class clsTCPModbus
 
 
             ElseIf Addr = 640 Then              ' control OITLOCK
-                If CInt(Data.ToString) = 0 Then
+                If Data = 0 Then
                     If moController.OITLocked Then
                         moController.ChangeCtrlConfigItem(clsB310Controller.ItemType.OITLK, False)
                         moController.SignalControlCfgChanged()
