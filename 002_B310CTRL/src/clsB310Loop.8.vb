@@ -560,7 +560,7 @@ Partial Public Class clsB310Loop
         ' A serial loop whose driver reports a nonzero status raises the comm-failure code (16).
         ' This code then blocks every later check except the heater shutdown.
         If meLpType = LpType.LT_SERIAL AndAlso SerialDriverStatus <> 0 Then
-            iAlarm = 16
+            iAlarm = AlarmSource.AL_CMFAIL
         End If
         ' For input modules 10 to 14, these checks replace the debounce below. They set
         ' miAlmStatus directly and leave the routine before any other alarm is considered.
@@ -574,8 +574,8 @@ Partial Public Class clsB310Loop
             ' More than 4 retries raises the input-failure code (32) at once, with no debounce.
             ' The repost counter is reset only when the status first changes to 32.
             If moController(miInpModule).RetryCount > 4 Then
-                If miAlmStatus <> 32 Then
-                    miAlmStatus = 32
+                If miAlmStatus <> AlarmSource.AL_INFAIL Then
+                    miAlmStatus = AlarmSource.AL_INFAIL
                     miAlmRepostCount = 300
                 End If
                 Exit Sub
@@ -587,36 +587,36 @@ Partial Public Class clsB310Loop
             If miInpModule = 9 Then
                 mfCurrVal = 0
             Else
-                iAlarm = 32
+                iAlarm = AlarmSource.AL_INFAIL
             End If
         End If
         If miOutAModule >= 0 And miOutADev >= 0 And iAlarm = 0 AndAlso Not moController(miOutAModule).Active Then
-            iAlarm = 64
+            iAlarm = AlarmSource.AL_OUTFAIL
         End If
         If miOutBModule >= 0 And miOutBDev >= 0 And iAlarm = 0 AndAlso Not moController(miOutBModule).Active Then
-            iAlarm = 64
+            iAlarm = AlarmSource.AL_OUTFAIL
         End If
         ' This check does not test iAlarm. A heater high shutdown therefore replaces any comm or
         ' input failure code already set with 64.
         If meLpType = LpType.LT_TEMP And moController.HeaterHighSD Then
-            iAlarm = 64
+            iAlarm = AlarmSource.AL_OUTFAIL
         End If
         If mbABSEnable And iAlarm = 0 Then
             ' With both absolute limits at their default of 0, any positive value raises the high
             ' alarm once the alarm is enabled.
             If mfCurrVal > mdABSHiLim Then
-                iAlarm = 1
+                iAlarm = AlarmSource.AL_ABSHI
             ElseIf mfCurrVal < mdABSLoLim Then
-                iAlarm = 2
+                iAlarm = AlarmSource.AL_ABSLO
             End If
         End If
         If mbDEVEnable And iAlarm = 0 Then
             ' Both deviation limits are positive distances from the setpoint. With SP 50 and
             ' DEVHigh 5, a value of 56 gives 4. With DEVLow 5, a value of 44 gives 8.
             If mfCurrVal - mfSetPt > mdDEVHiLim Then
-                iAlarm = 4
+                iAlarm = AlarmSource.AL_DEVHI
             ElseIf mfSetPt - mfCurrVal > mdDEVLoLim Then
-                iAlarm = 8
+                iAlarm = AlarmSource.AL_DEVLO
             End If
         End If
         ' An alarm code reaches miAlmStatus only after it has been seen on four calls in a row:
