@@ -1731,7 +1731,7 @@ Public Class clsB310Controller
             If msVesselType = "Single-Use" Then
                 Dim bState As Boolean = False
                 For Index As Integer = 0 To 31
-                    If Loops(Index).OutputTypeA = clsB310Loop.OutType.OT_DTMFC And Loops(Index).ControlMode <> 0 Then
+                    If Loops(Index).OutputTypeA = clsB310Loop.OutType.OT_DTMFC And Loops(Index).ControlMode <> clsB310Loop.ContMode.CM_OFF Then
                         bState = True
                         Exit For
                     End If

@@ -304,19 +304,19 @@ Partial Public Class clsB310Loop : Implements IDisposable
                     End If
 
                     'Added 8/17/04
-                    If Me.meContMode <> 0 And (Me.meLpType = LpType.LT_DGPH Or Me.meLpType = LpType.LT_PH Or Me.meLpType = LpType.LT_SSPH) Then
+                    If Me.meContMode <> ContMode.CM_OFF And (Me.meLpType = LpType.LT_DGPH Or Me.meLpType = LpType.LT_PH Or Me.meLpType = LpType.LT_SSPH) Then
                         ' These checks read meContMode after the assignment above, and any nonzero
                         ' mode counts. A mode of 0 never calls a SetPrimary routine, so turning a
                         ' loop off does not hand the primary role elsewhere from here.
                         SetPrimarypH()
                     End If
-                    If Me.meContMode <> 0 And (Me.meLpType = LpType.LT_DGDO Or Me.meLpType = LpType.LT_DO Or Me.meLpType = LpType.LT_SSDO) Then
+                    If Me.meContMode <> ContMode.CM_OFF And (Me.meLpType = LpType.LT_DGDO Or Me.meLpType = LpType.LT_DO Or Me.meLpType = LpType.LT_SSDO) Then
                         SetPrimaryDO()
                     End If
-                    If Me.meContMode <> 0 And (Me.meLpType = LpType.LT_DGRX Or Me.meLpType = LpType.LT_REDOX) Then
+                    If Me.meContMode <> ContMode.CM_OFF And (Me.meLpType = LpType.LT_DGRX Or Me.meLpType = LpType.LT_REDOX) Then
                         SetPrimaryRX()
                     End If
-                    If Me.meContMode <> 0 And Me.meLpType = LpType.LT_DGC2 Then
+                    If Me.meContMode <> ContMode.CM_OFF And Me.meLpType = LpType.LT_DGC2 Then
                         SetPrimaryC2()
                     End If ' added 3/13/06
                 Case "FilterBand"

@@ -359,13 +359,13 @@ Partial Public Class clsB310Loop
     ''' </summary>
     Public Property ControlMode() As ContMode
         Get
-            If miLpNumber = 13 And meContMode <> 0 Then
+            If miLpNumber = 13 And meContMode <> ContMode.CM_OFF Then
                 If moController.Loops(14).ControlMode = ContMode.CM_MIX Then
                     Return ContMode.CM_MIX
                 Else
                     Return meContMode
                 End If
-            ElseIf miLpNumber = 18 And meContMode <> 0 Then
+            ElseIf miLpNumber = 18 And meContMode <> ContMode.CM_OFF Then
                 If moController.Loops(19).ControlMode = ContMode.CM_MIX Then
                     Return ContMode.CM_MIX
                 Else
@@ -384,7 +384,7 @@ Partial Public Class clsB310Loop
             ' setting a mode keeps CM_OFF; at OutPercent 0 it is accepted. Leaving a mode, or
             ' moving between nonzero modes, is always accepted.
             If miLpNumber = 0 Then
-                If Not (Value <> 0 And meContMode = ContMode.CM_OFF And Not (mfOutPcnt = 0)) Then
+                If Not (Value <> ContMode.CM_OFF And meContMode = ContMode.CM_OFF And Not (mfOutPcnt = 0)) Then
                     meContMode = Value
                     moLoopCfg.Item("ControlMode") = CInt(Value)
                 End If
@@ -398,16 +398,16 @@ Partial Public Class clsB310Loop
             ' These checks test the stored mode, not Value. A rejected change on loop 0 therefore
             ' leaves Primary alone, and any accepted nonzero write reclaims Primary, even if the
             ' mode did not change.
-            If meContMode <> 0 And (meLpType = LpType.LT_DGPH Or meLpType = LpType.LT_PH Or meLpType = LpType.LT_SSPH) Then
+            If meContMode <> ContMode.CM_OFF And (meLpType = LpType.LT_DGPH Or meLpType = LpType.LT_PH Or meLpType = LpType.LT_SSPH) Then
                 SetPrimarypH()
             End If
-            If meContMode <> 0 And (meLpType = LpType.LT_DGDO Or meLpType = LpType.LT_DO Or meLpType = LpType.LT_SSDO) Then
+            If meContMode <> ContMode.CM_OFF And (meLpType = LpType.LT_DGDO Or meLpType = LpType.LT_DO Or meLpType = LpType.LT_SSDO) Then
                 SetPrimaryDO()
             End If
-            If meContMode <> 0 And (meLpType = LpType.LT_DGRX Or meLpType = LpType.LT_REDOX) Then
+            If meContMode <> ContMode.CM_OFF And (meLpType = LpType.LT_DGRX Or meLpType = LpType.LT_REDOX) Then
                 SetPrimaryRX()
             End If
-            If meContMode <> 0 And meLpType = LpType.LT_DGC2 Then
+            If meContMode <> ContMode.CM_OFF And meLpType = LpType.LT_DGC2 Then
                 SetPrimaryC2()
             End If
         End Set
