@@ -289,7 +289,7 @@ Partial Public Class clsB310Loop
                     If meLpType = LpType.LT_FS_PUMP Then
                         mfOutPcnt = mfSetPt / (60 * mdPumpFlow)
                     ElseIf meLpType = LpType.LT_VSPUMP Then
-                        If miCalibrationMode = 0 Then
+                        If miCalibrationMode = CalMode.CO_FULLSTROKE Then
                             ' With setpoint 300 and mdPumpFlow 0.1 this gives 300/600 × 100 = 50%.
                             mfOutPcnt = mfSetPt / (6000 * mdPumpFlow) * 100
                         Else
