@@ -86,9 +86,9 @@ Public Class clsAutoCalCtrl
 
             ' Error codes from setErrorResult are 7 or at least 1048576, and state 8 marks an
             ' unstable loop, so all of them land here and end the run.
-            If (ctrlstate = 0) Or (ctrlstate >= 7) Then
+            If (ctrlstate = clsB310Controller.CalState.CAL_IDLE) Or (ctrlstate >= clsB310Controller.CalState.CAL_DONE) Then
                 ' AutoCal is inactive or is complete or error - make sure all loops on control
-                If (prevCalState >= 1) And (prevCalState <= 6) Then
+                If (prevCalState >= clsB310Controller.CalState.CAL_POLARIZE) And (prevCalState <= clsB310Controller.CalState.CAL_100) Then
                     ' If previous state was running, restore loops to pre-calibration setpoint
                     For ctrlLoop = 13 To 17
                         moController.Loops(ctrlLoop).restoreSavedSP()
@@ -99,7 +99,7 @@ Public Class clsAutoCalCtrl
                 prevCalState = ctrlstate
                 ' calStable is cleared only when idle, so a finished or failed run leaves its last
                 ' code visible.
-                If ctrlstate = 0 Then
+                If ctrlstate = clsB310Controller.CalState.CAL_IDLE Then
                     calStable = 0
                     moController.AutoCalAllStable = calStable
                 End If
@@ -111,13 +111,13 @@ Public Class clsAutoCalCtrl
                 phaseTime = 0
             Else
                 ' We are running
-                If (prevCalState = 0) Or (prevCalState >= 7) Then
+                If (prevCalState = clsB310Controller.CalState.CAL_IDLE) Or (prevCalState >= clsB310Controller.CalState.CAL_DONE) Then
                     ' Previous state was OFF - save current setpoints
                     For ctrlLoop = 13 To 17
                         moController.Loops(ctrlLoop).saveCurrentSP()
                     Next ctrlLoop
                     ' A run that resumes at a later state keeps its existing phase time.
-                    If ctrlstate = 1 Then
+                    If ctrlstate = clsB310Controller.CalState.CAL_POLARIZE Then
                         phaseTime = 0
                     End If
                 End If
@@ -160,7 +160,7 @@ Public Class clsAutoCalCtrl
 
                 ' Case statement to run the phases
                 Select Case ctrlstate
-                    Case 1
+                    Case clsB310Controller.CalState.CAL_POLARIZE
                         ' First phase - set pump speed to polarize setpoints, monitor for
                         ' stability.  Time out as appropriate.
                         ' Set flag to say pumps are polarizing setpoints.  This will lock all
@@ -186,14 +186,14 @@ Public Class clsAutoCalCtrl
                             ' Seeds the phase 2 oscillation baseline; see agitErr and tempErr.
                             agitErr = 1000
                             tempErr = 100
-                            moController.AutoCalState = 2
+                            moController.AutoCalState = clsB310Controller.CalState.CAL_STABLE
                             moController.SignalControlCfgChanged()
                         End If
 
                         ' Set flag to say all pump and agitator setpoints are polarized
                         moController.AutoCalAllStable = calStable
 
-                    Case 2
+                    Case clsB310Controller.CalState.CAL_STABLE
                         ' Second phase - set up PID pump speed and run D/O sensor cals.
                         calStable = 2
 
@@ -204,7 +204,7 @@ Public Class clsAutoCalCtrl
                             ' For lab code, do it all in phase 0
 
                             phaseTime = 0
-                            moController.AutoCalState = 3
+                            moController.AutoCalState = clsB310Controller.CalState.CAL_ZEROWAIT
                             moController.SignalControlCfgChanged()
 
                             calStable += 16
@@ -221,7 +221,7 @@ Public Class clsAutoCalCtrl
                         P2 = moController.Loops(ctrlModule).SetPoint - moController.Loops(ctrlModule).CurrValue
                         If (Math.Abs(P1) < 0.2) And (Math.Abs(P2) < 0.04 * 100.0) Then
                             phaseTime = 0
-                            moController.AutoCalState = 3
+                            moController.AutoCalState = clsB310Controller.CalState.CAL_ZEROWAIT
                             moController.SignalControlCfgChanged()
 
                             calStable += 32
@@ -254,7 +254,7 @@ Public Class clsAutoCalCtrl
                         ' Set flag to say all pump and agitator setpoints are stable
                         moController.AutoCalAllStable = calStable
 
-                    Case 3
+                    Case clsB310Controller.CalState.CAL_ZEROWAIT
                         ' N2 zero: wait at least ten minutes, then until every D/O reading has
                         ' settled, then take the zero. After three hours the zero is taken anyway.
                         If calZeroMode = "N2" Then
@@ -323,7 +323,7 @@ Public Class clsAutoCalCtrl
                                     If (calFail(controlLoop) = 0) And _
                                        (DOLoops(controlLoop) <> -1) Then
                                         phaseTime = 0
-                                        moController.AutoCalState = 5
+                                        moController.AutoCalState = clsB310Controller.CalState.CAL_100WAIT
                                         moController.SignalControlCfgChanged()
                                         calStable += 256
                                         ' Set flag to say all pump and agitator setpoints are stable
@@ -353,7 +353,7 @@ Public Class clsAutoCalCtrl
                                 For controlLoop = 0 To 3
                                     If (calFail(controlLoop) = 0) And (DOLoops(controlLoop) <> -1) Then
                                         phaseTime = 0
-                                        moController.AutoCalState = 5
+                                        moController.AutoCalState = clsB310Controller.CalState.CAL_100WAIT
                                         moController.SignalControlCfgChanged()
                                         calStable += 768
                                         ' Set flag to say all pump and agitator setpoints are stable
@@ -385,7 +385,7 @@ Public Class clsAutoCalCtrl
                                 End If
                             Next controlLoop
                             phaseTime = 0
-                            moController.AutoCalState = 5
+                            moController.AutoCalState = clsB310Controller.CalState.CAL_100WAIT
                             moController.SignalControlCfgChanged()
                             calStable += 80
                             ' Set flag to say all pump and agitator setpoints are stable
@@ -396,7 +396,7 @@ Public Class clsAutoCalCtrl
                         ' Set flag to say all pump and agitator setpoints are stable
                         moController.AutoCalAllStable = calStable
 
-                    Case 5
+                    Case clsB310Controller.CalState.CAL_100WAIT
                         ' Only wait for slope with D/O cal
                         calStable = 5
                         ' Same wait rule as the N2 zero: ten minutes first, then settled readings,
@@ -459,13 +459,13 @@ Public Class clsAutoCalCtrl
                             calStable += 256
                             initiateCal100()
                             phaseTime = 0
-                            moController.AutoCalState = 6
+                            moController.AutoCalState = clsB310Controller.CalState.CAL_100
                             moController.SignalControlCfgChanged()
                         End If
                         ' Set flag to say all pump and agitator setpoints are stable
                         moController.AutoCalAllStable = calStable
 
-                    Case 6
+                    Case clsB310Controller.CalState.CAL_100
                         ' Force Phase 6 to take a minute only
                         calStable = 6
                         ' After 60 ticks the span is taken and setErrorResult sets the state to 7
@@ -722,9 +722,9 @@ Public Class clsAutoCalCtrl
         ' also the result after a clean phase 6.
         If errorCode = 0 Then
             ' Should not get here without a failure code from an individual loop
-            errorCode = 7
+            errorCode = clsB310Controller.CalState.CAL_DONE
         Else
-            errorCode += 1048576
+            errorCode += clsB310Controller.CalState.CAL_ERR_PRB
         End If
         moController.AutoCalState = errorCode
     End Sub
