@@ -1327,7 +1327,7 @@ Public Class clsSerialDevice
     ''' else one 16-bit register.
     ''' </summary>
     Private Function BuildModbusCommand() As Byte()
-        Dim baResponse() As Byte
+        Dim baCommand() As Byte
         Dim baCRC(1) As Byte
         Dim CmdData(1) As Short
         Dim CmdAddr As Integer
@@ -1363,38 +1363,38 @@ Public Class clsSerialDevice
         End If
 
         'Assemble modbus command with CRC
-        ReDim baResponse(8 + (DataLen * 2))
+        ReDim baCommand(8 + (DataLen * 2))
         ' CByte throws for a device address outside 0-255 and, below, for a register address above
         ' 65535. The comm thread's catch counts either as a failure.
-        baResponse(0) = CByte(msDeviceAddr)	'Device addrress
-        baResponse(1) = &H10		'Modbus function
+        baCommand(0) = CByte(msDeviceAddr)	'Device addrress
+        baCommand(1) = &H10		'Modbus function
         CmdAddr = CInt(msCmdAddr)
-        baResponse(2) = CByte(CmdAddr \ &H100)	'Command Address HO
-        baResponse(3) = CByte(CmdAddr Mod &H100)	'Command Address LO
-        baResponse(4) = &H0		'Command Length HO
-        baResponse(5) = CByte(DataLen)		'Command Length LO
-        baResponse(6) = CByte(DataLen * 2)	'Byte count
+        baCommand(2) = CByte(CmdAddr \ &H100)	'Command Address HO
+        baCommand(3) = CByte(CmdAddr Mod &H100)	'Command Address LO
+        baCommand(4) = &H0		'Command Length HO
+        baCommand(5) = CByte(DataLen)		'Command Length LO
+        baCommand(6) = CByte(DataLen * 2)	'Byte count
         If DataLen = 2 Then
             ' The high word goes first, so LONG 70000 is sent as 00 01 11 70.
-            baResponse(7) = CByte(CmdData(1) \ &H100)	'First data word
-            baResponse(8) = CByte(CmdData(1) Mod &H100)
-            baResponse(9) = CByte(CmdData(0) \ &H100)	'Second data word
-            baResponse(10) = CByte(CmdData(0) Mod &H100)
+            baCommand(7) = CByte(CmdData(1) \ &H100)	'First data word
+            baCommand(8) = CByte(CmdData(1) Mod &H100)
+            baCommand(9) = CByte(CmdData(0) \ &H100)	'Second data word
+            baCommand(10) = CByte(CmdData(0) Mod &H100)
             'Add CRC and Send the whole shooting match
-            CalcCRC16(baResponse, 11, baCRC)
-            baResponse(11) = baCRC(0)
-            baResponse(12) = baCRC(1)
+            CalcCRC16(baCommand, 11, baCRC)
+            baCommand(11) = baCRC(0)
+            baCommand(12) = baCRC(1)
         Else
-            baResponse(7) = CByte(CmdData(0) \ &H100)	'First data word
-            baResponse(8) = CByte(CmdData(0) Mod &H100)
+            baCommand(7) = CByte(CmdData(0) \ &H100)	'First data word
+            baCommand(8) = CByte(CmdData(0) Mod &H100)
             'Add CRC and Send the whole shooting match
-            CalcCRC16(baResponse, 9, baCRC)
-            baResponse(9) = baCRC(0)
-            baResponse(10) = baCRC(1)
+            CalcCRC16(baCommand, 9, baCRC)
+            baCommand(9) = baCRC(0)
+            baCommand(10) = baCRC(1)
         End If
 
         'Return the command string as a byte array
-        BuildModbusCommand = baResponse
+        BuildModbusCommand = baCommand
     End Function
 
     ''' <summary>
