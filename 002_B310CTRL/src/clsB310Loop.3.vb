@@ -681,23 +681,23 @@ Partial Public Class clsB310Loop
                     End If
                 End If
 
-                Dim vGainLoop As clsB310HdwModule
+                Dim vTMFCModule As clsB310HdwModule
 
                 ' Loops 13 and 14 map to module 10, 15 to 11, 16 to 12, 17 to 13 and 18 to 14, so
                 ' the index stays within the 0 to 14 range ScaleInput accepts.
                 If miLpNumber = 13 Then
-                    vGainLoop = moController(10)
+                    vTMFCModule = moController(10)
                 ElseIf miLpNumber = 18 Then
-                    vGainLoop = moController(14)
+                    vTMFCModule = moController(14)
                 Else
-                    vGainLoop = moController(10 + miLpNumber - 14)
+                    vTMFCModule = moController(10 + miLpNumber - 14)
                 End If
 
                 ' A setpoint below mfOnMdScale divided by the module's turndown ratio is forced to
                 ' zero rather than raised. Example: span 5 and ratio 50 give 0.1, so a setpoint of
                 ' 0.08 becomes 0. A ratio of zero or less skips this check.
-                If vGainLoop.TMFCTurnDownRatio > 0.0 Then
-                    Dim vTemp As Single = mfOnMdScale / vGainLoop.TMFCTurnDownRatio
+                If vTMFCModule.TMFCTurnDownRatio > 0.0 Then
+                    Dim vTemp As Single = mfOnMdScale / vTMFCModule.TMFCTurnDownRatio
                     If mfSetPt < vTemp Then mfSetPt = 0.0
                 End If
             End If
