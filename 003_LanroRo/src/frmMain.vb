@@ -168,9 +168,9 @@ Public Class frmMain
             End If
             TP.PrivilegeCount = 1
             TP.theLuid = TempLUID
-            ' 2 is SE_PRIVILEGE_ENABLED. ExitWindowsEx refuses to reboot unless
+            ' ExitWindowsEx refuses to reboot unless
             ' SeShutdownPrivilege is enabled on the token first.
-            TP.Attributes = 2
+            TP.Attributes = Win32.SE_PRIVILEGE_ENABLED
 
             RetVal = Win32.AdjustTokenPrivileges(hProcessToken, 0, TP, 0, 0, 0)
             If RetVal = False Then
@@ -240,7 +240,7 @@ Public Class frmMain
     End Sub
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Try
-            Win32.ShellExecute(0, "open", "C:\windows\system32\mmc.exe", "C:\windows\system32\devmgmt.msc", "C:\windows\system32", 1)
+            Win32.ShellExecute(0, "open", "C:\windows\system32\mmc.exe", "C:\windows\system32\devmgmt.msc", "C:\windows\system32", Win32.SW_SHOWNORMAL)
 
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -301,8 +301,8 @@ Public Class frmMain
             DriveName = "\\.\C:"
             BuildUnicodeArray(DriveName, DriveByteArray)
             EwfHandle = Win32.EwfMgrOpenProtected(DriveByteArray)
-            ' -1 is INVALID_HANDLE_VALUE, returned when no protected volume matches the name.
-            If EwfHandle = -1 Then
+            ' INVALID_HANDLE_VALUE is returned when no protected volume matches the name.
+            If EwfHandle = Win32.INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Exit Sub
             End If
@@ -327,7 +327,7 @@ Public Class frmMain
             DriveName = "\\.\C:"
             BuildUnicodeArray(DriveName, DriveByteArray)
             EwfHandle = Win32.EwfMgrOpenProtected(DriveByteArray)
-            If EwfHandle = -1 Then
+            If EwfHandle = Win32.INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Exit Sub
             End If
@@ -354,7 +354,7 @@ Public Class frmMain
             DriveName = "\\.\C:"
             BuildUnicodeArray(DriveName, DriveByteArray)
             EwfHandle = Win32.EwfMgrOpenProtected(DriveByteArray)
-            If EwfHandle = -1 Then
+            If EwfHandle = Win32.INVALID_HANDLE_VALUE Then
                 MsgBox("EwfMgrOpenProtected failed - make sure volume exists.")
                 Exit Sub
             End If
