@@ -19,7 +19,7 @@ Public Class LanroRoTests
         Directory.Delete(StateDir, True)
     End Sub
 
-    ''' <summary>Job 2: Browse picks a program, the keyboard edits the path in the Run box, Run starts it.</summary>
+    ''' <summary>Browse picks a program, the keyboard edits the path in the Run box, Run starts it.</summary>
     <Fact>
     Public Sub Run_BrowseEditOnKeyboardAndStart()
         Dim marker As String = Path.Combine(StateDir, "ran")
@@ -40,7 +40,7 @@ Public Class LanroRoTests
         Assert.True(WaitFor(Function() File.Exists(marker), 10), "the program in the Run box did not run")
     End Sub
 
-    ''' <summary>Job 3: the keyboard given a started process types into it; Enter sends the line and clears
+    ''' <summary>The keyboard given a started process types into it; Enter sends the line and clears
     ''' the label, the keyboard stays open until Close.</summary>
     <Fact>
     Public Sub Keyboard_TypesIntoAStartedProcess()
@@ -69,7 +69,7 @@ Public Class LanroRoTests
         End Using
     End Sub
 
-    ''' <summary>Job 4: ReBoot enables the shutdown privilege and asks for a forced reboot (EWX_REBOOT Or EWX_FORCE).</summary>
+    ''' <summary>ReBoot enables the shutdown privilege and asks for a forced reboot (EWX_REBOOT Or EWX_FORCE).</summary>
     <Fact>
     Public Sub Reboot_ReachesExitWindowsEx()
         RunUI(Sub()
@@ -81,7 +81,7 @@ Public Class LanroRoTests
         Assert.EndsWith("flags=6 reason=0", File.ReadAllText(Path.Combine(StateDir, "ExitWindowsEx.log")).Trim())
     End Sub
 
-    ''' <summary>Job 5: Enable, Disable and Commit act on the write filter of C:, and a volume that is not
+    ''' <summary>Enable, Disable and Commit act on the write filter of C:, and a volume that is not
     ''' protected is refused.</summary>
     <Fact>
     Public Sub Ewf_EnableDisableCommit()
@@ -102,7 +102,7 @@ Public Class LanroRoTests
               End Sub)
     End Sub
 
-    ''' <summary>Job 6: QUAVOVEX Control is refused while R320 runs; with none of the three running it tries to
+    ''' <summary>QUAVOVEX Control is refused while R320 runs; with none of the three running it tries to
     ''' start C:\NBSCTL\nbsctl.exe, which does not exist here, and says so.</summary>
     <Fact>
     Public Sub QuavovexControl_RefusedWhileR320Runs()
