@@ -71,7 +71,7 @@ Partial Public Class clsBF315Unit
             ' into the low byte, so the reply can be routed back by handle. Example: GoodCount
             ' (code 32) of HdwMod3 gives 2 + 32 * 256 = 8194. Field codes must stay distinct
             ' across all items.
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 26 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareModuleName * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -83,7 +83,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 29 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HDWMODINFO * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -95,7 +95,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 30 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareModuleType * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -107,7 +107,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 31 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HDWMODACT * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -119,7 +119,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 32 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareModuleGood * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -131,7 +131,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 33 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HDWMODERR * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -143,7 +143,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 34 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareModuleTmfc * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -157,7 +157,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
             ' Codes 67 to 71 sit directly after the OutOvr range (51 to 66), so the
             ' device-count loops below must not be widened without moving these codes.
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 67 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareTmfcModel * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -169,7 +169,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 68 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareTmfcId * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -181,7 +181,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 69 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareTmfcTurnDown * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -193,7 +193,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 70 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareTmfcCalPoint * 256)
             nCurItm += 1
 
             For dv As Integer = 0 To 15
@@ -207,7 +207,7 @@ Partial Public Class clsBF315Unit
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
                 ' OutPct takes codes 35 to 50, one per device Dev1 to Dev16.
-                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (35 + dv) * 256)
+                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (ItemType.HDWDEV1OUT + dv) * 256)
                 nCurItm += 1
             Next
 
@@ -222,7 +222,7 @@ Partial Public Class clsBF315Unit
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
                 ' OutOvr takes codes 51 to 66, directly after the OutPct range.
-                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (51 + dv) * 256)
+                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (ItemType.HardwareDevice1Override + dv) * 256)
                 nCurItm += 1
             Next
 
@@ -237,7 +237,7 @@ Partial Public Class clsBF315Unit
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
                 moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
                 ' RawInp takes codes 147 to 154 for Dev1 to Dev8.
-                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (147 + dv) * 256)
+                moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + (ItemType.HDWRAWIN1 + dv) * 256)
                 nCurItm += 1
             Next
 
@@ -251,7 +251,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 27 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareProbeInfo * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -263,7 +263,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 28 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HardwareProbeCal * 256)
             nCurItm += 1
 
             moTMFCHdwGrp.Items(nCurItm) = New xmlda.SubscribeRequestItem
@@ -275,7 +275,7 @@ Partial Public Class clsBF315Unit
             moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
             moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + 71 * 256)
+            moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(quavoVex + ItemType.HDWPRECAL * 256)
             nCurItm += 1
 
             quavoVex += 1
@@ -295,7 +295,7 @@ Partial Public Class clsBF315Unit
         ' The low byte 31 is outside the module range 0 to 14, so these handles cannot clash
         ' with the per-module Active (code 31) and TMFCAsgn (code 34) items. 31 * 256 + 31 =
         ' 7967.
-        moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(31 * 256 + 31)
+        moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(ItemType.HDWMODACT * 256 + 31)
         nCurItm += 1
 
 
@@ -308,7 +308,7 @@ Partial Public Class clsBF315Unit
         moTMFCHdwGrp.Items(nCurItm).EnableBufferingSpecified = True
         moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRate = 2000
         moTMFCHdwGrp.Items(nCurItm).RequestedSamplingRateSpecified = True
-        moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(34 * 256 + 31)
+        moTMFCHdwGrp.Items(nCurItm).ClientItemHandle = CStr(ItemType.HardwareModuleTmfc * 256 + 31)
         nCurItm += 1
 
 

@@ -203,9 +203,9 @@ Partial Public Class clsBF315Unit
                             Select Case Md
                                 Case 31
                                     Select Case It
-                                        Case 31 'control program active state
+                                        Case ItemType.HDWMODACT 'control program active state
                                             mbNewTMFCAct = srl.Items(i).Value
-                                        Case 34 'Selected TMFC for operation
+                                        Case ItemType.HardwareModuleTmfc 'Selected TMFC for operation
                                             msNewTMFC = srl.Items(i).Value
                                     End Select
 
