@@ -28,7 +28,7 @@ Partial Public Class MaintenancePanel
             .SetItemVal("Units", "pH")
             .SetItemVal("DecimalPlaces", "2")
             .SetItemVal("EnableCalibration", "True")
-            .SetItemVal("OutputAction", CStr(4))
+            .SetItemVal("OutputAction", CStr(clsBF315Loop.Action.AC_2CH_DIRECT))
             If Primary = True Then
                 .SetItemVal("Primary1", "True")
             Else
@@ -38,16 +38,16 @@ Partial Public Class MaintenancePanel
             ' LT_DGPH. The keep test accepts LT_DGPH only for 4 to 7.
             If DevAsgn < 4 Then
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_PH))) 'pH 
-                .SetItemVal("InputType", CStr(4))
+                .SetItemVal("InputType", CStr(InType.IT_PH))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "12")
                 .SetItemVal("CascadeLowLimit", "2")
             Else
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_DGPH))) 'pH DG
-                .SetItemVal("InputType", CStr(13))
+                .SetItemVal("InputType", CStr(InType.IT_ISM))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "12")
                 .SetItemVal("CascadeLowLimit", "2")
             End If
@@ -137,7 +137,7 @@ Partial Public Class MaintenancePanel
             .SetItemVal("Units", "pH")
             .SetItemVal("DecimalPlaces", "2")
             .SetItemVal("EnableCalibration", "True")
-            .SetItemVal("OutputAction", CStr(4))
+            .SetItemVal("OutputAction", CStr(clsBF315Loop.Action.AC_2CH_DIRECT))
             If Primary = True Then
                 .SetItemVal("Primary1", "True")
             Else
@@ -145,16 +145,16 @@ Partial Public Class MaintenancePanel
             End If
             If DevAsgn < 4 Then
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_PH))) 'pH 
-                .SetItemVal("InputType", CStr(14))
+                .SetItemVal("InputType", CStr(InType.IT_1PH))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "12")
                 .SetItemVal("CascadeLowLimit", "2")
             Else
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_DGPH))) 'pH DG
-                .SetItemVal("InputType", CStr(13))
+                .SetItemVal("InputType", CStr(InType.IT_ISM))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "12")
                 .SetItemVal("CascadeLowLimit", "2")
             End If
@@ -246,25 +246,25 @@ Partial Public Class MaintenancePanel
             End If
             If InpMod = 1 And DevAsgn < 4 Then
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_DO))) 'sDO 
-                .SetItemVal("InputType", CStr(5))
+                .SetItemVal("InputType", CStr(InType.IT_DO))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("SetpointHighLimit", "200")
                 .SetItemVal("CascadeHighLimit", "100")
                 .SetItemVal("SetpointLowLimit", "0")
                 .SetItemVal("CascadeLowLimit", "0")
             ElseIf InpMod = 1 And DevAsgn < 8 Then
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_DGDO))) 'sDO DG
-                .SetItemVal("InputType", CStr(13))
+                .SetItemVal("InputType", CStr(InType.IT_ISM))
                 .SetItemVal("InputModule", "1")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "100")
                 .SetItemVal("CascadeLowLimit", "0")
             ElseIf InpMod = 9 And DevAsgn < 4 Then
                 .SetItemVal("LoopType", CStr(CInt(LpType.LT_SSDO))) 'sDO SS
-                .SetItemVal("InputType", CStr(10))
+                .SetItemVal("InputType", CStr(InType.IT_SSDO))
                 .SetItemVal("InputModule", "9")
-                .SetItemVal("InputDevice", CStr(CInt(DevAsgn)))
+                .SetItemVal("InputDevice", CStr(DevAsgn))
                 .SetItemVal("CascadeHighLimit", "100")
                 .SetItemVal("CascadeLowLimit", "0")
             End If
