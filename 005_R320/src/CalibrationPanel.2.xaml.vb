@@ -271,7 +271,7 @@ Partial Public Class CalibrationPanel
             End If
             If numPopup.ShowDialog Then
                 If meLpType = clsBF315Loop.LpType.LT_DGPH Then
-                    _unit.ProbeCalpH1(iOptoDOMod, iDevice) = CType(numPopup.ReturnValue, Single)
+                    _unit.ProbeCalpH1(iOptoDOMod, iDevice) = numPopup.ReturnValue
                     _unit.ProbeCalmV1(iOptoDOMod, iDevice) = CType(txtRaw.Text, Single)
                     _unit.SaveProbeCalData(iOptoDOMod, iDevice, DateTime.Now)
                     _unit.Loops(_selectedLoop).ZeroStandard = 0.0!
@@ -285,7 +285,7 @@ Partial Public Class CalibrationPanel
                 ElseIf meLpType = clsBF315Loop.LpType.LT_DGRX Then
                     ' CInt rounds the displayed raw text to a whole number for the integer offset.
                     _unit.Loops(_selectedLoop).InputOffset = CInt(txtRaw.Text)
-                    _unit.Loops(_selectedLoop).ZeroStandard = CType(numPopup.ReturnValue, Single)
+                    _unit.Loops(_selectedLoop).ZeroStandard = numPopup.ReturnValue
                     miRefreshDelay = 5
                 ElseIf meLpType = clsBF315Loop.LpType.LT_DGC2 Then
                     _unit.Loops(_selectedLoop).ZeroStandard = CType(ZeroStdText.Text, Single) + numPopup.ReturnValue - CType(PvText.Text, Single)
@@ -294,7 +294,7 @@ Partial Public Class CalibrationPanel
                     ' The current raw input becomes the offset and the entered value the
                     ' ZeroStandard. Span gain is later computed relative to this pair.
                     _unit.Loops(_selectedLoop).InputOffset = _unit.Loops(_selectedLoop).RawInput
-                    _unit.Loops(_selectedLoop).ZeroStandard = CType(numPopup.ReturnValue, Single)
+                    _unit.Loops(_selectedLoop).ZeroStandard = numPopup.ReturnValue
                     miRefreshDelay = 5
                 End If
             End If
@@ -306,11 +306,11 @@ Partial Public Class CalibrationPanel
             numPopup.SetLimits(0.0, 100.0)
             If numPopup.ShowDialog Then
                 If _selectedLoop = NUM_LOOPS Then
-                    _unit.Level1Sensitivity = CType(numPopup.ReturnValue, Single)
+                    _unit.Level1Sensitivity = numPopup.ReturnValue
                 ElseIf (_selectedLoop = 33) Then
-                    _unit.Level2Sensitivity = CType(numPopup.ReturnValue, Single)
+                    _unit.Level2Sensitivity = numPopup.ReturnValue
                 ElseIf (_selectedLoop = 34) Then
-                    _unit.Level3Sensitivity = CType(numPopup.ReturnValue, Single)
+                    _unit.Level3Sensitivity = numPopup.ReturnValue
                 End If
             End If
             mbFreeze = False
@@ -402,7 +402,7 @@ Partial Public Class CalibrationPanel
                     ' give a zero slope, so the span error is shown instead.
                     If ((CType(txtRaw.Text, Single) - _unit.ProbeCalmV1(iOptoDOMod, iDevice)) <> 0.0!) Then
                         _unit.ProbeCalmV2(iOptoDOMod, iDevice) = CType(txtRaw.Text, Single)
-                        _unit.ProbeCalpH2(iOptoDOMod, iDevice) = CType(numPopup.ReturnValue, Single)
+                        _unit.ProbeCalpH2(iOptoDOMod, iDevice) = numPopup.ReturnValue
                         _unit.SaveProbeCalData(iOptoDOMod, iDevice, DateTime.Now)
                         _unit.Loops(_selectedLoop).ZeroStandard = 0.0!
                         miRefreshDelay = 5
@@ -631,7 +631,7 @@ Partial Public Class CalibrationPanel
                 numPopup.SetExistingValue("Set Zero", txtCalP3.Text)
                 numPopup.SetLimits(2.0, 12.0)
                 If numPopup.ShowDialog Then
-                    _unit.ProbeCalpH1(iOptoDOMod, iDevice) = CType(numPopup.ReturnValue, Single)
+                    _unit.ProbeCalpH1(iOptoDOMod, iDevice) = numPopup.ReturnValue
                     _unit.ProbeCalmV1(iOptoDOMod, iDevice) = CType(txtRaw.Text, Single)
                     _unit.SaveProbeCalData(iOptoDOMod, iDevice, DateTime.Now)
                     _unit.Loops(_selectedLoop).ZeroStandard = 0.0!

@@ -1453,7 +1453,7 @@ Partial Public Class UCUltCasc
         If Not (FromLpNum < 0 Or moCascPts.Count < 1) Then
 
             For Each keyy As Single In moCascPts.Keys
-                Dim OutPct As Single = CSng(keyy)
+                Dim OutPct As Single = keyy
                 Dim NewRow As New UltCascParameters
                 Dim VarArray As String() = moCascPts.Item(OutPct)
 

@@ -89,7 +89,7 @@ Partial Public Class WinKbd
     Public ReadOnly Property ReturnValue() As String
         Get
 
-            Return (CStr(m_returnVal))
+            Return m_returnVal
         End Get
     End Property
 
@@ -645,7 +645,7 @@ Partial Public Class WinKbd
     Public ReadOnly Property UserName() As String
         Get
 
-            Return (CStr(txtUserName.Text))
+            Return txtUserName.Text
         End Get
     End Property
 
@@ -655,7 +655,7 @@ Partial Public Class WinKbd
     Public ReadOnly Property Password() As String
         Get
 
-            Return (CStr(m_PW))
+            Return m_PW
         End Get
     End Property
 
@@ -666,7 +666,7 @@ Partial Public Class WinKbd
     Public ReadOnly Property ConfirmText() As String
         Get
 
-            Return (CStr(m_CFm))
+            Return m_CFm
         End Get
     End Property
 

@@ -245,7 +245,7 @@ Public Class clsNetEnum
                     ' Entries lie back to back in the buffer. The pointer advances by the
                     ' marshaled structure size, e.g. 24 bytes with 4-byte pointers (six 4-byte
                     ' fields).
-                    Dim curPtr As Integer = CInt(dh)
+                    Dim curPtr As Integer = dh
                     Dim index As Integer = 0
 
                     While index < tot

@@ -208,8 +208,8 @@ Public Class AdvCascadeControl
                     ' CalSpanGain of 1, and always in the OFF state.
                     mo315Unit.Loops(i).CascadeFrom = FromLpNum
                     mo315Unit.Loops(i).CascadeEnable = False ' it will always come up as OFF.
-                    mo315Unit.Loops(i).CascadeLoLim = CSng(mo315Unit.Loops(i).SPLowLimit)
-                    mo315Unit.Loops(i).CascadeHiLim = CSng(mo315Unit.Loops(i).SPHighLimit)
+                    mo315Unit.Loops(i).CascadeLoLim = mo315Unit.Loops(i).SPLowLimit
+                    mo315Unit.Loops(i).CascadeHiLim = mo315Unit.Loops(i).SPHighLimit
                     mo315Unit.Loops(i).CascadeOffset = 0.0
                     mo315Unit.Loops(i).CalSpanGain = 1.0
                 End If

@@ -1217,9 +1217,9 @@ Partial Public Class ProfileControl
     Private Function PickMinScale(ByVal num As Single) As Single
         ' PickMinScale
         If num < 0 Then
-            Dim posnum As Single = CSng(-num)
+            Dim posnum As Single = -num
             posnum = PickMaxScale(posnum)
-            Return CSng(-posnum)
+            Return -posnum
         Else
             Return 0
         End If

@@ -170,8 +170,8 @@ Partial Public Class PumpsSummaryControl
                     If Lp = LpPa.LpId Then
                         ' The decimal places come from the loop. For example, DecimalPlaces 2
                         ' builds format "F2", which shows a setpoint of 37.5 as "37.50".
-                        LpPa.LpSPs = CStr(mo315Unit.Loops(Lp).SetPoint.ToString("F" & CStr(mo315Unit.Loops(Lp).DecimalPlaces)))
-                        LpPa.LpPVs = CStr(mo315Unit.Loops(Lp).CurrValue.ToString("F" & CStr(mo315Unit.Loops(Lp).DecimalPlaces)))
+                        LpPa.LpSPs = mo315Unit.Loops(Lp).SetPoint.ToString("F" & CStr(mo315Unit.Loops(Lp).DecimalPlaces))
+                        LpPa.LpPVs = mo315Unit.Loops(Lp).CurrValue.ToString("F" & CStr(mo315Unit.Loops(Lp).DecimalPlaces))
                         ' A supervisory shutdown takes precedence over the control mode in the
                         ' Mode column.
                         If mo315Unit.Loops(LpPa.LpId).SupvShutDown Then

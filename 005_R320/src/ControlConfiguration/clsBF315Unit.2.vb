@@ -300,7 +300,7 @@ Partial Public Class clsBF315Unit
             Dim hndl As Integer
             ' The loop number is the low byte and the item type is the upper part, using the same
             ' packing as the hardware handles.
-            hndl = CInt(LpNum + 256 * Item)
+            hndl = LpNum + 256 * Item
             If Item = ItemType.AlarmAck Then
                 ' Server item names use 1-based loop numbers, so loop index 0 is Loop1.
                 ItmNm = msCtrlName & ".Loop" & CStr(LpNum + 1) & ".AckAlarm"
