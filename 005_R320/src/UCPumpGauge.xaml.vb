@@ -629,7 +629,7 @@ Partial Public Class UCPumpGauge
                     pumpDirDelay -= 1
                 End If
 
-                If moLoop.ControlMode = 0 Then btnManual.IsChecked = False
+                If moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF Then btnManual.IsChecked = False
             End If
         Catch ex As Exception
             MsgBox(ex.Message + vbCrLf + vbCrLf + ex.StackTrace, MsgBoxStyle.Critical, "ERROR:Pump-Update")
@@ -917,7 +917,7 @@ Partial Public Class UCPumpGauge
                     moLoop.CascadeEnable = False
                     ' Clearing the duty keeps a running loop on in manual rather than turning it
                     ' off.
-                    If moLoop.ControlMode <> 0 Then moLoop.ControlMode = clsBF315Loop.ContMode.CM_MANUAL
+                    If moLoop.ControlMode <> clsBF315Loop.ContMode.CM_OFF Then moLoop.ControlMode = clsBF315Loop.ContMode.CM_MANUAL
                     If moLoop.CascadeEnable Or moLoop.ProfileEnabled Then
                         lblCsd1.Foreground = Me.FindResource("mBlue")
                         btnCsd.Source = imgCscOn.Source
@@ -1015,7 +1015,7 @@ Partial Public Class UCPumpGauge
             End Select
 
             ' Off and On are redrawn from ControlMode, whatever the branch above set.
-            If moLoop.ControlMode = 0 Then
+            If moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF Then
                 btnoff.IsChecked = True
                 btnManual.IsChecked = False
             Else
@@ -1159,7 +1159,7 @@ Partial Public Class UCPumpGauge
     Private Sub btnVar_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnVar.Click
         ' Speed type can change only while the loop is off; otherwise the buttons are put back to
         ' match LoopType.
-        If moLoop.ControlMode = 0 Then
+        If moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF Then
             'Type
             moLoop.LoopType = clsBF315Loop.LpType.LT_VSPUMP
             btnFixed.IsChecked = False
@@ -1182,7 +1182,7 @@ Partial Public Class UCPumpGauge
             btnFixed.IsChecked = False
             MsgBox("2-Point calibration is not available for fixed speed pumps.")
         Else
-            If moLoop.ControlMode = 0 Then
+            If moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF Then
                 moLoop.LoopType = clsBF315Loop.LpType.LT_FS_PUMP
                 btnVar.IsChecked = False
                 btnPeriod.Visibility = Windows.Visibility.Visible
@@ -1202,7 +1202,7 @@ Partial Public Class UCPumpGauge
         ' Direction changes only while the loop is off. Clicking the direction already active just
         ' re-checks it, since a toggle click would otherwise clear it.
         If moLoop.Primary = False Then
-            If moLoop.ControlMode <> 0 Then
+            If moLoop.ControlMode <> clsBF315Loop.ContMode.CM_OFF Then
                 If moLoop.Primary Then                             'Rotates clockwise if flags says so
                     btnRotClk.IsChecked = True
                     btnRotClk.Content = Me.FindResource("btnRotClkOn")
@@ -1233,7 +1233,7 @@ Partial Public Class UCPumpGauge
 
     Private Sub btnRotAClk_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnRotAClk.Click
         If moLoop.Primary Then
-            If moLoop.ControlMode <> 0 Then
+            If moLoop.ControlMode <> clsBF315Loop.ContMode.CM_OFF Then
                 If moLoop.Primary Then                             'Rotates clockwise if flags says so
                     btnRotClk.IsChecked = True
                     btnRotClk.Content = Me.FindResource("btnRotClkOn")
@@ -1420,7 +1420,7 @@ Partial Public Class UCPumpGauge
         ' Two-point calibration needs a 100% calibration first. The constructor ticks this box
         ' whenever CalSpanGain is above 0.
         If radMethod.IsChecked = True Then
-            If Me.CurPumpLoopType = 2 Then
+            If Me.CurPumpLoopType = clsBF315Loop.LpType.LT_FS_PUMP Then
                 radMethod.IsChecked = False
                 MsgBox("2-Point calibration is only available on variable speed pumps.")
             ElseIf moLoop.PumpCalFlowRate = 0 Then      'Pump not be 100% calibrated
