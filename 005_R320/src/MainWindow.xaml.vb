@@ -510,7 +510,7 @@ Public Class MainWindow
         ' security is enabled and gLogOffTime is above 0. LogOffTimer counts these 1 s ticks, and
         ' MainWindow_PreviewMouseDown sets it back to 0.
         If OITLocked.Count = 0 Then
-            If CurrentPrivilegeLevel < 100 And gSecurityObj.Enabled = True Then
+            If CurrentPrivilegeLevel < USERLEVELS.SUNDRYPERSN And gSecurityObj.Enabled = True Then
                 If gLogOffTime > 0 Then
                     LogOffTimer = LogOffTimer + 1
                     ' The countdown shows while 1 to 4 seconds remain. Example with gLogOffTime =

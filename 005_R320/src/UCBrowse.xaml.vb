@@ -250,7 +250,7 @@ Partial Public Class SettingsPanel
             ShowNextUnitBtn()
 
             ' Level 0 is administrator. Every other level has the security tab disabled.
-            If PublicData.CurrentPrivilegeLevel = 0 Then       ' ADMIN
+            If PublicData.CurrentPrivilegeLevel = USERLEVELS.ADMINSTRATOR Then       ' ADMIN
                 tbSec.IsEnabled = True
             Else
                 tbSec.IsEnabled = False

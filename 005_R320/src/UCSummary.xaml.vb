@@ -516,7 +516,7 @@ Public Class LoopSummaryControl
 
                 ' Setpoint entry works only in SingleView, with privilege level other than 100 and
                 ' an empty OITLocked.
-                If SingleView = True And PublicData.CurrentPrivilegeLevel <> 100 And PublicData.OITLocked.Count = 0 Then
+                If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     If mo315Unit.Loops(LpId).LoopType <> clsBF315Loop.LpType.LT_NONE Then
                         ' Loops 13 to 22 use the gas setpoint dialog. All others use the numeric
                         ' pad, limited to the loop's setpoint range.
@@ -608,7 +608,7 @@ Public Class LoopSummaryControl
 
                 ' In case you then need the row item itself
                 Dim dataItem As Object = parentDataGridRow.Item
-                If SingleView = True And PublicData.CurrentPrivilegeLevel <> 100 And PublicData.OITLocked.Count = 0 Then
+                If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     LpNumOfContextMenu = CType(dataItem, LoopParameters).LpId
                     e.Handled = True
                     dgCell.Background = FindResource("mWhite")
@@ -667,7 +667,7 @@ Public Class LoopSummaryControl
 
                 ' In case you then need the row item itself
                 Dim dataItem As Object = parentDataGridRow.Item
-                If SingleView = True And PublicData.CurrentPrivilegeLevel <> 100 And PublicData.OITLocked.Count = 0 Then
+                If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     Dim LpNum As clsBF315Loop.LoopNumber = CType(dataItem, LoopParameters).LpId
                     LpNumOfContextMenu = LpNum
                     ' Loops 13 to 22 open gauge calibration in place of the mode menu.
@@ -747,7 +747,7 @@ Public Class LoopSummaryControl
 
                 ' In case you then need the row item itself
                 Dim dataItem As Object = parentDataGridRow.Item
-                If SingleView = True And PublicData.CurrentPrivilegeLevel <> 100 And PublicData.OITLocked.Count = 0 Then
+                If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                     Dim LpNum As clsBF315Loop.LoopNumber = CType(dataItem, LoopParameters).LpId
                     LpNumOfContextMenu = LpNum
                     If LpNum >= 13 And LpNum <= 22 Then
@@ -814,7 +814,7 @@ Public Class LoopSummaryControl
     ''' </summary>
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
         Try
-            If SingleView = True And PublicData.CurrentPrivilegeLevel <> 100 And PublicData.OITLocked.Count = 0 Then
+            If SingleView = True And PublicData.CurrentPrivilegeLevel <> USERLEVELS.SUNDRYPERSN And PublicData.OITLocked.Count = 0 Then
                 Dim LpNum As Integer = CType(sender, ToggleButton).CommandParameter
 
                 ' An empty user-defined slot (24 to 31) opens the add-loop dialog. Any other loop

@@ -226,7 +226,7 @@ Public Class clsSecurity
         End Get
 
         Set(ByVal Value As Boolean)
-            If m_CurrentUser.PrivilegeLevel = 0 Then
+            If m_CurrentUser.PrivilegeLevel = USERLEVELS.ADMINSTRATOR Then
                 'Allow enable/disable if a member of Admin group
                 If Value And Not m_Enabled Then
                     'security being enabled
