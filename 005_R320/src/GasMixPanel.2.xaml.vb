@@ -76,16 +76,16 @@ Partial Public Class GasMixPanel
                         ' 2, 3 and 5 show Mix. Anything else, including mode 4 without cascade,
                         ' shows On with cascade unlit. So cascade is lit only in mode 4, even when
                         ' CascadeEnable is set.
-                        If LP.CascadeEnable = True And _analyzerUnit.GasMixMode = 4 Then
+                        If LP.CascadeEnable = True And _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.On Then
                             txtGasCasc.Foreground = Me.FindResource("mBlue")
                             imgGasCasc.Source = imgCscOn.Source
                             Me.btnGasOff.IsChecked = False
                             Me.btnGasOn.IsChecked = True
                             Me.btnGasMix.IsChecked = False
-                        ElseIf _analyzerUnit.GasMixMode = 3 Or _
-                                _analyzerUnit.GasMixMode = 2 Or _
-                                _analyzerUnit.GasMixMode = 1 Or _
-                                _analyzerUnit.GasMixMode = 5 Then
+                        ElseIf _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Or _
+                                _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Or _
+                                _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
+                                _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Then
                             Me.btnGasMix.IsChecked = True
                             Me.btnGasOff.IsChecked = False
                             Me.btnGasOn.IsChecked = False
@@ -172,7 +172,7 @@ Partial Public Class GasMixPanel
                         ' on the next refresh. The mode buttons further down already see 4, so all
                         ' four are unchecked. Moving this write above the Ch1 block would change
                         ' what the first pass shows.
-                        If _analyzerUnit.NumTMFCs <= 1 Then _analyzerUnit.GasMixMode = 4 '3/18/2015 So that Setcombinedflow will work
+                        If _analyzerUnit.NumTMFCs <= 1 Then _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.On '3/18/2015 So that Setcombinedflow will work
                     Case clsBF315Loop.ContMode.CM_MIX            'CriticalPressure loop associated with Acc Sue/bleed - not used/displayed in Optival ?
                         Me.btnAirMix.IsChecked = True
                         Me.btnAirOff.IsChecked = False
@@ -354,13 +354,13 @@ Partial Public Class GasMixPanel
 
             ' 1 checks btn3Gas, 5 checks btn4Gas, 3 checks btnO2Enrh and 2 checks btnN2Enrh. Any
             ' other value, 4 included, unchecks all four.
-            If _analyzerUnit.GasMixMode = 1 Then
+            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Then
                 btn3Gas.IsChecked = True
-            ElseIf _analyzerUnit.GasMixMode = 5 Then
+            ElseIf _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Then
                 btn4Gas.IsChecked = True
-            ElseIf _analyzerUnit.GasMixMode = 3 Then
+            ElseIf _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                 btnO2Enrh.IsChecked = True
-            ElseIf _analyzerUnit.GasMixMode = 2 Then
+            ElseIf _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                 btnN2Enrh.IsChecked = True
             Else
                 btn3Gas.IsChecked = False : btn4Gas.IsChecked = False : btnN2Enrh.IsChecked = False : btnO2Enrh.IsChecked = False

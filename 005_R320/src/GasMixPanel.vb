@@ -13,14 +13,14 @@ Partial Public Class GasMixPanel
     Private Sub SetCombinedFlowButtons()
 
         If mbOvly = False Then
-            If _analyzerUnit.GasMixMode = 1 Or _analyzerUnit.GasMixMode = 3 Or _analyzerUnit.GasMixMode = 2 Then
+            If _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Or _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                 lblCmbMin.Text = _resourceStrings.GetString("sGM_Min")
                 btnCmbMin.Visibility = Windows.Visibility.Visible
                 lblCmbMax.Text = _resourceStrings.GetString("sGM_Max")
                 btnCmbMax.Visibility = Windows.Visibility.Visible
                 lblCombFlow.Visibility = Windows.Visibility.Visible
                 lblCombFlow2.Visibility = Windows.Visibility.Hidden
-            ElseIf _analyzerUnit.GasMixMode = 5 Then
+            ElseIf _analyzerUnit.GasMixMode = clsBF315Unit.GasMixMd.FourGas Then
                 ' The min label text is not reset here, because the button itself is hidden.
                 btnCmbMin.Visibility = Windows.Visibility.Hidden
                 lblCmbMax.Text = _resourceStrings.GetString("sGM_TCmb")
