@@ -474,8 +474,8 @@ cl_up:
     Private Sub btnCopy_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCopy.Checked
         Dim popupMsg As WinPopupMsg
 
-        Dim slask As Integer = 0
-        Dim slask2 As String = ""
+        Dim iSep As Integer = 0
+        Dim sRecipe As String = ""
 
         If Not lstUnitRcp.SelectedItem Is Nothing Then
             Dim usbDrives As Collection = GetUSBDrives()
@@ -528,10 +528,10 @@ cl_up:
                 ' each miss except the last, the unit configuration is requested again.
                 Do While i < 5
                     Thread.Sleep(2000)
-                    slask2 = _bf315Unit.SelectedRecipeFile
-                    slask = InStr(slask2, "|")
-                    If slask > 1 Then
-                        buttonSelect = Left$(slask2, slask - 1)
+                    sRecipe = _bf315Unit.SelectedRecipeFile
+                    iSep = InStr(sRecipe, "|")
+                    If iSep > 1 Then
+                        buttonSelect = Left$(sRecipe, iSep - 1)
                         If buttonSelect = lstUnitRcp.SelectedItem Then
                             i = 5
                             Exit Do
@@ -547,8 +547,8 @@ cl_up:
                 popupMsg = Nothing
                 ' Only the text after the first "|" is written. For example, "MIX1|data" writes
                 ' "data". With no "|", the whole string is written.
-                If slask > 0 Then slask2 = Right$(slask2, Len(slask2) - slask)
-                rcpFile.Write(slask2)
+                If iSep > 0 Then sRecipe = Right$(sRecipe, Len(sRecipe) - iSep)
+                rcpFile.Write(sRecipe)
                 rcpFile.Flush()
                 rcpFile.Close()
             End If
@@ -568,7 +568,7 @@ cl_up:
                 End If
                 If File.Exists(s + "RECIPES\" + b + ".rcp") Then
                     Dim file As New StreamReader(s + "RECIPES\" + b + ".rcp")
-                    slask2 = file.ReadToEnd
+                    sRecipe = file.ReadToEnd
                     Dim bfound As Boolean = False
                     For Each itm As String In lstUnitRcp.Items
                         Dim SelectedName As String
@@ -595,7 +595,7 @@ cl_up:
                     End If
                 End If
                 ' The parentheses pass b as an expression, so a ByRef parameter cannot change b.
-                _bf315Unit.StoreRecipeFile((b), slask2)
+                _bf315Unit.StoreRecipeFile((b), sRecipe)
             End If
         End If
         btnCopy.IsChecked = False

@@ -816,34 +816,34 @@ Partial Public Class WinAddLoop
     ''' </summary>
     Private Sub Swap_Loops(LpNumber As Int16)
         Try
-            Dim LoopOnje As clsBF315Loop = BF315Unit.Loops(LpNumber)
+            Dim LoopOne As clsBF315Loop = BF315Unit.Loops(LpNumber)
             Dim LoopTwo As clsBF315Loop = BF315Unit.Loops(LpNumber + 1)
-            LoopOnje.LpName = LoopTwo.LpName
-            LoopOnje.AliasName = LoopTwo.AliasName
-            LoopOnje.LoopType = LoopTwo.LoopType
-            LoopOnje.Active = LoopTwo.Active
-            LoopOnje.InputDevice = LoopTwo.InputDevice
-            LoopOnje.InputType = LoopTwo.InputType
-            LoopOnje.InputModule = LoopTwo.InputModule
-            LoopOnje.OutputModuleA = LoopTwo.OutputModuleA
-            LoopOnje.OutputModuleB = LoopTwo.OutputModuleB
-            LoopOnje.OutputADevice = LoopTwo.OutputADevice
-            LoopOnje.OutputBDevice = LoopTwo.OutputBDevice
-            LoopOnje.OutputTypeA = LoopTwo.OutputTypeA
-            LoopOnje.OutputTypeB = LoopTwo.OutputTypeB
-            LoopOnje.InputModule = LoopTwo.InputModule
-            LoopOnje.EnableCalibration = LoopTwo.EnableCalibration
-            LoopOnje.SPLowLimit = LoopTwo.SPLowLimit
-            LoopOnje.SPHighLimit = LoopTwo.SPHighLimit
-            LoopOnje.PGain = LoopTwo.PGain
-            LoopOnje.IGain = LoopTwo.IGain
-            LoopOnje.NormConst = LoopTwo.NormConst
-            LoopOnje.SetPoint = LoopTwo.SetPoint
-            LoopOnje.ControlMode = LoopTwo.ControlMode
-            LoopOnje.Units = LoopTwo.Units
-            LoopOnje.InputOffset = LoopTwo.InputOffset
-            LoopOnje.CalSpanGain = LoopTwo.CalSpanGain
-            LoopOnje.ZeroStandard = LoopTwo.ZeroStandard
+            LoopOne.LpName = LoopTwo.LpName
+            LoopOne.AliasName = LoopTwo.AliasName
+            LoopOne.LoopType = LoopTwo.LoopType
+            LoopOne.Active = LoopTwo.Active
+            LoopOne.InputDevice = LoopTwo.InputDevice
+            LoopOne.InputType = LoopTwo.InputType
+            LoopOne.InputModule = LoopTwo.InputModule
+            LoopOne.OutputModuleA = LoopTwo.OutputModuleA
+            LoopOne.OutputModuleB = LoopTwo.OutputModuleB
+            LoopOne.OutputADevice = LoopTwo.OutputADevice
+            LoopOne.OutputBDevice = LoopTwo.OutputBDevice
+            LoopOne.OutputTypeA = LoopTwo.OutputTypeA
+            LoopOne.OutputTypeB = LoopTwo.OutputTypeB
+            LoopOne.InputModule = LoopTwo.InputModule
+            LoopOne.EnableCalibration = LoopTwo.EnableCalibration
+            LoopOne.SPLowLimit = LoopTwo.SPLowLimit
+            LoopOne.SPHighLimit = LoopTwo.SPHighLimit
+            LoopOne.PGain = LoopTwo.PGain
+            LoopOne.IGain = LoopTwo.IGain
+            LoopOne.NormConst = LoopTwo.NormConst
+            LoopOne.SetPoint = LoopTwo.SetPoint
+            LoopOne.ControlMode = LoopTwo.ControlMode
+            LoopOne.Units = LoopTwo.Units
+            LoopOne.InputOffset = LoopTwo.InputOffset
+            LoopOne.CalSpanGain = LoopTwo.CalSpanGain
+            LoopOne.ZeroStandard = LoopTwo.ZeroStandard
         Catch ex As Exception
             If debugMsg_Popup Then MsgBox(ex.ToString)
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)
@@ -856,29 +856,29 @@ Partial Public Class WinAddLoop
     ''' </summary>
     Private Sub Clear_Loop(LpNumber As Int16)
         Try
-            Dim LoopOnje As clsBF315Loop = BF315Unit.Loops(LpNumber)
-            LoopOnje.LoopType = clsBF315Loop.LpType.LT_NONE
-            LoopOnje.InputType = clsBF315Loop.InType.IT_NONE
-            LoopOnje.Active = False
-            LoopOnje.AliasName = ""
-            LoopOnje.LpName = ""
-            LoopOnje.InputDevice = 0
-            LoopOnje.InputModule = 0
-            LoopOnje.OutputModuleA = 0
-            LoopOnje.OutputModuleB = 0
-            LoopOnje.OutputADevice = 0
-            LoopOnje.OutputBDevice = 0
-            LoopOnje.OutputTypeA = clsBF315Loop.OutType.OT_NONE
-            LoopOnje.OutputTypeB = clsBF315Loop.OutType.OT_NONE
-            LoopOnje.InputOffset = 0
-            LoopOnje.CalSpanGain = 0
-            LoopOnje.ZeroStandard = 0
-            LoopOnje.EnableCalibration = False
-            LoopOnje.SPLowLimit = 0
-            LoopOnje.SPHighLimit = 0
-            LoopOnje.PGain = 0
-            LoopOnje.IGain = 0
-            LoopOnje.Units = ""
+            Dim LoopOne As clsBF315Loop = BF315Unit.Loops(LpNumber)
+            LoopOne.LoopType = clsBF315Loop.LpType.LT_NONE
+            LoopOne.InputType = clsBF315Loop.InType.IT_NONE
+            LoopOne.Active = False
+            LoopOne.AliasName = ""
+            LoopOne.LpName = ""
+            LoopOne.InputDevice = 0
+            LoopOne.InputModule = 0
+            LoopOne.OutputModuleA = 0
+            LoopOne.OutputModuleB = 0
+            LoopOne.OutputADevice = 0
+            LoopOne.OutputBDevice = 0
+            LoopOne.OutputTypeA = clsBF315Loop.OutType.OT_NONE
+            LoopOne.OutputTypeB = clsBF315Loop.OutType.OT_NONE
+            LoopOne.InputOffset = 0
+            LoopOne.CalSpanGain = 0
+            LoopOne.ZeroStandard = 0
+            LoopOne.EnableCalibration = False
+            LoopOne.SPLowLimit = 0
+            LoopOne.SPHighLimit = 0
+            LoopOne.PGain = 0
+            LoopOne.IGain = 0
+            LoopOne.Units = ""
         Catch ex As Exception
             If debugMsg_Popup Then MsgBox(ex.ToString)
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & System.Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)

@@ -61,7 +61,7 @@ Partial Public Class CalibrationPanel
                         ' stored 120.0 gives 0 and shows the error popup; 150.0 against 120.0
                         ' gives 30 and is stored.
                         If (CSng(txtRaw.Text) - _unit.ProbeCalmV1(slot, chan)) = 0 Then
-                            Dim poppy = New WinPopupMsg() With {
+                            Dim popup = New WinPopupMsg() With {
                                         .Header = _resourceManager.GetString("R320"),
                                         .Message = _resourceManager.GetString("sSpanErr"),
                                         .OKButton = True
@@ -71,10 +71,10 @@ Partial Public Class CalibrationPanel
                             ' The popup is placed 200 px left of and 10 px below the Span button's
                             ' screen position.
                             location = btnSpan.PointToScreen(New Point(-200, 10))
-                            poppy.Left = location.X
-                            poppy.Top = location.Y
+                            popup.Left = location.X
+                            popup.Top = location.Y
 
-                            poppy.ShowDialog()
+                            popup.ShowDialog()
                         Else
                             ' The second-point mV and pH are written before SaveProbeCalData, so
                             ' the save includes them. ZeroStandard is cleared only after a span is

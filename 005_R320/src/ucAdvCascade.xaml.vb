@@ -257,7 +257,7 @@ Public Class AdvCascadeControl
         Dim k As Integer
         Dim iDecPlaces As Integer
         Dim SP As Single
-        Dim W5 As Single
+        Dim OFS As Single
         Dim GN As Single
 
         k = 0
@@ -281,18 +281,18 @@ Public Class AdvCascadeControl
                 SP = mo315Unit.Loops(i).CascadeHiLim
                 btnEndSP(k).Content = SP.ToString("F" & iDecPlaces)
 
-                W5 = mo315Unit.Loops(i).CascadeOffset
-                btnStOU(k).Content = W5.ToString("F1")
+                OFS = mo315Unit.Loops(i).CascadeOffset
+                btnStOU(k).Content = OFS.ToString("F1")
 
                 ' End OUT% is not stored; it is rebuilt from gain and offset as 100 / gain +
                 ' offset, so gain 2 and offset 10 show 60.0. A zero gain shows 100 + offset.
                 GN = mo315Unit.Loops(i).CascadeGain
                 If GN = 0.0 Then
-                    SP = 100.0F + W5
+                    SP = 100.0F + OFS
                 Else
-                    SP = (100.0F / GN) + W5
-                    If W5 > 100.0 Then W5 = 100.0
-                    If W5 < -100.0 Then W5 = -100.0
+                    SP = (100.0F / GN) + OFS
+                    If OFS > 100.0 Then OFS = 100.0
+                    If OFS < -100.0 Then OFS = -100.0
                 End If
                 btnEndOU(k).Content = SP.ToString("F1")
                 k = k + 1
