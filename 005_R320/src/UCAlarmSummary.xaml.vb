@@ -474,8 +474,7 @@ Partial Public Class AlarmSummaryControl
                 End If
                 Dim ctl As DataGrid = ItemsControl.ItemsControlFromItemContainer(row)
                 Dim index As Integer = ctl.ItemContainerGenerator.IndexFromContainer(row)
-                Dim LpId = CType(row.Item, AlarmParameters).Id
-                Return LpId
+                Return CType(row.Item, AlarmParameters).Id
             Else
                 Return -1
             End If

@@ -52,8 +52,7 @@ Partial Public Class GasMixPanel
         Get
             ' The divider visual is one extra child after those of the base control. The count
             ' must include it or WPF would never render it.
-            Dim L As Integer = MyBase.VisualChildrenCount + 1
-            Return L
+            Return MyBase.VisualChildrenCount + 1
         End Get
     End Property
 

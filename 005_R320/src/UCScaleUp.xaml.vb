@@ -714,8 +714,7 @@ Public Class ScaleUpControl
     Protected Overrides ReadOnly Property VisualChildrenCount() As Integer
         Get
             'Return the number of base children plus the static visual
-            Dim N As Integer = MyBase.VisualChildrenCount + 1
-            Return N
+            Return MyBase.VisualChildrenCount + 1
         End Get
     End Property
 
