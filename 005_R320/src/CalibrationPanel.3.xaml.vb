@@ -91,22 +91,22 @@ Partial Public Class CalibrationPanel
 
             Dim calState As Integer = _unit.AutoCalState
             Select Case calState
-                Case 0
+                Case AutoCalState.CAL_IDLE
                     lstStatus.Text = _resourceManager.GetString("sIdle")
-                Case 1
+                Case AutoCalState.CAL_POLARIZE
                     lstStatus.Text = _resourceManager.GetString("sWaiting") & vbNewLine & _resourceManager.GetString("sPolarize")
-                Case 2
+                Case AutoCalState.CAL_STABLE
                     lstStatus.Text = _resourceManager.GetString("sWaiting") & vbNewLine &
                         _resourceManager.GetString("sTStable")
 
-                Case 3
+                Case AutoCalState.CAL_ZEROWAIT
                     lstStatus.Text = _resourceManager.GetString("sWaiting") & vbNewLine &
                            _resourceManager.GetString("sZPoint")
 
-                Case 5, 6
+                Case AutoCalState.CAL_100WAIT, AutoCalState.CAL_100
                     lstStatus.Text = _resourceManager.GetString("sWaiting") & vbNewLine &
                         _resourceManager.GetString("sP100")
-                Case 7
+                Case AutoCalState.CAL_DONE
                     lstStatus.Text = _resourceManager.GetString("sFinished") & vbNewLine &
                                         _resourceManager.GetString("sAllGood") & vbNewLine & vbNewLine &
                                         _resourceManager.GetString("sClcOK")
@@ -116,7 +116,7 @@ Partial Public Class CalibrationPanel
                         btnOK.IsEnabled = True
                         btnCancel.IsEnabled = False
                     End If
-                Case 8
+                Case AutoCalState.CAL_ERR_TEMP
                     lstStatus.Text = _resourceManager.GetString("sFinished") & vbNewLine &
                                         _resourceManager.GetString("sTSFailed") & vbNewLine & vbNewLine &
                                         _resourceManager.GetString("sClcOK")

@@ -232,14 +232,14 @@ Partial Public Class CalibrationPanel
         ' Auto calibration controls appear only for DO, DGDO and SSDO loops. Every other type gets
         ' the manual buttons only.
         If meLpType = clsBF315Loop.LpType.LT_DO Or meLpType = clsBF315Loop.LpType.LT_DGDO Or meLpType = clsBF315Loop.LpType.LT_SSDO Then
-            If (_unit.AutoCalState = 0) And Not mbMode Then
+            If (_unit.AutoCalState = AutoCalState.CAL_IDLE) And Not mbMode Then
                 'does both individual and serves as an indication if it's ok to start auto cal
                 btnAutoCal.Visibility = Visibility.Visible
                 btnZero.IsEnabled = True
                 btnSpan.IsEnabled = True
                 btnStd.IsEnabled = True
             Else
-                If _unit.AutoCalState <> 0 Then
+                If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then
                     ' While a run is active, the panel stays open and locked only for the loop
                     ' being calibrated, or for any loop when all loops are being calibrated. Other
                     ' loops see a disabled AutoCal button.
@@ -274,7 +274,7 @@ Partial Public Class CalibrationPanel
         btnOK.IsChecked = True
 
         Select Case _unit.AutoCalState
-            Case 0
+            Case AutoCalState.CAL_IDLE
                 ' start autocal for selected loop
                 If PublicData.MsgBox(_resourceManager.GetString("sStartAutoCal"), WinPopupMsg.MessageType.OKCancel, Nothing) = MessageBoxResult.OK Then
                     ' In all-loops mode the target stays NUM_LOOPS. Otherwise the selected loop
@@ -282,13 +282,13 @@ Partial Public Class CalibrationPanel
                     If _unit.AutoCalLpNum <> NUM_LOOPS Then
                         _unit.AutoCalLpNum = _selectedLoop
                     End If
-                    _unit.AutoCalState = 1
+                    _unit.AutoCalState = AutoCalState.CAL_POLARIZE
                 End If
             ' States 7 and above count as finished, and OK clears them. In states 1 to 6, OK does
             ' nothing.
-            Case Is >= 7
+            Case Is >= AutoCalState.CAL_DONE
                 'cleanup autocalend
-                _unit.AutoCalState = 0
+                _unit.AutoCalState = AutoCalState.CAL_IDLE
                 AutoCalDone()
         End Select
 
@@ -305,8 +305,8 @@ Partial Public Class CalibrationPanel
                 AutoCalDone()
             End If
         Else
-            ' 0 is Visibility.Visible. This branch closes the setup panel when no run has started.
-            If optCalAll.Visibility = 0 Then
+            ' This branch closes the setup panel when no run has started.
+            If optCalAll.Visibility = Visibility.Visible Then
                 'cancel calAllScreen
                 pnlAutoCal.Visibility = Visibility.Hidden
                 btnCalAll.Visibility = Visibility.Hidden
@@ -325,12 +325,12 @@ Partial Public Class CalibrationPanel
     Private Sub AutoCalDone()
         ' When idle, the list selection is cleared. A running calibration is instead set to -1
         ' before being reset to 0 below, so keep that order.
-        If _unit.AutoCalState = 0 Then
+        If _unit.AutoCalState = AutoCalState.CAL_IDLE Then
             lstLoops.SelectedItem = Nothing
         Else
             _unit.AutoCalState = -1
         End If
-        _unit.AutoCalState = 0
+        _unit.AutoCalState = AutoCalState.CAL_IDLE
         _unit.AutoCalLpNum = -1
         btnOK.IsEnabled = True
         bShowAutoCal = False
@@ -348,7 +348,7 @@ Partial Public Class CalibrationPanel
 
         ' Mode changes are ignored once a run has started, so the modes cannot change
         ' mid-calibration.
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
 
         _unit.AutoCalZeroMode = "N2"
         optElec.IsChecked = Not (optN2.IsChecked)
@@ -357,7 +357,7 @@ Partial Public Class CalibrationPanel
     End Sub
     Private Sub OptElec_Click(sender As Object, e As RoutedEventArgs) Handles optElec.Click
 
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
         'check for DO active, does not impact N2
         _unit.AutoCalZeroMode = "Electronic"
         optN2.IsChecked = Not (optElec.IsChecked)
@@ -369,7 +369,7 @@ Partial Public Class CalibrationPanel
     End Sub
     Private Sub OptInV_Click(sender As Object, e As RoutedEventArgs) Handles optInV.Click
 
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
 
         _unit.AutoCal100Mode = "InVessel"
         refreshAutoCal()
@@ -377,7 +377,7 @@ Partial Public Class CalibrationPanel
     End Sub
     Private Sub OptOutV_Click(sender As Object, e As RoutedEventArgs) Handles optOutV.Click
 
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
 
         _unit.AutoCal100Mode = "OutVessel"
         refreshAutoCal()
@@ -385,7 +385,7 @@ Partial Public Class CalibrationPanel
     End Sub
     Private Sub OptAtm_Click(sender As Object, e As RoutedEventArgs) Handles optAtm.Click
 
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
 
         _unit.AutoCal100Mode = "Atmospheric"
         refreshAutoCal()
@@ -393,7 +393,7 @@ Partial Public Class CalibrationPanel
     End Sub
     Private Sub OptCalAll_Click(sender As Object, e As RoutedEventArgs) Handles optCalAll.Click
 
-        If _unit.AutoCalState <> 0 Then Return
+        If _unit.AutoCalState <> AutoCalState.CAL_IDLE Then Return
 
         Dim iTmp As Integer = _unit.AutoCalLpNum
         ' This toggles on the stored target, not the checkbox state. The checkbox and AutoCalLpNum
