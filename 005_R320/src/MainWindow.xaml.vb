@@ -1436,13 +1436,13 @@ Public Class MainWindow
                             ' Summary, Synoptic, Trend and Pump. The cast must match the tile
                             ' type; otherwise InvalidCastException ends the loop in the catch.
                             Select Case ServerUnits(unitnum).CurrentScreen
-                                Case 1
+                                Case ScreenName.Summary
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), LoopSummaryControl).HasBorder = True
-                                Case 2
+                                Case ScreenName.Synoptic
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), SynopticView).HasBorder = True
-                                Case 4
+                                Case ScreenName.Trend
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), TrendView).HasBorder = True 'Trend screen
-                                Case 7
+                                Case ScreenName.Pump
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), PumpsSummaryControl).HasBorder = True
                             End Select
 
@@ -1455,13 +1455,13 @@ Public Class MainWindow
 
                         Else
                             Select Case ServerUnits(unitnum).CurrentScreen
-                                Case 1
+                                Case ScreenName.Summary
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), LoopSummaryControl).HasBorder = False
-                                Case 2
+                                Case ScreenName.Synoptic
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), SynopticView).HasBorder = False
-                                Case 4
+                                Case ScreenName.Trend
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), TrendView).HasBorder = False 'Trend screen
-                                Case 7
+                                Case ScreenName.Pump
                                     CType(mdFrms.Item(ServerUnits(unitnum).GroupNumber), PumpsSummaryControl).HasBorder = False
 
                             End Select
@@ -1512,13 +1512,13 @@ Public Class MainWindow
                 Call ShowButtonActive(CType(TempUnit.CurrentScreen, ScreenName))
                 If TempUnit.Connected Then
                     Select Case TempUnit.CurrentScreen
-                        Case 1
+                        Case ScreenName.Summary
                             SingleView_DisplaySelected(ScreenName.Summary)
-                        Case 2
+                        Case ScreenName.Synoptic
                             SingleView_DisplaySelected(ScreenName.Synoptic)
-                        Case 4
+                        Case ScreenName.Trend
                             SingleView_DisplaySelected(ScreenName.Trend)
-                        Case 7
+                        Case ScreenName.Pump
                             SingleView_DisplaySelected(ScreenName.Pump)
                         Case Else
                             SingleView_DisplaySelected(ScreenName.Summary)
