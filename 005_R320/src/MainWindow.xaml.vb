@@ -2437,7 +2437,7 @@ Public Class MainWindow
 
                     End If
 
-                Case 100 ' No level
+                Case USERLEVELS.SUNDRYPERSN ' No level
                     If mbSingleView = False Then
                         btnSummary.IsEnabled = True
                         btnSynoptic.IsEnabled = True
