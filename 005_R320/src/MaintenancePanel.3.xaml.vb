@@ -673,7 +673,7 @@ cl_up:
             For Each s1 In lgcD
                 ' The A, C and D roots are excluded even when they report type 2. The compared
                 ' strings match the "X:\" form returned by GetLogicalDrives.
-                If PublicData.GetDriveType(s1) = 2 AndAlso (s1 <> "C:\" And s1 <> "D:\" And s1 <> "A:\") Then
+                If PublicData.GetDriveType(s1) = DRIVE_REMOVABLE AndAlso (s1 <> "C:\" And s1 <> "D:\" And s1 <> "A:\") Then
                     Try
                         ' Reading the root throws when a drive cannot be read, and the catch then
                         ' leaves that drive out.

@@ -186,7 +186,7 @@ Partial Public Class TrendView
         Try
             For Each sDrive In IO.Directory.GetLogicalDrives
                 Select Case PublicData.GetDriveType(sDrive)
-                    Case 2 'If the drive is of type DRIVE_REMOVABLE
+                    Case DRIVE_REMOVABLE
                         If sDrive <> "C:\" And sDrive <> "D:\" And sDrive <> "A:\" Then
                             Try
                                 'Wanted to read the directory contents of the drive, but Dir() 
