@@ -347,7 +347,7 @@ Partial Public Class PumpsSummaryControl
                 Source = System.Windows.Media.VisualTreeHelper.GetParent(Source)
             Loop
             Dim C As DataGridCell = DirectCast(sender, DataGridCell)
-            If Not C Is Nothing And Not DirectCast(C, System.Windows.Controls.DataGridCell).IsEditing Then
+            If Not C Is Nothing And Not C.IsEditing Then
                 ' The cell stays highlighted while the dialog is open. It is restored below
                 ' whether or not a value was entered.
                 C.Background = CType(FindResource("mBlue"), Brush)
@@ -402,7 +402,7 @@ Partial Public Class PumpsSummaryControl
         Dim Menutext As New List(Of String)
 
         Dim C As DataGridCell = DirectCast(sender, DataGridCell)
-        If Not C Is Nothing And Not DirectCast(C, System.Windows.Controls.DataGridCell).IsEditing Then
+        If Not C Is Nothing And Not C.IsEditing Then
             C.Background = CType(FindResource("mBlue"), Brush)
             C.BorderBrush = CType(FindResource("mBlue"), Brush)
         End If
@@ -421,7 +421,7 @@ Partial Public Class PumpsSummaryControl
             Loop
             Dim C As DataGridCell = DirectCast(sender, DataGridCell)
             CellOfContextMenu = DirectCast(sender, DataGridCell)
-            If Not C Is Nothing And Not DirectCast(C, System.Windows.Controls.DataGridCell).IsEditing Then
+            If Not C Is Nothing And Not C.IsEditing Then
                 C.Background = CType(FindResource("mBlue"), Brush)
                 C.BorderBrush = CType(FindResource("mBlue"), Brush)
                 C.Content.Foreground = FindResource("mWhite")
@@ -527,7 +527,7 @@ Partial Public Class PumpsSummaryControl
             Loop
             Dim C As DataGridCell = DirectCast(sender, DataGridCell)
             CellOfContextMenu = DirectCast(sender, DataGridCell)
-            If Not C Is Nothing And Not DirectCast(C, System.Windows.Controls.DataGridCell).IsEditing Then
+            If Not C Is Nothing And Not C.IsEditing Then
 
                 C.Background = CType(FindResource("mBlue"), Brush)
                 C.BorderBrush = CType(FindResource("mBlue"), Brush)
