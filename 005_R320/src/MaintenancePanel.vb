@@ -1623,7 +1623,7 @@ Partial Public Class MaintenancePanel
 
                 ' The overlay scale comes from OvlyRange, not TMFCRange. Stored settings are kept
                 ' only when the loop's scale equals this value exactly.
-                Dim maxOvlyTMFCrng As Single = CSng(_bf315Unit.OvlyRange)
+                Dim maxOvlyTMFCrng As Single = _bf315Unit.OvlyRange
                 .SetItemVal("OnModeScale", CStr(maxOvlyTMFCrng))
                 ' Unlike the sparge flow loops, the overlay keep rule does not test the stored
                 ' setpoint ceiling. The ceiling is clamped inside the branch instead.
