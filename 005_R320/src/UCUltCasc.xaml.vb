@@ -2068,7 +2068,7 @@ Partial Public Class UCUltCasc
         Dim RectUpLeft As Point
         Dim Width As Single
         Dim Height As Single
-        Dim mSin As Single
+        Dim mMax As Single
         Dim mMin As Single
         Dim OutputPct As Single
         Dim SPVal As Single
@@ -2086,23 +2086,23 @@ Partial Public Class UCUltCasc
         Width = CSng(rectGraph.ActualWidth)
         Height = CSng(rectGraph.ActualHeight)
 
-        mSin = SPMax(GIdx)  'max val on vaxis
+        mMax = SPMax(GIdx)  'max val on vaxis
         mMin = SPMin(GIdx)  'min val on vaxis
 
         'Starting point of trace
         StartPoint.X = CDbl(0)
         ' The SP is mapped to a height measured down from the top. With min 0, max 100, SP 25 and
         ' Height 278, Y = 278 - 69.5 = 208.5.
-        StartPoint.Y = CDbl(Height - (Height * ((PublicData.CalcCascadeSP(ProfStr(GIdx), OutStart, mMin, mSin) - mMin) / _
-                                               (mSin - mMin))))
+        StartPoint.Y = CDbl(Height - (Height * ((PublicData.CalcCascadeSP(ProfStr(GIdx), OutStart, mMin, mMax) - mMin) / _
+                                               (mMax - mMin))))
 
         ' The curve is drawn as 100 straight segments across the output range, one for each 1% of
         ' width.
         For i As Integer = 1 To 100
             OutputPct = OutStart + ((OutEnd - OutStart) * CSng(i) / 100)
             EndPoint.X = CDbl(Width * CSng(i) / 100)
-            SPVal = PublicData.CalcCascadeSP(ProfStr(GIdx), OutputPct, mMin, mSin)
-            SPVal = (SPVal - mMin) / (mSin - mMin)
+            SPVal = PublicData.CalcCascadeSP(ProfStr(GIdx), OutputPct, mMin, mMax)
+            SPVal = (SPVal - mMin) / (mMax - mMin)
             EndPoint.Y = CDbl(Height - (Height * SPVal))
 
             'Get Screen coordinates of graph lines
