@@ -17,7 +17,7 @@ Public Class AlarmTests
         Return Nothing
     End Function
 
-    ' Job 3: an absolute-high alarm of a loop in AlarmLog.xml, its acknowledgement, return to normal and purge.
+    ' An absolute-high alarm of a loop in AlarmLog.xml, its acknowledgement, return to normal and purge.
     <Fact>
     Public Sub AbsoluteAlarmIsLoggedAcknowledgedClearedAndPurged()
         Dim oLp = SetupLoop(26, "LoopType", "11", "InputType", "7", "InputModule", "5", "InputDevice", "1",

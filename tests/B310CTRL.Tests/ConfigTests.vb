@@ -1,7 +1,7 @@
 <Collection("B310")>
 Public Class ConfigTests
 
-    ' Job 4: loop configuration items, factory defaults, controller configuration items.
+    ' Loop configuration items, factory defaults, controller configuration items.
     <Fact>
     Public Sub LoopAndControllerConfigItemsAndFactoryDefaults()
         Dim oLp = SetupLoop(27, "LoopType", "11", "PGain", "7", "IGain", "1", "NormConst", "50", "SetpointHighLimit", "80",
@@ -37,7 +37,7 @@ Public Class ConfigTests
         Ctl().ChangeCtrlConfigItem(clsB310Controller.ItemType.GMIX, 0)
     End Sub
 
-    ' Job 4: calibration zero and span of a loop from the raw module input.
+    ' Calibration zero and span of a loop from the raw module input.
     <Fact>
     Public Sub CalibrationZeroAndSpan()
         Dim oLp = SetupLoop(28, "LoopType", "11", "InputType", "7", "InputModule", "5", "InputDevice", "2",

@@ -37,7 +37,7 @@ Public Class ModbusTcpTests
         Return New Byte() {b(3), b(2), b(1), b(0)}          ' high word first, each word big endian
     End Function
 
-    ' Job 5: FC16 writes a loop setpoint (float over two registers), FC3 reads it back, FC6 sets remote shutdown.
+    ' FC16 writes a loop setpoint (float over two registers), FC3 reads it back, FC6 sets remote shutdown.
     <Fact>
     Public Sub WriteAndReadLoopRegisters()
         Dim oLp = SetupLoop(25, "LoopType", "6", "AliasName", "Feed(2)", "SetpointLowLimit", "0", "SetpointHighLimit", "100", "Setpoint", "10", "Active", "True")

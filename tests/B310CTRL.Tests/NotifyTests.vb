@@ -5,7 +5,7 @@ Imports System.Threading
 <Collection("B310")>
 Public Class NotifyTests
 
-    ' Job 6: the event log file: header, prefixes, the filter level and the file target.
+    ' The event log file: header, prefixes, the filter level and the file target.
     <Fact>
     Public Sub EventLogWritesFilteredEventsToItsFile()
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "b310ctrl_evlog_" & Process.GetCurrentProcess().Id & ".log")
@@ -29,7 +29,7 @@ Public Class NotifyTests
         End Try
     End Sub
 
-    ' Job 6: a new alarm of a loop with notification on goes out as e-mail to the configured SMTP server.
+    ' A new alarm of a loop with notification on goes out as e-mail to the configured SMTP server.
     <Fact>
     Public Sub NewAlarmIsMailedToTheSmtpServer()
         Dim oSrv As New TcpListener(IPAddress.Loopback, 0)
@@ -81,7 +81,7 @@ Public Class NotifyTests
         End Try
     End Sub
 
-    ' Job 6: the AutoCal state machine steps through its phases on the control passes and gives the
+    ' The AutoCal state machine steps through its phases on the control passes and gives the
     ' saved gas loop setpoints back when the run ends.
     <Fact>
     Public Sub AutoCalRunsItsPhasesAndRestoresSetpoints()

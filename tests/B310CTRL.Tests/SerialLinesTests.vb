@@ -66,7 +66,7 @@ Public Class SerialLinesTests
         D = oRun
     End Sub
 
-    ' Job 1: the poll thread reads module info and inputs of each module present and sends its outputs.
+    ' The poll thread reads module info and inputs of each module present and sends its outputs.
     <Fact>
     Public Sub ModuleBusPollReadsInfoAndInputsAndSendsOutputs()
         Dim oC = D.Bus.Controller
@@ -85,7 +85,7 @@ Public Class SerialLinesTests
         Assert.True(WaitFor(Function() D.StateOf("outw 00") IsNot Nothing AndAlso D.StateOf("outw 00").Split(" "c).Skip(8).Take(2).SequenceEqual({"2000", "1000"}), 10000), D.StateOf("outw 00"))
     End Sub
 
-    ' Job 2: discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints, on the shipped
+    ' Discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints, on the shipped
     ' factory defaults: their controller items and gas-flow loop, the TMFC type handed on as 001 does.
     <Fact>
     Public Sub TmfcDiscoveryPollAndSetpoint()
@@ -115,7 +115,7 @@ Public Class SerialLinesTests
         Assert.Equal(0.15F, oLp.CurrValue, 4)
     End Sub
 
-    ' Job 6: a serial loop reads its PV from the instrument that the shipped DCF file (ASCII) describes.
+    ' A serial loop reads its PV from the instrument that the shipped DCF file (ASCII) describes.
     <Fact>
     Public Sub SerialLoopReadsItsInstrumentThroughTheDcfFile()
         Dim sDcf As String = D.Dir & "C/NBSCTL/SerialCfg/M1297-1210.DCF"
@@ -134,7 +134,7 @@ Public Class SerialLinesTests
         End Try
     End Sub
 
-    ' Job 6: a Modbus RTU instrument described by a DCF file: FLOAT read (FC03) and command (FC10).
+    ' A Modbus RTU instrument described by a DCF file: FLOAT read (FC03) and command (FC10).
     <Fact>
     Public Sub ModbusInstrumentFromDcfFile()
         File.WriteAllText(D.Dir & "modbus.dcf", String.Join(vbCrLf, "[Comm Parameters]", "CommSettings=9600,8,1,N", "CharSpace=0",

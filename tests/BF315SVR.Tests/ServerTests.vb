@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>The jobs of the server, through its OPC items as a client reaches them (issue 6).</summary>
+''' <summary>The jobs of the server, through its OPC items as a client reaches them.</summary>
 <Collection("Server")>
 Public Class ServerTests
     Private ReadOnly S As ServerRun
@@ -13,7 +13,7 @@ Public Class ServerTests
         Return File.ReadAllText(S.ActiveFile("CtrlConfig.Cfg"))
     End Function
 
-    ' Job 2: a loop's PV, SP, mode and output; SP and mode written as a client writes them.
+    ' A loop's PV, SP, mode and output; SP and mode written as a client writes them.
     <Fact>
     Public Sub LoopValuesAreReadAndWrittenThroughTheProvider()
         Dim oPV As clsOPCItemValue = S.Opc.ReadItem("BF315.Loop2.PV")   ' Temp: the RTD of the analog module
@@ -36,7 +36,7 @@ Public Class ServerTests
         S.Write("BF315.Loop2.Mode", 0)
     End Sub
 
-    ' Job 3: unit and loop configuration items are applied and persisted; the whole file is read and replaced.
+    ' Unit and loop configuration items are applied and persisted; the whole file is read and replaced.
     <Fact>
     Public Sub ConfigurationItemsArePersistedAndTheFileIsReplaced()
         S.Write("BF315.VesselSize", 7.5)
@@ -54,7 +54,7 @@ Public Class ServerTests
         Assert.Contains("<item key=""VesselSize"" value=""3"" />", CfgFile())
     End Sub
 
-    ' Job 4: save the configuration as a recipe, list, load and delete it.
+    ' Save the configuration as a recipe, list, load and delete it.
     <Fact>
     Public Sub RecipesAreSavedListedLoadedAndDeleted()
         S.Write("BF315.Loop3.SP", 6.8)
@@ -73,7 +73,7 @@ Public Class ServerTests
         Assert.Equal("", S.Read("BF315.RecipeList"))
     End Sub
 
-    ' Job 5: the PV/SP history of a loop over a window at an interval.
+    ' The PV/SP history of a loop over a window at an interval.
     <Fact>
     Public Sub DataLogGivesTheHistoryOverAWindow()
         S.Write("BF315.Loop2.SP", 37)
@@ -95,7 +95,7 @@ Public Class ServerTests
         Assert.Contains(aPV, Function(v) v < 1.0E+12)
     End Sub
 
-    ' Job 6: module diagnostics, an output override, a sensor calibration item.
+    ' Module diagnostics, an output override, a sensor calibration item.
     <Fact>
     Public Sub HardwareDiagnosticsOverridesAndCalibrationItems()
         Assert.Equal("Base Power", S.Read("BF315.HdwMod1.Name"))
@@ -113,7 +113,7 @@ Public Class ServerTests
         S.Write("BF315.HdwMod2.Sensor1CalStart", False)
     End Sub
 
-    ' Job 7: the timer pass totals a running pump, and writes TestData.csv rows.
+    ' The timer pass totals a running pump, and writes TestData.csv rows.
     <Fact>
     Public Sub TimerTotalsFlowAndWritesTestData()
         S.Write("BF315.Loop7.LpConfig.CalFlowRate", "0.1")     ' Pump1
@@ -131,7 +131,7 @@ Public Class ServerTests
         Assert.Equal(asLines(0).Split(","c).Length, asLines(asLines.Length - 1).Split(","c).Length)
     End Sub
 
-    ' Job 8, its first step: the watchdog recycles the application pool of the XML-DA web service
+    ' The watchdog recycles the application pool of the XML-DA web service
     ' (the state of the IIS stand-in); its GetStatus follows a minute later.
     <Fact>
     Public Sub WatchdogRecyclesTheApplicationPool()
@@ -142,7 +142,7 @@ Public Class ServerTests
                                       End Function, 30000))
     End Sub
 
-    ' Job 9: the reboot item reaches the Windows shutdown call (stand-in record), the factory reset clears the configuration.
+    ' The reboot item reaches the Windows shutdown call (stand-in record), the factory reset clears the configuration.
     <Fact>
     Public Sub RebootAndFactoryResetItemsReachTheirEnd()
         Dim sLog As String = S.Dir & "ExitWindowsEx.log"
@@ -159,7 +159,7 @@ Public Class ServerTests
         File.Copy(S.Dir & "C/NBSCTL/Locked/BF315CTRLCONFIG.DEF", S.ActiveFile("CtrlConfig.Cfg"))
     End Sub
 
-    ' Job 10: the unit number is shifted out to the LED driver, most significant bit first.
+    ' The unit number is shifted out to the LED driver, most significant bit first.
     <Fact>
     Public Sub UnitNumberIsShiftedOutToTheLed()
         Dim sLog As String = S.Dir & "susi.log"

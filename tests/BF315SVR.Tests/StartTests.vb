@@ -1,4 +1,4 @@
-''' <summary>Job 1: the program itself, started in a run folder of its own as the README says.</summary>
+''' <summary>The program itself, started in a run folder of its own as the README says.</summary>
 Public Class StartTests
     <Fact>
     Public Sub ServerStartsAgainstTheDevicesWritesItsFilesAndKeepsRunning()
