@@ -4,9 +4,9 @@ using System.Windows.Forms;
 
 namespace OpcDXClient
 {
-	// The form's designer part: every control that Form1.cs, Form1.2.cs and Form1.3.cs use, in a
-	// plain layout (server URL on top, browse tree on the left, one tab page per XML-DA call), and
-	// the event wiring that the constructor does not do.
+	// The form's designer part: every control that Form1.cs, Form1.StatusReadWriteBrowse.cs and
+	// Form1.SubscriptionsPropertiesTree.cs use, in a plain layout (server URL on top, browse tree on
+	// the left, one tab page per XML-DA call), and the event wiring that the constructor does not do.
 	public partial class Form1
 	{
 		// True until the first Form1 has created the shared options; while it is true the URL
