@@ -542,7 +542,7 @@ namespace OpcDXClient
             {
                 // SelectedIndices is never null, so with nothing selected, indexing [0] throws.
                 // The click normally comes with a selected row.
-                RWItemModify aModify = new RWItemModify(ref lvRWData, "r", (int)lvRWData.SelectedIndices[0]);
+                RWItemModify aModify = new RWItemModify(ref lvRWData, "r", lvRWData.SelectedIndices[0]);
                 aModify.Location = this.Location + new Size(50,350);
                 aModify.ShowDialog();
             }
@@ -611,7 +611,7 @@ namespace OpcDXClient
         {
             if (lvWData.SelectedIndices != null)
             {
-                RWItemModify aModify = new RWItemModify(ref lvWData, "w", (int)lvWData.SelectedIndices[0]);
+                RWItemModify aModify = new RWItemModify(ref lvWData, "w", lvWData.SelectedIndices[0]);
                 aModify.Location = this.Location + new Size(50,350);
                 aModify.ShowDialog();
             }
@@ -690,7 +690,7 @@ namespace OpcDXClient
         {
             if (lvSubscriptionAdd.SelectedIndices != null)
             {
-                ItemNameChange aChange = new ItemNameChange(ref lvSubscriptionAdd, (int)lvSubscriptionAdd.SelectedIndices[0]);
+                ItemNameChange aChange = new ItemNameChange(ref lvSubscriptionAdd, lvSubscriptionAdd.SelectedIndices[0]);
                 aChange.Location = this.Location + new Size(50,350);
                 aChange.ShowDialog();
             }

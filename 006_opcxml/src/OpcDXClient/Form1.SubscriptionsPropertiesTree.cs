@@ -795,7 +795,7 @@ namespace OpcDXClient
 				if (err != null)
 				{
 					// Only the first error is shown.
-					MessageBox.Show((String) (err[0].Text), "Error at browsing the item tree");
+					MessageBox.Show(err[0].Text, "Error at browsing the item tree");
 				}
 			}
 			catch (Exception ex)

@@ -455,7 +455,7 @@ namespace OpcDXClient
 			if(!url.ToLower().StartsWith("http:") & !url.ToLower().StartsWith("net.tcp"))		// OPC specific network protocol ?
 			{
 				udtcp = true;
-				srv.Timeout = (int) Options.config.XmlServerAccessTimeout*1000;
+				srv.Timeout = Options.config.XmlServerAccessTimeout*1000;
 				srv.OpcDaDisconnectIdleTime = Options.config.OpcServerReleaseDelay;
 				srv.OpcDaWaitAfterConnect = Options.config.OpcWaitAfterConnect;
 				srv.OpcDaWaitAfterAddItems = Options.config.OpcWaitAfterAddItems;

@@ -147,7 +147,7 @@ namespace opcxml
 
 		public object Current
 		{
-			get {return (object)items[pos];}
+			get {return items[pos];}
 		}
 
 		public void Reset ()

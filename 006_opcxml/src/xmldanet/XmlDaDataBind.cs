@@ -1171,7 +1171,7 @@ namespace xmldanet
 						// Is there a format
 						if ( x.Format!=null )
 						{
-							object val=(object)cVal[i].Value;
+							object val=cVal[i].Value;
 							Transform(cSubscr,ref val);
 							// The transformed value is written back into cVal, so a value that was
 							// scaled here is passed on in its scaled form.
@@ -1193,7 +1193,7 @@ namespace xmldanet
 						// Is there a formatstring
 						if ( x.Format!=null )
 						{
-							object val=(object)cVal[i].Value;
+							object val=cVal[i].Value;
 							Transform(cSubscr,ref val);
 							cVal[i].Value=val;
 						}
