@@ -223,7 +223,7 @@ namespace opcxml
 									// the server must return them in the order of Properties.
 									for (int x=0;x<z;x++) 
 									{
-										if (ipropsa[x].Error == 0)
+										if (ipropsa[x].Error == ResultCode.S_OK)
 										{
 											// Property 1 holds a numeric data type code, turned
 											// into a qualified type name.

@@ -40,7 +40,7 @@ namespace opcxml
 				Value.TimestampSpecified = true; 
 				SubsHlp.HndQuality (iVal.Quality, ref Value); 
 				// Error code 0 means no error; any other code is mapped to a result ID.
-				if (iVal.Error == 0) 
+				if (iVal.Error == ResultCode.S_OK) 
 				{ 
 					Value.ResultID = null; 
 				} 
