@@ -18,7 +18,7 @@ namespace xmldanet.xmlda
 	[XmlInclude(typeof(ReplyBase))]
 	public class OpcXmlDA : SoapHttpClientProtocol
 	{
-		private const string A = Ns.XMLDA;
+		private const string NS = Ns.XMLDA;
 
 		private int disconnectIdleTime = 60;
 		private int waitAfterConnect = 0;
@@ -98,7 +98,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- GetStatus ----------------
 
-		[SoapDocumentMethod(A + "GetStatus", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "GetStatus", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("GetStatusResult")]
 		public ReplyBase GetStatus(string LocaleID, string ClientRequestHandle, out ServerStatus Status)
 		{
@@ -125,7 +125,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- Read ----------------
 
-		[SoapDocumentMethod(A + "Read", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "Read", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("ReadResult")]
 		public ReplyBase Read(RequestOptions Options, ReadRequestItemList ItemList, out ReplyItemList RItemList,
 			[XmlElement("Errors")] out OPCError[] Errors)
@@ -155,7 +155,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- Write ----------------
 
-		[SoapDocumentMethod(A + "Write", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "Write", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("WriteResult")]
 		public ReplyBase Write(RequestOptions Options, WriteRequestItemList ItemList, bool ReturnValuesOnReply,
 			out ReplyItemList RItemList, [XmlElement("Errors")] out OPCError[] Errors)
@@ -186,7 +186,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- Subscribe ----------------
 
-		[SoapDocumentMethod(A + "Subscribe", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "Subscribe", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("SubscribeResult")]
 		public ReplyBase Subscribe(RequestOptions Options, SubscribeRequestItemList ItemList, bool ReturnValuesOnReply,
 			int SubscriptionPingRate, out SubscribeReplyItemList RItemList, [XmlElement("Errors")] out OPCError[] Errors,
@@ -224,7 +224,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- SubscriptionPolledRefresh ----------------
 
-		[SoapDocumentMethod(A + "SubscriptionPolledRefresh", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "SubscriptionPolledRefresh", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("SubscriptionPolledRefreshResult")]
 		public ReplyBase SubscriptionPolledRefresh(RequestOptions Options, [XmlElement("ServerSubHandles")] string[] ServerSubHandles,
 			DateTime HoldTime, bool HoldTimeSpecified, int WaitTime, bool ReturnAllItems,
@@ -269,7 +269,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- SubscriptionCancel ----------------
 
-		[SoapDocumentMethod(A + "SubscriptionCancel", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "SubscriptionCancel", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		public void SubscriptionCancel(string ServerSubHandle, ref string ClientRequestHandle)
 		{
 			if (!IsHttp)
@@ -283,7 +283,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- Browse ----------------
 
-		[SoapDocumentMethod(A + "Browse", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "Browse", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("BrowseResult")]
 		public ReplyBase Browse([XmlElement("PropertyNames")] XmlQualifiedName[] PropertyNames, string LocaleID,
 			string ClientRequestHandle, string ItemPath, string ItemName, ref string ContinuationPoint,
@@ -307,7 +307,7 @@ namespace xmldanet.xmlda
 
 		// ---------------- GetProperties ----------------
 
-		[SoapDocumentMethod(A + "GetProperties", RequestNamespace=A, ResponseNamespace=A, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
+		[SoapDocumentMethod(NS + "GetProperties", RequestNamespace=NS, ResponseNamespace=NS, Use=SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)]
 		[return: XmlElement("GetPropertiesResult")]
 		public ReplyBase GetProperties([XmlElement("ItemIDs")] ItemIdentifier[] ItemIDs,
 			[XmlElement("PropertyNames")] XmlQualifiedName[] PropertyNames, string LocaleID, string ClientRequestHandle,
