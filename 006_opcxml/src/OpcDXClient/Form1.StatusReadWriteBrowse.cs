@@ -63,16 +63,9 @@ namespace OpcDXClient
                     interfaceVers += intVer.ToString();
                 }
 
-                StateString = "";
-                StartTimeString = "";
-                // The literal reset lines before each assignment are overwritten straight away and
-                // have no effect.
                 StartTimeString = "Server started at :\t" + MsTimeString(srvSts.StartTime) + "\r\n";
-                StateString = "";
                 StateString = "Server State :\t" + sts.ServerState.ToString() + "\r\n";
-                RcvTimeString = "";
                 RcvTimeString = "Receive Time :\t" + MsTimeString(sts.RcvTime) + "\r\n";
-                replyTimeString = "";
                 replyTimeString = "Reply Time :\t" + MsTimeString(sts.ReplyTime) + "\r\n";
 
                 tbCmdSrvStatus.Text = "Vendor :           \t" + srvSts.VendorInfo + "\r\nProduct Version :\t" + srvSts.ProductVersion +
@@ -106,7 +99,6 @@ namespace OpcDXClient
         {
            int i = lvRWData.Items.Count;
            ReadRequestItemList r = new ReadRequestItemList();
-           r = new ReadRequestItemList();
 
             // Apply options:
             if (tbMaxAge.Text != "")
@@ -281,7 +273,6 @@ namespace OpcDXClient
             int i = lvWData.Items.Count;
             int[] itemHandleIndex = new int[i];
             WriteRequestItemList r = new WriteRequestItemList();
-            r = new WriteRequestItemList();
 
             ArrayList writeList = new ArrayList();
 
@@ -301,7 +292,6 @@ namespace OpcDXClient
                     iv.ClientItemHandle = "";
                     iv.ItemPath = lvr.Text;
                     iv.ItemName = lvr.SubItems[1].Text;
-                    iv.ClientItemHandle = "";
                     iv.Value = lvr.Tag;
                     if (chkWriteValuesOnly.Checked == false)
                     {
@@ -816,7 +806,6 @@ namespace OpcDXClient
                 }
                 else // install specified property Ids:
                 {
-                    Boolean attachPropValues = cbPropertyValues.Checked;
                     GetPropertyIdsDef(out PropId);
                 }
             }

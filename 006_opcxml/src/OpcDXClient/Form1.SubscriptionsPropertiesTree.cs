@@ -24,7 +24,6 @@ namespace OpcDXClient
 			SubscriptionDef sd;
 			sd = new SubscriptionDef();
 			sd.sList = new xmldanet.xmlda.SubscribeRequestItemList();
-			sd.sList = new xmldanet.xmlda.SubscribeRequestItemList();
 			sd.sList.Items = new xmldanet.xmlda.SubscribeRequestItem[n];
 			// The ping rate box holds seconds and the service takes milliseconds, so three zeros
 			// are appended as text: "5" becomes "5000". The value is kept in this form, and the
@@ -363,7 +362,7 @@ namespace OpcDXClient
 				AsyncCallback callback = new AsyncCallback(RefreshReply);
 				tbRefreshRslt.Text = "Waiting for Refresh Reply";
 				SubscrDefs.Find(subscriptionHandles[0]);
-				IAsyncResult ar = srv.BeginSubscriptionPolledRefresh(options, subscriptionHandles, dtLocal, true, System.Convert.ToInt32(tbWaitTime.Text), 
+				srv.BeginSubscriptionPolledRefresh(options, subscriptionHandles, dtLocal, true, System.Convert.ToInt32(tbWaitTime.Text), 
 					cbAllItems.Checked, callback, RefreshAsyncState);
 			}
 			catch (System.Exception ex)
