@@ -123,8 +123,7 @@ namespace opcxml
 		}
 		public IEnumerator GetEnumerator ()
 		{
-			SubsOpcGroupEnumerator ile = new SubsOpcGroupEnumerator(data); 
-			return ile; 
+			return new SubsOpcGroupEnumerator(data);
 		}
 	}
 

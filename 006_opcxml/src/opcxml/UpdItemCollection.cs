@@ -123,8 +123,7 @@ namespace opcxml
 		/// </summary>
 		internal IEnumerator GetEnumerator ()
 		{
-			UpdItemListEnumerator ile = new UpdItemListEnumerator(data); 
-			return ile; 
+			return new UpdItemListEnumerator(data);
 		}
 	}
 

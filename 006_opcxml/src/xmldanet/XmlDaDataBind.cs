@@ -1583,7 +1583,6 @@ namespace xmldanet
 		private string ArrayToMultiLineString(Subscription item,object val)
 		{
 			string ret="";
-			Type t=val.GetType().GetElementType();
 			foreach ( object o in (Array)val)
 			{
 				if ( ret!="")
