@@ -855,15 +855,15 @@ namespace OpcDXClient
                         int j;
                         // Concatenates the new page after the earlier elements. This assumes the
                         // first call returned a non-null array.
-                        BrowseElement[] lesElements = elements;
-                        elements = new BrowseElement[lesElements.Length + moreElements.Length];
-                        for (i = 0; i < lesElements.Length; i++)
+                        BrowseElement[] prevElements = elements;
+                        elements = new BrowseElement[prevElements.Length + moreElements.Length];
+                        for (i = 0; i < prevElements.Length; i++)
                         {
-                            elements[i] = lesElements[i];
+                            elements[i] = prevElements[i];
                         }
                         for (j = 0; j < moreElements.Length; ++j)
                         {
-                            elements[lesElements.Length + j] = moreElements[j];
+                            elements[prevElements.Length + j] = moreElements[j];
                         }
                     }
                 }
