@@ -2418,7 +2418,7 @@ Public Class MainWindow
                         btnCalibrate.IsEnabled = False
                         btnPumps.IsEnabled = True
                         btnAlarms.IsEnabled = False
-                        btnConfig.IsEnabled = False
+                        btnConfig.IsEnabled = True
                         btnScaleup.IsEnabled = True
                     Else
 
@@ -2429,7 +2429,7 @@ Public Class MainWindow
                         btnCalibrate.IsEnabled = True
                         btnPumps.IsEnabled = True
                         btnAlarms.IsEnabled = True
-                        btnConfig.IsEnabled = False
+                        btnConfig.IsEnabled = True
                         btnEFT.IsEnabled = True
                         btnScaleup.IsEnabled = True
                         bAllStopFlag = True
