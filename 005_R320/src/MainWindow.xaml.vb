@@ -1961,7 +1961,7 @@ Public Class MainWindow
                     Case ScreenName.Trend
                         If frmArry(4) Is Nothing Then
                             uc = New TrendView(miselUnit, mbSingleView)
-
+                            AddHandler CType(uc, TrendView).GaugeEvnt, AddressOf DisplayGuage
                             frmArry(4) = uc
                         Else
                             uc = frmArry(4)
