@@ -1662,7 +1662,7 @@ Partial Public Class MaintenancePanel
                     .SetItemVal("CalSpanGain", "1.0")
                     .SetItemVal("FilterBand", CStr(0.2 * maxTMFCoutput))
                     .SetItemVal("ABSHigh", CStr(maxTMFCoutput))
-                    .SetItemVal("ABSLow", CStr(maxTMFCoutput))
+                    .SetItemVal("ABSLow", "0")
                     .SetItemVal("DEVHigh", CStr(0.1 * maxTMFCoutput))
                     .SetItemVal("DEVLow", CStr(0.1 * maxTMFCoutput))
                     .SetItemVal("SetpointHighLimit", CStr(maxTMFCoutput))
