@@ -1458,7 +1458,7 @@ Partial Public Class MaintenancePanel
                     .SetItemVal("DEVEnable", CStr(_bf315Unit.Loops(16).DEVEnable))
                     .SetItemVal("DEVAudible", CStr(_bf315Unit.Loops(16).DEVAudible))
                     .SetItemVal("CalSpanGain", CStr(_bf315Unit.Loops(16).CalSpanGain))
-                    .SetItemVal("SetpointHighLimit", CStr(_bf315Unit.Loops(16).SPHighLimit))
+                    .SetItemVal("SetpointLowLimit", CStr(_bf315Unit.Loops(16).SPLowLimit))
                     .SetItemVal("CascadeHighLimit", CStr(_bf315Unit.Loops(16).CascadeHiLim))
                     .SetItemVal("CascadeLowLimit", CStr(_bf315Unit.Loops(16).CascadeLoLim))
                     .SetItemVal("SetpointProfile", _bf315Unit.Loops(16).SetpointProfile)
