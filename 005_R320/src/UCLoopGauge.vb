@@ -336,7 +336,7 @@ Public Class UCLoopGauge
                     lblP100.Text = " 100 %"
                 Case clsBF315Loop.Action.AC_REVERSE
                     btnOutputRange.Content = "-100 % to 0 %"
-                    rectBar.Width = 2 + ((100) + Math.Abs(moLoop.OutPercent)) * 3.99
+                    rectBar.Width = 2 + (100 + moLoop.OutPercent) * 3.99
                     lbl100.Text = locLG.GetString("sOutput") & " -100 %"
                     lblP100.Text = " 0 %"
                 Case clsBF315Loop.Action.AC_2CH_DIRECT
