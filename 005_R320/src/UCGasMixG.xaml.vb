@@ -202,7 +202,7 @@ Partial Public Class GasMixPanel
         lblAirOut.Text = _resourceStrings.GetString("sGM_OUT")
         lblO2Out.Text = _resourceStrings.GetString("sGM_OUT")
         lblN2Out.Text = _resourceStrings.GetString("sGM_OUT")
-        lblAirOut.Text = _resourceStrings.GetString("sGM_OUT")
+        lblCO2Out.Text = _resourceStrings.GetString("sGM_OUT")
         lblGasSP.Text = _resourceStrings.GetString("sGM_SP")
         lblAirSP.Text = _resourceStrings.GetString("sGM_SP")
         lblO2SP.Text = _resourceStrings.GetString("sGM_SP")
