@@ -379,7 +379,7 @@ Partial Public Class GasMixPanel
         btnCmbMax.IsChecked = True
         ' Dialog for user to enter Combine Min or Max
         Dim Num As New WinNum(sender, False, False)
-        Num.SetExistingValue(lblCombFlow.Text & " " & lblCmbMax.Text, _analyzerUnit.MixTotalFlow)
+        Num.SetExistingValue(lblCombFlow.Text & " " & lblCmbMax.Text, If(mbOvly, _analyzerUnit.MaxOvlyFlow, _analyzerUnit.MixTotalFlow))
         If mbOvly Then
             ' Each branch uses the current minimum as the lower bound for the new maximum.
             Num.SetLimits(_analyzerUnit.MinOvlyFlow, _analyzerUnit.Loops(clsBF315Loop.LoopNumber.OVLYFLOW).SPHighLimit)
