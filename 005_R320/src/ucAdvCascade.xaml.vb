@@ -205,13 +205,13 @@ Public Class AdvCascadeControl
                     btnStOU(k).Content = "0.0"
                     btnEndOU(k).Content = "100.0"
                     ' New targets start with the full setpoint range, out 0 to 100, offset 0 and a
-                    ' CalSpanGain of 1, and always in the OFF state.
+                    ' cascade gain of 1, and always in the OFF state.
                     mo315Unit.Loops(i).CascadeFrom = FromLpNum
                     mo315Unit.Loops(i).CascadeEnable = False ' it will always come up as OFF.
                     mo315Unit.Loops(i).CascadeLoLim = mo315Unit.Loops(i).SPLowLimit
                     mo315Unit.Loops(i).CascadeHiLim = mo315Unit.Loops(i).SPHighLimit
                     mo315Unit.Loops(i).CascadeOffset = 0.0
-                    mo315Unit.Loops(i).CalSpanGain = 1.0
+                    mo315Unit.Loops(i).CascadeGain = 1.0
                 End If
             End If
         End If
