@@ -470,7 +470,7 @@ Partial Public Class CalibrationPanel
         Try
             Dim miFlowLoLimit As Double
             Dim miFlowHiLimit As Double
-            Dim iUnits As Integer
+            Dim iUnits As String
             ' With a single TMFC, loop 13's limits apply. Otherwise the range runs from the
             ' minimum mix flow to the total mix flow.
             If _unit.NumTMFCs = 1 Then
