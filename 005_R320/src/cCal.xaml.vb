@@ -50,9 +50,9 @@ Partial Public Class CalibrationPanel
 
             'get a value from the user
             Select Case meLpType
-                ' Only SOLLETRO2 loops take a span here. For other types mbFreeze is still set and
+                ' Only DG CO2 loops take a pH span here. For other types mbFreeze is still set and
                 ' cleared, but nothing is stored.
-                Case clsBF315Loop.LpType.LT_SSPH
+                Case clsBF315Loop.LpType.LT_DGC2
                     myWinNum.SetExistingValue("Set Span", txtCalP4.Text)
                     myWinNum.SetLimits(2, 12)
                     If myWinNum.ShowDialog = True Then
