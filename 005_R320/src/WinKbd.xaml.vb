@@ -824,7 +824,7 @@ Partial Public Class WinKbd
     Private Sub txtvalorPswd_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs) Handles txtvalorPswd.PreviewMouseDown
 
 
-        If m_Logon Or m_SetPW Or m_ChgPW Then
+        If m_Logon Or m_SetPW Or m_ChgPW Or EnterPwd Then
             m_txtTarget = TYPE.PASSWORD
         Else
             m_txtTarget = TYPE.REGULAR
