@@ -522,12 +522,11 @@ Partial Public Class SettingsPanel
             txtPswd.Password = unit.EMailPassword
 
             Dim arrEmailAddress() As String
+            lstEmail.Items.Clear()
             ' A Visual Basic string compared with Nothing is treated as "", so both Nothing and an
-            ' empty list skip this branch. lstEmail is cleared only inside it, so with an empty
-            ' list the entries already shown stay in place.
+            ' empty list skip this branch.
             If unit.EMailToList <> Nothing Then
                 arrEmailAddress = unit.EMailToList.Split(New Char() {","c})
-                lstEmail.Items.Clear()
                 For dx As Integer = 0 To arrEmailAddress.Length - 1
 
                     ' Empty pieces are skipped but the others are not trimmed. For example,
