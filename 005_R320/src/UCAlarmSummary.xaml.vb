@@ -1047,7 +1047,7 @@ Partial Public Class AlarmSummaryControl
     Private Sub Button_ACKCclick(sender As Object, e As RoutedEventArgs)
         Try
             If SingleView Then
-                Dim index As Integer = CType(CType(sender, Primitives.ToggleButton).CommandParameter, Integer)
+                Dim index As Integer = obCurrAlarms.IndexOf(CType(CType(sender, Primitives.ToggleButton).DataContext, AlarmStatus))
                 AckAlarm(index)
             End If
         Catch ex As System.Exception
