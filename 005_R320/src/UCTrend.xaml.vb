@@ -442,7 +442,7 @@ Partial Public Class TrendView
                 miTickCount = 0
             End If
 
-        Catch ex As ApplicationException
+        Catch ex As Exception
             PublicData.MsgBox("Error Trend timer tick. " & ex.ToString, WinPopupMsg.MessageType.OK, Nothing)
 
             If PublicData.EvLogger IsNot Nothing Then
