@@ -1064,10 +1064,9 @@ Public Class UCBasicCasc
             DeltaDV = (DeltaDV - MinSP) / (MaxSP - MinSP)
             PointEn.Y = HGrRect - HGrRect * (DeltaDV)
             PointSh = Me.PointFromScreen(ScreenStart + PointPrev)
+            PointPrev = PointEn
             PointEn = Me.PointFromScreen(ScreenStart + PointEn)
             dc.DrawLine(mPen, PointSh, PointEn)
-            PointPrev.X = PointEn.X
-            PointPrev.Y = PointEn.Y
         Next
     End Sub
 
