@@ -266,7 +266,7 @@ namespace OpcDXClient.Tests
 		}
 
 		[Fact]
-		public void GetProperties_OneRowPerProperty_ItemNamedOnce()
+		public void Properties_GetPropertiesOneRowPerProperty_BrowseSendsChosenIds()
 		{
 			SelectUrl(OpcFixture.InProcUrl);
 			ListView lv = Get<ListView>("lvProperties");
@@ -282,6 +282,19 @@ namespace OpcDXClient.Tests
 			// a second request asks for the item once again
 			Click("buttGetProperties");
 			Assert.Equal(1, lv.Items.Cast<ListViewItem>().Count(i => i.SubItems[1].Text == "BF315.Loop1.SP"));
+
+			// Browse with properties: the property IDs ticked in the list go with the request
+			Get<CheckBox>("cbAllProperties").Checked = false;
+			CheckedListBox ids = Get<CheckedListBox>("clbPropertyIds");
+			Pump(() => ids.Items.Count > 0);
+			ids.SetItemChecked(ids.Items.IndexOf("dataType"), true);
+			ids.SetItemChecked(ids.Items.IndexOf("accessRights"), true);
+			Get<ComboBox>("cbBrowseItemPath").Text = "BF315.Loop1";
+			Get<CheckBox>("cbBrowseProperties").Checked = true;
+			Click("buttBrowse");
+			string[] names = lv.Items.Cast<ListViewItem>().Select(i => i.SubItems[2].Text).ToArray();
+			Assert.True(names.Count(n => n == "dataType") == 3 && names.Count(n => n == "accessRights") == 3 && names.Length == 6,
+				Text("tbBrowseReply") + "\n" + string.Join(",", names));
 		}
 	}
 }

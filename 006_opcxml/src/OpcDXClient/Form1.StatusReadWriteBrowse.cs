@@ -794,12 +794,9 @@ namespace OpcDXClient
                 theFilter = browseFilter.item;
             }
             Boolean returnAllProperties = false;
-            XmlQualifiedName[] PropId;
+            XmlQualifiedName[] PropId = null;
             if (cbBrowseProperties.Checked)
             {
-                // PropId is filled here but is not passed to Browse below, which always sends an
-                // empty string for that argument.
-                PropId = null;
                 if (cbAllProperties.Checked)
                 {
                     returnAllProperties = true;
@@ -823,7 +820,7 @@ namespace OpcDXClient
             try
             {
                 sts = srv.Browse(
-                                 null, Options.config.LocaleID, Options.config.ClientHandle,
+                                 PropId, Options.config.LocaleID, Options.config.ClientHandle,
                                  tbBrowseItemPath.Text, path, ref cpContinuation, Convert.ToInt32(nudBrowseMaxElements.Value), 
                                  theFilter, tbBrowseNameFilter.Text,
                                  "", returnAllProperties, cbPropertyValues.Checked,
@@ -840,7 +837,7 @@ namespace OpcDXClient
                 {
                     BrowseElement[] moreElements;
                     OPCError[] moreErrors;
-                    sts = srv.Browse(null, Options.config.LocaleID, Options.config.ClientHandle,
+                    sts = srv.Browse(PropId, Options.config.LocaleID, Options.config.ClientHandle,
                                      tbBrowseItemPath.Text, path,
                                      ref cpContinuation, 0,
                                      theFilter, tbBrowseNameFilter.Text, "",
