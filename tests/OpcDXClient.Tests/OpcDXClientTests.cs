@@ -55,7 +55,7 @@ namespace OpcDXClient.Tests
 		{
 			ComboBox cb = form.cbServiceUrl;
 			if (!cb.Items.Contains(url)) cb.Items.Add(url);
-			cb.SelectedIndex = -1;
+			if ((string)cb.SelectedItem == url) cb.SelectedIndex = -1;
 			cb.SelectedItem = url;
 		}
 
@@ -103,6 +103,26 @@ namespace OpcDXClient.Tests
 		static void AddRow(ListView lv, string name)
 		{
 			lv.Items.Add("").SubItems.Add(name);
+		}
+
+		// runs work; every message box that shows is answered and its text kept
+		static System.Collections.Generic.List<string> Answering(DialogResult answer, Action work)
+		{
+			System.Collections.Generic.List<string> texts = new System.Collections.Generic.List<string>();
+			System.Windows.Forms.Timer t = new System.Windows.Forms.Timer { Interval = 100 };
+			t.Tick += (s, e) =>
+			{
+				foreach (Form f in Application.OpenForms.Cast<Form>().ToArray())
+					if (f.GetType().Name == "MessageBoxForm" && f.Visible)
+					{
+						texts.Add(Field<string>(f, "msgbox_text"));
+						f.DialogResult = answer;
+					}
+			};
+			t.Start();
+			work();
+			t.Stop();
+			return texts;
 		}
 
 		[Fact]
@@ -295,6 +315,29 @@ namespace OpcDXClient.Tests
 			string[] names = lv.Items.Cast<ListViewItem>().Select(i => i.SubItems[2].Text).ToArray();
 			Assert.True(names.Count(n => n == "dataType") == 3 && names.Count(n => n == "accessRights") == 3 && names.Length == 6,
 				Text("tbBrowseReply") + "\n" + string.Join(",", names));
+		}
+
+		[Fact]
+		public void Subscriptions_ServerUrlChanges()
+		{
+			ComboBox handles = Get<ComboBox>("cbSelHandle");
+			TextBox subRslt = Get<TextBox>("tbSubscriptionRslt");
+			TextBox rslt = Get<TextBox>("tbRefreshRslt");
+			AddRow(Get<ListView>("lvSubscriptionAdd"), "BF315.Loop1.PV");
+
+			// another server answers the handle of the only listed subscription
+			SelectUrl("opcda://localhost/BF315OPCProvider");
+			Click("buttSubscriptionAdd");
+			Assert.Equal("Sub1", handles.Text);
+			Assert.Single(Answering(DialogResult.Yes, () => SelectUrl("opcda://127.0.0.1/BF315OPCProvider/")));
+			Click("buttSubscriptionAdd");
+			Assert.True(subRslt.Text.StartsWith("Server State"), subRslt.Text);
+			Assert.Equal("Sub1", handles.Text);
+			Click("buttRefresh");
+			Pump(() => rslt.Text.StartsWith("Server State"));
+			Assert.StartsWith("Server State", rslt.Text);
+			Click("buttSubscriptionCancel");
+			Assert.Empty(handles.Items);
 		}
 	}
 }

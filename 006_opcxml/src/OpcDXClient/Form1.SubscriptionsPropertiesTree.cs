@@ -116,7 +116,7 @@ namespace OpcDXClient
 					SubscrDefs.Remove(tmpsd);
 					clSubsHandles.Items.Remove(subscriptionHandle);		//remove handle from refresh checked listbox
 					cbSelHandle.Items.Remove(subscriptionHandle);
-					cbSelHandle.SelectedIndex = 0;
+					cbSelHandle.SelectedIndex = cbSelHandle.Items.Count > 0 ? 0 : -1;
 				}
 				sd.SubscriptionHandle = subscriptionHandle;
 				sd.Srv = srv;
