@@ -338,6 +338,21 @@ namespace OpcDXClient.Tests
 			Assert.StartsWith("Server State", rslt.Text);
 			Click("buttSubscriptionCancel");
 			Assert.Empty(handles.Items);
+
+			// an http URL typed without http:// is the server's URL: no question on refresh or on selecting it again
+			string typed = fx.HttpUrl.Substring("http://".Length);
+			SelectUrl(typed);
+			Click("buttSubscriptionAdd");
+			Assert.True(handles.Items.Count == 1, subRslt.Text);
+			rslt.Text = "";
+			Assert.Empty(Answering(DialogResult.Yes, () =>
+			{
+				Click("buttRefresh");
+				Pump(() => rslt.Text.StartsWith("Server State"));
+			}));
+			Assert.StartsWith("Server State", rslt.Text);
+			Assert.Single(Answering(DialogResult.No, () => SelectUrl(OpcFixture.InProcUrl)));
+			Assert.Empty(Answering(DialogResult.No, () => SelectUrl(typed)));
 		}
 	}
 }

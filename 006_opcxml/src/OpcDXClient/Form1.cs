@@ -416,7 +416,9 @@ namespace OpcDXClient
 			}
 			else {
 				bool ok = false;
-				if(ok || srv.Url != cbServiceUrl.Text.Trim()) {
+				string typedUrl = cbServiceUrl.Text.Trim();
+				NormalizeUrl(ref typedUrl);
+				if(ok || srv.Url != typedUrl) {
 					// URL was changed and there are subscriptions active. Ask...
 					if(clSubsHandles.Items.Count>0) {
 						DialogResult dr = MessageBox.Show("There are active subscription for a " +
@@ -523,7 +525,10 @@ namespace OpcDXClient
 				// check if there is still a connection to this server...
 				// If yes, ask the user
 				bool cancelSubscriptions = true;
-				if(srv!=null && srv.Url != cbServiceUrl.Text.Trim() && clSubsHandles.Items.Count>0) {
+				// check notation
+				string newUrl = cbServiceUrl.Text.Trim();
+				NormalizeUrl(ref newUrl);
+				if(srv!=null && srv.Url != newUrl && clSubsHandles.Items.Count>0) {
 					DialogResult dr = MessageBox.Show("There are active subscription for a different URL. " +
 						"Do you want to cancel the subscriptions and change to the new server ?","Server URL Change",
 						MessageBoxButtons.YesNo,
@@ -551,9 +556,6 @@ namespace OpcDXClient
 					lvBrowseItems.Items.Clear();
 					if(btl != null) btl.Dispose();
 
-					// check notation
-					string newUrl = cbServiceUrl.Text.Trim();
-					NormalizeUrl(ref newUrl);
 					if(srv!=null) {
 						srv.Dispose();	// avoid too many connections later...
 						srv = null;
