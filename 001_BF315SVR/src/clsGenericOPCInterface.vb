@@ -660,7 +660,7 @@ Public Class clsGenericOPCInterface
                                     Return CSng(objController.HdwModules(ndx).TMFCTurnDownRatio)
                                 Case 70 ' TMFC Calibration pressure
                                     Return CSng(objController.HdwModules(ndx).TMFCCalPressure)
-                                Case 35 To 49
+                                Case 35 To 50
                                     Return CSng(objController.HdwModules(ndx).GetOutputPct(reg - 35))
                                 Case 51 To 66
                                     Return objController.HdwModules(ndx).OutputOverride(reg - 51)

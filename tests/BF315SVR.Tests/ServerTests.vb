@@ -95,7 +95,7 @@ Public Class ServerTests
         Assert.Contains(aPV, Function(v) v < 1.0E+12)
     End Sub
 
-    ' Module diagnostics, an output override, a sensor calibration item.
+    ' Module diagnostics, output overrides and percentages, a sensor calibration item.
     <Fact>
     Public Sub HardwareDiagnosticsOverridesAndCalibrationItems()
         Assert.Equal("Base Power", S.Read("BF315.HdwMod1.Name"))
@@ -105,6 +105,10 @@ Public Class ServerTests
         S.Write("BF315.HdwMod4.OutOvr.Dev2", 5000)
         Assert.Equal(5000L, CLng(S.Read("BF315.HdwMod4.OutOvr.Dev2")))
         S.Write("BF315.HdwMod4.OutOvr.Dev2", &H100000000L)
+        ' the last output of the digital I/O module: period 10000, width 5000
+        S.Write("BF315.HdwMod5.OutOvr.Dev16", 10000L * &H10000L + 5000L)
+        Assert.Equal(50.0!, CSng(S.Read("BF315.HdwMod5.OutPct.Dev16")))
+        S.Write("BF315.HdwMod5.OutOvr.Dev16", &H100000000L)
 
         S.Write("BF315.HdwMod2.Sensor1CalStart", True)
         Assert.Equal(True, S.Read("BF315.HdwMod2.Sensor1CalStart"))
