@@ -861,6 +861,7 @@ Public Class clsGenericOPCInterface
                                 objController.HdwModules(9).ISMProbeCalData = objController.HdwModules(9).OptoDOCalBuff
                                 OPCSvr.CfgChanged = True
 
+                                CalInProcess(CI) = False
 
                                 Return True
                             Else

@@ -95,7 +95,7 @@ Public Class ServerTests
         Assert.Contains(aPV, Function(v) v < 1.0E+12)
     End Sub
 
-    ' Module diagnostics, output overrides and percentages, a sensor calibration item.
+    ' Module diagnostics, output overrides and percentages, sensor calibration items and a commit.
     <Fact>
     Public Sub HardwareDiagnosticsOverridesAndCalibrationItems()
         Assert.Equal("Base Power", S.Read("BF315.HdwMod1.Name"))
@@ -115,6 +115,12 @@ Public Class ServerTests
         S.Write("BF315.HdwMod2.Sensor1CalParam2", 1.25)
         Assert.Equal(1.25, CDbl(S.Read("BF315.HdwMod2.Sensor1CalParam2")), 3)
         S.Write("BF315.HdwMod2.Sensor1CalStart", False)
+        ' an OptoDO calibration committed is no longer in progress
+        S.Write("BF315.HdwMod10.Sensor1CalStart", True)
+        S.Write("BF315.HdwMod10.Sensor1CalDate", New Date(2024, 5, 1, 10, 30, 0))
+        S.Write("BF315.HdwMod10.Sensor1CalParam0", 1.25)
+        S.Write("BF315.HdwMod10.Sensor1CalCommit", True)
+        Assert.Equal(False, S.Read("BF315.HdwMod10.Sensor1CalStart"))
     End Sub
 
     ' The timer pass totals a running pump, and writes TestData.csv rows.
