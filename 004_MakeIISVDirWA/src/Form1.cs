@@ -315,9 +315,6 @@ namespace MakeIISVDirWA
                                     CreateIISVirtualDirectory ( args[0], vDirPath, false);
                                 }
                             }
-                            // This clears any flag raised by failed lines, so a readable file
-                            // always ends with the idle exit.
-                            ErrorFlag = false;
                             Application.Idle += new System.EventHandler(this.IdleHandler);
                         }
                     }

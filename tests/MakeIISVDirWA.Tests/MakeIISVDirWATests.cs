@@ -88,6 +88,40 @@ namespace MakeIISVDirWA.Tests
         }
 
         [Fact]
+        public void FileList_LineWhoseApplicationExists_ShowsTheErrorAndKeepsTheFormOpen()
+        {
+            Environment.SetEnvironmentVariable("IISSTUB_DIR", run);
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(run, "registry"));
+            // the program opens "list.txt" as its own folder + '\\' + "list.txt": one file name here, without MONO_IOMAP
+            string list = Path.GetDirectoryName(typeof(Form1).Assembly.Location) + "\\list.txt";
+            File.WriteAllText(list, "App1 " + Path.Combine(run, "w1") + "\nApp1 " + Path.Combine(run, "w1") + "\n");
+            typeof(Form1).GetField("CLargs", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, new string[] { "-f", "list.txt" });
+            string shown = "";
+            bool openWhenIdle = false;
+            Timer closer = new Timer { Interval = 200 };
+            closer.Tick += (s, e) => { foreach (Form f in Application.OpenForms) if (f.GetType().Name.Contains("MessageBox")) { shown += f.Text + ";"; f.Close(); break; } };
+            closer.Start();
+            try
+            {
+                using (Form1 form = new Form1())
+                {
+                    // the idle exit has had its turn when this fires
+                    Timer look = new Timer { Interval = 1000 };
+                    look.Tick += (s, e) => { look.Stop(); openWhenIdle = form.Visible; form.Close(); };
+                    look.Start();
+                    Application.Run(form);
+                }
+            }
+            finally
+            {
+                closer.Stop();
+                File.Delete(list);
+            }
+            Assert.Equal("Error creating App1;", shown);
+            Assert.True(openWhenIdle, "the program ended after a failed line");
+        }
+
+        [Fact]
         public void Form_CreateWithNameAndPath_EmptyPathMeansProgramFolder_ThenRemove()
         {
             Environment.SetEnvironmentVariable("IISSTUB_DIR", run);
