@@ -206,14 +206,14 @@ Public Class clsB310Controller
     Public ReadOnly Property NumTMFCs As Integer
         Get
             Dim iNumTMFCs As Integer = 0
-            ' Only three patterns of loops 10 to 13 are counted: all four active gives 4, loops 10
-            ' to 12 active gives 3, and loop 10 alone gives 1. Any other mix, such as 10 and 11
-            ' only, gives 0.
-            If Loops(10).Active And Loops(11).Active And Loops(12).Active And Loops(13).Active Then
+            ' Only three patterns of TMFC modules 10 to 13 are counted: all four active gives 4,
+            ' modules 10 to 12 active gives 3, and module 10 alone gives 1. Any other mix, such as
+            ' 10 and 11 only, gives 0.
+            If objHdwModule(10).Active And objHdwModule(11).Active And objHdwModule(12).Active And objHdwModule(13).Active Then
                 iNumTMFCs = 4
-            ElseIf Loops(10).Active And Loops(11).Active And Loops(12).Active Then
+            ElseIf objHdwModule(10).Active And objHdwModule(11).Active And objHdwModule(12).Active Then
                 iNumTMFCs = 3
-            ElseIf Loops(10).Active And Not Loops(11).Active And Not Loops(12).Active And Not Loops(13).Active Then
+            ElseIf objHdwModule(10).Active And Not objHdwModule(11).Active And Not objHdwModule(12).Active And Not objHdwModule(13).Active Then
                 iNumTMFCs = 1
             Else
                 iNumTMFCs = 0

@@ -106,6 +106,7 @@ Public Class SerialLinesTests
         Assert.True(WaitFor(Function() oC.SpargeConfig = "1TMFC", 30000), oC.SpargeConfig)
         Assert.True(oC.HdwModules(10).Active)
         Assert.False(oC.HdwModules(11).Active)
+        Assert.Equal(1, oC.NumTMFCs)
         Assert.Equal(20.0F, oC.TMFCRange)
         ' in manual the loop's output is its setpoint; the TMFC gets it, and the flow 1.5 reads 15 raw, PV 15 * 0.001 * OnModeScale 10
         Dim oLp = SetupLoop(oC.Loops(13), kv.Concat({"ControlMode", "2", "Setpoint", "0.75"}).ToArray())
