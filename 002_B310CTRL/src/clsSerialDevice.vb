@@ -1354,8 +1354,8 @@ Public Class clsSerialDevice
             DataLen = 2
             CmdLong = CInt(mfCmdValue)
             ' LONG is split into two registers: 70000 gives high 1 and low 4464.
-            CmdData(0) = CShort((CmdLong Mod &H10000))
-            CmdData(1) = CShort((CmdLong \ &H10000))
+            CmdData(0) = BitConverter.ToInt16(BitConverter.GetBytes(CmdLong), 0)
+            CmdData(1) = BitConverter.ToInt16(BitConverter.GetBytes(CmdLong), 2)
         Else
             DataLen = 1
             CmdLong = CInt(mfCmdValue)
@@ -1376,17 +1376,17 @@ Public Class clsSerialDevice
         baCommand(6) = CByte(DataLen * 2)	'Byte count
         If DataLen = 2 Then
             ' The high word goes first, so LONG 70000 is sent as 00 01 11 70.
-            baCommand(7) = CByte(CmdData(1) \ &H100)	'First data word
-            baCommand(8) = CByte(CmdData(1) Mod &H100)
-            baCommand(9) = CByte(CmdData(0) \ &H100)	'Second data word
-            baCommand(10) = CByte(CmdData(0) Mod &H100)
+            baCommand(7) = CByte((CmdData(1) >> 8) And &HFF)	'First data word
+            baCommand(8) = CByte(CmdData(1) And &HFF)
+            baCommand(9) = CByte((CmdData(0) >> 8) And &HFF)	'Second data word
+            baCommand(10) = CByte(CmdData(0) And &HFF)
             'Add CRC and Send the whole shooting match
             CalcCRC16(baCommand, 11, baCRC)
             baCommand(11) = baCRC(0)
             baCommand(12) = baCRC(1)
         Else
-            baCommand(7) = CByte(CmdData(0) \ &H100)	'First data word
-            baCommand(8) = CByte(CmdData(0) Mod &H100)
+            baCommand(7) = CByte((CmdData(0) >> 8) And &HFF)	'First data word
+            baCommand(8) = CByte(CmdData(0) And &HFF)
             'Add CRC and Send the whole shooting match
             CalcCRC16(baCommand, 9, baCRC)
             baCommand(9) = baCRC(0)

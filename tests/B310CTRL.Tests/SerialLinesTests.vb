@@ -146,8 +146,18 @@ Public Class SerialLinesTests
         Try
             Assert.Equal("Modbus", oM.SSType)
             Assert.True(WaitFor(Function() oM.PV = 12.5F, 10000), CStr(oM.PV))
-            oM.SendCmd(42.5F)
-            Assert.True(WaitFor(Function() D.StateOf("com 25 reg 200") IsNot Nothing AndAlso D.StateOf("com 25 reg 200").EndsWith("(float 42.5)"), 10000), D.StateOf("com 25 reg 200"))
+            ' both words of -37.7 (C216 CCCD) have their top bit set
+            oM.SendCmd(-37.7F)
+            Assert.True(WaitFor(Function() D.StateOf("com 25 reg 200") = "49686 52429 (float -37.7)", 10000), D.StateOf("com 25 reg 200"))
+        Finally
+            oM.CloseDevice()
+        End Try
+        ' a LONG command whose low word is above 32767
+        File.WriteAllText(D.Dir & "modbus.dcf", File.ReadAllText(D.Dir & "modbus.dcf").Replace("CmdDataType=FLOAT", "CmdDataType=LONG"))
+        oM = New clsSerialDevice(D.Dir & "modbus.dcf", 0, 25)
+        Try
+            oM.SendCmd(40000)
+            Assert.True(WaitFor(Function() D.StateOf("com 25 reg 200") IsNot Nothing AndAlso D.StateOf("com 25 reg 200").StartsWith("0 40000 "), 10000), D.StateOf("com 25 reg 200"))
         Finally
             oM.CloseDevice()
         End Try
