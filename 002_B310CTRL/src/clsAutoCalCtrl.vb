@@ -578,7 +578,7 @@ Public Class clsAutoCalCtrl
                         ' 35000, about 0.00286 per count.
                         If Math.Abs(delraw) < 15000 Then
                             calFail(loopnum) = 13
-                            Exit Sub
+                            Exit Select
                         End If
                         moController.Loops(DOLoops(loopnum)).CalSpanGain = (sp - moController.Loops(DOLoops(loopnum)).ZeroStandard) / delraw
                     Case clsB310Loop.LpType.LT_DGDO
@@ -613,7 +613,7 @@ Public Class clsAutoCalCtrl
                             'bad calibration
                             calStable += 12288
                             calFail(loopnum) = 13
-                            Exit Sub
+                            Exit Select
                         End If
                     Case clsB310Loop.LpType.LT_SSDO
                         ' Save N2 ODO last phi0 and phi0ref

@@ -102,4 +102,23 @@ Public Class NotifyTests
         Assert.True(WaitFor(Function() oC.AutoCalAllStable = 0, 3000))
     End Sub
 
+    ' The span phase takes the span of every D/O slot: a failing slot 0 (D/O span too small, or D/G
+    ' reading still at zero) is marked 13 and slot 1 still gets its new gain.
+    <Fact>
+    Public Sub AutoCalSpanGoesOnPastAFailingSlot()
+        Dim BF As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim oCal As New clsAutoCalCtrl(Ctl())
+        GetType(clsAutoCalCtrl).GetField("DOLoops", BF).SetValue(oCal, New Integer() {2, 3, -1, -1})
+        Dim oGood = SetupLoop(3, "LoopType", "4", "InputOffset", "5000", "ZeroStandard", "0", "Active", "False")
+        GetType(clsB310Loop).GetField("miRawInput", BF).SetValue(oGood, 30000)
+        For Each sType As String In {"4", "20"}
+            SetupLoop(2, "LoopType", sType, "InputModule", "1", "InputDevice", "4", "InputOffset", "0", "Active", "False")
+            GetType(clsAutoCalCtrl).GetField("calFail", BF).SetValue(oCal, New Integer(3) {})
+            oGood.CalSpanGain = 1
+            Friendly(oCal, "do100PointCal")
+            Assert.Equal({13, 0, 0, 0}, CType(GetType(clsAutoCalCtrl).GetField("calFail", BF).GetValue(oCal), Integer()))
+            Assert.Equal(0.004F, oGood.CalSpanGain, 6)      ' 100 / (30000 - 5000)
+        Next
+    End Sub
+
 End Class
