@@ -357,7 +357,7 @@ Partial Public Class clsB310Loop
                         mfIntegral = 0
                     Else
 
-                        If meLpType = LpType.LT_DGC2 Then
+                        If meLpType = LpType.LT_TEMP Then
                             ' The counter stops at 60 and is reset only in CM_OFF. The output is
                             ' held at lfMinOut for the first 29 auto passes after a reset, unless
                             ' TempControl is "Heat Blanket".

@@ -26,8 +26,8 @@ Public Class ServerTests
         S.Write("BF315.Loop2.Mode", 1)
         Assert.Equal(41.5!, CSng(S.Read("BF315.Loop2.SP")))
         Assert.Equal(1, CInt(S.Read("BF315.Loop2.Mode")))
-        ' in AUTO the control pass drives the heater output (the PV is far below the SP)
-        Assert.True(ServerRun.WaitFor(Function() CSng(S.Read("BF315.Loop2.OU")) > 0))
+        ' in AUTO the control pass drives the heater output (the PV is far below the SP) once the jacket has primed (29 passes)
+        Assert.True(ServerRun.WaitFor(Function() CSng(S.Read("BF315.Loop2.OU")) > 0, 40000))
         ' the change reaches CtrlConfig.Cfg with the delayed write
         Assert.True(ServerRun.WaitFor(Function() CfgFile().Contains("<item key=""Setpoint"" value=""41.5"" />"), 15000))
 
