@@ -307,6 +307,12 @@ Partial Public Class clsB310Loop
         Else
             mdPumpFlow = 0
         End If
+        sTemp = moLoopCfg("TotalFlow")
+        If IsNumeric(sTemp) Then
+            mdPumpTot = CDbl(sTemp)
+        Else
+            mdPumpTot = 0
+        End If
         sTemp = moLoopCfg("CascadeFrom")
         If IsNumeric(sTemp) Then
             miCascadeFrom = CInt(sTemp)

@@ -5,7 +5,8 @@ Public Class ConfigTests
     <Fact>
     Public Sub LoopAndControllerConfigItemsAndFactoryDefaults()
         Dim oLp = SetupLoop(27, "LoopType", "11", "PGain", "7", "IGain", "1", "NormConst", "50", "SetpointHighLimit", "80",
-                            "LoopOnTime1Enabled", "False")
+                            "LoopOnTime1Enabled", "False", "TotalFlow", "1234.5")
+        Assert.Equal(1234.5, oLp.PumpTotalFlowRate)
         Assert.True(oLp.ChangeConfigItem("PGain", "3"))
         Assert.Equal(3.0F, oLp.PGain)
         Assert.False(oLp.ChangeConfigItem("NoSuchItem", "3"))
