@@ -1000,7 +1000,7 @@ Public Class clsGenericOPCInterface
                     ' Assign Loop 1 as a NEW TMFC
 
                     If ndx >= 10 And ndx <= 14 Then
-                        If CStr(Value) = "NewTMFC" And objControlBus.NewHardware.HdwModules(1).Active = False Then
+                        If CStr(Value) = "NewTMFC" And objControlBus.NewHardware.HdwModules(10).Active = False Then
                             objControlBus.AssignDigitalTMFC(8, ndx)
                         End If
                     ElseIf ndx = 31 Then

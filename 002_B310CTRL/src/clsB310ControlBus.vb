@@ -376,8 +376,9 @@ Public Class clsB310ControlBus
 
     ''' <summary>
     ''' Accepted only when no reconfiguration is pending, and further calls are ignored while
-    ''' mbReConfig is set. Setting mbReConfig also stops the per-cycle loops in RefreshTMFCData.
-    ''' NewNum 8 marks the module inactive in objController.
+    ''' mbReConfig is set. Setting mbReConfig also stops the per-cycle loops in RefreshTMFCData
+    ''' until the flow-controller thread has made the move. NewNum 8 marks the module inactive in
+    ''' objController, NewNum 0 the new TMFC in objNewHardware.
     ''' </summary>
     Public Sub AssignDigitalTMFC(ByVal NewNum As Integer, ByVal ModNum As Integer)
         If Not mbReConfig Then
@@ -387,7 +388,7 @@ Public Class clsB310ControlBus
             If NewNum = 8 Then        'The tmfc is going to be moved to the control hardware
                 objController.HdwModules(ModNum).SetActive(False)
             Else
-                If NewNum = 8 Then
+                If NewNum = 0 Then
                     NewHardware.HdwModules(10).SetActive(False)
                 End If
             End If
@@ -1415,8 +1416,8 @@ Public Class clsB310ControlBus
     ''' <summary>
     ''' Flow-controller loop. SpargeConfig works as a command and status word shared with the rest
     ''' of the program. A CCFGn, SCFGn or CCFGOVL value runs one addressing step and overwrites
-    ''' SpargeConfig with a PASS or FAIL result. Any other value runs normal discovery and polling
-    ''' through RefreshTMFCData.
+    ''' SpargeConfig with a PASS or FAIL result. Otherwise a move asked for by AssignDigitalTMFC is
+    ''' made here. Any other value runs normal discovery and polling through RefreshTMFCData.
     ''' </summary>
     Private Sub TMFCCommThread()
         Dim Err As Exception
@@ -1654,6 +1655,13 @@ Public Class clsB310ControlBus
                                 objController.SpargeConfig = "CCFGOFAIL"
                             End If
                         End If
+                    ElseIf mbReConfig Then
+                        If miTMFCUnitNum = 8 Then
+                            SetModuleUnitID(miTMFCCfgModNum, 0, miTMFCUnitNum)
+                        Else
+                            SetModuleUnitID(miTMFCCfgModNum, 8, miTMFCUnitNum)
+                        End If
+                        mbReConfig = False
                     End If
 
                     ' The PASS and FAIL results still begin with CCFG or SCFG, and so does

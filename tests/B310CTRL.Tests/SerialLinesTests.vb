@@ -86,9 +86,10 @@ Public Class SerialLinesTests
     End Sub
 
     ' Discovery of the TMFCs on the TMFC line, polling their flow and writing their setpoints, on the shipped
-    ' factory defaults: their controller items and gas-flow loop, the TMFC type handed on as 001 does.
+    ' factory defaults: their controller items and gas-flow loop, the TMFC type handed on as 001 does. Then
+    ' a TMFC moved to the new hardware and back, as 001's TMFCAsgn items ask.
     <Fact>
-    Public Sub TmfcDiscoveryPollAndSetpoint()
+    Public Sub TmfcDiscoveryPollSetpointAndReassignment()
         Dim oC = D.Bus.Controller
         Dim oDef As New Xml.XmlDocument()
         oDef.Load(Path.Combine(RepoDir(), "001_BF315SVR/data/C/NBSCTL/Locked/BF315CTRLCONFIG.DEF"))
@@ -114,6 +115,16 @@ Public Class SerialLinesTests
         Assert.True(WaitFor(Function() D.StateOf("tmfc 4 sp") = "0.75", 10000), D.StateOf("tmfc 4 sp"))
         Assert.True(WaitFor(Function() oLp.RawInput = 15, 10000), CStr(oLp.RawInput))
         Assert.Equal(0.15F, oLp.CurrValue, 4)
+        ' the TMFC at 4 goes to the new hardware (address 0) and back; each move ends the reconfiguration
+        D.Bus.AssignDigitalTMFC(8, 10)
+        Assert.True(WaitFor(Function() Not D.Bus.ReConfigBusy AndAlso D.StateOf("tmfc 4 addr") = "0", 10000), D.StateOf("tmfc 4 addr"))
+        D.Bus.AssignDigitalTMFC(0, 10)
+        Assert.True(WaitFor(Function() Not D.Bus.ReConfigBusy AndAlso D.StateOf("tmfc 4 addr") = "4", 10000), D.StateOf("tmfc 4 addr"))
+        ' a move back marks the new TMFC inactive, whichever module it goes to
+        Friendly(D.Bus.NewHardware.HdwModules(10), "SetActive", True)
+        D.Bus.AssignDigitalTMFC(0, 11)
+        Assert.True(WaitFor(Function() Not D.Bus.ReConfigBusy, 10000))
+        Assert.False(D.Bus.NewHardware.HdwModules(10).Active)
     End Sub
 
     ' A serial loop reads its PV from the instrument that the shipped DCF file (ASCII) describes.
