@@ -149,13 +149,18 @@ Public Class clsDataLogger
             ' A value of 0 is a reset. Each data array is replaced with a new one, while the
             ' stored interval and DLogChanged stay untouched.
             If value = 0 Then
-                For I As Integer = 0 To MAXLOOPS - 1
-                    If Not moDataArray(I) Is Nothing Then
-                        moDataArray(I).Dispose()
-                        moDataArray(I) = New clsDataArray(moLoops(I))
-                        moDataArray(I).LogInterval = miLogInterval
-                    End If
-                Next
+                mMutex.WaitOne()
+                Try
+                    For I As Integer = 0 To MAXLOOPS - 1
+                        If Not moDataArray(I) Is Nothing Then
+                            moDataArray(I).Dispose()
+                            moDataArray(I) = New clsDataArray(moLoops(I))
+                            moDataArray(I).LogInterval = miLogInterval
+                        End If
+                    Next
+                Finally
+                    mMutex.ReleaseMutex()
+                End Try
             ElseIf value <> miRetrieveInterval Then
                 OPCSvr.DLogChanged = True
                 miRetrieveInterval = value
@@ -278,18 +283,23 @@ Public Class clsDataLogger
         GC.SuppressFinalize(Me)
     End Sub
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        For I As Integer = 0 To MAXLOOPS - 1
-            moDataArray(I).Dispose()
-            moDataArray(I) = Nothing
-        Next
-        moLoops = Nothing
-
         If Not mDLogTmr Is Nothing Then
             ' Change(-1, -1) stops further callbacks before the timer is disposed.
             mDLogTmr.Change(-1, -1)
             mDLogTmr.Dispose()
             mDLogTmr = Nothing
         End If
+
+        mMutex.WaitOne()
+        Try
+            For I As Integer = 0 To MAXLOOPS - 1
+                moDataArray(I).Dispose()
+                moDataArray(I) = Nothing
+            Next
+            moLoops = Nothing
+        Finally
+            mMutex.ReleaseMutex()
+        End Try
     End Sub
 End Class
 End Namespace
