@@ -90,7 +90,7 @@ Public Class clsXmlConfig
             ' applied.
             rdr.Close()
         Catch ex As Exception
-
+            If rdr IsNot Nothing Then rdr.Close()
         End Try
 
         ' The default file only adds keys the main file did not set, so main-file values win.
@@ -130,6 +130,7 @@ Public Class clsXmlConfig
                 Loop
                 rdr.Close()
             Catch ex As Exception
+                If rdr IsNot Nothing Then rdr.Close()
             End Try
 
         End If
@@ -267,8 +268,8 @@ Public Class clsXmlConfig
 
         ' Content goes to the temp file first, so the live file is untouched until the document is
         ' complete.
-        xwriter = New System.Xml.XmlTextWriter(msTempPath, System.Text.Encoding.UTF8)
         Try
+            xwriter = New System.Xml.XmlTextWriter(msTempPath, System.Text.Encoding.UTF8)
             xwriter.Formatting = System.Xml.Formatting.Indented
             xwriter.WriteStartDocument()
             xwriter.WriteStartElement("BF315_CONFIG")
