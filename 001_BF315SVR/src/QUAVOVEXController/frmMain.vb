@@ -58,6 +58,7 @@ Public Class frmMain
             If System.IO.File.Exists(WRITEDRIVE & "Active\ComPorts.txt") Then
                 Dim sr As New System.IO.StreamReader(WRITEDRIVE & "Active\ComPorts.txt")
                 Dim sPorts As String = sr.ReadLine()
+                sr.Close()
                 If Not sPorts = "" Then
                     Dim IndA As Integer = InStr(sPorts, ",")
                     If IndA > 1 Then
@@ -587,7 +588,7 @@ Public Class frmMain
         Dim sCtrlr As String
 
         If Not OPCSvr Is Nothing Then
-            sCtrlr = gCtrlCfg.Item("UnitName")
+            sCtrlr = "BF315"
 
             If Not goLoops(iLoop) Is Nothing Then
                 sLp = sCtrlr & ".Loop" & CStr(iLoop + 1)
@@ -1064,6 +1065,8 @@ Public Class frmMain
             sw.Flush()
             sw.Close()
             RebootSBC()
+        Else
+            sw.Close()
         End If
 
         xDANet.Dispose()
