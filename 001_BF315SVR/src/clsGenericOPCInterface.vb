@@ -1116,7 +1116,7 @@ Public Class clsGenericOPCInterface
                             SaveXMLFile.WriteConfig()
                             OPCSvr.CfgChanged = True
                         Catch ex As Exception
-
+                            Return False
                         End Try
                     End If
 
@@ -1162,8 +1162,8 @@ Public Class clsGenericOPCInterface
                                     If RecipePathInActive(sSTRfileName) Then
                                         Dim RCPFileSaver As New System.IO.StreamWriter(WRITEDRIVE + "Active\" + sSTRfileName + ".rcp", False)
                                         RCPFileSaver.Write(sContents)
-                                        RCPFileSaver.Close()
                                         RCPFileSaver.Flush()
+                                        RCPFileSaver.Close()
                                     End If
                                 Catch ex As Exception
                                     'ignored
@@ -1191,6 +1191,8 @@ Public Class clsGenericOPCInterface
                         objController.ChangeCtrlConfigItem(CType(reg, B310CTRL.clsB310Controller.ItemType), Value)
                         OPCSvr.CfgChanged = True
                     Catch
+                        goCfgMutex.ReleaseMutex()
+                        Return False
                     End Try
                     goCfgMutex.ReleaseMutex()
                     MainForm.RequestCfgWrite(5)
@@ -1207,7 +1209,7 @@ Public Class clsGenericOPCInterface
                     goCfgMutex.ReleaseMutex()
                     MainForm.RequestCfgWrite(5)
                 End If
-
+                Return True
             Catch
             End Try
             Return False
@@ -1228,8 +1230,8 @@ Public Class clsGenericOPCInterface
         'This only works on an OS that supports ManagementObject (Any version of WIN2kPRO, and some version of XP)
         Try
             Dim result(3) As String
-            Dim wmi As New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = True")
-            Dim queryCollection As System.Management.ManagementObjectCollection = wmi.Get
+            Using wmi As New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = True")
+            Using queryCollection As System.Management.ManagementObjectCollection = wmi.Get
             Dim m As System.Management.ManagementObject
             For Each m In queryCollection
                 If m("IPAddress") Is Nothing Then
@@ -1268,6 +1270,8 @@ Public Class clsGenericOPCInterface
                 End If
                 Return result
             Next
+            End Using
+            End Using
         Catch ex As System.Management.ManagementException
         End Try
         Return Nothing
