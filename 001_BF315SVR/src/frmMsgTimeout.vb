@@ -25,6 +25,12 @@ Public Class frmMsgTimeout
         Me.Timer1.Enabled = True        ' start the timer
     End Sub
 
+    Private Sub frmMsgTimeout_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
+        ' Restart the count each time the form is shown again, and stop it while hidden
+        If Me.Visible Then Me.iTime = 20
+        Me.Timer1.Enabled = Me.Visible
+    End Sub
+
     ''' <summary>
     ''' Ticks 1 to 19 count the label down from 19 to 1, and tick 20 hides the form, so it goes
     ''' after about twenty seconds.
