@@ -26,6 +26,7 @@ Public Class clsAlarmLog
             XRdr = New Xml.XmlTextReader(msAlmFile)
             ' With no resolver, the reader fetches no external DTDs or entities.
             XRdr.XmlResolver = Nothing
+            Try
             sKey = ""
             Do While XRdr.Read
                 If XRdr.IsStartElement Then
@@ -84,7 +85,9 @@ Public Class clsAlarmLog
                     End If
                 End If
             Loop
-            XRdr.Close()
+            Finally
+                XRdr.Close()
+            End Try
             ' miPut becomes one past the slot of the last item read.
             miPut = i + 1
         End If
