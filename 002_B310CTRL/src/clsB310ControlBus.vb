@@ -728,6 +728,9 @@ Public Class clsB310ControlBus
 
         If objRSTMFC IsNot Nothing Then
 
+            StopTMFCThrd = True
+            If moTMFCCommThrd IsNot Nothing Then moTMFCCommThrd.Join()
+            moTMFCCommThrd = Nothing
             If objRSTMFC.IsOpen Then objRSTMFC.Close()
 
             Try
@@ -1673,7 +1676,7 @@ Public Class clsB310ControlBus
                     End If
 
                 Else
-                    mbCommPauseAck = True
+                    ' Only the bus poll thread acknowledges a pause. This thread just holds off.
                 End If
                 ' The counter runs 0 to 60 and then wraps. RefreshTMFCData reads temperatures only
                 ' on the pass where it is 0, which is once every 61 passes. The counter also
@@ -2321,6 +2324,7 @@ Public Class clsB310ControlBus
                         End If
                     End If
                 End While
+                reader.Close()
             End If
 
 
@@ -2665,7 +2669,7 @@ Public Class clsB310ControlBus
         Next ind
         CRC = 0
         ReDim Bytearr(19)
-        RetArr = Nothing
+        ReDim RetArr(79)
         Bytearr(0) = &HFF
         Bytearr(1) = &HFF
         Bytearr(2) = &HFF
@@ -2706,6 +2710,7 @@ Public Class clsB310ControlBus
                 objRSTMFC.WriteBuf(Bytearr, 0, 20)
                 objRSTMFC.ReadTimeout = 100
                 BytesRead = objRSTMFC.Read(RetArr, 0, 80)
+                If BytesRead > 0 Then ReDim Preserve RetArr(BytesRead - 1)
             Catch ex As Exception
                 RetArr = Nothing
             End Try
@@ -3252,6 +3257,7 @@ Public Class clsB310ControlBus
                 If Ind > 0 Then         'We found the header somewhere past the beginning of the buffer.
                     Dim bytMove(59) As Byte
                     Dim bytCount As Integer
+                    Dim iDataLen As Integer = BytesToRead - Ind
                     bytCount = 0
                     Try
                         BytesToRead = objComm.Read(bytMove, 0, Ind)
@@ -3274,7 +3280,7 @@ Public Class clsB310ControlBus
                     bytCount = 0
 
 
-                    For Index As Integer = UBound(mabTMFCRcvBuff) - Ind + 1 To UBound(mabTMFCRcvBuff)
+                    For Index As Integer = iDataLen To iDataLen + Ind - 1
                         mabTMFCRcvBuff(Index) = bytMove(bytCount)
                         bytCount += 1
                     Next
