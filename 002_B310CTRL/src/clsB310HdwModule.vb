@@ -490,7 +490,7 @@ Public Class clsB310HdwModule : Implements IDisposable
                 Index -= 4
                 Try
                     iVal = mabInput(Index * 26 + 13) * 256 + mabInput(Index * 26 + 12)
-                    If iVal > &H8000 Then iVal = &H1_0000 - iVal
+                    If iVal >= &H8000 Then iVal = iVal - &H1_0000
                     ISMTemp = CSng(iVal / 100)
                 Catch Ex As Exception
                     Return 0
@@ -2198,12 +2198,12 @@ Public Class clsB310HdwModule : Implements IDisposable
             End If
             mabOutput(8) = CByte(iVal Mod 256)      'caZero2L
             mabOutput(9) = CByte(iVal \ 256)        'caZero2H
-            If (ISMTemp(Index) <= -50) Then
+            If (CalTemp <= -50) Then
                 iVal = 0
-            ElseIf ISMTemp(Index) >= 150 Then
+            ElseIf CalTemp >= 150 Then
                 iVal = 2000
             Else
-                iVal = CUShort((ISMTemp(Index) + 50.0) / 0.1)
+                iVal = CUShort((CalTemp + 50.0) / 0.1)
             End If
             mabOutput(10) = CByte(iVal Mod 256)     'temperature low byte
             mabOutput(11) = CByte(iVal \ 256)       'temperature high byte
@@ -2280,12 +2280,12 @@ Public Class clsB310HdwModule : Implements IDisposable
             End If
             mabOutput(8) = CByte(iVal Mod 256)
             mabOutput(9) = CByte(iVal \ 256)
-            If (ISMTemp(Index) <= -50) Then
+            If (CalTemp <= -50) Then
                 iVal = 0
-            ElseIf ISMTemp(Index) >= 359.5 Then
+            ElseIf CalTemp >= 359.5 Then
                 iVal = 3595                         '359.5 max value
             Else
-                iVal = CUShort((ISMTemp(Index) + 50.0) / 0.1)
+                iVal = CUShort((CalTemp + 50.0) / 0.1)
             End If
             mabOutput(10) = CByte(iVal Mod 256)     'temperature low byte
             mabOutput(11) = CByte(iVal \ 256)       'temperature high byte
