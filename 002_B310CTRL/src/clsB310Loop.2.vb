@@ -254,8 +254,8 @@ Partial Public Class clsB310Loop
 #Region " Functions "
     Private Function getSensorHealth() As Integer
 
-        ' Start value 1 is returned by any branch that sets nothing, and also when the Catch logs
-        ' an exception part way through.
+        ' Start value 1 is returned by any branch that sets nothing. The Catch logs an exception
+        ' part way through and returns 3.
         Dim siCurrStatus As Integer = 1
         Dim siInpMdl As Integer = InputModule
         Dim siInpDev As Integer = InputDevice
@@ -567,6 +567,7 @@ Partial Public Class clsB310Loop
 
 
         Catch ex As Exception
+            siCurrStatus = 3
             ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & Reflection.MethodBase.GetCurrentMethod.Name & " - " & ex.ToString)
         End Try
 
