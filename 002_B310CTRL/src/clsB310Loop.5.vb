@@ -85,6 +85,12 @@ Partial Public Class clsB310Loop
                     mfCurrVal = 0
                     mfSetPt = 0
                     mfOutPcnt = 0
+                    Select Case miOutADev
+                        Case 0 : moController.SetAirOut(0)
+                        Case 1 : moController.SetO2Out(0)
+                        Case 2 : moController.SetN2Out(0)
+                        Case 3 : moController.SetCO2Out(0)
+                    End Select
                 End If
             Case clsB310Controller.OvlyMixModes.MM_MIX_O2_ENRICH
                 'do output above 20% expanded to o2 solenoid flow, remainder air
