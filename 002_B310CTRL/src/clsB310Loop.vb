@@ -773,7 +773,7 @@ Partial Public Class clsB310Loop
             Else
                 mfOutputMult = Value
             End If
-            moLoopCfg.Item("OutputMult") = Value
+            moLoopCfg.Item("OutputMult") = mfOutputMult
             ' Loop 17 passes the clamped multiplier to the controller as the CO2 multiplier, and
             ' loop 22 passes it as the overlay CO2 maximum. Both calls are made while this loop's
             ' mutex is held.
