@@ -97,7 +97,14 @@ Public Class clsLpCfgDictionary
         Set(ByVal value As String)
             moCfgMtx.WaitOne()
             Try
-                moItemsByName.Item(Key) = value
+                If moItemsByName.ContainsKey(Key) Then
+                    moItemsByName.Item(Key) = value
+                Else
+                    moItemsByName.Add(Key, value)
+                    moHandlesByName.Add(Key, miHandle)
+                    moNamesByHandle.Add(miHandle, Key)
+                    miHandle += 1
+                End If
             Catch ex As Exception
             End Try
             moCfgMtx.ReleaseMutex()
