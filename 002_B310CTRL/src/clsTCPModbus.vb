@@ -16,8 +16,8 @@ Public Class clsTCPModbus
     Private moController As clsB310Controller
     Private ListenThrd As Thread
     Private StopThrd As Boolean
-    Private WrRegData As UShort
-    Private WrRegAddr As UShort
+    <ThreadStatic()> Private Shared WrRegData As UShort
+    <ThreadStatic()> Private Shared WrRegAddr As UShort
 
     Public Shared connRequest As Boolean
     Public Shared clientConnected As New Threading.ManualResetEvent(False)
@@ -479,7 +479,11 @@ Public Class clsTCPModbus
             ElseIf Addr >= 708 And Addr < (708 + 32) Then
                 'remote shutdown
                 Chnl = Addr - 708
-                ReadRegister = moController.Loops(Chnl).RemoteShutdown
+                If moController.Loops(Chnl).RemoteShutdown Then
+                    ReadRegister = 1
+                Else
+                    ReadRegister = 0
+                End If
 
             ElseIf Addr >= 740 And Addr < (740 + (32 * 16)) Then
                 'loop names
