@@ -60,6 +60,8 @@ Public Class frmMain
     Dim ProcID As Integer
     Dim IconNum As Integer
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     ''' <summary>
     ''' All icon loads share one Try, so one exception shows a message and skips every button after
     ''' it.
@@ -77,6 +79,7 @@ Public Class frmMain
             ' text.
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button1.Image = C
                 Button1.Text = "Explorer"
             End If
@@ -85,6 +88,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 15)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button2.Image = C
                 Button2.Text = "Device Mgr"
             End If
@@ -93,6 +97,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 21)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button3.Image = C
                 Button3.Text = "Control Panel"
             End If
@@ -101,6 +106,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button4.Image = C
                 Button4.Text = "RegEdit 32"
             End If
@@ -109,6 +115,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 2)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button5.Image = C
                 Button5.Text = "Cmd Prompt"
             End If
@@ -117,6 +124,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button6.Image = C
                 Button6.Text = "Task Mgr"
             End If
@@ -125,6 +133,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 27)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button9.Image = C
                 Button9.Text = "ReBoot"
             End If
@@ -133,6 +142,7 @@ Public Class frmMain
             hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIKon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIKon)
+                DestroyIcon(hIKon)
                 Button7.Image = C
                 Button7.Text = "QUAVOVEX Control"
             End If
@@ -184,6 +194,7 @@ Public Class frmMain
             ' asking to save.
             RetVal = Win32.ExitWindowsEx(6, 0)
             If RetVal = False Then MsgBox("Reboot failed")
+            RetVal = Win32.CloseHandle(hProcessToken)
 
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -205,6 +216,13 @@ Public Class frmMain
             ' Shell returns the new process ID at once because Wait is False.
             ProcID = Shell("C:\Windows\system32\cmd.exe", AppWinStyle.NormalFocus, False)
             TargetProc = Process.GetProcessById(ProcID)
+            ' The console window may not exist yet, so wait up to five seconds until the process
+            ' reports it.
+            Dim WaitEnd As Date = Date.Now.AddSeconds(5)
+            Do While TargetProc.MainWindowHandle = IntPtr.Zero AndAlso Not TargetProc.HasExited AndAlso Date.Now < WaitEnd
+                Threading.Thread.Sleep(10)
+                TargetProc.Refresh()
+            Loop
             ProcHWND = TargetProc.MainWindowHandle.ToInt32()
             ' Puts the command window at the top-left corner, 760 by 320 pixels.
             Win32.MoveWindow(ProcHWND, 0, 0, 760, 320, True)
@@ -218,6 +236,7 @@ Public Class frmMain
             Me.Hide()
             frmKBD.ShowDialog()
             Me.Show()
+            frmKBD.Dispose()
             frmKBD = Nothing
 
         Catch ex As Exception
@@ -414,6 +433,7 @@ Public Class frmMain
         frmKBD.lblName.Text = txtRunFile.Text
         frmKBD.ShowDialog()
         txtRunFile.Text = frmKBD.lblName.Text
+        frmKBD.Dispose()
         frmKBD = Nothing
     End Sub
 
