@@ -612,7 +612,7 @@ Partial Public Class MaintenancePanel
     Private Sub btnHour_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnHour.Click
         btnHour.IsChecked = True
         Dim wn As WinNum = New WinNum(sender, False, False)
-        wn.SetExistingValue("Year", txtHour.Text)
+        wn.SetExistingValue("Hour", txtHour.Text)
         wn.SetLimits(0, 23)
         Dim bRes As Nullable(Of Boolean) = wn.ShowDialog()
         If bRes = True Then
