@@ -330,7 +330,7 @@ Partial Public Class AnalogIoPanel
 
                     ' Counter-clockwise is the 16-bit negation, e.g. 50% gives 800 and is written
                     ' as 65536 - 800 = 64736 (&HFCE0).
-                    _moduleUnit.HdwModOutOverride(0, 3) = &H10000 - iVal
+                    _moduleUnit.HdwModOutOverride(0, 3) = (&H10000 - iVal) And &HFFFF&
 
                 End If
 
@@ -369,7 +369,7 @@ Partial Public Class AnalogIoPanel
                     _moduleUnit.HdwModOutOverride(0, 4) = iVal
                 Else
 
-                    _moduleUnit.HdwModOutOverride(0, 4) = &H10000 - iVal
+                    _moduleUnit.HdwModOutOverride(0, 4) = (&H10000 - iVal) And &HFFFF&
 
                 End If
 
@@ -408,7 +408,7 @@ Partial Public Class AnalogIoPanel
                     _moduleUnit.HdwModOutOverride(0, 5) = iVal
                 Else
 
-                    _moduleUnit.HdwModOutOverride(0, 5) = &H10000 - iVal
+                    _moduleUnit.HdwModOutOverride(0, 5) = (&H10000 - iVal) And &HFFFF&
 
                 End If
 
@@ -524,7 +524,7 @@ Partial Public Class AnalogIoPanel
                 _moduleUnit.HdwModOutOverride(0, 0) = iVal
             Else
 
-                _moduleUnit.HdwModOutOverride(0, 0) = &H10000 - iVal
+                _moduleUnit.HdwModOutOverride(0, 0) = (&H10000 - iVal) And &HFFFF&
 
             End If
 
