@@ -68,6 +68,7 @@ Partial Public Class CalibrationPanel
 
         ' Clears any red or green slope colouring left by a previous DGDO refresh.
         txtSlope.Foreground = FindResource("gmDarkGray")
+        txtCalP2.Foreground = FindResource("gmDarkGray")
 
         'if no loop selected then ensure the controls are setup correctly
         If _selectedLoop < 0 Then
