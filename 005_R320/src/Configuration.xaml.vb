@@ -274,9 +274,9 @@ Partial Public Class MaintenancePanel
               (((_bf315Unit.Loops(LpNum).LoopType = LpType.LT_DO) And (DevAsgn < 4)) Or _
                 ((_bf315Unit.Loops(LpNum).LoopType = LpType.LT_DGDO) And (DevAsgn >= 4) _
                             And (DevAsgn < 8)) Or
-                ((_bf315Unit.Loops(LpNum).LoopType = LpType.LT_SSDO) And (DevAsgn < 4))) Then
+                ((_bf315Unit.Loops(LpNum).LoopType = LpType.LT_SSDO) And (DevAsgn < 4) And (InpMod = 9))) Then
                 ' Kept only when the alias matches, bVesselChg is False and the stored type fits
-                ' DevAsgn. InpMod is not compared, so a stored LT_DO or LT_SSDO below 4 is
+                ' DevAsgn. InpMod is compared only for LT_SSDO, so a stored LT_DO below 4 is
                 ' accepted for either module.
                 .SetItemVal("AlarmShutDnMask", CStr(_bf315Unit.Loops(LpNum).AlarmShutDnMask))
                 .SetItemVal("ABSHigh", CStr(_bf315Unit.Loops(LpNum).ABSHighLimit))
@@ -297,7 +297,7 @@ Partial Public Class MaintenancePanel
                 .SetItemVal("InputOffset", CStr(_bf315Unit.Loops(LpNum).InputOffset))
                 .SetItemVal("ZeroStandard", CStr(_bf315Unit.Loops(LpNum).ZeroStandard))
                 .SetItemVal("CalSpanGain", CStr(_bf315Unit.Loops(LpNum).CalSpanGain))
-                ' The stored-type test above does not compare InpMod, so a loop stored as LT_DO
+                ' The stored-type test above does not compare InpMod for LT_DO, so a loop stored as LT_DO
                 ' can reach here with InpMod 9. A kept gain outside 0.1 to 10, such as the LT_DO
                 ' default 0.00301, is replaced with 1.0.
                 If InpMod = 9 Then
