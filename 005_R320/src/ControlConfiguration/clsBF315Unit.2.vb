@@ -502,6 +502,7 @@ WriteHdwDone:
             moWriteItems(Ndx).ItemPath = Nothing
             moWriteItems(Ndx).ItemName = ItmNm
             moWriteItems(Ndx).Value = value
+            moWriteItems(Ndx).ClientItemHandle = Itm
             miWriteDelay = 2
         Catch ex As Exception
 
