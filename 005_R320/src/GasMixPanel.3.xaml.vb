@@ -72,7 +72,8 @@ Partial Public Class GasMixPanel
                 End If
             Else
                 If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.GMOff Or _
-                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.[On] Then
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.[On] Or _
+                   _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                     btnO2Mix.IsChecked = False
                     Dim msg As New WinPopupMsg
                     msg.Header = "R320"
