@@ -312,6 +312,12 @@ Partial Public Class MaintenancePanel
                     ' This sets the on-time flag on the unit's pump loop itself, not only on the
                     ' display.
                     _bf315Unit.Loops(loopIndex).LoopOnTime1Enabled = True
+                    Dim PumpItem As DiagParameters = New DiagParameters(Me)
+                    PumpItem.LpId = ocDiagParams.Count
+                    PumpItem.LpName = _bf315Unit.Loops(loopIndex).LpName
+                    PumpItem.Status(1)
+                    PumpItem.IsEnabled = True
+                    ocDiagParams.Add(PumpItem)
                 End If
             Next
 
@@ -397,14 +403,14 @@ Partial Public Class MaintenancePanel
             ocDiagParams(itemIndex).Status(_bf315Unit.PreMaintAlarmState)
             itemIndex = itemIndex + 1
             ' The optional maintenance rows exist only if the loop 0 on-time flags were set when
-            ' the table was first built. The Tag test together with the checkbox, which
-            ' UpdateUserValues loads from the same flags, keeps itemIndex in step.
-            If ocDiagParams(itemIndex).Tag = "MAINTENANCE1" And chkMaint1.IsChecked Then
-                ocDiagParams(itemIndex).Status(_bf315Unit.Maint1AlarmState)
+            ' the table was first built. The Tag test keeps itemIndex in step; the checkbox, which
+            ' UpdateUserValues loads from the same flags, only decides whether the status is written.
+            If ocDiagParams(itemIndex).Tag = "MAINTENANCE1" Then
+                If chkMaint1.IsChecked Then ocDiagParams(itemIndex).Status(_bf315Unit.Maint1AlarmState)
                 itemIndex = itemIndex + 1
             End If
-            If ocDiagParams(itemIndex).Tag = "MAINTENANCE2" And chkMaint2.IsChecked Then
-                ocDiagParams(itemIndex).Status(_bf315Unit.Maint2AlarmState)
+            If ocDiagParams(itemIndex).Tag = "MAINTENANCE2" Then
+                If chkMaint2.IsChecked Then ocDiagParams(itemIndex).Status(_bf315Unit.Maint2AlarmState)
                 itemIndex = itemIndex + 1
             End If
             If _bf315Unit.HdwModActive(0) = False Then
@@ -543,7 +549,7 @@ Partial Public Class MaintenancePanel
                     SenType = 58.168
                     If SlopeVal < SenType * 0.9 Then SenIndex = 2
                     If SlopeVal < SenType * 0.8 Then SenIndex = 3
-                    If SlopeVal > SenType * 1.2 Then SenIndex = 2
+                    If SlopeVal > SenType * 1.1 Then SenIndex = 2
                     If SlopeVal > SenType * 1.2 Then SenIndex = 3
 
                 Case clsBF315Loop.LpType.LT_REDOX
@@ -563,7 +569,7 @@ Partial Public Class MaintenancePanel
                     CalmV1 = _bf315Unit.ProbeCalmV1(1, InputDevice)
                     CalmV2 = _bf315Unit.ProbeCalmV2(1, InputDevice)
                     Calph1 = _bf315Unit.ProbeCalpH1(1, InputDevice)
-                    Calph2 = _bf315Unit.ProbeCalmV2(1, InputDevice)
+                    Calph2 = _bf315Unit.ProbeCalpH2(1, InputDevice)
                     CalTemp = _bf315Unit.ProbeCalTemp(1, InputDevice)
                     SenIndex = 1
                     SlopeVal = (CalmV2 - CalmV1) / (Calph2 - Calph1)
@@ -592,12 +598,12 @@ Partial Public Class MaintenancePanel
                     VSize = _bf315Unit.VesselSize
                     'If the Mass is less than 0 or greater than 2X vessel volume poor
                     'if less than SP lo or greater than SP hi limited then marginal
-                    If moLoop.CurrValue < (-0.1 * VSize) Or _
-                       moLoop.CurrValue > (2 * VSize) Then
+                    If _bf315Unit.Loops(LoopNum).CurrValue < (-0.1 * VSize) Or _
+                       _bf315Unit.Loops(LoopNum).CurrValue > (2 * VSize) Then
                         ' For example, with a vessel size of 10, a mass below -1 or above 20 is
                         ' poor, and a mass only outside the setpoint limits is marginal.
                         SenIndex = 3   'poor
-                    ElseIf moLoop.CurrValue < moLoop.SPLowLimit Or moLoop.CurrValue > moLoop.SPHighLimit Then
+                    ElseIf _bf315Unit.Loops(LoopNum).CurrValue < _bf315Unit.Loops(LoopNum).SPLowLimit Or _bf315Unit.Loops(LoopNum).CurrValue > _bf315Unit.Loops(LoopNum).SPHighLimit Then
                         SenIndex = 2  'Marginal
                     End If
 
@@ -639,7 +645,10 @@ Partial Public Class MaintenancePanel
 
 
             ' The status comes from the loop's maintenance alarm state.
-            ocDiagParams(itemIndex).Status(_bf315Unit.Loops(LoopNum).MaintAlarmState)
+            If _bf315Unit.Loops(LoopNum).LoopType <> clsBF315Loop.LpType.LT_NONE Then
+                ocDiagParams(itemIndex).Status(_bf315Unit.Loops(LoopNum).MaintAlarmState)
+                itemIndex = itemIndex + 1
+            End If
         Catch ex As Exception
             EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " & Reflection.MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)
         End Try
