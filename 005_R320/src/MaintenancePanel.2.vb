@@ -246,7 +246,7 @@ Partial Class MaintenancePanel
                     lblUserPMTimer1.Text = Format(_bf315Unit.UserPMTime1 / 3600, "##0")
                 End If
                 _bf315Unit.DelayTmr1Ack = 1
-                _bf315Unit.DelayTmr = 15
+                _bf315Unit.DelayTmr1 = 15
                 mbDiagDirty = True
             End If
             btnMaintInt1.IsChecked = False
@@ -278,7 +278,7 @@ Partial Class MaintenancePanel
                     lblUserPMTimer2.Text = Format(_bf315Unit.UserPMTime2 / 3600, "##0")
                 End If
                 _bf315Unit.DelayTmr2Ack = 1
-                _bf315Unit.DelayTmr = 15
+                _bf315Unit.DelayTmr2 = 15
                 mbDiagDirty = True
             End If
             btnMaintInt2.IsChecked = False
@@ -370,7 +370,8 @@ Partial Class MaintenancePanel
                 Try
                     If File.Exists(fname) Then File.Delete(fname)
                 Catch ex As Exception
-
+                    EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE,
+                     "Method- " & MethodBase.GetCurrentMethod().Name & " - " & ex.ToString)
                 End Try
             Else
                 btnFactoryReset.IsChecked = False
