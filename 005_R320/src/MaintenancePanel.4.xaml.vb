@@ -232,7 +232,7 @@ Partial Public Class MaintenancePanel
         If sContents.GetLength(0) > 0 Then
             For Each vItem In sContents
                 sSubPath = Microsoft.VisualBasic.Right(vItem, Len(vItem) - Len(sSourcePath))
-                If File.Exists(sDestPath & sSubPath) Then
+                If File.Exists(sDestPath & sSubPath) AndAlso InStr(sSubPath, "SecurityInfo") < 1 Then
                     File.Delete(sDestPath & sSubPath)
                 End If
                 ' Do not copy the SecurityInfo.Txt file from USBs
@@ -309,6 +309,7 @@ Partial Public Class MaintenancePanel
         If bRet = False Then
             MsgBox("Reboot failed")
         End If
+        CloseHandle(hToken)
 
     End Sub
 
@@ -324,6 +325,7 @@ Partial Public Class MaintenancePanel
         Catch ex As Exception
             MsgBox("Error in ELO Cal: " + ex.ToString)
         End Try
+        btnCal.IsChecked = False
     End Sub
 
     ''' <summary>
@@ -442,6 +444,7 @@ Partial Public Class MaintenancePanel
             w.Left = p.X
             w.Top = p.Y
             w.Show()
+            Try
             For Each c As System.Windows.Controls.ListBoxItem In lstRefresh.Items
                 If c.IsSelected Then
                     iAt = InStr(c.Content, "UPDATE_R320GUI_")
@@ -469,6 +472,9 @@ Partial Public Class MaintenancePanel
 
                 End If
             Next
+            Catch ex As Exception
+                MsgBox(ex.ToString)
+            End Try
             w.Close()
             If (bFilesCopiedToSelf Or bFilesCopiedToSvr) Then
                 Dim rbw As New WinPopupMsg
