@@ -41,13 +41,15 @@ Partial Public Class MaintenancePanel
 
             wkstring = ""
             Try
-                Dim dsSearcher As New ManagementObjectSearcher("Select * from Win32_Bios")
-                Dim col As ManagementObjectCollection = dsSearcher.Get()
-                For Each bios As ManagementObject In col
-                    ' If there are several BIOS entries, the last caption wins. A WMI failure
-                    ' leaves an empty line in the report.
-                    wkstring = bios("Caption")
-                Next
+                Using dsSearcher As New ManagementObjectSearcher("Select * from Win32_Bios")
+                    Using col As ManagementObjectCollection = dsSearcher.Get()
+                        For Each bios As ManagementObject In col
+                            ' If there are several BIOS entries, the last caption wins. A WMI failure
+                            ' leaves an empty line in the report.
+                            wkstring = bios("Caption")
+                        Next
+                    End Using
+                End Using
             Catch ex As Exception
 
             End Try
@@ -399,7 +401,7 @@ Partial Public Class MaintenancePanel
                                         wknum = CInt(wkString)
                                         If ((wknum >= 0) And (wknum < 256)) Then
                                             wkString = Right(tString, Len(tString) - p)
-                                            If (IsNumeric(wkString) = True) Then
+                                            If (IsNumeric(wkString) = True) And (InStr(wkString, ".") = 0) Then
                                                 wknum = CInt(wkString)
                                                 If ((wknum >= 0) And (wknum < 256)) Then
                                                     vret = True
