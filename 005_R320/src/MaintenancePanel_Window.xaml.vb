@@ -166,6 +166,7 @@ Partial Public Class MaintenancePanel
         txtSensor1.Text = Sensor1PhDItem.Header
         btnSensor1.IsChecked = False
         Sens1Sel = clsBF315Loop.LpType.LT_DGPH
+        mbDirty = True
         ' Model and serial are read when the item is clicked, from the same module 1 channel that
         ' FillSensorCombos queried for this input.
         txtISM1A.Text = _bf315Unit.ProbeModelNumber(1, 4)
@@ -186,6 +187,7 @@ Partial Public Class MaintenancePanel
         txtSensor1.Text = Sensor1RedoxDItem.Header
         btnSensor1.IsChecked = False
         Sens1Sel = clsBF315Loop.LpType.LT_DGRX
+        mbDirty = True
         txtISM1A.Text = _bf315Unit.ProbeModelNumber(1, 4)
         txtISM1B.Text = _bf315Unit.ProbeSerialNumber(1, 4)
         btnISM1.Visibility = Visibility.Visible
@@ -195,6 +197,7 @@ Partial Public Class MaintenancePanel
         txtSensor1.Text = Sensor1DoDItem.Header
         btnSensor1.IsChecked = False
         Sens1Sel = clsBF315Loop.LpType.LT_DGDO
+        mbDirty = True
         txtISM1A.Text = _bf315Unit.ProbeModelNumber(1, 4)
         txtISM1B.Text = _bf315Unit.ProbeSerialNumber(1, 4)
         btnISM1.Visibility = Visibility.Visible
@@ -204,6 +207,7 @@ Partial Public Class MaintenancePanel
         txtSensor1.Text = Sensor1Co2DItem.Header
         btnSensor1.IsChecked = False
         Sens1Sel = clsBF315Loop.LpType.LT_DGC2
+        mbDirty = True
         txtISM1A.Text = _bf315Unit.ProbeModelNumber(1, 4)
         txtISM1B.Text = _bf315Unit.ProbeSerialNumber(1, 4)
         btnISM1.Visibility = Visibility.Visible
@@ -221,6 +225,7 @@ Partial Public Class MaintenancePanel
         txtSensor2.Text = Sensor2DoDItem.Header
         btnSensor2.IsChecked = False
         Sens2Sel = clsBF315Loop.LpType.LT_DGDO
+        mbDirty = True
         ' Input 2 reads its probe details from module 1, channel 5, matching its template query.
         txtISM2A.Text = _bf315Unit.ProbeModelNumber(1, 5)
         txtISM2B.Text = _bf315Unit.ProbeSerialNumber(1, 5)
@@ -231,6 +236,7 @@ Partial Public Class MaintenancePanel
         txtSensor2.Text = Sensor2PhDItem.Header
         btnSensor2.IsChecked = False
         Sens2Sel = clsBF315Loop.LpType.LT_DGPH
+        mbDirty = True
         txtISM2A.Text = _bf315Unit.ProbeModelNumber(1, 5)
         txtISM2B.Text = _bf315Unit.ProbeSerialNumber(1, 5)
         btnISM2.Visibility = Visibility.Visible
@@ -241,6 +247,7 @@ Partial Public Class MaintenancePanel
         txtSensor2.Text = Sensor2RedoxDItem.Header
         btnSensor2.IsChecked = False
         Sens2Sel = clsBF315Loop.LpType.LT_DGRX
+        mbDirty = True
         txtISM2A.Text = _bf315Unit.ProbeModelNumber(1, 5)
         txtISM2B.Text = _bf315Unit.ProbeSerialNumber(1, 5)
         btnISM2.Visibility = Visibility.Visible
@@ -251,6 +258,7 @@ Partial Public Class MaintenancePanel
         txtSensor2.Text = Sensor2Co2DItem.Header
         btnSensor2.IsChecked = False
         Sens2Sel = clsBF315Loop.LpType.LT_DGC2
+        mbDirty = True
         txtISM2A.Text = _bf315Unit.ProbeModelNumber(1, 5)
         txtISM2B.Text = _bf315Unit.ProbeSerialNumber(1, 5)
         btnISM2.Visibility = Visibility.Visible
@@ -298,6 +306,7 @@ Partial Public Class MaintenancePanel
         txtSensor3.Text = Sensor3PhDItem.Header
         btnSensor3.IsChecked = False
         Sens3Sel = clsBF315Loop.LpType.LT_DGPH
+        mbDirty = True
         ' Input 3 reads its probe details from module 1, channel 6, matching its template query.
         txtISM3A.Text = _bf315Unit.ProbeModelNumber(1, 6)
         txtISM3B.Text = _bf315Unit.ProbeSerialNumber(1, 6)
@@ -317,6 +326,7 @@ Partial Public Class MaintenancePanel
         txtSensor3.Text = Sensor3RedoxDItem.Header
         btnSensor3.IsChecked = False
         Sens3Sel = clsBF315Loop.LpType.LT_DGRX
+        mbDirty = True
         txtISM3A.Text = _bf315Unit.ProbeModelNumber(1, 6)
         txtISM3B.Text = _bf315Unit.ProbeSerialNumber(1, 6)
         btnISM3.Visibility = Visibility.Visible
@@ -326,6 +336,7 @@ Partial Public Class MaintenancePanel
         txtSensor3.Text = Sensor3DoDItem.Header
         btnSensor3.IsChecked = False
         Sens3Sel = clsBF315Loop.LpType.LT_DGDO
+        mbDirty = True
         txtISM3A.Text = _bf315Unit.ProbeModelNumber(1, 6)
         txtISM3B.Text = _bf315Unit.ProbeSerialNumber(1, 6)
         btnISM3.Visibility = Visibility.Visible
@@ -335,6 +346,7 @@ Partial Public Class MaintenancePanel
         txtSensor3.Text = Sensor3Co2DItem.Header
         btnSensor3.IsChecked = False
         Sens3Sel = clsBF315Loop.LpType.LT_DGC2
+        mbDirty = True
         txtISM3A.Text = _bf315Unit.ProbeModelNumber(1, 6)
         txtISM3B.Text = _bf315Unit.ProbeSerialNumber(1, 6)
         btnISM3.Visibility = Visibility.Visible
@@ -344,6 +356,7 @@ Partial Public Class MaintenancePanel
         txtSensor4.Text = Sensor4Co2DItem.Header
         btnSensor4.IsChecked = False
         Sens4Sel = clsBF315Loop.LpType.LT_DGC2
+        mbDirty = True
         ' Input 4 reads its probe details from module 1, channel 7, matching its template query.
         txtISM4A.Text = _bf315Unit.ProbeModelNumber(1, 7)
         txtISM4B.Text = _bf315Unit.ProbeSerialNumber(1, 7)
@@ -363,6 +376,7 @@ Partial Public Class MaintenancePanel
         txtSensor4.Text = Sensor4DoDItem.Header
         btnSensor4.IsChecked = False
         Sens4Sel = clsBF315Loop.LpType.LT_DGDO
+        mbDirty = True
         txtISM4A.Text = _bf315Unit.ProbeModelNumber(1, 7)
         txtISM4B.Text = _bf315Unit.ProbeSerialNumber(1, 7)
         btnISM4.Visibility = Visibility.Visible
@@ -382,6 +396,7 @@ Partial Public Class MaintenancePanel
         txtSensor4.Text = Sensor4PhDItem.Header
         btnSensor4.IsChecked = False
         Sens4Sel = clsBF315Loop.LpType.LT_DGPH
+        mbDirty = True
         txtISM4A.Text = _bf315Unit.ProbeModelNumber(1, 7)
         txtISM4B.Text = _bf315Unit.ProbeSerialNumber(1, 7)
         btnISM4.Visibility = Visibility.Visible
@@ -392,6 +407,7 @@ Partial Public Class MaintenancePanel
         txtSensor4.Text = Sensor4RedoxDItem.Header
         btnSensor4.IsChecked = False
         Sens4Sel = clsBF315Loop.LpType.LT_DGRX
+        mbDirty = True
         txtISM4A.Text = _bf315Unit.ProbeModelNumber(1, 7)
         txtISM4B.Text = _bf315Unit.ProbeSerialNumber(1, 7)
         btnISM4.Visibility = Visibility.Visible
