@@ -42,7 +42,7 @@ Module Module1
                 lSign = True
                 ' The band is chosen on the magnitude and the minus sign is added back afterwards.
                 ' For example, "-3.14159" gives "-3.14" and "-0.25" gives "-0.2500".
-                sTemp = Math.Abs(Val(sTemp))
+                sTemp = Math.Abs(Val(sTemp)).ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If Val(sTemp) < 1 Then  ' 0.0000
                 sUsed = Format(Val(sTemp), "####0.0000")
