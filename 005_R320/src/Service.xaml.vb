@@ -416,7 +416,7 @@ Partial Public Class AnalogIoPanel
                 If btnClk1.IsChecked = True Then
                     _moduleUnit.HdwModOutOverride(0, 2) = iTmp
                 Else
-                    _moduleUnit.HdwModOutOverride(0, 2) = 65536 - iTmp
+                    _moduleUnit.HdwModOutOverride(0, 2) = (65536 - iTmp) And 65535
                 End If
             End If
         End If
