@@ -27,11 +27,12 @@ Partial Public Class SettingsPanel
 
         Try
 
+            Dim sOldIPString As String = msIPString
             EditIPString("IP")
 
-            ' The label turns red after EditIPString returns. Errors inside it are caught there
-            ' and do not reach this Catch.
-            lblIP.Foreground = FindResource("bkRed")
+            ' The label turns red after EditIPString returns, only if it stored a changed value.
+            ' Errors inside it are caught there and do not reach this Catch.
+            If msIPString <> sOldIPString Then lblIP.Foreground = FindResource("bkRed")
             ' Resetting IsChecked keeps the toggle button from staying pressed after the keyboard
             ' closes.
             btnIP.IsChecked = False
@@ -85,7 +86,7 @@ Partial Public Class SettingsPanel
                 ' compstr ends up holding the first field, IPAddress the second and Subnet the
                 ' third. These are the fields for IP, MSK and the gateway, whatever the variable
                 ' names suggest.
-                If comppos > 1 Then
+                If comppos > 0 Then
                     IPAddress = Left(str, comppos - 1)       ' grab the first part of the separated string
                     Subnet = Right(str, Len(str) - comppos)  ' remove first part into another variable
                 Else
@@ -147,7 +148,7 @@ Partial Public Class SettingsPanel
                                             If itmp >= 0 And itmp < 256 Then
                                                 ' The fourth part is everything after the third dot.
                                                 substr = Right(str, Len(str) - comppos)
-                                                If IsNumeric(substr) = True Then
+                                                If IsNumeric(substr) = True And InStr(substr, ".") = 0 Then
                                                     itmp = substr
                                                     If itmp >= 0 And itmp < 256 Then
                                                         isSubstrNumeric = True
