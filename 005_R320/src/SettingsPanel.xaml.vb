@@ -123,11 +123,17 @@ Partial Public Class SettingsPanel
                             'check if we already have a unit created for this server
                             For Each kvp In PublicData.ServerUnits.Keys
                                 ' A match with any existing unit blocks a second unit for the same
-                                ' server; the caption set above is kept either way.
+                                ' server; the caption set above is kept in that case.
                                 If PublicData.ServerUnits(kvp).AliasName = lstServers.SelectedItem Then
                                     ucUnitExists = True
                                 End If
                             Next
+
+                            'a slot that already holds a unit keeps that unit and its caption
+                            If PublicData.ServerUnits.ContainsKey(sender.tag) Then
+                                sender.Text = PublicData.ServerUnits(sender.tag).AliasName
+                                ucUnitExists = True
+                            End If
 
                             If Not ucUnitExists Then
                                 'create new alarm unit
