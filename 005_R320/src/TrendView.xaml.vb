@@ -493,8 +493,8 @@ Partial Public Class TrendView
             pnlTrend.Children.Clear()
             pnlTrend.Children.Add(pnlGraph)
             ' Example: 800 px wide with six axes at 40 px leaves 560 px for the graph.
-            rectGraph.Width = fWidth - iAxisCount * VAxisW
-            rectGraph.Height = pnlTrend.ActualHeight - rectTAxis.ActualHeight - rectLbls.ActualHeight
+            rectGraph.Width = Math.Max(0, fWidth - iAxisCount * VAxisW)
+            rectGraph.Height = pnlTrend.ActualHeight - rectTAxis.Height - rectLbls.ActualHeight
 
             For n = 0 To iAxisCount - 1
                 rectAxis(n) = New Rectangle
