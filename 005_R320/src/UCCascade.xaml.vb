@@ -62,6 +62,7 @@ Partial Public Class CascadePanel
 
         ' A new view is built on every switch, so nothing entered in the previous view carries
         ' over. Row 0 holds the view, above the tab row.
+        If UCAdv IsNot Nothing Then MainGrid.Children.Remove(UCAdv)
         UCAdv = New UCUltCasc(mo315Unit)
         Grid.SetRow(UCAdv, 0)
         MainGrid.Children.Add(UCAdv)
