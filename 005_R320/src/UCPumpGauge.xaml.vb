@@ -39,6 +39,8 @@ Partial Public Class UCPumpGauge
     Private LpNum As Integer
     Private iTime1 As Integer = 0
     Private iCalTimeout = 6
+    Private isOrgPctSaved As Boolean = False
+    Private isOrgRunTmSaved As Boolean = False
 
     ''' <summary>
     ''' Values written to CalibrationMode: 100% run or second-point run.
@@ -597,14 +599,14 @@ Partial Public Class UCPumpGauge
                                 moLoop.CalSpanGain = w.ReturnValue / moLoop.AgitBoostInc   'PerMinToPerSecnd
                                 moLoop.PumpTotalFlowRate = 0
                             End If
+                            ' A confirmed second-point run commits its percent and runtime, so
+                            ' RestorPumpData keeps them from now on.
+                            moLoop.OrgAgitBoostInc = moLoop.AgitBoostInc
+                            moLoop.OrgOnModeScale = moLoop.OnModeScale
                         End If
                         btnStart.IsEnabled = True
                         btnStart2.IsChecked = False
                         btnStart2.Content = LocRM.GetString("START")
-                        ' A finished second-point run commits its percent and runtime, so
-                        ' RestorPumpData keeps them from now on.
-                        moLoop.OrgAgitBoostInc = moLoop.AgitBoostInc
-                        moLoop.OrgOnModeScale = moLoop.OnModeScale
                     End If
                 End If
                 If moLoop.Prime = False Then
@@ -853,7 +855,7 @@ Partial Public Class UCPumpGauge
             Dim W As WinNum = New WinNum(sender, False, False)
             W.SetExistingValue("Setpoint", txtPumpLoLim.Text)
             If W.ShowDialog() Then
-                txtSP.Text = W.ReturnValue
+                txtPumpLoLim.Text = W.ReturnValue
                 moLoop.SPLowLimit = W.ReturnValue
             End If
         Catch ex As Exception
@@ -869,7 +871,7 @@ Partial Public Class UCPumpGauge
             Dim W As WinNum = New WinNum(sender, False, False)
             W.SetExistingValue("Setpoint", txtPumpHiLim.Text)
             If W.ShowDialog() Then
-                txtSP.Text = W.ReturnValue
+                txtPumpHiLim.Text = W.ReturnValue
                 moLoop.SPHighLimit = W.ReturnValue
             End If
         Catch ex As Exception
@@ -1309,10 +1311,11 @@ Partial Public Class UCPumpGauge
     Private Sub btnCalPct2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnCalPct2.Click
         Try
             btnCalPct2.IsChecked = True
-            ' The value before editing is saved so RestorPumpData can put it back when the panel
+            ' The value before the first edit is saved so RestorPumpData can put it back when the panel
             ' unloads or a second-point run is aborted. Only a completed second-point run commits
             ' the new value, and a saved 0 is never restored.
-            moLoop.OrgOnModeScale = moLoop.OnModeScale
+            If Not isOrgPctSaved Then moLoop.OrgOnModeScale = moLoop.OnModeScale
+            isOrgPctSaved = True
             Dim r As MessageBoxResult = MsgBox("Changing this parameter will require" & vbCrLf & "a re-calibration.", WinPopupMsg.MessageType.OKCancel)
             If r = MessageBoxResult.OK Then
                 Dim W As WinNum = New WinNum(sender, False, False)
@@ -1337,7 +1340,8 @@ Partial Public Class UCPumpGauge
         Try
             btnCalRunTm2.IsChecked = True
             ' Saved for rollback in the same way as the second-point percent.
-            moLoop.OrgAgitBoostInc = BF315Unit.Loops(LpNum).AgitBoostInc
+            If Not isOrgRunTmSaved Then moLoop.OrgAgitBoostInc = BF315Unit.Loops(LpNum).AgitBoostInc
+            isOrgRunTmSaved = True
             Dim r As MessageBoxResult = MsgBox("Changing this parameter will require" & vbCrLf & "a re-calibration.", WinPopupMsg.MessageType.OKCancel)
             If r = MessageBoxResult.OK Then
                 Dim W As WinNum = New WinNum(sender, False, False)
