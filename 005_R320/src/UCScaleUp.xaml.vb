@@ -208,6 +208,7 @@ Public Class ScaleUpControl
 
         'Default colors used in scaleup charts
         '--------------------------------------------------------------
+        mcSelectableColors(0) = Colors.Black                        'Chart color for the vertical axis
         mcSelectableColors(1) = Colors.Red                          'Chart color for vessel 1
         mcSelectableColors(2) = Colors.Blue                         'Chart color for vessel 2
         mcSelectableColors(3) = Colors.DarkGreen                    'Chart color for vessel 3
@@ -378,7 +379,7 @@ Public Class ScaleUpControl
             '-------------------------------------------------------------------------
             If My.Computer.FileSystem.FileExists(actPath + "\ScaleUpCfg.xml") Then
 
-                Dim xmlReader As Xml.XmlReader = Xml.XmlReader.Create(actPath + "\ScaleUpCfg.xml")
+                Using xmlReader As Xml.XmlReader = Xml.XmlReader.Create(actPath + "\ScaleUpCfg.xml")
                 Dim key As String
                 Dim value As String
                 Dim index As Integer
@@ -585,6 +586,7 @@ Public Class ScaleUpControl
                     End If
                 End While
                 xmlReader.Close()
+                End Using
             End If
 
         Catch ex As Exception
@@ -1675,6 +1677,7 @@ Public Class ScaleUpControl
 
 
         Dim nP As Double            'Power number of the selected impeller
+        Dim traceDia As Double      'Impeller diameter of the selected vessel (mm)
 
 
         'Grid line calculations
@@ -1699,10 +1702,13 @@ Public Class ScaleUpControl
             Select Case i
                 Case 1                              'Get np for vessel 1
                     nP = vesselNp.Item(vSel)        'Get the power number for the selected impeller
+                    traceDia = vessel1ImpDia.Item(vSel)
                 Case 2                              'Get np for vessel 2
                     nP = V2nP
+                    traceDia = V2Diameter
                 Case 3
                     nP = V3nP
+                    traceDia = V3Diameter
             End Select
 
 
@@ -1720,13 +1726,13 @@ Public Class ScaleUpControl
                 TipSpd = minTS + ((maxTS - minTS) * (x / 200.0#))
 
                 'Find RPM
-                RPM = (TipSpd * 60.0#) / (3.14159 * ScaleupLimits(vSel).ImpDia)
+                RPM = (TipSpd * 60.0#) / (3.14159 * (traceDia / 1000.0#))
                 ROUV = Math.Pow(RPM / 60.0#, 3.0#)
                 MaxRange = Math.Pow(ScaleupLimits(vSel).ImpDia, 5.0#)
-                val = (ROUV * nP * Math.Pow(ScaleupLimits(vSel).ImpDia, 5.0#)) / (wkVol)
+                val = (ROUV * nP * 1000.0# * Math.Pow(traceDia / 1000.0#, 5.0#)) / (wkVol / 1000.0#)
 
                 'Calculate PV
-                PV = (Math.Pow(RPM / 60.0#, 3.0#) * vesselNp(vSel) * 1000.0# * Math.Pow(ScaleupLimits(vSel).ImpDia / 1000.0#, 5.0#)) / (wkVol / 1000.0#)
+                PV = (Math.Pow(RPM / 60.0#, 3.0#) * nP * 1000.0# * Math.Pow(traceDia / 1000.0#, 5.0#)) / (wkVol / 1000.0#)
 
                 'Skip points above the graph range
                 If PV > maxPV Then Continue For
@@ -2365,8 +2371,9 @@ Public Class ScaleUpControl
         Dim line As String
         Dim items As String()
 
-        Dim sr As System.IO.StreamReader = System.IO.File.OpenText("d:\Active\ScaleUpData.txt")
+        Dim sr As System.IO.StreamReader = Nothing
         Try
+            sr = System.IO.File.OpenText("d:\Active\ScaleUpData.txt")
             If sr.Peek <> -1 Then
                 line = sr.ReadLine()                                'Read data line
                 items = line.Split(","c)
@@ -2420,6 +2427,8 @@ Public Class ScaleUpControl
         Catch ex As Exception
             If PublicData.debugMsg_Popup Then PublicData.MsgBox(ex.ToString)
             PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "Method- " + System.Reflection.MethodBase.GetCurrentMethod.Name + " - " + ex.ToString)
+        Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
     End Sub
 
