@@ -326,7 +326,7 @@ Public Class LoopSummaryControl
             ' 43 in SingleView and 24 otherwise.
             If SingleView Then
                 DataGrid.MinRowHeight = 43
-                DataGrid.Columns(3).IsReadOnly = False
+                DataGrid.Columns(2).IsReadOnly = False
                 DataGrid.Columns(1).IsReadOnly = False
             Else
                 DataGrid.Columns(0).IsReadOnly = True
