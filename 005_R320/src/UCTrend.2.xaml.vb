@@ -22,8 +22,8 @@ Partial Public Class TrendView
         Dim miExportLoop As Integer, miChannel As Integer
         Dim mlRowCnt As Long
         Dim mdDLogDate As Date
-        Dim mintInterval As Integer
-        Dim mdStartCopy, mdEndCopy As Date
+        Dim mintInterval As Integer = _plantUnit.DLogReadInterval
+        Dim mdStartCopy As Date = _plantUnit.DLogReadStart, mdEndCopy As Date = _plantUnit.DLogReadEnd
         Dim mdDateCopy As Date
         Dim mbEndDateReached As Boolean
         Dim mdDLogTime As DateTime
