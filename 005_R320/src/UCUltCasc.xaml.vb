@@ -223,7 +223,7 @@ Partial Public Class UCUltCasc
                         Exit For
                     End If
                 Next
-                If Not bFromInList Then
+                If Not bFromInList AndAlso mnuFItem.Tag IsNot Nothing Then
                     mnuFrom.Items.Add(mnuFItem)
                     AddHandler mnuFItem.Click, AddressOf FromMenu_Click
                 End If
@@ -329,6 +329,7 @@ Partial Public Class UCUltCasc
 
         ' Past the last loop, listing wraps back to the first page.
         If StartLp > 31 Then StartLp = 0
+        If StartLp = 0 Then LastMenuLp(Index) = 0
 
         ' The None item's tag is -(slot+1), so -1 to -5. ToMenu_Click turns it back into slot 0 to
         ' 4 with Idx = -tag - 1.
@@ -338,6 +339,7 @@ Partial Public Class UCUltCasc
         mnuTo(Index).Items.Clear()
 
         mnuTo(Index).Items.Add(mnuTNone)
+        RemoveHandler mnuTNone.Click, AddressOf ToMenu_Click
         AddHandler mnuTNone.Click, AddressOf ToMenu_Click
 
         mnuCount = 0
@@ -371,6 +373,7 @@ Partial Public Class UCUltCasc
             ' The More item's tag is -(slot+6), so -6 to -10, which decodes to Idx 5 to 9. Its
             ' sign and range are what keep it apart from None and Back in ToMenu_Click.
             mnuTMore.Tag = -1 * (Index + 6)
+            RemoveHandler mnuTMore.Click, AddressOf ToMenu_Click
             AddHandler mnuTMore.Click, AddressOf ToMenu_Click
         ElseIf StartLp <> 0 Then
             Dim mnuTBack As MenuItem = CType(Me.FindName("mnuBack" & CStr(Index + 1)), MenuItem)
@@ -379,6 +382,7 @@ Partial Public Class UCUltCasc
             ' The Back item's tag is -(slot+11), so -11 to -15, which decodes to Idx 10 to 14. For
             ' example, Back in slot 1 is tag -12, giving Idx 11 and slot 1.
             mnuTBack.Tag = -1 * (Index + 11)
+            RemoveHandler mnuTBack.Click, AddressOf ToMenu_Click
             AddHandler mnuTBack.Click, AddressOf ToMenu_Click
         End If
 
@@ -407,8 +411,8 @@ Partial Public Class UCUltCasc
             If Idx > 4 Then
                 'more menu selected for casc To
                 mnuTo(Idx - 5).IsOpen = False
-                ' Paging resumes from the loop recorded when the first page reached 16 items.
-                FillCascToMenu(Idx - 5, LastMenuLp(Idx - 5))
+                ' Paging resumes after the loop recorded when the first page reached 16 items.
+                FillCascToMenu(Idx - 5, LastMenuLp(Idx - 5) + 1)
                 mnuTo(Idx - 5).IsOpen = True
                 Exit Sub
             End If
@@ -656,10 +660,10 @@ Partial Public Class UCUltCasc
                         sStr = Left(sProStr, ipa - 1)
                         sProStr = Right(sProStr, Len(sProStr) - ipa)
 
-                        ' The OP is checked with en-US number rules and then converted with CSng.
+                        ' The OP is checked with en-US number rules and then converted with the same rules.
                         ' Entries whose OP fails the check are dropped.
                         If IsNumericUS(sOPstr) Then
-                            fOP = CSng(sOPstr)
+                            fOP = Single.Parse(sOPstr, NumberStyles.Float, New CultureInfo("en-us"))
                             ' Rows are keyed by OP value, so targets that use the same OP share
                             ' one table row, each in its own column.
                             If moCascPts.ContainsKey(fOP) Then
@@ -1545,7 +1549,9 @@ Partial Public Class UCUltCasc
                                        Or NewRow.StepParameter4 <> "" Or NewRow.StepParameter5 <> "" Or Col <> locCas.GetString("sOutPct")) Then
             'remove last empty row
             'since entry has been added
-            ocParams.RemoveAt(ocParams.Count - 1)
+            If ocParams(ocParams.Count - 1) Is NewRow OrElse Not IsNumericUS(ocParams(ocParams.Count - 1).Operation) Then
+                ocParams.RemoveAt(ocParams.Count - 1)
+            End If
 
             'set new item, if current OP =
             NewOP = CSng(NewRow.Operation)
@@ -1604,7 +1610,7 @@ Partial Public Class UCUltCasc
             For Each Idx As UltCascParameters In ocParams
                 If IsNumericUS(Idx.Operation) Then
                     'Profile strings use the SP to ID the loop cascaded to, and the OP = output percent
-                    Dim sOutput As String = CSng(Idx.Operation).ToString("F1")
+                    Dim sOutput As String = CSng(Idx.Operation).ToString("F1", ciUS)
                     If Idx.StepParameter1 <> "" Then
                         NewCascProf(0) &= sOutput & "|" & Idx.StepParameter1 & ";"
                     End If
@@ -1727,7 +1733,7 @@ Partial Public Class UCUltCasc
         ' The loop scans in the same loop-number order as RefreshCascadeTo, so the array index
         ' matches the button slot. It stops after 5 targets.
         Do
-            If mo315Unit.Loops(iCtr).CascadeFrom = FromLpNum Then
+            If FromLpNum >= 0 AndAlso mo315Unit.Loops(iCtr).CascadeFrom = FromLpNum Then
                 LpTo(ToAssigned) = mo315Unit.Loops(iCtr).LpName
                 Units(ToAssigned) = mo315Unit.Loops(iCtr).Units
                 SPMin(ToAssigned) = mo315Unit.Loops(iCtr).SPLowLimit
