@@ -60,6 +60,10 @@ Public Class WinEFT
         End Try
     End Sub
 
+    Private Sub WinEFT_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        dpTimer.Stop()
+    End Sub
+
     Private Sub btnStart_Click(sender As Object, e As RoutedEventArgs) Handles btnStart.Click
         Try
             If BF315Unit IsNot Nothing Then
