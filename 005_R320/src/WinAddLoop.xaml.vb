@@ -129,9 +129,8 @@ Partial Public Class WinAddLoop
                 txtType.Visibility = Visibility.Hidden
 
             ElseIf (mLoop.LoopType = clsBF315Loop.LpType.LT_AUXANALOG) And (mLoop.InputModule = 5) And (mLoop.OutputModuleA <> 5) Then
-                ' ChkPosition must run before SelectPosition. It disables every position used in
-                ' slots 24–31, including this loop's own position, and SelectPosition then
-                ' re-enables the box it checks.
+                ' ChkPosition must run before SelectPosition. It disables every position used by
+                ' the other loops in slots 24–31, and SelectPosition then checks this loop's box.
                 ChkPosition(2)
                 ' Analog device numbers are zero-based, so +1 turns them into the 1-based position
                 ' box.
@@ -266,7 +265,7 @@ Partial Public Class WinAddLoop
                 Exit Sub
             End If
             ' RS232 hides the role buttons, so a serial loop needs no role.
-            If Not btnRS232.IsChecked Then
+            If (Not btnRS232.IsChecked) And (m_EditFlag Or m_NewLoop) Then
                 If (Not btnAuxInput.IsChecked) And (Not btnAuxOutput.IsChecked) And (Not btnAuxIO.IsChecked) Then
                     MsgBox(LocRM.GetString("sSelLpType"))
                     btnSave.IsChecked = False
@@ -282,6 +281,12 @@ Partial Public Class WinAddLoop
                         Exit For
                     End If
                 Next
+            End If
+            If LpNum = -1 Then
+                MsgBox("No free loop slots available")
+                btnSave.IsChecked = False
+                btnSave.Content = FindResource("btnCheckOff")
+                Exit Sub
             End If
 
             Dim Loop1 As clsBF315Loop = BF315Unit.Loops(LpNum)
@@ -447,6 +452,10 @@ Partial Public Class WinAddLoop
             ChkPos4.Visibility = Visibility.Hidden
             txtPos4.Visibility = Visibility.Hidden
             btnCnfg.Visibility = Visibility.Collapsed
+            If type <> 232 And PosSelected > 3 Then
+                PosSelected = 0
+                SelectPosition()
+            End If
             ' Analog types show positions 1–3 only, because ChkPos4 stays hidden. Serial also
             ' shows position 4, and shows 5–8 when the unit has 8 user ports.
             Select Case type
@@ -491,8 +500,8 @@ Partial Public Class WinAddLoop
                     End If
 
                     ChkPosition(5)
-                    ' ChkPosition(5) disables ports taken by serial loops, including this one, and
-                    ' SelectPosition then re-enables and checks this loop's own port.
+                    ' ChkPosition(5) disables ports taken by the other serial loops, and
+                    ' SelectPosition then checks this loop's own port.
                     If LpNum > 0 Then SelectPosition(BF315Unit.Loops(LpNum).InputDevice)
                     txtUnits.Text = LocRM.GetString("SGMS")
             End Select
@@ -504,8 +513,8 @@ Partial Public Class WinAddLoop
     End Sub
 
     ''' <summary>
-    ''' Enables all eight boxes, then disables each position already used by a non-empty loop of the
-    ''' matching kind in slots 24–31. The analog kinds only ever block positions 1–3. Serial
+    ''' Enables all eight boxes, then disables each position already used by another non-empty loop
+    ''' of the matching kind in slots 24–31. The analog kinds only ever block positions 1–3. Serial
     ''' compares the 1-based InputDevice against all eight.
     ''' </summary>
     Private Sub ChkPosition(type As Int16)
@@ -523,7 +532,7 @@ Partial Public Class WinAddLoop
             ChkPos7.IsEnabled = True
             ChkPos8.IsEnabled = True
             For i = 24 To 31
-                If BF315Unit.Loops(i).LoopType <> clsBF315Loop.LpType.LT_NONE Then
+                If i <> LpNum And BF315Unit.Loops(i).LoopType <> clsBF315Loop.LpType.LT_NONE Then
                     Select Case type
                         Case 2
                             'AUX Input
@@ -670,6 +679,11 @@ Partial Public Class WinAddLoop
                 btnAuxIO.IsChecked = True
             End If
             ChkPosition(Param)
+            Dim boxes() As UIElement = {ChkPos1, ChkPos2, ChkPos3, ChkPos4, ChkPos5, ChkPos6, ChkPos7, ChkPos8}
+            If PosSelected > 0 AndAlso Not boxes(PosSelected - 1).IsEnabled Then
+                PosSelected = 0
+                SelectPosition()
+            End If
 
         Catch ex As Exception
         End Try
