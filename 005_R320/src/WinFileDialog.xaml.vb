@@ -6,7 +6,7 @@ Imports System.Windows.Media.Animation
 Partial Public Class WinFileDialog
     Inherits Window
 
-    Private mbCancel As Boolean
+    Private mbCancel As Boolean = True
     Const DRIVE_REMOVABLE As Integer = 2
     Const DRIVE_FIXED As Integer = 3
     Private sPath As String = ""
