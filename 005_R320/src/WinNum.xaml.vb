@@ -76,7 +76,7 @@ Public Class WinNum
             'Horizontal:
             If Me.Width + x > SystemParameters.FullPrimaryScreenWidth Then
                 'place to left of center of control
-                Me.Left = x - control.Width - Me.Width + 20
+                Me.Left = x - control.ActualWidth - Me.Width + 20
             Else
                 'place at same center of control
                 Me.Left = x
