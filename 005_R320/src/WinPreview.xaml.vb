@@ -383,11 +383,11 @@ Partial Public Class WinPreview
             If UBound(DecEFT) > 0 Then
                 Dim tVal As Single
                 tVal = DecEFT(0)
-                ' Start is truncated down to a whole hour, and end is rounded up by adding 0.95
-                ' and truncating. For example, 0.4..2.5 becomes 0..3.
+                ' Start is truncated down to a whole hour, and end is rounded up to the next
+                ' whole hour. For example, 0.4..2.5 becomes 0..3.
                 mfStartEFT = System.Math.Truncate(tVal)
                 tVal = DecEFT(UBound(DecEFT))
-                mfEndEFT = System.Math.Truncate(tVal + 0.95)
+                mfEndEFT = System.Math.Ceiling(tVal)
                 ' Equal ends would make the width divisor zero in DrawTrace, so the span is
                 ' widened to one hour.
                 If mfStartEFT = mfEndEFT Then mfEndEFT = mfStartEFT + 1
