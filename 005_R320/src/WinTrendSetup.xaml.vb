@@ -411,12 +411,15 @@ Public Class WinTrendSetup
         Dim KeyName As String
         Dim ValueName As String
         Dim CurrentSection As String = ""
+        For i As Integer = 0 To 11
+            miTrendLpNum(i) = -1
+        Next
         Try
             ' If no trend configuration is present...nothing to do
             If mo315Unit.TrendConfig = "" Then Return
 
             sr = New System.IO.MemoryStream
-            sr.Write(System.Text.Encoding.UTF8.GetBytes(mo315Unit.TrendConfig), 0, Len(mo315Unit.TrendConfig))
+            sr.Write(System.Text.Encoding.UTF8.GetBytes(mo315Unit.TrendConfig), 0, System.Text.Encoding.UTF8.GetByteCount(mo315Unit.TrendConfig))
             ' Rewind so the reader starts at the first byte written.
             sr.Position = 0
 
