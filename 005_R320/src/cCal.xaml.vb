@@ -225,10 +225,10 @@ Partial Public Class CalibrationPanel
     End Sub
 
     Private Sub UpdateDOCalMode(ByVal mbMode As Boolean)
-        ' Requires an item selected in lstLoops. It also refreshes _selectedLoop from that
+        ' When an item is selected in lstLoops, it also refreshes _selectedLoop from that
         ' selection.
         Dim lp As LpItems = lstLoops.SelectedItem
-        _selectedLoop = lp.LpNum
+        If lstLoops.SelectedItem IsNot Nothing Then _selectedLoop = lp.LpNum
         ' Auto calibration controls appear only for DO, DGDO and SSDO loops. Every other type gets
         ' the manual buttons only.
         If meLpType = clsBF315Loop.LpType.LT_DO Or meLpType = clsBF315Loop.LpType.LT_DGDO Or meLpType = clsBF315Loop.LpType.LT_SSDO Then
@@ -514,7 +514,7 @@ Partial Public Class CalibrationPanel
         If myWinNum.ShowDialog = True Then
             ' The 100-point factor is stored in OnModeScale, within -100 to 100.
             _unit.Loops(_selectedLoop).OnModeScale = myWinNum.ReturnValue
-            txtCalFac.Text = _unit.AutoCalTempSP
+            txtCalFac.Text = _unit.Loops(_selectedLoop).OnModeScale
         End If
         btnCalFac.IsChecked = False
         refreshAutoCal()
@@ -531,7 +531,7 @@ Partial Public Class CalibrationPanel
         If myWinNum.ShowDialog = True Then
             ' The 0-point factor is stored in AgitBoostInc, within -100 to 100.
             _unit.Loops(_selectedLoop).AgitBoostInc = myWinNum.ReturnValue
-            txtCalFacL.Text = _unit.AutoCalTempSP
+            txtCalFacL.Text = _unit.Loops(_selectedLoop).AgitBoostInc
         End If
         btnCalFacL.IsChecked = False
         refreshAutoCal()
