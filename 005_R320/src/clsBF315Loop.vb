@@ -958,7 +958,7 @@ Public Class clsBF315Loop
             End If              'end if
             ' The dictionary holds the clamped value.
             moLoopCfg.Item("Setpoint") = CStr(mfSetPt)
-            moBF315Conn.WriteLoopStatusItem(miLpNumber, clsBF315Unit.ItemType.Setpoint, value)
+            moBF315Conn.WriteLoopStatusItem(miLpNumber, clsBF315Unit.ItemType.Setpoint, mfSetPt)
         End Set
     End Property
 
@@ -1130,7 +1130,7 @@ Public Class clsBF315Loop
                 mfNormConst = value
             End If
             moLoopCfg.Item("NormConst") = CStr(mfNormConst)
-            moBF315Conn.WriteLoopCfgItem(miLpNumber, "NormConst", value)
+            moBF315Conn.WriteLoopCfgItem(miLpNumber, "NormConst", mfNormConst)
         End Set
     End Property
 
