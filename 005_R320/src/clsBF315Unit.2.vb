@@ -857,11 +857,19 @@ Partial Public Class clsBF315Unit
         Try
             socketConnected.Reset()
             ScktConn = False
-            moSckt.BeginConnect(IPaddress, 502, New AsyncCallback(AddressOf ConnectCallback), moSckt)
+            Dim ar As IAsyncResult = moSckt.BeginConnect(IPaddress, 502, Nothing, Nothing)
+            Dim bConnected As Boolean = False
 
-            socketConnected.WaitOne(30000, False)
+            If ar.AsyncWaitHandle.WaitOne(30000, False) Then
+                Try
+                    moSckt.EndConnect(ar)
+                    bConnected = True
+                Catch
+                    bConnected = False
+                End Try
+            End If
 
-            If ScktConn = False Then
+            If bConnected = False Then
                 moSckt.Close()
                 moSckt = Nothing
             Else
