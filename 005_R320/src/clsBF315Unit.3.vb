@@ -728,11 +728,12 @@ Partial Public Class clsBF315Unit : Implements IDisposable
         ' Cleared first, so a failed or abandoned read returns an empty string rather than an
         ' older file.
         msReadCfgContent = ""
-        ' Blocks the calling thread with no timeout until the poll thread resets the flag (up to
-        ' about 30 s for the read itself). It must not run on the thread executing
-        ' OPCUpdateThread, since that thread is the one that resets it.
+        ' Blocks the calling thread until the poll thread resets the flag (up to about 30 s for
+        ' the read itself); while the unit is offline (a retry thread is running) or polling is
+        ' stopped it returns at once. It must not run on the thread executing OPCUpdateThread,
+        ' since that thread is the one that resets it.
         mbReqReadCfgFile = True     'Set the config read flag and wait for it to be reset
-        Do While mbReqReadCfgFile
+        Do While mbReqReadCfgFile And Not mbStopGrpWrite And moRetryConnectThread Is Nothing
             Thread.Sleep(100)
         Loop
 
