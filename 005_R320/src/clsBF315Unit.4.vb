@@ -73,15 +73,16 @@ Partial Public Class clsBF315Unit : Implements IDisposable
             End Try
 
             Try
-                If sInvalidHandles.Count > 0 Then
+                If Not sInvalidHandles Is Nothing AndAlso sInvalidHandles.Count > 0 Then
                     PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, _
                                                  clsQUAVOVEXEventLogger.LogTargets.FILE, _
                                                  "Invalid Subscribe handle reading Unit Cfg at EFT " & _eft)
                     PollError = True
                 End If
                 If aErr Is Nothing Then
-                    ' Only the first reply list is used, matching the single handle sent.
-                    If aResponse.Length > 0 Then
+                    ' Only the first reply list is used, matching the single handle sent. None
+                    ' comes when no item has changed.
+                    If Not aResponse Is Nothing AndAlso aResponse.Length > 0 Then
                         aGrpRefreshReply = aResponse(0)
                     End If
                 Else
@@ -91,7 +92,10 @@ Partial Public Class clsBF315Unit : Implements IDisposable
                     PollError = True
                 End If
             Catch ex As Exception
-
+                PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, _
+                                             clsQUAVOVEXEventLogger.LogTargets.FILE, _
+                                             "Error checking UnitConfig reply at EFT " & _eft & ": " & ex.Message)
+                PollError = True
             End Try
 
             Try
