@@ -298,6 +298,12 @@ Partial Public Class clsBF315Unit
         Return True
       Else
         msStatGrpHandle = ""
+        ' A subscription the server created for a failed request is cancelled so it does not
+        ' linger on the server.
+        If Not String.IsNullOrEmpty(ErrString) Then
+          Dim sCancelReqHandle As String = ""
+          _server.SubscriptionCancel(ErrString, sCancelReqHandle)
+        End If
         Return False
       End If
     Catch ex As Exception
