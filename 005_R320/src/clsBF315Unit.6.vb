@@ -106,6 +106,7 @@ Partial Public Class clsBF315Unit
                     moOPCMutex.WaitOne()
                     ' The mutex is held for the whole batch. Each item has its own Try, so one bad
                     ' value cannot skip the ReleaseMutex below.
+                    Try
                     For ix As Integer = 0 To UBound(DataItem.Items)
                         Try
                             lHandle = DataItem.Items(ix).ClientItemHandle
@@ -173,7 +174,9 @@ Partial Public Class clsBF315Unit
                             PublicData.MsgBox(x.ToString, WinPopupMsg.MessageType.OK, Nothing)
                         End Try
                     Next ix
-                    moOPCMutex.ReleaseMutex()
+                    Finally
+                        moOPCMutex.ReleaseMutex()
+                    End Try
                 Else
                     PollError = True
                 End If
