@@ -274,10 +274,11 @@ Partial Public Class clsBF315Unit
                     moRetryConnectThread.Join(2000)
                     moRetryConnectThread = Nothing
                 End If
-                If DataWorker IsNot Nothing Then
+                Dim oWorker As BackgroundWorker = DataWorker
+                If oWorker IsNot Nothing Then
                     ' CancelAsync only records a cancellation request. It does not stop DoWork by
                     ' itself.
-                    DataWorker.CancelAsync()
+                    oWorker.CancelAsync()
                 End If
                 If _server IsNot Nothing Then
                     _server.Dispose()
