@@ -233,7 +233,7 @@ Public Class clsSecurity
                     'see if backup file exists
                     If System.IO.File.Exists(m_BkFile) Then
                         'copy backup file to new security file
-                        System.IO.File.Copy(m_BkFile, m_File)
+                        System.IO.File.Copy(m_BkFile, m_File, True)
                         System.IO.File.Delete(m_BkFile)
                         m_Users = Nothing
                         m_Users = New Collection
@@ -242,7 +242,7 @@ Public Class clsSecurity
                 ElseIf m_Enabled And Not Value Then
                     'security being disabled
                     If System.IO.File.Exists(m_File) Then
-                        System.IO.File.Copy(m_File, m_BkFile)
+                        System.IO.File.Copy(m_File, m_BkFile, True)
                         System.IO.File.Delete(m_File)
                     End If
                 End If
