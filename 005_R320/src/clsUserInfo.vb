@@ -73,11 +73,11 @@ Public Class clsUserInfo
             bVal(i) = 128
         Next
 
-        For i = 0 To Len(m_Name) - 1
+        For i = 0 To Math.Min(Len(m_Name), 32) - 1
             bVal(i) = CByte(Asc(Mid(m_Name, i + 1, 1)) + 128)
         Next
 
-        For i = 0 To Len(m_PW) - 1
+        For i = 0 To Math.Min(Len(m_PW), 16) - 1
             bVal(i + 32) = CByte(Asc(Mid(m_PW, i + 1, 1)) + 128)
         Next
 
