@@ -58,8 +58,9 @@ Partial Public Class SettingsPanel
         Popup.Show()
 
         If ValidateInput() Then
+            Dim Client As SmtpClient = Nothing
+            Dim message As MailMessage = Nothing
             Try
-                Dim Client As SmtpClient
 
                 Dim netCred As NetworkCredential = New NetworkCredential(txtUser.Text, txtPswd.Password)
 
@@ -80,7 +81,7 @@ Partial Public Class SettingsPanel
                 Client.Credentials = netCred
 
                 Dim mailSender As MailAddress = New MailAddress(txteMailSender.Text, PublicData.LocRM.GetString("sEMailHeader"))
-                Dim message As New MailMessage()
+                message = New MailMessage()
                 message.From = mailSender
                 Dim recipient As MailAddress = New MailAddress(txtTestEmail.Text)
                 message.To.Add(recipient)
@@ -93,6 +94,9 @@ Partial Public Class SettingsPanel
                 ' Every failure, including a malformed sender or recipient address, ends here, and
                 ' the popup is still closed below.
                 PublicData.MsgBox(ex.Message.ToString)
+            Finally
+                If message IsNot Nothing Then message.Dispose()
+                If Client IsNot Nothing Then Client.Dispose()
             End Try
         End If
 
