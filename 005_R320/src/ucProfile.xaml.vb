@@ -423,7 +423,7 @@ Partial Public Class ProfileControl
         If EnterNum.ShowDialog Then   ' Check for cancel
             dgvPro.BeginEdit()                  ' Only update setpoint
             Dim sFltVal As Single = EnterNum.ReturnValue
-            sender.Content.text = sFltVal.ToString("F" & mo315Unit.Loops(miLpNum).DecimalPlaces)
+            sender.Content.text = sFltVal.ToString("F" & mo315Unit.Loops(miLpNum).DecimalPlaces, New CultureInfo("en-us"))
             dgvPro.CommitEdit()
         End If
         sender.IsSelected = False
@@ -675,8 +675,8 @@ Partial Public Class ProfileControl
             ' Initialise the pop-up loops menu
             PopulateLoopMenu(0)
 
-            DrawStaticGraph()               ' Static screen data
             CreateTable()        ' required for datagrid
+            DrawStaticGraph()               ' Static screen data
             ' see if there is a Loop with a profile to display
             For Each LoopMenuItem As System.Windows.Controls.MenuItem In mnuLoop.Items
                 ' Menu tags are the loop index plus one for single loops. A tag less one of 128,
@@ -875,7 +875,7 @@ Partial Public Class ProfileControl
                     AddHandler NewMenuItem.Click, AddressOf LoopMenu_Click
                     ' set up for more loops if there are any remaining
                     If iLpCount >= 16 Then
-                        LastMenuLp = ii
+                        LastMenuLp = ii + 1
                         Exit For    ' Only add 16 more items unless 0 - then add 17
                     End If
                 End If
@@ -891,6 +891,7 @@ Partial Public Class ProfileControl
             ' A tag of -6 gives miLpNum -7 in LoopMenu_Click, which pages forward; any value from
             ' -9 to -2 would do the same.
             MoreMenu.Tag = -6   ' More = 5 + 1
+            RemoveHandler MoreMenu.Click, AddressOf LoopMenu_Click
             AddHandler MoreMenu.Click, AddressOf LoopMenu_Click
         ElseIf StartLp <> 0 Then
             Dim BackMenu As System.Windows.Controls.MenuItem = Me.FindName("mnuBack")
@@ -898,6 +899,7 @@ Partial Public Class ProfileControl
             BackMenu.Header = locCas.GetString("sBack")
             ' A tag of -11 gives -12, which is below -9 and pages back to the first page.
             BackMenu.Tag = -11  ' Back = -10 - 1
+            RemoveHandler BackMenu.Click, AddressOf LoopMenu_Click
             AddHandler BackMenu.Click, AddressOf LoopMenu_Click
         End If
         ' Rebuilding the menu clears the selection, so a loop must be picked again before editing.
