@@ -180,7 +180,9 @@ Public Class WinAlarmSetup
                 If tmpMask And (2 ^ itr) Then
                     For Each itm As LoopObject In Me.lstShLoops.Items
                         If itm.LpID = itr Then
-                            CType(Me.lstShLoops.ItemContainerGenerator.ContainerFromItem(itm), ListBoxItem).IsSelected = True
+                            ' Containers may not be generated yet; SelectedItems.Add below selects the item either way.
+                            Dim cont As ListBoxItem = TryCast(Me.lstShLoops.ItemContainerGenerator.ContainerFromItem(itm), ListBoxItem)
+                            If cont IsNot Nothing Then cont.IsSelected = True
                             itm.LpSelected = True
                             Me.lstShLoops.SelectedItems.Add(itm)
                             tmpLp.Add(itm)
