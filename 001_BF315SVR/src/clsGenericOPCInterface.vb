@@ -834,6 +834,7 @@ Public Class clsGenericOPCInterface
                                 If Value = True Then
                                     objController.HdwModules(8).PresensCalData = objController.HdwModules(8).PresensCalBuff
                                     OPCSvr.CfgChanged = True
+                                    CalInProcess(CI) = False
                                     Return True
                                 Else
                                     Return False
