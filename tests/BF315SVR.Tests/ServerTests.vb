@@ -121,6 +121,10 @@ Public Class ServerTests
         S.Write("BF315.HdwMod10.Sensor1CalParam0", 1.25)
         S.Write("BF315.HdwMod10.Sensor1CalCommit", True)
         Assert.Equal(False, S.Read("BF315.HdwMod10.Sensor1CalStart"))
+        ' and so is a Presens calibration (module 9)
+        S.Write("BF315.HdwMod9.Sensor1CalStart", True)
+        S.Write("BF315.HdwMod9.Sensor1CalCommit", True)
+        Assert.Equal(False, S.Read("BF315.HdwMod9.Sensor1CalStart"))
     End Sub
 
     ' The timer pass totals a running pump, and writes TestData.csv rows.
