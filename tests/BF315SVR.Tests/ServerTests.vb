@@ -54,6 +54,24 @@ Public Class ServerTests
         Assert.Contains("<item key=""VesselSize"" value=""3"" />", CfgFile())
     End Sub
 
+    ' A config write that cannot open its temp file gives up, and later writes still go through.
+    <Fact>
+    Public Sub ConfigWriteThatCannotOpenItsTempFileLeavesLaterWritesFree()
+        Dim sTmp As String = S.ActiveFile("CtrlConfig.tmp")
+        Directory.CreateDirectory(sTmp)
+        Dim oWriter As New Thread(Sub()
+                                      Try
+                                          Call New BF315SVR.QUAVOVEXController.clsXmlConfig(ServerRun.G("WRITEDRIVE") & "Active\CtrlConfig.Cfg").WriteConfig()
+                                      Catch ex As Exception
+                                      End Try
+                                  End Sub)
+        oWriter.Start()
+        oWriter.Join()
+        Directory.Delete(sTmp)
+        S.Write("BF315.VesselSize", 6.5)
+        Assert.Equal(6.5!, CSng(S.Read("BF315.VesselSize")))
+    End Sub
+
     ' Save the configuration as a recipe, list, load and delete it.
     <Fact>
     Public Sub RecipesAreSavedListedLoadedAndDeleted()
