@@ -2227,12 +2227,12 @@ Public Class clsB310ControlBus
 
                 ' When the header starts late, Ind more bytes are read and the buffer is shifted
                 ' left by Ind so the header sits at index 0. All fixed offsets used afterwards are
-                ' counted from the header. The extra bytes go into the last Ind slots of the
-                ' 256-byte buffer.
+                ' counted from the header. The extra bytes go right after the shifted reply.
                 If Ind > 0 Then         'We found the header somewhere past the beginning of the buffer.
 
                     Dim bytMove(59) As Byte
                     Dim bytCount As Integer
+                    Dim iDataLen As Integer = BytesToRead - Ind
                     bytCount = 0
                     Try
                         BytesToRead = objComm.Read(bytMove, 0, Ind)
@@ -2252,7 +2252,7 @@ Public Class clsB310ControlBus
                     bytCount = 0
 
 
-                    For Index As Integer = UBound(mabTMFCRcvBuff) - Ind + 1 To UBound(mabTMFCRcvBuff)
+                    For Index As Integer = iDataLen To iDataLen + Ind - 1
                         mabTMFCRcvBuff(Index) = bytMove(bytCount)
                         bytCount += 1
                     Next
@@ -2424,6 +2424,7 @@ Public Class clsB310ControlBus
 
                     Dim bytMove(59) As Byte
                     Dim bytCount As Integer
+                    Dim iDataLen As Integer = BytesToRead - Ind
                     bytCount = 0
                     Try
                         BytesToRead = objComm.Read(bytMove, 0, Ind)
@@ -2444,7 +2445,7 @@ Public Class clsB310ControlBus
                     bytCount = 0
 
 
-                    For Index As Integer = UBound(mabTMFCRcvBuff) - Ind + 1 To UBound(mabTMFCRcvBuff)
+                    For Index As Integer = iDataLen To iDataLen + Ind - 1
                         mabTMFCRcvBuff(Index) = bytMove(bytCount)
                         bytCount += 1
                     Next
@@ -2521,6 +2522,7 @@ Public Class clsB310ControlBus
                 If Ind > 0 Then         'We found the header somewhere past the beginning of the buffer.
                     Dim bytMove(59) As Byte
                     Dim bytCount As Integer
+                    Dim iDataLen As Integer = BytesToRead - Ind
                     bytCount = 0
                     Try
                         BytesToRead = objComm.Read(bytMove, 0, Ind)
@@ -2539,7 +2541,7 @@ Public Class clsB310ControlBus
                     Next
                     bytCount = 0
 
-                    For Index As Integer = UBound(mabTMFCRcvBuff) - Ind + 1 To UBound(mabTMFCRcvBuff)
+                    For Index As Integer = iDataLen To iDataLen + Ind - 1
                         mabTMFCRcvBuff(Index) = bytMove(bytCount)
                         bytCount += 1
                     Next
