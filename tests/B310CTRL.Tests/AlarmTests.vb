@@ -44,7 +44,8 @@ Public Class AlarmTests
     End Sub
 
     ' The alarm log file across a restart: an active alarm read back is not logged twice; a corrupt
-    ' file is replaced by a log holding one cleared "File Corrupt" alarm (number 41), which keeps its type.
+    ' file is replaced by a log holding one cleared "File Corrupt" alarm (number 41), which keeps its type;
+    ' a cut-off file does not keep the log from being saved.
     <Fact>
     Public Sub AlarmLogFileAcrossRestartAndWhenCorrupt()
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "b310ctrl_alm_" & Process.GetCurrentProcess().Id) & Path.DirectorySeparatorChar
@@ -71,6 +72,12 @@ Public Class AlarmTests
             oRead.ReadFromFile()
             oRead.AcknowledgeAlarm(41)
             Assert.Contains("value=""File Corrupt""", File.ReadAllText(sDir & "AlarmLog.xml"))
+            ' a file cut off after its first item cannot be read back, but the log can still be saved
+            File.WriteAllText(sDir & "AlarmLog.xml", "<?xml version=""1.0""?><BF315_ALARMS><ALARM0><item key=""LoopNumber"" value=""5"" />")
+            Dim oCut As New clsAlarmLog(sDir & "AlarmLog.xml", sDir, Ctl())
+            Assert.ThrowsAny(Of Xml.XmlException)(Sub() oCut.ReadFromFile())
+            Assert.True(oCut.CheckForNewAlarm(6, clsB310Loop.AlarmSource.AL_ABSHI, 1))
+            Assert.Contains("key=""LoopNumber"" value=""6""", File.ReadAllText(sDir & "AlarmLog.xml"))
         Finally
             Directory.Delete(sDir, True)
         End Try

@@ -58,6 +58,8 @@ Public Class ModbusTcpTests
             Assert.Equal(New Byte() {6, 2, 221, 0, 1}, r.Skip(7).Take(5).ToArray())
             Assert.True(oLp.RemoteShutdown)
             Assert.True(oLp.SupvShutDown)
+            r = Ask(oCl, 3, CByte(733 \ 256), CByte(733 Mod 256), 0, 1)
+            Assert.Equal(New Byte() {3, 2, 0, 1}, r.Skip(7).Take(4).ToArray())     ' read back as 1, like the other flags
             r = Ask(oCl, 6, CByte(733 \ 256), CByte(733 Mod 256), 0, 0)
             Assert.False(oLp.RemoteShutdown)
             ' registers 2624 on: the computer name (kernel32 GetComputerName), padded to 20, then the software version
