@@ -376,6 +376,7 @@ Partial Public Class MaintenancePanel
         txtSensor4.Text = Sensor4OdoItem.Header
         btnSensor4.IsChecked = False
         Sens4Sel = clsBF315Loop.LpType.LT_SSDO
+        mbDirty = True
         txtISM4A.Text = _bf315Unit.ProbeModelNumber(PROBE_TYPE4, LOOP_4)
         txtISM4B.Text = _bf315Unit.ProbeSerialNumber(PROBE_TYPE4, LOOP_4)
         btnISM4.Visibility = Windows.Visibility.Visible
@@ -385,6 +386,7 @@ Partial Public Class MaintenancePanel
         txtSensor3.Text = Sensor3OdoItem.Header
         btnSensor3.IsChecked = False
         Sens3Sel = clsBF315Loop.LpType.LT_SSDO
+        mbDirty = True
         txtISM3A.Text = _bf315Unit.ProbeModelNumber(PROBE_TYPE3, LOOP_3)
         txtISM3B.Text = _bf315Unit.ProbeSerialNumber(PROBE_TYPE3, LOOP_3)
         btnISM3.Visibility = Windows.Visibility.Visible
@@ -394,6 +396,7 @@ Partial Public Class MaintenancePanel
         txtSensor2.Text = Sensor2OdoItem.Header
         btnSensor2.IsChecked = False
         Sens2Sel = clsBF315Loop.LpType.LT_SSDO
+        mbDirty = True
         txtISM2A.Text = _bf315Unit.ProbeModelNumber(PROBE_TYPE2, LOOP_2)
         txtISM2B.Text = _bf315Unit.ProbeSerialNumber(PROBE_TYPE2, LOOP_2)
         btnISM2.Visibility = Windows.Visibility.Visible
@@ -403,6 +406,7 @@ Partial Public Class MaintenancePanel
         txtSensor1.Text = Sensor1OdoItem.Header
         btnSensor1.IsChecked = False
         Sens1Sel = clsBF315Loop.LpType.LT_SSDO
+        mbDirty = True
         txtISM1A.Text = _bf315Unit.ProbeModelNumber(PROBE_TYPE1, LOOP_1)
         txtISM1B.Text = _bf315Unit.ProbeSerialNumber(PROBE_TYPE1, LOOP_1)
         btnISM1.Visibility = Windows.Visibility.Visible
