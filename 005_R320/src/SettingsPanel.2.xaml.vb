@@ -234,10 +234,11 @@ Partial Public Class SettingsPanel
 
         Try
 
+            Dim sOldIPString As String = msIPString
             EditIPString("DG")
 
             ' Same sequence as btnIP_Click, for the third field.
-            lblDG.Foreground = FindResource("bkRed")
+            If msIPString <> sOldIPString Then lblDG.Foreground = FindResource("bkRed")
             btnDG.IsChecked = False
 
         Catch ex As Exception
@@ -253,10 +254,11 @@ Partial Public Class SettingsPanel
 
         Try
 
+            Dim sOldIPString As String = msIPString
             EditIPString("MSK")
 
             ' Same sequence as btnIP_Click, for the second field.
-            lblMSK.Foreground = FindResource("bkRed")
+            If msIPString <> sOldIPString Then lblMSK.Foreground = FindResource("bkRed")
             btnMSK.IsChecked = False
 
         Catch ex As Exception
