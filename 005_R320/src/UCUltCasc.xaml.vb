@@ -2169,7 +2169,7 @@ Partial Public Class UCUltCasc
                         ' which deletes that OP point from every target.
                         If IsNumericUS(ocParams(i).Operation) AndAlso miSelRow <> i Then
                             'Profile strings use the SP to ID the loop cascaded to, and the OP = output percent
-                            Dim sOutput As String = CSng(ocParams(i).Operation).ToString("F1")
+                            Dim sOutput As String = CSng(ocParams(i).Operation).ToString("F1", ciUS)
                             If ocParams(i).StepParameter1 <> "" Then
                                 EmptyArray(0) &= sOutput & "|" & ocParams(i).StepParameter1 & ";"
                             End If
