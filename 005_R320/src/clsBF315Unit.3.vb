@@ -745,11 +745,12 @@ Partial Public Class clsBF315Unit : Implements IDisposable
     Public Sub WriteConfigFile(ByVal Cfg As String)
         'Sync Write of the Configration String so that it can be saved on the Client Side
         msWrtCfgContent = Cfg
-        ' Blocks with no timeout and returns no result. Success is not reported back, and the wait
-        ' lasts until the poll thread or a reconnect clears the flag.
+        ' Returns no result. Success is not reported back, and the wait lasts until the poll
+        ' thread clears the flag, or ends at once while the unit is offline or polling is stopped
+        ' (a reconnect then clears the flag without writing).
         mbReqWriteCfgFile = True
         'Set the config Write flag and wait for it to be reset
-        Do While mbReqWriteCfgFile
+        Do While mbReqWriteCfgFile And Not mbStopGrpWrite And moRetryConnectThread Is Nothing
             Thread.Sleep(100)
         Loop
 
