@@ -87,7 +87,7 @@ Partial Public Class clsBF315Unit
                 Try
                     ' Any returned handle means the server did not accept the subscription handle.
                     ' This is logged and flagged, but any items that did arrive are still applied.
-                    If RetHndList.Count > 0 Then
+                    If Not RetHndList Is Nothing AndAlso RetHndList.Count > 0 Then
                         PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.FILE, "Invalid Subscribe handle reading status at EFT " & _eft)
                         PollError = True
                     End If
@@ -256,6 +256,8 @@ Partial Public Class clsBF315Unit
                 Return True
             Else
                 msUnitCfgHandle = ""
+                ' A subscription the server created for a failed request is cancelled.
+                If Not String.IsNullOrEmpty(RetHndList) Then _server.SubscriptionCancel(RetHndList, "")
                 Return False
             End If
         Catch x As Exception
@@ -334,6 +336,8 @@ Partial Public Class clsBF315Unit
                 Return True
             Else
                 msLpCfgGrpHandle = ""
+                ' A subscription the server created for a failed request is cancelled.
+                If Not String.IsNullOrEmpty(RetHndList) Then _server.SubscriptionCancel(RetHndList, "")
                 Return False
             End If
         Catch x As Exception
@@ -391,7 +395,7 @@ Partial Public Class clsBF315Unit
             End Try
 
             Try
-                If RetHndList.Count > 0 Then
+                If Not RetHndList Is Nothing AndAlso RetHndList.Count > 0 Then
                     PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.FILE, "Invalid Subscribe handle reading Loop Cfg at EFT " & _eft)
                     PollError = True
                 End If
