@@ -69,7 +69,7 @@ Partial Public Class clsBF315Unit
             End Try
             Try
                 ' Any server handle coming back here is logged as an invalid subscription handle.
-                If sServerHndls.Count > 0 Then
+                If Not sServerHndls Is Nothing AndAlso sServerHndls.Count > 0 Then
                     PublicData.EvLogger.LogEvent(clsQUAVOVEXEventLogger.LogType.DEBUG, clsQUAVOVEXEventLogger.LogTargets.FILE, "Invalid Subscribe handle reading Hdw Cfg at EFT " & _eft)
                     PollError = True
                 End If
