@@ -1238,7 +1238,7 @@ Partial Public Class ProfileControl
         If dgvPro.Items.Count > 2 Then
             For Each CurVal In dgvPro.Items
                 If IsNumeric(CurVal.SP) And CurVal.EFT <> "" And CurVal.Action <> "" Then
-                    fSetPnt = CurVal.SP
+                    fSetPnt = Convert.ToSingle(CurVal.SP, New CultureInfo("en-us"))
                 Else
                     fSetPnt = 0
                 End If
@@ -1319,7 +1319,7 @@ Partial Public Class ProfileControl
                 CurVal = dgvPro.Items(ii)
                 If CurVal.EFT <> "" And CurVal.SP <> "" And CurVal.Action <> "" Then
                     EFTa = HrMnToDecEFT(CurVal.EFT)
-                    SetPnt = CurVal.SP
+                    SetPnt = Convert.ToSingle(CurVal.SP, New CultureInfo("en-us"))
                     ' As an example, a 715-wide graph spanning 0 to 6 h puts a step at 3 h 357.5
                     ' px from its left edge.
                     CurPnt.X = ((rectGraph.ActualWidth * (EFTa - mfStartEFT) / (mfEndEFT - mfStartEFT)) + graphorig.X)
