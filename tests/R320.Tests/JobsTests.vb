@@ -60,6 +60,13 @@ Public Class UnitJobsTests
     End Sub
 
     <Fact>
+    Public Sub ANormalizationConstantOfZeroReachesTheUnitAsItsFloor()
+        ' UCLoopGauge.btnNorm_Click takes 0 to 999; the unit divides the loop error by the constant.
+        mSvc.Unit.Loops(1).NormConst = 0
+        Assert.Equal(0.000001F, CSng(mSvc.WaitWritten("BF315.Loop2.LpConfig.NormConst")))
+    End Sub
+
+    <Fact>
     Public Sub ServiceScreenOverridesAndReleasesAnOutput()
         ' AnalogIoPanel (btnFix1_Click, ReleaseP1Override): pump 1 is output 2 of module 0.
         mSvc.Unit.HdwModOutOverride(0, 2) = 655360000

@@ -80,4 +80,34 @@ Public Class SecurityTests
         Assert.True(again.Enabled)
         Assert.Equal(CInt(PublicData.PRIV.SUPERVISOR), again.Logon("ann", "pw").PrivilegeLevel)
     End Sub
+
+    <Fact>
+    Public Sub SecurityCanBeSwitchedWhileABackupFileIsLeft()
+        Dim sec As New clsSecurity
+        sec.AddUser("ann", "pw", PublicData.PRIV.SUPERVISOR)
+        sec = New clsSecurity
+        sec.Logon("admin", "ADMIN")
+        sec.Enabled = False
+        ' A user added while security is off writes the file again beside the backup, so the next
+        ' start has security on, and switching it off meets the backup.
+        sec.AddUser("bob", "pw", PublicData.PRIV.OPERATOR)
+        sec = New clsSecurity
+        sec.Logon("admin", "ADMIN")
+        sec.Enabled = False
+        Assert.False(sec.Enabled)
+
+        sec.AddUser("carl", "pw", PublicData.PRIV.OPERATOR)
+        sec.Enabled = True
+        Assert.True(sec.Enabled)
+        Assert.Equal(CInt(PublicData.PRIV.SUPERVISOR), New clsSecurity().Logon("ann", "pw").PrivilegeLevel)
+    End Sub
+
+    <Fact>
+    Public Sub ALongUserNameKeepsThePassword()
+        Dim name As String = "CELL CULTURE LAB NIGHT SHIFT OPERATOR"
+        Dim sec As New clsSecurity
+        sec.AddUser(name, "pw1", PublicData.PRIV.OPERATOR)
+        ' The record holds the first 32 characters of the name.
+        Assert.NotNull(New clsSecurity().Logon(name.Substring(0, 32), "pw1"))
+    End Sub
 End Class

@@ -53,4 +53,16 @@ Public Class UnitConnectionTests
             listener.Stop()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SavingTheConfigurationWhileTheUnitIsOfflineReturns()
+        ' MaintenancePanel.BuildConfigFile reads the unit's file, then writes the new one.
+        Using unit As New clsBF315Unit(UnitAddress, "Quavovex.BF315.1")
+            Dim save = Threading.Tasks.Task.Run(Sub()
+                                                     Assert.Equal("", unit.ReadConfigFile())
+                                                     unit.WriteConfigFile("<BF315_CONFIG/>")
+                                                 End Sub)
+            Assert.True(save.Wait(10000), "the save waits for a unit that does not answer")
+        End Using
+    End Sub
 End Class
