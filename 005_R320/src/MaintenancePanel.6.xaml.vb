@@ -349,7 +349,7 @@ Partial Public Class MaintenancePanel
             IPstr = Left(tString, p - 1)
             tString = Right(tString, Len(tString) - p)
             p = InStr(tString, "|")
-            If (p > 1) Then
+            If (p > 0) Then
                 MSKstr = Left(tString, p - 1)
                 DGstr = Right(tString, Len(tString) - p)
             Else
