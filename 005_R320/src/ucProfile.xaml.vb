@@ -1276,7 +1276,7 @@ Partial Public Class ProfileControl
             mfStartEFT = Math.Truncate(fEFT)
             CurVal = dgvPro.Items(fActStep - 1)
             fEFTA = HrMnToDecEFT(CurVal.EFT)
-            mfEndEFT = Math.Truncate(fEFTA + 0.95)
+            mfEndEFT = Math.Ceiling(fEFTA)
             ' Keeps the span at least one hour so DrawPreview never divides by zero.
             If mfStartEFT = mfEndEFT Then
                 mfEndEFT = mfStartEFT + 1
