@@ -261,7 +261,7 @@ Partial Public Class UCPumpGauge
                 btnPrime.Tag = moLoop.LpNumber
                 iTime1 = 0
                 'Cal
-                txtCalVal.Text = AutoFormat(CStr(moLoop.PumpCalFlowRate))
+                txtCalVal.Text = AutoFormat(moLoop.PumpCalFlowRate.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
                 'Type
                 If moLoop.LoopType = clsBF315Loop.LpType.LT_VSPUMP Then
