@@ -354,6 +354,8 @@ Partial Public Class clsBF315Unit
             Return True
         Else
             msHdwGrpHandle = ""
+            ' A subscription the server created for a failed request is cancelled.
+            If Not String.IsNullOrEmpty(sHdwMsg) Then _server.SubscriptionCancel(sHdwMsg, "")
             Return False
         End If
 
