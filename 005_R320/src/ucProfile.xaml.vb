@@ -817,6 +817,7 @@ Partial Public Class ProfileControl
     Private Sub PopulateLoopMenu(ByVal StartLp As Integer)
 
         If StartLp > 31 Then StartLp = 0 ' Reset to full loop list in case of a startup issue
+        If StartLp = 0 Then LastMenuLp = 0
 
         mnuLoop.Items.Clear()
 
