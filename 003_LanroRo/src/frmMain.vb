@@ -161,9 +161,8 @@ Public Class frmMain
         Try
             'This is Windows Specific - pulls privilages from processid for SeShutdown
             TokenHandle = Win32.GetCurrentProcess()
-            ' 40 is TOKEN_ADJUST_PRIVILEGES (32) plus TOKEN_QUERY (8), which AdjustTokenPrivileges
-            ' needs on the token.
-            RetVal = Win32.OpenProcessToken(TokenHandle, 40, hProcessToken)
+            ' AdjustTokenPrivileges needs TOKEN_ADJUST_PRIVILEGES and TOKEN_QUERY on the token.
+            RetVal = Win32.OpenProcessToken(TokenHandle, Win32.TOKEN_ADJUST_PRIVILEGES Or Win32.TOKEN_QUERY, hProcessToken)
             If RetVal = False Then
                 MsgBox("OpenProcessToken failed.")
                 RetVal = Win32.CloseHandle(TokenHandle)
@@ -190,9 +189,8 @@ Public Class frmMain
                 Exit Sub
             End If
 
-            ' 6 is EWX_REBOOT (2) plus EWX_FORCE (4), so running programs are closed without
-            ' asking to save.
-            RetVal = Win32.ExitWindowsEx(6, 0)
+            ' With EWX_FORCE, running programs are closed without asking to save.
+            RetVal = Win32.ExitWindowsEx(Win32.EWX_REBOOT Or Win32.EWX_FORCE, 0)
             If RetVal = False Then MsgBox("Reboot failed")
             RetVal = Win32.CloseHandle(hProcessToken)
 
