@@ -67,82 +67,82 @@ Public Class frmMain
     ''' it.
     ''' </summary>
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim C As Bitmap, hIKon As IntPtr
+        Dim C As Bitmap, hIcon As IntPtr
         Dim CoInst As Integer, Fname As String
         Try
             IconNum = 0
             CoInst = Marshal.GetHINSTANCE(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0)).ToInt32
             Fname = "C:\Windows\Explorer.exe"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 1)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 1)
             ' ExtractIcon returns 1 when the file has no icons and 0 when the index is past the
             ' last icon. "> 1" skips both, and the button keeps its designer image and "ButtonN"
             ' text.
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button1.Image = C
                 Button1.Text = "Explorer"
             End If
 
             Fname = "C:\Windows\system32\Shell32.dll"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 15)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 15)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button2.Image = C
                 Button2.Text = "Device Mgr"
             End If
 
             Fname = "C:\Windows\system32\shell32.dll"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 21)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 21)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button3.Image = C
                 Button3.Text = "Control Panel"
             End If
 
             Fname = "C:\Windows\system32\Regedt32.exe"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button4.Image = C
                 Button4.Text = "RegEdit 32"
             End If
 
             Fname = "C:\Windows\System32\shell32.dll"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 2)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 2)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button5.Image = C
                 Button5.Text = "Cmd Prompt"
             End If
 
             Fname = "C:\Windows\system32\Taskmgr.exe"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button6.Image = C
                 Button6.Text = "Task Mgr"
             End If
 
             Fname = "C:\Windows\system32\shell32.dll"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 27)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 27)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button9.Image = C
                 Button9.Text = "ReBoot"
             End If
 
             Fname = "C:\NBSCTL\nbsctl.exe"
-            hIKon = Win32.ExtractIcon(CoInst, Fname, 0)
-            If hIKon.ToInt32 > 1 Then
-                C = Bitmap.FromHicon(hIKon)
-                DestroyIcon(hIKon)
+            hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
+            If hIcon.ToInt32 > 1 Then
+                C = Bitmap.FromHicon(hIcon)
+                DestroyIcon(hIcon)
                 Button7.Image = C
                 Button7.Text = "QUAVOVEX Control"
             End If
