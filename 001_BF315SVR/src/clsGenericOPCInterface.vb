@@ -33,9 +33,9 @@ Public Class clsGenericOPCInterface
                             Dim d As Date
                             If CalInProcess(CI) Then
                                 d = Date.FromOADate(objController.HdwModules(1).GetISMCalParam(CI, 5))
-                                Return DateToISO8061Date(d)
+                                Return DateToISO8601Date(d)
                             Else
-                                Return DateToISO8061Date(objController.HdwModules(1).ISMCalDate(CI + 4))
+                                Return DateToISO8601Date(objController.HdwModules(1).ISMCalDate(CI + 4))
                             End If
 
                         Case 181 To 187 ' Cal Values
@@ -73,9 +73,9 @@ Public Class clsGenericOPCInterface
                             Dim d As Date
                             If CalInProcess(CI) Then
                                 d = Date.FromOADate(objController.HdwModules(9).GetOptoDOCalParam(CI, 5))
-                                Return DateToISO8061Date(d)
+                                Return DateToISO8601Date(d)
                             Else
-                                Return DateToISO8061Date(objController.HdwModules(9).OptoDOcalDate(CI))
+                                Return DateToISO8601Date(objController.HdwModules(9).OptoDOcalDate(CI))
                             End If
 
                         Case 181 To 194 ' Cal Values
@@ -144,7 +144,7 @@ Public Class clsGenericOPCInterface
 
                         Case 173 ' unit run time
                             If ndx = 0 Then
-                                Return DateToISO8061Date(objController.UnitRunTime)
+                                Return DateToISO8601Date(objController.UnitRunTime)
                             Else
                                 Return 0.0
                             End If
@@ -1312,14 +1312,14 @@ Public Class clsGenericOPCInterface
         Return sResult
     End Function
 
-    Function DateToISO8061Date(ByVal D As Date) As String
+    Function DateToISO8601Date(ByVal D As Date) As String
         'Return the given date as a string in the ISO 8601 general format which takes the form of yyyy-mm-ddTHH:MM:SS
         Dim S As String
         S = Format$(D.Year, "0000") & "-" & Format$(D.Month, "00") & "-" & Format$(D.Day, "00")
         S = S & "T" & Format$(D.Hour, "00") & ":" & Format$(D.Minute, "00") & ":" & Format$(D.Second, "00")
         Return S
     End Function
-    Function ISO8061DateToDate(ByVal S As String) As Date
+    Function ISO8601DateToDate(ByVal S As String) As Date
         'interprets an ISO date, yyyy-mm-ddTHH:MM:SS and returns a date.
         Dim d As Date
         d = "1/1/2000 00:00"
