@@ -1244,7 +1244,7 @@ Public Class clsTCPModbus
 
     Private Sub ChangeControlMode(ByVal LpNum As Integer, ByVal Mode As Integer)
         If moController.Loops(LpNum).ControlMode <> Mode Then
-            If Mode <> 0 Then           ' dont need to do anything for off
+            If Mode <> clsB310Loop.ContMode.CM_OFF Then           ' dont need to do anything for off
                 Select Case moController.Loops(LpNum).Looptype
                     Case clsB310Loop.LpType.LT_GAS, clsB310Loop.LpType.LT_GASOVLY
                         Mode = clsB310Loop.ContMode.CM_MIX
@@ -1283,9 +1283,9 @@ Public Class clsTCPModbus
             Else
                 moController.Loops(LpNum).ControlMode = CType(Mode, clsB310Loop.ContMode)
                 If ((LpNum >= 14) And (LpNum <= 17)) Then
-                    If Mode <> 0 Then moController.GasMixMode = 4 Else moController.GasMixMode = 0
+                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.GasMixMode = 4 Else moController.GasMixMode = 0
                 ElseIf ((LpNum >= 19) And (LpNum <= 22)) Then
-                    If Mode <> 0 Then moController.OvlyMixMode = 4 Else moController.OvlyMixMode = 0
+                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.OvlyMixMode = 4 Else moController.OvlyMixMode = 0
                 End If
             End If
             moController.SignalControlCfgChanged()
