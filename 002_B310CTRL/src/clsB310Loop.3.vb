@@ -550,7 +550,7 @@ Partial Public Class clsB310Loop
                 mfSetPt = moController.AutoCalAgitSP
             ElseIf miLpNumber = 1 And vCalState > 0 And vCalState < 7 And v100Mode = "InVessel" Then ' temp loop is cal i/p if temp cal is associated with this controller
                 mfSetPt = moController.AutoCalTempSP
-            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = 3 Then
+            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = clsB310Controller.GasMixMd.O2Enrh Then
                 ' Mode 3 ramps flow from MixMinFlow to MixTotalFlow as DOOut goes from 0 to 20,
                 ' and holds the total above 20. Example: min 0.5, total 2.5 and DOOut 10 give 0.5
                 ' + 2.0 * 10 / 20 = 1.5.
@@ -563,24 +563,24 @@ Partial Public Class clsB310Loop
                 ' give a negative flow.
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = 2 Then
+            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = clsB310Controller.GasMixMd.N2Enrh Then
                 ' Mode 2 scales across the range by N2Out from 0 to 100.
                 mfSetPt = moController.MixMinFlow + (moController.MixTotalFlow - moController.MixMinFlow) * moController.N2Out / 100
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = 1 Then
+            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = clsB310Controller.GasMixMd.Gas3 Then
                 ' Mode 1 uses the mean of DOOut and CO2Out, so both at 50 give the midpoint
                 ' between minimum and total flow.
                 mfSetPt = moController.MixMinFlow + (moController.MixTotalFlow - moController.MixMinFlow) * ((moController.DOOut + moController.CO2Out) / 200)
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = 5 Then
+            ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = clsB310Controller.GasMixMd.Gas4 Then
                 mfSetPt = moController.MixTotalFlow
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
             ElseIf miLpNumber = 18 And vCalState > 0 And vCalState < 7 Then ' ovly loop is cal i/p if ovly cal is associated with this controller
                 mfSetPt = 0.0
-            ElseIf miLpNumber = 18 And moController.OvlyMixMode = 3 Then
+            ElseIf miLpNumber = 18 And moController.OvlyMixMode = clsB310Controller.GasMixMd.O2Enrh Then
                 ' Loop 18 follows the same ramps as loop 13, using the overlay minimum and maximum
                 ' flows and outputs.
                 If moController.DOOut >= 20.0 Then
@@ -590,15 +590,15 @@ Partial Public Class clsB310Loop
                 End If
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf miLpNumber = 18 And moController.OvlyMixMode = 2 Then
+            ElseIf miLpNumber = 18 And moController.OvlyMixMode = clsB310Controller.GasMixMd.N2Enrh Then
                 mfSetPt = moController.MinOvlyFlow + (moController.MaxOvlyFlow - moController.MinOvlyFlow) * moController.OvlyN2Out / 100
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf miLpNumber = 18 And moController.OvlyMixMode = 1 Then
+            ElseIf miLpNumber = 18 And moController.OvlyMixMode = clsB310Controller.GasMixMd.Gas3 Then
                 mfSetPt = moController.MinOvlyFlow + (moController.MaxOvlyFlow - moController.MinOvlyFlow) * ((moController.OvlyO2Out + moController.OvlyCO2Out) / 200)
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf miLpNumber = 18 And moController.OvlyMixMode = 5 Then
+            ElseIf miLpNumber = 18 And moController.OvlyMixMode = clsB310Controller.GasMixMd.Gas4 Then
                 mfSetPt = moController.MaxOvlyFlow
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
@@ -613,11 +613,11 @@ Partial Public Class clsB310Loop
                     mfSetPt = 100.0
                 End If
 
-            ElseIf meLpType = clsB310Loop.LpType.LT_GAS And moController.GasMixMode <> 4 Then
+            ElseIf meLpType = clsB310Loop.LpType.LT_GAS And moController.GasMixMode <> clsB310Controller.GasMixMd.GMOn Then
                 ' don't do anything if it's CO2 or N2 mix mode control
             ElseIf meLpType = clsB310Loop.LpType.LT_GAS And miLpNumber = 14 Then
                 ' don't do anything for the VSS loop as it's setpoint is set by the profile
-            ElseIf meLpType = clsB310Loop.LpType.LT_GASOVLY And moController.OvlyMixMode <> 4 Then
+            ElseIf meLpType = clsB310Loop.LpType.LT_GASOVLY And moController.OvlyMixMode <> clsB310Controller.GasMixMd.GMOn Then
                 ' don't do anything if it's CO2 or N2 mix mode control
             ElseIf meLpType = clsB310Loop.LpType.LT_GASOVLY And miLpNumber = 19 Then
                 ' don't do anything for the VVS loop as it's setpoint is set by the profile

@@ -623,7 +623,7 @@ Partial Public Class clsB310Loop
             ' covert the request for CO2 into the flows for the otehr gases.
             ' converts PH first
             ' pH to CO2 first - this computes the final carbon dioxide request
-            If liMixMode = 1 Or liMixMode = 5 Then
+            If liMixMode = clsB310Controller.GasMixMd.Gas3 Or liMixMode = clsB310Controller.GasMixMd.Gas4 Then
                 ' pH output acts in reverse. Only its negative part asks for CO2, so −30 gives 30
                 ' and +30 gives 0.
                 lfCO2FracTarget = -1 * lfPHPctFlow
@@ -633,7 +633,7 @@ Partial Public Class clsB310Loop
             End If
             ' peforms DO to Nitrogen correlation - this covers only the second case of the nitrogen loop
             ' all other loops will always peform the high o2 decrease action
-            If liMixMode = 2 Or liMixMode = 5 Then ' oxygen and Nitrogen only mix (Permits carbon dioxide addition)
+            If liMixMode = clsB310Controller.GasMixMd.N2Enrh Or liMixMode = clsB310Controller.GasMixMd.Gas4 Then ' oxygen and Nitrogen only mix (Permits carbon dioxide addition)
                 ' In modes 2 and 5 only the negative part of the DO output asks for nitrogen.
                 lfN2FracTarget = -1 * lfDOPctFlow
                 If lfN2FracTarget < 0 Then lfN2FracTarget = 0
@@ -641,7 +641,7 @@ Partial Public Class clsB310Loop
                 lfN2FracTarget = 0.0
             End If
             ' this computes the final oxygen request (VO2)
-            If liMixMode = 3 Then ' oxygen enrichment only mode
+            If liMixMode = clsB310Controller.GasMixMd.O2Enrh Then ' oxygen enrichment only mode
                 ' linear, zero to 85% pure at 20% to 100% output, keeps control steps smaller
                 lfO2FracTarget = (Me.moController.DOOut - 20) * 1.25
                 ' DOOut 20 gives 0, 60 gives 50 and 100 gives 100. Values are clamped to 0..100.
@@ -650,7 +650,7 @@ Partial Public Class clsB310Loop
                 ElseIf lfO2FracTarget > 100.0 Then
                     lfO2FracTarget = 100.0
                 End If
-            ElseIf liMixMode = 1 Or liMixMode = 5 Then
+            ElseIf liMixMode = clsB310Controller.GasMixMd.Gas3 Or liMixMode = clsB310Controller.GasMixMd.Gas4 Then
                 lfTempVal = lfDOPctFlow
                 If lfTempVal < 0 Then lfTempVal = 0.0
                 ' The DO output is shaped by O2Linearity. DO 50 with an exponent of 2 gives 25.
@@ -664,16 +664,16 @@ Partial Public Class clsB310Loop
                 lfO2FracTarget = 0.0
             End If
             ' method when all three gas loops are in play - mixed gas mode head
-            If liMixMode = 5 Then ' we control everything by setting thircd dioxide, restricting nitrogen and oxygen to the first two acting loops
+            If liMixMode = clsB310Controller.GasMixMd.Gas4 Then ' we control everything by setting thircd dioxide, restricting nitrogen and oxygen to the first two acting loops
                 ' Air takes the remainder. CO2 10, N2 0 and O2 25 leave 65, and the remainder is
                 ' floored at 0.
                 lfAirFracTarget = 100.0 - lfCO2FracTarget - lfN2FracTarget - lfO2FracTarget
                 If lfAirFracTarget < 0.0 Then
                     lfAirFracTarget = 0.0
                 End If
-            ElseIf liMixMode = 1 Then ' special case for nitrogen oxygen only mixing
+            ElseIf liMixMode = clsB310Controller.GasMixMd.Gas3 Then ' special case for nitrogen oxygen only mixing
                 lfAirFracTarget = lfDOPctFlow
-            ElseIf liMixMode = 3 Then ' special case for oxygen enrichment only mixing
+            ElseIf liMixMode = clsB310Controller.GasMixMd.O2Enrh Then ' special case for oxygen enrichment only mixing
                 ' Air reaches full flow at DOOut 20, which is the point where oxygen starts to
                 ' open in mode 3.
                 lfAirFracTarget = Me.moController.DOOut * 5.0
@@ -690,7 +690,7 @@ Partial Public Class clsB310Loop
             ' CO2 Only first
 
             ' oxygen enrichment mdoe
-            If liMixMode = 3 Then
+            If liMixMode = clsB310Controller.GasMixMd.O2Enrh Then
                 ' just deal with the oxygen gas for this mode, nothing else on the menu.
                 ' make sure aunything else is in fact shut down.
                 Me.moController.SetCO2Out(0.0)
@@ -730,7 +730,7 @@ Partial Public Class clsB310Loop
                     mfOutPcnt = 0.0
                 End If
 
-            ElseIf liMixMode = 2 Then ' Nitrogen only gas mixing
+            ElseIf liMixMode = clsB310Controller.GasMixMd.N2Enrh Then ' Nitrogen only gas mixing
                 ' With fewer than three flow controllers the nitrogen loop sets nothing in this
                 ' mode.
                 If miLpNumber = 16 AndAlso moController.NumTMFCs >= 3 Then ' Nitrogen is the Main gas regulator in Nitrogen only mode
@@ -756,7 +756,7 @@ Partial Public Class clsB310Loop
                     mfSetPt = 0.0
                     mfOutPcnt = 0.0
                 End If
-            ElseIf liMixMode = 5 Then ' carbon dioxide is the master set point for the mixed gas mode
+            ElseIf liMixMode = clsB310Controller.GasMixMd.Gas4 Then ' carbon dioxide is the master set point for the mixed gas mode
                 If miLpNumber = 17 Then
                     mfSetPt = lfCO2FracTarget / 100.0F * moController.MixTotalFlow
                     If mfSetPt > Me.mfSPHiLim Then
@@ -816,7 +816,7 @@ Partial Public Class clsB310Loop
                     moController.SetAirOut(mfSetPt)
                     mfOutPcnt = (mfSetPt / Me.mfOnMdScale) * 100.0
                 End If
-            ElseIf liMixMode = 1 Then ' we run carbon dioxide and nitrogen machine
+            ElseIf liMixMode = clsB310Controller.GasMixMd.Gas3 Then ' we run carbon dioxide and nitrogen machine
                 ' nitrogen is the master control for the mixed gas mode
                 If miLpNumber = 17 Then
                     mfSetPt = lfCO2FracTarget / 100.0F * moController.MixTotalFlow

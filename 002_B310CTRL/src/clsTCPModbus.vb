@@ -1283,9 +1283,9 @@ Public Class clsTCPModbus
             Else
                 moController.Loops(LpNum).ControlMode = CType(Mode, clsB310Loop.ContMode)
                 If ((LpNum >= 14) And (LpNum <= 17)) Then
-                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.GasMixMode = 4 Else moController.GasMixMode = 0
+                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.GasMixMode = clsB310Controller.GasMixMd.GMOn Else moController.GasMixMode = clsB310Controller.GasMixMd.GMOff
                 ElseIf ((LpNum >= 19) And (LpNum <= 22)) Then
-                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.OvlyMixMode = 4 Else moController.OvlyMixMode = 0
+                    If Mode <> clsB310Loop.ContMode.CM_OFF Then moController.OvlyMixMode = clsB310Controller.GasMixMd.GMOn Else moController.OvlyMixMode = clsB310Controller.GasMixMd.GMOff
                 End If
             End If
             moController.SignalControlCfgChanged()
