@@ -1812,7 +1812,7 @@ Public Class clsB310Controller
             ' nor cleared here.
             For iIndex = 0 To 31
                 If Loops(iIndex).Active Then
-                    If Loops(iIndex).AlarmStatus <> 0 Then
+                    If Loops(iIndex).AlarmStatus <> clsB310Loop.AlarmSource.AL_NONE Then
                         Dim bNewAlarm As Boolean = moAlmLog.CheckForNewAlarm(iIndex, Loops(iIndex).AlarmStatus, Loops(iIndex).CurrValue)
                         ' A loop's shutdown bits are added on every pass while it is in alarm,
                         ' acknowledged or not.
@@ -2002,7 +2002,7 @@ Public Class clsB310Controller
             Exit Sub
         End Try
         ' A status of 0 means no alarm, so nothing is sent.
-        If AlmType = 0 Then Exit Sub  ' don't send message for no alarms
+        If AlmType = clsB310Loop.AlarmSource.AL_NONE Then Exit Sub  ' don't send message for no alarms
         Try
             ' The status is matched by equality. A status with more than one alarm bit set goes
             ' out as "Unknown Alarm".
