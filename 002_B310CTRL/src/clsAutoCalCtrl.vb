@@ -516,7 +516,7 @@ Public Class clsAutoCalCtrl
                         measVol = measVol / 1000.0 + 0.0
                         If Math.Abs(measVol) > 3 Then
                             ' Cal error - more than 3 (**Pts) off zero
-                            calFail(loopnum) = 11
+                            calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_ZERO
                             calStable += 8192
                         Else
                             ' D/G rows are indexed by device number minus 4, so the device must be
@@ -577,7 +577,7 @@ Public Class clsAutoCalCtrl
                         ' 40000 with offset 5000 gives delraw 35000 and a gain of (100 - 0) /
                         ' 35000, about 0.00286 per count.
                         If Math.Abs(delraw) < 15000 Then
-                            calFail(loopnum) = 13
+                            calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
                             Exit Select
                         End If
                         moController.Loops(DOLoops(loopnum)).CalSpanGain = (sp - moController.Loops(DOLoops(loopnum)).ZeroStandard) / delraw
@@ -612,7 +612,7 @@ Public Class clsAutoCalCtrl
 
                             'bad calibration
                             calStable += 12288
-                            calFail(loopnum) = 13
+                            calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
                             Exit Select
                         End If
                     Case clsB310Loop.LpType.LT_SSDO
@@ -626,14 +626,14 @@ Public Class clsAutoCalCtrl
                             ' most plausible range of original out of the box phi0cor = 50 - 65 !
                             If phi0cor < 50 Or phi0cor > 65 Or phiref0cor < 50 Or phiref0cor > 65 Then
                                 ' error if phases are out of normal range
-                                calFail(loopnum) = 13
+                                calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
 
                             ElseIf (moController(ctrlModule).ODOPhiTb(ctrlDevice) < 20) Or (moController(ctrlModule).ODOPhiTb(ctrlDevice) > 38) Then
                                 ' check for validity of temperature measurement
-                                calFail(loopnum) = 13
+                                calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
                             ElseIf (moController(ctrlModule).ODOPhiTref(ctrlDevice) < 20) Or (moController(ctrlModule).ODOPhiTref(ctrlDevice) > 38) Then
                                 ' check for validity of temperature measurement
-                                calFail(loopnum) = 13
+                                calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
                             Else
                                 ' values valid
                                 Dim IFA_Arr As Double(,) = moController(ctrlModule).ISMProbeCalData
@@ -669,7 +669,7 @@ Public Class clsAutoCalCtrl
                             ' gain of 1.0 at a reading of 80 becomes 1.25. Readings under 10 fail
                             ' with code 13 instead.
                             If moController.Loops(DOLoops(loopnum)).CurrValue < 10 Then
-                                calFail(loopnum) = 13
+                                calFail(loopnum) = clsB310Controller.CalState.CAL_ERR_100
                             Else
                                 measVolGain = moController.Loops(DOLoops(loopnum)).CalSpanGain * 100 / moController.Loops(DOLoops(loopnum)).CurrValue
                                 moController.Loops(DOLoops(loopnum)).CalSpanGain = measVolGain
