@@ -528,7 +528,7 @@ Partial Public Class clsB310Loop
             If (Not moController.AutoCalCtrl Is Nothing) Then
                 vCalState = moController.AutoCalCtrl.GetCalState
             Else
-                vCalState = 0
+                vCalState = clsB310Controller.CalState.CAL_IDLE
             End If
 
             Dim vZeroMode As String = moController.AutoCalZeroMode
@@ -536,8 +536,8 @@ Partial Public Class clsB310Loop
 
             ' vCalState 1 to 6 counts as calibrating. In Atmospheric mode this branch is skipped,
             ' so loop 13 falls through to its gas mix mode instead.
-            If moController.NumTMFCs = 1 And miLpNumber = 13 And vCalState > 0 And vCalState < 7 And v100Mode <> "Atmospheric" Then  'This is the TMFC loop
-                If vCalState >= 3 And vCalState <= 6 Then
+            If moController.NumTMFCs = 1 And miLpNumber = 13 And vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE And v100Mode <> "Atmospheric" Then  'This is the TMFC loop
+                If vCalState >= clsB310Controller.CalState.CAL_ZEROWAIT And vCalState <= clsB310Controller.CalState.CAL_100 Then
                     If vZeroMode = "N2" Then
                         mfSetPt = moController.AutoCalFlowSP
                     Else
@@ -546,9 +546,9 @@ Partial Public Class clsB310Loop
                 Else
                     mfSetPt = 0.0
                 End If
-            ElseIf miLpNumber = 0 And vCalState > 0 And vCalState < 7 And v100Mode = "InVessel" Then ' agit loop is cal i/p if agit cal is associated with this controller
+            ElseIf miLpNumber = 0 And vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE And v100Mode = "InVessel" Then ' agit loop is cal i/p if agit cal is associated with this controller
                 mfSetPt = moController.AutoCalAgitSP
-            ElseIf miLpNumber = 1 And vCalState > 0 And vCalState < 7 And v100Mode = "InVessel" Then ' temp loop is cal i/p if temp cal is associated with this controller
+            ElseIf miLpNumber = 1 And vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE And v100Mode = "InVessel" Then ' temp loop is cal i/p if temp cal is associated with this controller
                 mfSetPt = moController.AutoCalTempSP
             ElseIf moController.NumTMFCs = 1 And miLpNumber = 13 And moController.GasMixMode = clsB310Controller.GasMixMd.O2Enrh Then
                 ' Mode 3 ramps flow from MixMinFlow to MixTotalFlow as DOOut goes from 0 to 20,
@@ -578,7 +578,7 @@ Partial Public Class clsB310Loop
                 mfSetPt = moController.MixTotalFlow
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf miLpNumber = 18 And vCalState > 0 And vCalState < 7 Then ' ovly loop is cal i/p if ovly cal is associated with this controller
+            ElseIf miLpNumber = 18 And vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE Then ' ovly loop is cal i/p if ovly cal is associated with this controller
                 mfSetPt = 0.0
             ElseIf miLpNumber = 18 And moController.OvlyMixMode = clsB310Controller.GasMixMd.O2Enrh Then
                 ' Loop 18 follows the same ramps as loop 13, using the overlay minimum and maximum
@@ -602,14 +602,14 @@ Partial Public Class clsB310Loop
                 mfSetPt = moController.MaxOvlyFlow
                 If mfSetPt < 0.0 Then mfSetPt = 0.0
 
-            ElseIf meLpType = clsB310Loop.LpType.LT_GAS And vCalState > 0 And vCalState < 7 Then
+            ElseIf meLpType = clsB310Loop.LpType.LT_GAS And vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE Then
                 mfSetPt = 0.0 ' if in a cal. state maybe a setpoint is being provided by the newcal processing loop.
 
-                If miLpNumber = 14 And vCalState >= 5 And vCalState <= 6 Then
+                If miLpNumber = 14 And vCalState >= clsB310Controller.CalState.CAL_100WAIT And vCalState <= clsB310Controller.CalState.CAL_100 Then
                     mfSetPt = 100.0 ' valve needs to be on for water cal.
-                ElseIf miLpNumber = 16 And vCalState >= 3 And vCalState <= 4 Then
+                ElseIf miLpNumber = 16 And vCalState >= clsB310Controller.CalState.CAL_ZEROWAIT And vCalState <= clsB310Controller.CalState.CAL_ZERO Then
                     mfSetPt = 100.0  ' valve must be on for N2 flow
-                ElseIf (vCalState = 1 Or vCalState = 2) AndAlso miLpNumber = 14 Then
+                ElseIf (vCalState = clsB310Controller.CalState.CAL_POLARIZE Or vCalState = clsB310Controller.CalState.CAL_STABLE) AndAlso miLpNumber = 14 Then
                     mfSetPt = 100.0
                 End If
 
@@ -669,14 +669,14 @@ Partial Public Class clsB310Loop
                 ' This override runs after the limit clamp, so setpoints set here are not bounded
                 ' by mfSPLoLim and mfSPHiLim. Loop 13 keeps its earlier setpoint unless a branch
                 ' below replaces it, while loops 14 to 18 start from zero.
-                If vCalState > 0 And vCalState < 7 And v100Mode <> "Atmospheric" Then
+                If vCalState > clsB310Controller.CalState.CAL_IDLE And vCalState < clsB310Controller.CalState.CAL_DONE And v100Mode <> "Atmospheric" Then
                     ' in mass loops 13 thru 18, in cal mode reset to zero and then set to OnMdRange
                     If miLpNumber <> 13 Then mfSetPt = 0.0
-                    If (miLpNumber = 14 Or miLpNumber = 13) And vCalState >= 5 And vCalState <= 6 Then
+                    If (miLpNumber = 14 Or miLpNumber = 13) And vCalState >= clsB310Controller.CalState.CAL_100WAIT And vCalState <= clsB310Controller.CalState.CAL_100 Then
                         mfSetPt = moController.AutoCalFlowSP
-                    ElseIf (miLpNumber = 16 Or miLpNumber = 13) And vCalState >= 3 And vCalState <= 4 And vZeroMode = "N2" Then
+                    ElseIf (miLpNumber = 16 Or miLpNumber = 13) And vCalState >= clsB310Controller.CalState.CAL_ZEROWAIT And vCalState <= clsB310Controller.CalState.CAL_ZERO And vZeroMode = "N2" Then
                         mfSetPt = moController.AutoCalFlowSP
-                    ElseIf (vCalState = 1 Or vCalState = 2) AndAlso (miLpNumber = 14 Or miLpNumber = 13) Then
+                    ElseIf (vCalState = clsB310Controller.CalState.CAL_POLARIZE Or vCalState = clsB310Controller.CalState.CAL_STABLE) AndAlso (miLpNumber = 14 Or miLpNumber = 13) Then
                         mfSetPt = moController.MixMinFlow
                     End If
                 End If
