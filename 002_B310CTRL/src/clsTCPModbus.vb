@@ -982,10 +982,10 @@ Public Class clsTCPModbus
                             ' assign value
                             moController.Loops(Chnl).PumpAssign = CType(Data, clsB310Loop.PumpAsgn)
                             Select Case (Data)
-                                Case 0      ' no assignment
+                                Case clsB310Loop.PumpAsgn.ASGN_NONE      ' no assignment
                                     moController.Loops(Chnl).OutputMult = 100
 
-                                Case 1      ' acid compensation (standard cascade)
+                                Case clsB310Loop.PumpAsgn.ASGN_ACID      ' acid compensation (standard cascade)
                                     ' find first primary active PH loop
                                     For ix = 0 To 31
                                         If (moController.Loops(ix).LoopType = clsB310Loop.LpType.LT_PH) _
@@ -1001,7 +1001,7 @@ Public Class clsTCPModbus
                                             Exit For
                                         End If
                                     Next
-                                Case 2      ' base compensation (reverse cascade)
+                                Case clsB310Loop.PumpAsgn.ASGN_BASE      ' base compensation (reverse cascade)
                                     ' find first primary active PH loop
                                     For ix = 0 To 31
                                         If (moController.Loops(ix).LoopType = clsB310Loop.LpType.LT_PH) _
@@ -1017,7 +1017,7 @@ Public Class clsTCPModbus
                                             Exit For
                                         End If
                                     Next
-                                Case 3      ' foam
+                                Case clsB310Loop.PumpAsgn.ASGN_FOAM      ' foam
                                     moController.Loops(Chnl).OutputMult = 100
                                     moController.Loops(Chnl).CascadeFrom = 32
                                     moController.Loops(Chnl).CascadeEnable = True
@@ -1025,7 +1025,7 @@ Public Class clsTCPModbus
                                     ' update mode if necessary
                                     If moController.Loops(Chnl).ControlMode <> clsB310Loop.ContMode.CM_OFF _
                                         Then moController.Loops(Chnl).ControlMode = clsB310Loop.ContMode.CM_FOAM
-                                Case 4      ' off when wet
+                                Case clsB310Loop.PumpAsgn.ASGN_LV2HRV      ' off when wet
                                     moController.Loops(Chnl).OutputMult = 100
                                     moController.Loops(Chnl).CascadeFrom = 32
                                     moController.Loops(Chnl).CascadeEnable = True
@@ -1033,7 +1033,7 @@ Public Class clsTCPModbus
                                     ' update mode if necessary
                                     If moController.Loops(Chnl).ControlMode <> clsB310Loop.ContMode.CM_OFF _
                                         Then moController.Loops(Chnl).ControlMode = clsB310Loop.ContMode.CM_WET_ON
-                                Case 5      ' off when dry
+                                Case clsB310Loop.PumpAsgn.ASGN_LV2ADD      ' off when dry
                                     moController.Loops(Chnl).OutputMult = 100
                                     moController.Loops(Chnl).CascadeFrom = 32
                                     moController.Loops(Chnl).CascadeEnable = True
