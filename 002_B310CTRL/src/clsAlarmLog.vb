@@ -311,8 +311,6 @@ Public Class clsAlarmLog
                     CheckForNewAlarm(42, clsB310Loop.AlarmSource.AL_FLCRPT, 0)
                     SetAlarmNormal(42)
                 Catch ex1 As Exception
-                    Dim msg As String
-                    msg = ex1.StackTrace
                 End Try
             End Try
         End If

@@ -127,7 +127,6 @@ Public Class clsAutoCalCtrl
                 ' Incremented before the phase checks, so the first pass of a phase sees 1.
                 phaseTime += 1
 
-                Dim nLpsStable As Boolean
                 Dim runPhase As Boolean
                 Dim P1 As Single
                 Dim P2 As Single
@@ -156,7 +155,6 @@ Public Class clsAutoCalCtrl
                 End If
 
                 runPhase = False
-                nLpsStable = True
 
                 ' Case statement to run the phases
                 Select Case ctrlstate

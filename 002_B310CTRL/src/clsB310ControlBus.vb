@@ -2623,8 +2623,6 @@ Public Class clsB310ControlBus
             End If
             objHdw.SetActive(False)
         Catch ex As Exception
-            Dim Err As Exception
-            Err = ex
         End Try
     End Sub
 
@@ -3428,8 +3426,6 @@ Public Class clsB310ControlBus
             If Ind < 10 Then         'We found the start of the valid response.
                 If Ind > 0 Then         'We found the header somewhere past the beginning of the buffer.
                     Dim bytMove(59) As Byte
-                    Dim bytCount As Integer
-                    bytCount = 0
                     Try
                         BytesToRead = objComm.Read(bytMove, 0, Ind)
                     Catch ex As Exception

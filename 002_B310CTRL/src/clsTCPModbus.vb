@@ -168,7 +168,6 @@ Public Class clsTCPModbus
     Private Sub CommHandler(ByVal Client As TcpClient)
         Dim abMsg() As Byte
         Dim abAnswer() As Byte
-        Dim abTmp() As Byte
         Dim Connected As Boolean = False
         Dim nbrLast As Integer = 0
         Dim nbrTimes As Integer
@@ -237,7 +236,6 @@ Public Class clsTCPModbus
     '    06 - Write single register
     '    16 - Write multiple registers
     Private Function ProcessMessage(ByVal Msg() As Byte) As Byte()
-        Dim shTmp As String
         Dim abTmp() As Byte
         Dim nbLen As Integer
         Dim iAddr As Integer
