@@ -1660,7 +1660,7 @@ Public Class clsB310HdwModule : Implements IDisposable
             mMutex.WaitOne()
             Try
                 ' An index outside 0-3 lands in the Catch and gives 0.
-                iRes = CInt(mabISMProbeInfo(Index * 12) + 256 * mabISMProbeInfo(Index * 12 + 1))
+                iRes = mabISMProbeInfo(Index * 12) + 256 * mabISMProbeInfo(Index * 12 + 1)
                 ISMProbeModelNum = iRes
             Catch ex As Exception
                 ISMProbeModelNum = 0
@@ -1676,7 +1676,7 @@ Public Class clsB310HdwModule : Implements IDisposable
             mMutex.WaitOne()
             Try
                 ' Stored as an offset from "A": 0 gives "A" and 2 gives "C".
-                sVal = Chr(CInt(mabISMProbeInfo(Index * 12 + 2) + &H41))
+                sVal = Chr(mabISMProbeInfo(Index * 12 + 2) + &H41)
                 ISMProbeVerLetter = sVal
             Catch ex As Exception
                 ISMProbeVerLetter = ""
@@ -3127,12 +3127,12 @@ Public Class clsB310HdwModule : Implements IDisposable
 
                 If (Index >= 0 And Index < 8) Then
                     mMutex.WaitOne()
-                    iPeriod = CInt(mabOutput(Index * 4) + mabOutput(Index * 4 + 1) * 256)
+                    iPeriod = mabOutput(Index * 4) + mabOutput(Index * 4 + 1) * 256
                     sngPulseW = mabOutput(Index * 4 + 2) + mabOutput(Index * 4 + 3) * 256
                     mMutex.ReleaseMutex()
                     ' Single division, so a zero period yields infinity or NaN rather than an
                     ' exception.
-                    Return CSng((sngPulseW / iPeriod) * 100)
+                    Return (sngPulseW / iPeriod) * 100
                 Else
                     Return 0
                 End If
@@ -3153,10 +3153,10 @@ Public Class clsB310HdwModule : Implements IDisposable
 
                 If (Index >= 0 And Index < 16) Then
                     mMutex.WaitOne()
-                    iPeriod = CInt(mabOutput(Index * 4) + mabOutput(Index * 4 + 1) * 256)
+                    iPeriod = mabOutput(Index * 4) + mabOutput(Index * 4 + 1) * 256
                     sngPulseW = mabOutput(Index * 4 + 2) + mabOutput(Index * 4 + 3) * 256
                     mMutex.ReleaseMutex()
-                    Return CSng((sngPulseW / iPeriod) * 100)
+                    Return (sngPulseW / iPeriod) * 100
                 Else
                     Return 0
                 End If
