@@ -301,8 +301,7 @@ Partial Public Class clsBF315Unit
         ' A subscription the server created for a failed request is cancelled so it does not
         ' linger on the server.
         If Not String.IsNullOrEmpty(ErrString) Then
-          Dim sCancelReqHandle As String = ""
-          _server.SubscriptionCancel(ErrString, sCancelReqHandle)
+          _server.SubscriptionCancel(ErrString, "")
         End If
         Return False
       End If
