@@ -855,8 +855,6 @@ Partial Public Class clsBF315Unit
         moSckt.ExclusiveAddressUse = True
 
         Try
-            socketConnected.Reset()
-            ScktConn = False
             Dim ar As IAsyncResult = moSckt.BeginConnect(IPaddress, 502, Nothing, Nothing)
             Dim bConnected As Boolean = False
 
