@@ -51,7 +51,7 @@ Partial Public Class clsBF315Unit : Implements IDisposable
                         ' the Catch below counts the attempt as failed.
                         If _server.UrlIsValid(sSvrURL) And
                             (moSvrStat.StatusInfo = "Running" Or moSvrStat.StatusInfo = "Started") And _
-                                         CType(moRsltStat.ServerState, Integer) = 0 Then
+                                         moRsltStat.ServerState = serverState.running Then
                             bConnected = True
                             iRetries = 0
                         Else
