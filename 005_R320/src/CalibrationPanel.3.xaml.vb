@@ -308,7 +308,7 @@ Partial Public Class CalibrationPanel
 
             ' Only the idle state (0) unlocks the mode options and setpoint buttons. Any other
             ' state, running, finished or failed, locks them.
-            If calState = 0 Then
+            If calState = AutoCalState.CAL_IDLE Then
                 optN2.IsEnabled = (calMode <> "Atmospheric")
                 Me.N2Label.Background = Me.FindResource("mWhite")
                 Me.grdN2.Background = Me.FindResource("mWhite")
