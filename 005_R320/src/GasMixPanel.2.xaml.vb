@@ -427,16 +427,16 @@ Partial Public Class GasMixPanel
                         Me.btnGasMix.IsChecked = False
                     Case Else
                         ' Same rule as the main Ch1, read from OvlyMixMode instead of GasMixMode.
-                        If LP.CascadeEnable = True And _analyzerUnit.OvlyMixMode = 4 Then
+                        If LP.CascadeEnable = True And _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.On Then
                             txtGasCasc.Foreground = Me.FindResource("mBlue")
                             imgGasCasc.Source = imgCscOn.Source
                             Me.btnGasOff.IsChecked = False
                             Me.btnGasOn.IsChecked = True
                             Me.btnGasMix.IsChecked = False
-                        ElseIf _analyzerUnit.OvlyMixMode = 3 Or _
-                               _analyzerUnit.OvlyMixMode = 2 Or _
-                               _analyzerUnit.OvlyMixMode = 1 Or _
-                               _analyzerUnit.OvlyMixMode = 5 Then
+                        ElseIf _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Or _
+                               _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Or _
+                               _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _
+                               _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.FourGas Then
                             Me.btnGasMix.IsChecked = True
                             Me.btnGasOff.IsChecked = False
                             Me.btnGasOn.IsChecked = False
@@ -507,7 +507,7 @@ Partial Public Class GasMixPanel
                         ' has already run with the old mode, so its On/Mix state and its
                         ' combined-flow buttons lag one refresh behind. The mode buttons further
                         ' down see 4, so all four are unchecked.
-                        _analyzerUnit.OvlyMixMode = 4  '3/31/2015 Needed for Setting control mode of AIR MFC
+                        _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.On  '3/31/2015 Needed for Setting control mode of AIR MFC
                 End Select
 
                 txtAirPV.Text = LP.CurrValue.ToString("F" & LP.DecimalPlaces)
@@ -628,13 +628,13 @@ Partial Public Class GasMixPanel
             End If
 
             ' Same mapping as the main supply, read from OvlyMixMode.
-            If _analyzerUnit.OvlyMixMode = 1 Then
+            If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.ThreeGas Then
                 btn3Gas.IsChecked = True
-            ElseIf _analyzerUnit.OvlyMixMode = 5 Then
+            ElseIf _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.FourGas Then
                 btn4Gas.IsChecked = True
-            ElseIf _analyzerUnit.OvlyMixMode = 3 Then
+            ElseIf _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Then
                 btnO2Enrh.IsChecked = True
-            ElseIf _analyzerUnit.OvlyMixMode = 2 Then
+            ElseIf _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                 btnN2Enrh.IsChecked = True
             Else
                 btn3Gas.IsChecked = False : btn4Gas.IsChecked = False : btnN2Enrh.IsChecked = False : btnO2Enrh.IsChecked = False

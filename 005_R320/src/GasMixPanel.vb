@@ -46,14 +46,14 @@ Partial Public Class GasMixPanel
                 End If
             End If
         Else
-            If _analyzerUnit.OvlyMixMode = 1 Or _analyzerUnit.OvlyMixMode = 3 Or _analyzerUnit.OvlyMixMode = 2 Then
+            If _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.ThreeGas Or _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.OxygenEnriched Or _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.NitrogenEnriched Then
                 lblCmbMin.Text = _resourceStrings.GetString("sGM_Min")
                 btnCmbMin.Visibility = Windows.Visibility.Visible
                 lblCmbMax.Text = _resourceStrings.GetString("sGM_Max")
                 btnCmbMax.Visibility = Windows.Visibility.Visible
                 lblCombFlow.Visibility = Windows.Visibility.Visible
                 lblCombFlow2.Visibility = Windows.Visibility.Hidden
-            ElseIf _analyzerUnit.OvlyMixMode = 5 Then
+            ElseIf _analyzerUnit.OvlyMixMode = clsBF315Unit.GasMixMd.FourGas Then
                 btnCmbMin.Visibility = Windows.Visibility.Hidden
                 lblCmbMax.Text = _resourceStrings.GetString("sGM_TCmb")
                 btnCmbMax.Visibility = Windows.Visibility.Visible
