@@ -245,7 +245,7 @@ Partial Public Class UCPumpGauge
                 ' cascade-enabled from 129. Otherwise the duty is dropped to none before the
                 ' buttons are drawn.
                 If (moLoop.LoopType = clsBF315Loop.LpType.LT_FS_PUMP Or moLoop.LoopType = clsBF315Loop.LpType.LT_VSPUMP) AndAlso _
-                        (moLoop.PumpAssign = 1 Or moLoop.PumpAssign = 2) AndAlso _
+                        (moLoop.PumpAssign = PumpAsgn.ASGN_ACID Or moLoop.PumpAssign = PumpAsgn.ASGN_BASE) AndAlso _
                             (moLoop.CascadeFrom <> 129 Or Not moLoop.CascadeEnable) Then Me.moLoop.PumpAssign = PumpAsgn.ASGN_NONE
                 If moLoop.Primary Then                                    'Rotates clockwise if flags says so
                     btnRotClk.IsChecked = True

@@ -241,7 +241,7 @@ Public Class LoopSummaryControl
                     End If
 
                     ' A nonzero AlarmStatus overrides either value with CM_MANUAL.
-                    If mo315Unit.Loops(item.LpId).AlarmStatus <> 0 Then
+                    If mo315Unit.Loops(item.LpId).AlarmStatus <> clsBF315Loop.AlarmSource.AL_NONE Then
                         item.LpRefMode = clsBF315Loop.ContMode.CM_MANUAL
                     End If
 
