@@ -246,7 +246,7 @@ Partial Public Class UCPumpGauge
                 ' buttons are drawn.
                 If (moLoop.LoopType = clsBF315Loop.LpType.LT_FS_PUMP Or moLoop.LoopType = clsBF315Loop.LpType.LT_VSPUMP) AndAlso _
                         (moLoop.PumpAssign = PumpAsgn.ASGN_ACID Or moLoop.PumpAssign = PumpAsgn.ASGN_BASE) AndAlso _
-                            (moLoop.CascadeFrom <> 129 Or Not moLoop.CascadeEnable) Then Me.moLoop.PumpAssign = PumpAsgn.ASGN_NONE
+                            (moLoop.CascadeFrom <> clsBF315Unit.PHCasc Or Not moLoop.CascadeEnable) Then Me.moLoop.PumpAssign = PumpAsgn.ASGN_NONE
                 If moLoop.Primary Then                                    'Rotates clockwise if flags says so
                     btnRotClk.IsChecked = True
                     btnRotClk.Content = Me.FindResource("btnRotClkOn")
@@ -305,7 +305,7 @@ Partial Public Class UCPumpGauge
                         btnoff.IsChecked = False
                         If moLoop.CascadeEnable Then
                             btnManual.IsChecked = True
-                            If moLoop.CascadeFrom = 129 Then
+                            If moLoop.CascadeFrom = clsBF315Unit.PHCasc Then
                                 ' Acid or base is read back from the profile alone. It is
                                 ' evaluated at -100 and +100, and a higher result at +100 marks a
                                 ' base pump; otherwise it is acid.
@@ -704,7 +704,7 @@ Partial Public Class UCPumpGauge
                     moLoop.ControlMode = clsBF315Loop.ContMode.CM_MANUAL 'ionoff was Manual
                     If moLoop.CascadeFrom = -1 Then   ' added 10/10/2014
                         AsgnHandler(PumpAsgn.ASGN_NONE)
-                    ElseIf moLoop.CascadeFrom = 129 Then
+                    ElseIf moLoop.CascadeFrom = clsBF315Unit.PHCasc Then
                         ' Same acid/base read-back from the profile as in FillControls.
                         Dim lsp As Single = CalcCascadeSP(moLoop.CascadeProfile, -100, moLoop.SPLowLimit, moLoop.SPHighLimit)
                         Dim nsp As Single = CalcCascadeSP(moLoop.CascadeProfile, 100, moLoop.SPLowLimit, moLoop.SPHighLimit)
@@ -928,7 +928,7 @@ Partial Public Class UCPumpGauge
                         btnCsd.Source = imgCscOff.Source
                     End If
                 Case PumpAsgn.ASGN_ACID
-                    moLoop.CascadeFrom = 129
+                    moLoop.CascadeFrom = clsBF315Unit.PHCasc
                     moLoop.CascadeEnable = True
                     ' Each pair ends with ';' and is written as two numbers joined by '|'. For
                     ' acid, the second number is 25% of the high limit in the first pair and 0 in
@@ -945,7 +945,7 @@ Partial Public Class UCPumpGauge
                     btnManual.IsChecked = True
                     btnAcid.IsChecked = True
                 Case PumpAsgn.ASGN_BASE
-                    moLoop.CascadeFrom = 129
+                    moLoop.CascadeFrom = clsBF315Unit.PHCasc
                     moLoop.CascadeEnable = True
                     Dim s As String = (0.25 * moLoop.SPHighLimit).ToString("F1")
                     moLoop.CascadeProfile = "0.0|0;" & "50.0|" & s & ";"

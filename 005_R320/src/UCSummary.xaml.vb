@@ -256,13 +256,13 @@ Public Class LoopSummaryControl
                     ElseIf mo315Unit.Loops(item.LpId).CascadeFrom > 0 Then
                         ' CascadeFrom values 128 to 131 are fixed sources with their own labels.
                         ' Any other positive value is used directly as an index into Loops.
-                        If mo315Unit.Loops(item.LpId).CascadeFrom = 128 Then
+                        If mo315Unit.Loops(item.LpId).CascadeFrom = clsBF315Unit.DOCasc Then
                             item.CscFromLpName = PublicData.LocRM.GetString("DO")
-                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = 129 Then
+                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = clsBF315Unit.PHCasc Then
                             item.CscFromLpName = PublicData.LocRM.GetString("PH")
-                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = 130 Then
+                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = clsBF315Unit.RDCasc Then
                             item.CscFromLpName = PublicData.LocRM.GetString("sRDX")
-                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = 131 Then
+                        ElseIf mo315Unit.Loops(item.LpId).CascadeFrom = clsBF315Unit.C2Casc Then
                             item.CscFromLpName = PublicData.LocRM.GetString("sCO2")
                         Else
                             If (SingleView) Then

@@ -286,13 +286,13 @@ Partial Public Class UCUltCasc
         ' DO, 129 = pH, 130 = Redox and 131 = CO2. For example, tag 130 becomes 129, which is pH.
         FromLpNum = CInt(sender.Tag - 1)
 
-        If FromLpNum = 129 Then
+        If FromLpNum = clsBF315Unit.PHCasc Then
             btnCascFrom.Content = "pH"
-        ElseIf FromLpNum = 128 Then
+        ElseIf FromLpNum = clsBF315Unit.DOCasc Then
             btnCascFrom.Content = "DO"
-        ElseIf FromLpNum = 130 Then
+        ElseIf FromLpNum = clsBF315Unit.RDCasc Then
             btnCascFrom.Content = "Redox"
-        ElseIf FromLpNum = 131 Then
+        ElseIf FromLpNum = clsBF315Unit.C2Casc Then
             btnCascFrom.Content = "CO2"
         Else
             btnCascFrom.Content = mo315Unit.Loops(FromLpNum).LpName
@@ -511,27 +511,27 @@ Partial Public Class UCUltCasc
         'display.
 
         For LpNum = 0 To 31
-            If mo315Unit.Loops(LpNum).CascadeFrom = 128 AndAlso mo315Unit.Loops(LpNum).Active Then
+            If mo315Unit.Loops(LpNum).CascadeFrom = clsBF315Unit.DOCasc AndAlso mo315Unit.Loops(LpNum).Active Then
                 btnCascFrom.Content = "DO"
-                Return 128
+                Return clsBF315Unit.DOCasc
             End If
         Next LpNum
         For LpNum = 0 To 31
-            If mo315Unit.Loops(LpNum).CascadeFrom = 129 AndAlso mo315Unit.Loops(LpNum).Active Then
+            If mo315Unit.Loops(LpNum).CascadeFrom = clsBF315Unit.PHCasc AndAlso mo315Unit.Loops(LpNum).Active Then
                 btnCascFrom.Content = "pH"
-                Return 129
+                Return clsBF315Unit.PHCasc
             End If
         Next LpNum
         For LpNum = 0 To 31
-            If mo315Unit.Loops(LpNum).CascadeFrom = 130 AndAlso mo315Unit.Loops(LpNum).Active Then
+            If mo315Unit.Loops(LpNum).CascadeFrom = clsBF315Unit.RDCasc AndAlso mo315Unit.Loops(LpNum).Active Then
                 btnCascFrom.Content = "Redox"
-                Return 130
+                Return clsBF315Unit.RDCasc
             End If
         Next LpNum
         For LpNum = 0 To 31
-            If mo315Unit.Loops(LpNum).CascadeFrom = 131 AndAlso mo315Unit.Loops(LpNum).Active Then
+            If mo315Unit.Loops(LpNum).CascadeFrom = clsBF315Unit.C2Casc AndAlso mo315Unit.Loops(LpNum).Active Then
                 btnCascFrom.Content = "CO2"
-                Return 131
+                Return clsBF315Unit.C2Casc
             End If
         Next LpNum
         ' The outer loop picks the source loop number and the inner loop looks for any active loop
@@ -553,24 +553,24 @@ Partial Public Class UCUltCasc
                     Or ThisLpType = clsBF315Loop.LpType.LT_DO _
                     Or ThisLpType = clsBF315Loop.LpType.LT_SSDO Then
                     btnCascFrom.Content = "DO"
-                    Return 128
+                    Return clsBF315Unit.DOCasc
                 End If
 
                 If ThisLpType = clsBF315Loop.LpType.LT_DGPH _
                     Or ThisLpType = clsBF315Loop.LpType.LT_PH Then
                     btnCascFrom.Content = "pH"
-                    Return 129
+                    Return clsBF315Unit.PHCasc
                 End If
 
                 If ThisLpType = clsBF315Loop.LpType.LT_DGRX _
                     Or ThisLpType = clsBF315Loop.LpType.LT_REDOX Then
                     btnCascFrom.Content = "Redox"
-                    Return 130
+                    Return clsBF315Unit.RDCasc
                 End If
 
                 If ThisLpType = clsBF315Loop.LpType.LT_DGC2 Then
                     btnCascFrom.Content = "CO2"
-                    Return 131
+                    Return clsBF315Unit.C2Casc
                 End If
             End If
         Next
@@ -724,7 +724,7 @@ Partial Public Class UCUltCasc
 
         ' For grouped sources, the output action comes from the primary loop of that type among
         ' loops 2 to 5.
-        If FromLpNum = 128 Then
+        If FromLpNum = clsBF315Unit.DOCasc Then
             For j = 2 To 5
                 Dim ThisLpType As clsBF315Loop.LpType = mo315Unit.Loops(j).LoopType
                 If (ThisLpType = clsBF315Loop.LpType.LT_DGDO _
@@ -735,7 +735,7 @@ Partial Public Class UCUltCasc
                     Exit For
                 End If
             Next
-        ElseIf FromLpNum = 129 Then
+        ElseIf FromLpNum = clsBF315Unit.PHCasc Then
             For j = 2 To 5
                 Dim ThisLpType As clsBF315Loop.LpType = mo315Unit.Loops(j).LoopType
                 If (ThisLpType = clsBF315Loop.LpType.LT_PH _
@@ -749,7 +749,7 @@ Partial Public Class UCUltCasc
             If SelLp = -1 AndAlso mo315Unit.Loops(23).Primary Then
                 SelLp = 23
             End If
-        ElseIf FromLpNum = 130 Then
+        ElseIf FromLpNum = clsBF315Unit.RDCasc Then
             For j = 2 To 5
                 Dim ThisLpType As clsBF315Loop.LpType = mo315Unit.Loops(j).LoopType
                 If (ThisLpType = clsBF315Loop.LpType.LT_REDOX _
@@ -759,7 +759,7 @@ Partial Public Class UCUltCasc
                     Exit For
                 End If
             Next
-        ElseIf FromLpNum = 131 Then
+        ElseIf FromLpNum = clsBF315Unit.C2Casc Then
             For j = 2 To 5
                 Dim ThisLpType As clsBF315Loop.LpType = mo315Unit.Loops(j).LoopType
                 If ThisLpType = clsBF315Loop.LpType.LT_DGC2 _
@@ -1681,7 +1681,7 @@ Partial Public Class UCUltCasc
         If FromLpNum < 0 Then
             GetFromLpAction = clsBF315Loop.Action.AC_DIRECT
 
-        ElseIf FromLpNum = 128 Then
+        ElseIf FromLpNum = clsBF315Unit.DOCasc Then
             For Lp = 2 To 5
                 Dim LpTyp As clsBF315Loop.LpType = mo315Unit.Loops(Lp).LoopType
                 If (LpTyp = clsBF315Loop.LpType.LT_DGDO _
@@ -1692,11 +1692,11 @@ Partial Public Class UCUltCasc
                     Exit For
                 End If
             Next
-        ElseIf FromLpNum = 129 Or _
-            FromLpNum = 130 Then
+        ElseIf FromLpNum = clsBF315Unit.PHCasc Or _
+            FromLpNum = clsBF315Unit.RDCasc Then
             GetFromLpAction = clsBF315Loop.Action.AC_2CH_DIRECT
 
-        ElseIf FromLpNum = 131 Then
+        ElseIf FromLpNum = clsBF315Unit.C2Casc Then
             GetFromLpAction = clsBF315Loop.Action.AC_DIRECT
 
         Else

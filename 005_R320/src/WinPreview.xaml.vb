@@ -97,13 +97,13 @@ Partial Public Class WinPreview
         Dim FromLpName As String = ""
         ' Codes 128 to 131 are fixed sources with built-in names. Codes 0 to 31 index Loops
         ' directly.
-        If miFromLp = 129 Then
+        If miFromLp = clsBF315Unit.PHCasc Then
             FromLpName = "pH"
-        ElseIf miFromLp = 128 Then
+        ElseIf miFromLp = clsBF315Unit.DOCasc Then
             FromLpName = "DO"
-        ElseIf miFromLp = 130 Then
+        ElseIf miFromLp = clsBF315Unit.RDCasc Then
             FromLpName = "Redox"
-        ElseIf miFromLp = 131 Then
+        ElseIf miFromLp = clsBF315Unit.C2Casc Then
             FromLpName = "CO2"
         ElseIf miFromLp >= 0 And miFromLp < 32 Then
             FromLpName = mo315Unit.Loops(miFromLp).AliasName
@@ -121,10 +121,10 @@ Partial Public Class WinPreview
         End If
     End Sub
     Private Sub GetCascadeInfo()
-        If miFromLp = 129 Then
+        If miFromLp = clsBF315Unit.PHCasc Then
             OutStart = -100
             OutEnd = 100
-        ElseIf miFromLp = 128 Then
+        ElseIf miFromLp = clsBF315Unit.DOCasc Then
             Dim i As Integer
             Dim LpType As clsBF315Loop.LpType
             ' The DO source takes its output range from the first primary DO-type loop among loops
@@ -147,10 +147,10 @@ Partial Public Class WinPreview
                     End If
                 End If
             Next i
-        ElseIf miFromLp = 130 Then
+        ElseIf miFromLp = clsBF315Unit.RDCasc Then
             OutStart = -100
             OutEnd = 100
-        ElseIf miFromLp = 131 Then
+        ElseIf miFromLp = clsBF315Unit.C2Casc Then
             OutStart = 0.0
             OutEnd = 100
         ElseIf miFromLp >= 0 And miFromLp < 32 Then

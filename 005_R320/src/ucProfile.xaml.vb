@@ -687,7 +687,7 @@ Partial Public Class ProfileControl
                         LoopMenu_Click(LoopMenuItem, e1) ' Try this loop
                         Exit Sub            ' Terminate search
                     End If
-                ElseIf LoopMenuItem.Tag - 1 = 128 Then   '  Test for DO's   (128 = DO IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.DOCasc Then   '  Test for DO's   (128 = DO IO index
                     ' DO, Redox and CO2 loops are only looked for in loops 2 to 5, while pH loops
                     ' are looked for in all 32.
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
@@ -703,7 +703,7 @@ Partial Public Class ProfileControl
                         End If
                     Next
 
-                ElseIf LoopMenuItem.Tag - 1 = 129 Then   '  Test for pH's   (129 = pH loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.PHCasc Then   '  Test for pH's   (129 = pH loop IO index
                     For ii = 0 To 31
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If (TestLp = clsBF315Loop.LpType.LT_DGPH Or _
@@ -717,7 +717,7 @@ Partial Public Class ProfileControl
                         End If
                     Next
 
-                ElseIf LoopMenuItem.Tag - 1 = 130 Then   '  Test for Redox's   (130 = Redox loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.RDCasc Then   '  Test for Redox's   (130 = Redox loop IO index
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If (TestLp = clsBF315Loop.LpType.LT_DGRX Or _
@@ -729,7 +729,7 @@ Partial Public Class ProfileControl
                             End If
                         End If
                     Next
-                ElseIf LoopMenuItem.Tag - 1 = 131 Then   '  Test for CO2's   (131 = CO2 loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.C2Casc Then   '  Test for CO2's   (131 = CO2 loop IO index
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If TestLp = clsBF315Loop.LpType.LT_DGC2 Then ' We have at least one CO2
@@ -750,7 +750,7 @@ Partial Public Class ProfileControl
                         LoopMenu_Click(LoopMenuItem, e1) ' Try this loop
                         Exit Sub            ' Terminate search
                     End If
-                ElseIf LoopMenuItem.Tag - 1 = 128 Then   '  Test for DO's   (128 = DO IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.DOCasc Then   '  Test for DO's   (128 = DO IO index
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If (TestLp = clsBF315Loop.LpType.LT_DGDO Or _
@@ -765,7 +765,7 @@ Partial Public Class ProfileControl
                         End If
                     Next
 
-                ElseIf LoopMenuItem.Tag - 1 = 129 Then   '  Test for pH's   (129 = pH loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.PHCasc Then   '  Test for pH's   (129 = pH loop IO index
                     For ii = 0 To 31
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If (TestLp = clsBF315Loop.LpType.LT_DGPH Or _
@@ -780,7 +780,7 @@ Partial Public Class ProfileControl
                         End If
                     Next
 
-                ElseIf LoopMenuItem.Tag - 1 = 130 Then   '  Test for Redox         (130 = Redox loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.RDCasc Then   '  Test for Redox         (130 = Redox loop IO index
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If ((TestLp = clsBF315Loop.LpType.LT_DGRX Or _
@@ -793,7 +793,7 @@ Partial Public Class ProfileControl
                             End If
                         End If
                     Next
-                ElseIf LoopMenuItem.Tag - 1 = 131 Then   '  Test for CO2's   (131 = CO2 loop IO index
+                ElseIf LoopMenuItem.Tag - 1 = clsBF315Unit.C2Casc Then   '  Test for CO2's   (131 = CO2 loop IO index
                     For ii = 2 To 5                    ' Step through as 2 - 5 available loops
                         Dim TestLp As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                         If (TestLp = clsBF315Loop.LpType.LT_DGC2 And
@@ -925,7 +925,7 @@ Partial Public Class ProfileControl
                 mnuLoop.IsOpen = True
             End If
             Exit Sub
-        ElseIf miLpNum = 128 Then   ' alias for DO loop  - look for first DO
+        ElseIf miLpNum = clsBF315Unit.DOCasc Then   ' alias for DO loop  - look for first DO
             For ii = 2 To 5
                 Dim LpType As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                 If LpType = clsBF315Loop.LpType.LT_DGDO Or _
@@ -936,7 +936,7 @@ Partial Public Class ProfileControl
                     Exit For
                 End If
             Next
-        ElseIf miLpNum = 129 Then      ' alias for pH loop (start digital pH loop first)
+        ElseIf miLpNum = clsBF315Unit.PHCasc Then      ' alias for pH loop (start digital pH loop first)
             For ii = 0 To 31
                 Dim LpType As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                 If LpType = clsBF315Loop.LpType.LT_DGPH Or _
@@ -947,7 +947,7 @@ Partial Public Class ProfileControl
                     Exit For
                 End If
             Next
-        ElseIf miLpNum = 130 Then      ' alias for REDOX loop
+        ElseIf miLpNum = clsBF315Unit.RDCasc Then      ' alias for REDOX loop
             For ii = 2 To 5
                 Dim LpType As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                 If LpType = clsBF315Loop.LpType.LT_DGRX Or _
@@ -957,7 +957,7 @@ Partial Public Class ProfileControl
                     Exit For
                 End If
             Next
-        ElseIf miLpNum = 131 Then      ' alias for CO2 loop
+        ElseIf miLpNum = clsBF315Unit.C2Casc Then      ' alias for CO2 loop
             For ii = 2 To 5
                 Dim LpType As clsBF315Loop.LpType = mo315Unit.Loops(ii).LoopType
                 If LpType = clsBF315Loop.LpType.LT_DGC2 Then

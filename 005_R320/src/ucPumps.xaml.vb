@@ -202,13 +202,13 @@ Partial Public Class PumpsSummaryControl
                         ' Zero or below shows the literal "None", which is not localized, unless a
                         ' profile is enabled.
                         If mo315Unit.Loops(LpPa.LpId).CascadeFrom > 0 Then
-                            If mo315Unit.Loops(LpPa.LpId).CascadeFrom = 128 Then
+                            If mo315Unit.Loops(LpPa.LpId).CascadeFrom = clsBF315Unit.DOCasc Then
                                 LpPa.CscFromLpName = PublicData.LocRM.GetString("DO")
-                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = 129 Then
+                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = clsBF315Unit.PHCasc Then
                                 LpPa.CscFromLpName = PublicData.LocRM.GetString("PH")
-                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = 130 Then
+                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = clsBF315Unit.RDCasc Then
                                 LpPa.CscFromLpName = PublicData.LocRM.GetString("sRDX")
-                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = 131 Then
+                            ElseIf mo315Unit.Loops(LpPa.LpId).CascadeFrom = clsBF315Unit.C2Casc Then
                                 LpPa.CscFromLpName = PublicData.LocRM.GetString("sCO2")
                             Else
                                 If SingleView Then
