@@ -685,7 +685,7 @@ Partial Public Class UCPumpGauge
             btnPrime.IsChecked = False
             btnManual.IsChecked = False
             Select Case Mode
-                Case 0
+                Case OFF
                     moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF   'Mode off
                     moLoop.ControlMode = clsBF315Loop.ContMode.CM_OFF   'Mode off
                     btnoff.IsChecked = True
@@ -695,7 +695,7 @@ Partial Public Class UCPumpGauge
                     End If
                     btnAcid.IsChecked = False
                     btnBase.IsChecked = False
-                Case 2
+                Case MANUAL
                     btnoff.IsChecked = False                                'clear off button
                     btnManual.IsChecked = True
                     ' ControlMode must be set first. AsgnHandler(NONE) keeps the loop in manual
@@ -724,9 +724,9 @@ Partial Public Class UCPumpGauge
                         btnCsd.Source = imgCscOn.Source
                     End If
                     btnManual.IsChecked = True
-                Case 16
+                Case IRMV
                     Dim x As Integer = moLoop.LpNumber
-                Case 8
+                Case PRIME
 
 
                 Case Else
