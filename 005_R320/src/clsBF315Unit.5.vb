@@ -14,7 +14,7 @@ Partial Public Class clsBF315Unit
   ''' </summary>
   Private Function CreateLoopStatusGroup(CtrlName As String) As Boolean
     Dim Results() As OPCError
-    Dim ErrString As String
+    Dim sServerSubHandle As String
     Dim ReturnSubRItmList As SubscribeReplyItemList
 
     ' With no server the method returns False before touching the existing request list.
@@ -277,7 +277,7 @@ Partial Public Class clsBF315Unit
 
       ' The wait above gives up after 10 s, and EndSubscribe is called either way to complete
       ' the call and collect its outputs.
-      _server.EndSubscribe(_asyncResult, ReturnSubRItmList, Results, ErrString)
+      _server.EndSubscribe(_asyncResult, ReturnSubRItmList, Results, sServerSubHandle)
 
       ' A reply that did not arrive in time is forced to fail by giving Results one placeholder
       ' error, whatever EndSubscribe returned.
@@ -294,14 +294,14 @@ Partial Public Class clsBF315Unit
       End If
 
       If Results Is Nothing Then
-        msStatGrpHandle = ErrString
+        msStatGrpHandle = sServerSubHandle
         Return True
       Else
         msStatGrpHandle = ""
         ' A subscription the server created for a failed request is cancelled so it does not
         ' linger on the server.
-        If Not String.IsNullOrEmpty(ErrString) Then
-          _server.SubscriptionCancel(ErrString, "")
+        If Not String.IsNullOrEmpty(sServerSubHandle) Then
+          _server.SubscriptionCancel(sServerSubHandle, "")
         End If
         Return False
       End If

@@ -34,7 +34,7 @@ Partial Public Class clsBF315Unit
         If _server Is Nothing Then Return False
         Dim Reply As xmlda.SubscribeReplyItemList
         Dim Errors() As xmlda.OPCError = Nothing
-        Dim sHdwMsg As String
+        Dim sServerSubHandle As String
 
         If moTMFCHdwGrp IsNot Nothing Then moTMFCHdwGrp = Nothing
 
@@ -328,7 +328,7 @@ Partial Public Class clsBF315Unit
             ' The wait is limited to 10 seconds. Its result is not checked here; XmlReply
             ' below decides whether a reply was seen.
             XmlDASvrResponse.WaitOne(10000)
-            _server.EndSubscribe(_asyncResult, Reply, Errors, sHdwMsg)
+            _server.EndSubscribe(_asyncResult, Reply, Errors, sServerSubHandle)
             ' When no reply was flagged, a one-element error list is made so the check below
             ' returns False and clears the handle, whatever EndSubscribe returned.
             If Not XmlReply Then
@@ -350,12 +350,12 @@ Partial Public Class clsBF315Unit
         If Errors Is Nothing Then
             ' The text returned by EndSubscribe is kept as the subscription handle for this
             ' hardware group.
-            msHdwGrpHandle = sHdwMsg
+            msHdwGrpHandle = sServerSubHandle
             Return True
         Else
             msHdwGrpHandle = ""
             ' A subscription the server created for a failed request is cancelled.
-            If Not String.IsNullOrEmpty(sHdwMsg) Then _server.SubscriptionCancel(sHdwMsg, "")
+            If Not String.IsNullOrEmpty(sServerSubHandle) Then _server.SubscriptionCancel(sServerSubHandle, "")
             Return False
         End If
 
