@@ -53,11 +53,11 @@ Partial Public Class SettingsPanel
     Private Sub EditIPString(Param As String)
 
         Dim str As String
-        Dim compstr As String
+        Dim IPstr As String
         Dim comppos As Integer
 
-        Dim IPAddress As String
-        Dim Subnet As String
+        Dim MSKstr As String
+        Dim DGstr As String
 
         Dim sNewString As String
 
@@ -69,47 +69,46 @@ Partial Public Class SettingsPanel
 
 
             str = msIPString
-            compstr = ""
-            IPAddress = ""
-            Subnet = ""
+            IPstr = ""
+            MSKstr = ""
+            DGstr = ""
 
             ' Splits on "|". For "x|y|z", comppos is 2, Left takes "x" and Right keeps the last 5
             ' - 2 = 3 characters, "y|z".
             comppos = InStr(str, "|")
-            ' A string with no "|" or with "|" first goes whole into compstr, and both later
+            ' A string with no "|" or with "|" first goes whole into IPstr, and both later
             ' fields start empty.
             If comppos > 1 Then
-                compstr = Left(str, comppos - 1)         ' grab the first part of the string
+                IPstr = Left(str, comppos - 1)         ' grab the first part of the string
                 str = Right(str, Len(str) - comppos)     ' remove first part into another variable
 
                 comppos = InStr(str, "|")                    ' look for the next separator
-                ' compstr ends up holding the first field, IPAddress the second and Subnet the
-                ' third. These are the fields for IP, MSK and the gateway, whatever the variable
-                ' names suggest.
+                ' IPstr ends up holding the first field, MSKstr the second and DGstr the third:
+                ' the fields for IP, MSK and the gateway.
                 If comppos > 0 Then
-                    IPAddress = Left(str, comppos - 1)       ' grab the first part of the separated string
-                    Subnet = Right(str, Len(str) - comppos)  ' remove first part into another variable
+                    MSKstr = Left(str, comppos - 1)       ' grab the first part of the separated string
+                    DGstr = Right(str, Len(str) - comppos)  ' remove first part into another variable
                 Else
-                    IPAddress = str
-                    Subnet = ""
+                    MSKstr = str
+                    DGstr = ""
                 End If
 
             Else
-                compstr = str
-                IPAddress = ""
-                Subnet = ""
+                IPstr = str
+                MSKstr = ""
+                DGstr = ""
             End If
 
             '--- POPUP THE KEYBOARD
             Dim kbd As WinKbd
             ' The keyboard opens with the current value of the field being edited.
             If Param = "IP" Then
-                kbd = New WinKbd("IP Address", compstr, WinKbd.KeyboardMode.VALUE)
+                kbd = New WinKbd("IP Address", IPstr, WinKbd.KeyboardMode.VALUE)
             Else
                 If Param = "MSK" Then
-                    kbd = New WinKbd("Subnet Mask", IPAddress, WinKbd.KeyboardMode.VALUE)
+                    kbd = New WinKbd("Subnet Mask", MSKstr, WinKbd.KeyboardMode.VALUE)
                 Else
-                    kbd = New WinKbd("Default Gateway", Subnet, WinKbd.KeyboardMode.VALUE)
+                    kbd = New WinKbd("Default Gateway", DGstr, WinKbd.KeyboardMode.VALUE)
                 End If
             End If
 
@@ -191,12 +190,12 @@ Partial Public Class SettingsPanel
                 ' The two fields not being edited are written back unchanged. The result always
                 ' has three fields and two separators, even if msIPString had fewer.
                 If Param = "IP" Then
-                    sNewString = response & "|" & IPAddress & "|" & Subnet
+                    sNewString = response & "|" & MSKstr & "|" & DGstr
                 Else
                     If Param = "MSK" Then
-                        sNewString = compstr & "|" & response & "|" & Subnet
+                        sNewString = IPstr & "|" & response & "|" & DGstr
                     Else
-                        sNewString = compstr & "|" & IPAddress & "|" & response
+                        sNewString = IPstr & "|" & MSKstr & "|" & response
                     End If
                 End If
 
