@@ -307,7 +307,7 @@ namespace xmldanet
 
 		private string GetItemValue(Subscription item)
 		{
-			object tmp=null;
+			string tmp=null;
 
 			Type t=item.Value.GetType();
 			if ( t.IsArray ) 
@@ -328,7 +328,7 @@ namespace xmldanet
 				tmp=ValueToString(item,item.Value);
 			}
 
-			return (string)tmp;
+			return tmp;
 		} // GetItemValue
 
 		internal string[] GetItemArrayValue(string bindID)
@@ -1405,8 +1405,8 @@ namespace xmldanet
 			else if ( val.GetType()==typeof(double))
 			{
 				double ret=(double)val;
-				val=(ret+(double)subscr.Format.add) * 
-					(double)subscr.Format.multiply;
+				val=(ret+subscr.Format.add) * 
+					subscr.Format.multiply;
 			} 
 			else if ( val.GetType()==typeof(float))
 			{
@@ -1455,8 +1455,8 @@ namespace xmldanet
 			else if ( val.GetType()==typeof(decimal))
 			{
 				decimal ret=(decimal)val;
-				val=(ret+(decimal)(double)subscr.Format.add) * 
-					(decimal)(double)subscr.Format.multiply;
+				val=(ret+(decimal)subscr.Format.add) * 
+					(decimal)subscr.Format.multiply;
 			} 
 		} // Transform
 
@@ -1495,8 +1495,8 @@ namespace xmldanet
 				else if ( val.GetType()==typeof(double))
 				{
 					double cRet=(double)val;
-					ret=((cRet+(double)subscr.Format.add) * 
-						(double)subscr.Format.multiply).ToString(subscr.Format.format);
+					ret=((cRet+subscr.Format.add) * 
+						subscr.Format.multiply).ToString(subscr.Format.format);
 				} 
 				else if ( val.GetType()==typeof(float))
 				{
@@ -1543,8 +1543,8 @@ namespace xmldanet
 				else if ( val.GetType()==typeof(decimal))
 				{
 					decimal cRet=(decimal)val;
-					ret=((cRet+(decimal)(double)subscr.Format.add) * 
-						(decimal)(double)subscr.Format.multiply).ToString(subscr.Format.format);
+					ret=((cRet+(decimal)subscr.Format.add) * 
+						(decimal)subscr.Format.multiply).ToString(subscr.Format.format);
 				}
 				else if ( val.GetType()==typeof(DateTime))
 				{
