@@ -618,7 +618,7 @@ namespace xmldanet
 
 					// Wait for update rate to end
 					//
-					int thisTime=(int)((DateTime.Now.Ticks-lastCall)/10000);
+					int thisTime=(int)((DateTime.Now.Ticks-lastCall)/TimeSpan.TicksPerMillisecond);
 					waitTime=updRate-thisTime;
 					if ( waitTime<0 ) waitTime=0;
 					sleepEvent.WaitOne(waitTime,false);
