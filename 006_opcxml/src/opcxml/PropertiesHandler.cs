@@ -316,7 +316,7 @@ namespace opcxml
 			for (int x=0;x<PropertyNumDef.Length;x++)
 				if (PropertyNumDef[x] == num) return new 
 					XmlQualifiedName(PropertyIdDef[x],
-									"http://opcfoundation.org/webservices/XMLDA/1.0/"); 
+									Ns.XMLDA); 
 
 			// Numbers without a standard entry get a name in a separate namespace, formed from the
 			// decimal number, e.g. 5001 becomes "5001".
