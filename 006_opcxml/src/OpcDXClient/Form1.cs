@@ -415,10 +415,9 @@ namespace OpcDXClient
 				srv.Url = GetServiceURL();
 			}
 			else {
-				bool ok = false;
 				string typedUrl = cbServiceUrl.Text.Trim();
 				NormalizeUrl(ref typedUrl);
-				if(ok || srv.Url != typedUrl) {
+				if(srv.Url != typedUrl) {
 					// URL was changed and there are subscriptions active. Ask...
 					if(clSubsHandles.Items.Count>0) {
 						DialogResult dr = MessageBox.Show("There are active subscription for a " +
