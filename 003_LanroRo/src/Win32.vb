@@ -32,6 +32,9 @@ Friend Module Win32
         ByVal FileName As String, _
         ByVal IconIndex As Integer) As IntPtr
 
+    Public Declare Function DestroyIcon Lib "User32.dll" ( _
+        ByVal IconHandle As IntPtr) As Boolean
+
     Public Const SW_SHOWNORMAL As Integer = 1
 #End Region
 

@@ -60,8 +60,6 @@ Public Class frmMain
     Dim ProcID As Integer
     Dim IconNum As Integer
 
-    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
-
     ''' <summary>
     ''' All icon loads share one Try, so one exception shows a message and skips every button after
     ''' it.
@@ -79,7 +77,7 @@ Public Class frmMain
             ' text.
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button1.Image = C
                 Button1.Text = "Explorer"
             End If
@@ -88,7 +86,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 15)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button2.Image = C
                 Button2.Text = "Device Mgr"
             End If
@@ -97,7 +95,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 21)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button3.Image = C
                 Button3.Text = "Control Panel"
             End If
@@ -106,7 +104,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button4.Image = C
                 Button4.Text = "RegEdit 32"
             End If
@@ -115,7 +113,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 2)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button5.Image = C
                 Button5.Text = "Cmd Prompt"
             End If
@@ -124,7 +122,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button6.Image = C
                 Button6.Text = "Task Mgr"
             End If
@@ -133,7 +131,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 27)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button9.Image = C
                 Button9.Text = "ReBoot"
             End If
@@ -142,7 +140,7 @@ Public Class frmMain
             hIcon = Win32.ExtractIcon(CoInst, Fname, 0)
             If hIcon.ToInt32 > 1 Then
                 C = Bitmap.FromHicon(hIcon)
-                DestroyIcon(hIcon)
+                Win32.DestroyIcon(hIcon)
                 Button7.Image = C
                 Button7.Text = "QUAVOVEX Control"
             End If
