@@ -100,10 +100,8 @@ Public Class clsLpCfgDictionary
                 If moItemsByName.ContainsKey(Key) Then
                     moItemsByName.Item(Key) = value
                 Else
-                    moItemsByName.Add(Key, value)
-                    moHandlesByName.Add(Key, miHandle)
-                    moNamesByHandle.Add(miHandle, Key)
-                    miHandle += 1
+                    ' Add takes the same (re-entrant) mutex and gives the key its handle.
+                    Add(Key, value)
                 End If
             Catch ex As Exception
             End Try
