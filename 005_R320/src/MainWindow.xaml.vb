@@ -651,6 +651,8 @@ Public Class MainWindow
                     win.Close()
                 End If
                 If list1 <> "" Then
+                    ' A closed window cannot be shown again, so a second message gets a new one.
+                    If list <> "" Then win = New WinPopupMsg With {.Header = "", .Topmost = True, .WindowStartupLocation = WindowStartupLocation.CenterScreen}
                     win.Message = "Connection established with Unit - " & list1
                     win.Show()
                     System.Threading.Thread.Sleep(5000)
