@@ -2248,11 +2248,11 @@ Public Class MainWindow
         End Try
         LocalizeForm()
 
-        ' A single connected unit under key 1 opens straight into single view. A single unit that
-        ' is not connected gets no view here.
+        ' A single connected unit, whatever its key, opens straight into single view. A single unit
+        ' that is not connected gets no view here.
         If ServerUnits.Count = 1 Then
-            If ServerUnits(1).Connected = True Then
-                miselUnit = ServerUnits(1)
+            If ServerUnits.Values.First.Connected = True Then
+                miselUnit = ServerUnits.Values.First
                 SingleView()
             End If
         Else
