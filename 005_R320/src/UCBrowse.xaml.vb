@@ -84,7 +84,7 @@ Partial Public Class SettingsPanel
                                         Try
                                             xdCli.GetStatus("en-us", "0", Stat3)
                                         Catch ex As Exception      ' find server object if exists but QUAVOVEX is closed
-                                            PublicData.MsgBox(ex.ToString)
+                                            If PublicData.debugMsg_Popup Then PublicData.MsgBox(ex.ToString)
                                         End Try
                                         If Stat3 IsNot Nothing Then
                                             ' Filter out only QUAVOVEX servers
