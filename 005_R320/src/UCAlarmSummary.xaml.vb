@@ -957,8 +957,9 @@ Partial Public Class AlarmSummaryControl
                                 Else
                                     ' A loop alarm is listed only while the unit also reports that
                                     ' loop in alarm. An entry still open in the log is hidden once
-                                    ' the loop's AlarmStatus is ALARM_NONE.
-                                    If mo315Unit.Loops(iItem).AlarmStatus <> clsBF315Loop.AlarmSource.AL_NONE And txtNormalTimestamp = "none" Then
+                                    ' the loop's AlarmStatus is ALARM_NONE. Other log numbers from
+                                    ' 32 up have no loop and are not listed here.
+                                    If iItem < 32 AndAlso mo315Unit.Loops(iItem).AlarmStatus <> clsBF315Loop.AlarmSource.AL_NONE And txtNormalTimestamp = "none" Then
                                         Dim row As New AlarmStatus()
                                         row.LpName = txtLoopId
                                         row.AlarmType = txtAlarmType
