@@ -288,8 +288,8 @@ Partial Public Class clsBF315Unit : Implements IDisposable
                     End If
 
                     ' A config file write takes priority; a pending data-log update waits for a
-                    ' later write phase. While PollError is True this flag stays set, so
-                    ' WriteConfigFile keeps waiting until a reconnect clears it.
+                    ' later write phase. While PollError is True this flag stays set; WriteConfigFile
+                    ' stops waiting once the next pass starts the retry thread, and a reconnect clears it.
                     If mbReqWriteCfgFile And Not PollError Then   ''' OPC Write the Configuration string to File
                         'Write User specified config file to this Unit; if it takes then a new config is in effect
                         '   After successful write, read back the configration file
