@@ -194,7 +194,11 @@ Public Class AdvCascadeControl
                 Else
                     ' Lines are not kept in the order chosen. On the next RefreshCascadeTo they
                     ' are refilled in loop-number order, so this loop may show on a different
-                    ' line.
+                    ' line. The loop this line showed before stops cascading, as with None.
+                    If ToLoopNum(k) >= 0 Then
+                        mo315Unit.Loops(ToLoopNum(k)).CascadeFrom = -1
+                        mo315Unit.Loops(ToLoopNum(k)).CascadeEnable = False
+                    End If
                     ToLoopNum(k) = i
                     btnCascTo(k).Content = mo315Unit.Loops(i).AliasName
                     btnOff(k).IsChecked = True
