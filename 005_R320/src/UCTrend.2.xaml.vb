@@ -100,13 +100,15 @@ Partial Public Class TrendView
                 _plantUnit.DataLogItems = BuildTrendParamArray()
 
                 ' This waits on the current thread until RequestDLogUpdate is set back to False
-                ' outside this method. There is no timeout, and nothing else in this handler runs
-                ' meanwhile.
+                ' outside this method, or until the unit drops its connection; nothing else in
+                ' this handler runs meanwhile. A block left unread ends the export with the
+                ' blocks written so far.
                 If _plantUnit.RequestDLogUpdate = False Then
                     _plantUnit.RequestDLogUpdate = True
                 End If
-                Do While _plantUnit.RequestDLogUpdate = True
+                Do While _plantUnit.RequestDLogUpdate = True And _plantUnit.Connected
                 Loop
+                If _plantUnit.RequestDLogUpdate Then Exit For
 
                 mbEndDateReached = False
                 ' A row is written only if at least one slot returned data. Slots without data
