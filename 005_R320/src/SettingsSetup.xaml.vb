@@ -216,7 +216,10 @@ Partial Public Class SettingsPanel
     Private Sub btnSetDate_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnSetDate.Checked
         Dim sDate, sTime As String
         Try
-            If MsgBox(LocRM.GetString("sTimeCnfm"), WinPopupMsg.MessageType.OKCancel, Nothing) = MessageBoxResult.OK Then
+            ' A day past the end of the chosen month, such as 31 April, cannot be set.
+            If CInt(txtDate.Text) > Date.DaysInMonth(CInt(txtYear.Text), CInt(btnMonth.Tag)) Then
+                MsgBox("Enter a valid date.", WinPopupMsg.MessageType.OK, Nothing)
+            ElseIf MsgBox(LocRM.GetString("sTimeCnfm"), WinPopupMsg.MessageType.OKCancel, Nothing) = MessageBoxResult.OK Then
                 sDate = CStr(btnMonth.Tag) & "-" & txtDate.Text & "-" & txtYear.Text
                 ' Seconds are always sent as zero. For example, hour "14" and minute "5" give
                 ' "14:05:00".
@@ -238,8 +241,9 @@ Partial Public Class SettingsPanel
                 End Try
             End If
 
-            ' This runs whether the operator pressed OK or Cancel. On Cancel any edited fields are
-            ' discarded and replaced with the current clock.
+            ' This runs whether the operator pressed OK or Cancel, or the date was not valid. On
+            ' Cancel or a bad date any edited fields are discarded and replaced with the current
+            ' clock.
             DateTimeEditFlag = False
             ' Unchecking the toggle lets it raise Checked again on the next press, so it behaves
             ' like a push button.
