@@ -43,7 +43,7 @@ Public Class clsUserInfo
 
         'get user name
         While i < 32 And bBuff(i) <> 128
-            strName = strName & Chr(bBuff(i) - 128)
+            strName = strName & Chr((bBuff(i) + 128) Mod 256)
             i = i + 1
         End While
         m_Name = strName
@@ -51,7 +51,7 @@ Public Class clsUserInfo
         'get password
         i = 32
         While i < 48 And bBuff(i) <> 128
-            strPW = strPW & Chr(bBuff(i) - 128)
+            strPW = strPW & Chr((bBuff(i) + 128) Mod 256)
             i = i + 1
         End While
         m_PW = strPW
@@ -74,11 +74,11 @@ Public Class clsUserInfo
         Next
 
         For i = 0 To Math.Min(Len(m_Name), 32) - 1
-            bVal(i) = CByte(Asc(Mid(m_Name, i + 1, 1)) + 128)
+            bVal(i) = CByte((Asc(Mid(m_Name, i + 1, 1)) + 128) Mod 256)
         Next
 
         For i = 0 To Math.Min(Len(m_PW), 16) - 1
-            bVal(i + 32) = CByte(Asc(Mid(m_PW, i + 1, 1)) + 128)
+            bVal(i + 32) = CByte((Asc(Mid(m_PW, i + 1, 1)) + 128) Mod 256)
         Next
 
         bVal(48) = CByte(m_PL + 128)

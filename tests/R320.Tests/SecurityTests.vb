@@ -110,4 +110,11 @@ Public Class SecurityTests
         ' The record holds the first 32 characters of the name.
         Assert.NotNull(New clsSecurity().Logon(name.Substring(0, 32), "pw1"))
     End Sub
+
+    <Fact>
+    Public Sub AUserWithAnAccentedLetterIsSavedAndReadBack()
+        Dim sec As New clsSecurity
+        sec.AddUser("josé", "café1", PublicData.PRIV.OPERATOR)
+        Assert.Equal("JOSÉ", New clsSecurity().Logon("José", "café1").UserName)
+    End Sub
 End Class
