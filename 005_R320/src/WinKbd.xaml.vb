@@ -740,11 +740,22 @@ Partial Public Class WinKbd
     Private Sub btnSpace_Click(sender As Object, e As RoutedEventArgs) Handles btnSpace.Click
 
         '--------------------------------------------------------------------------------
-        '  Purpose: Add a space to the end of the current text string
+        '  Purpose: Add a space to the box the keys go to, and to its buffer, as a key does
         '--------------------------------------------------------------------------------
         Try
 
-            txtvalorPswd.Text = txtvalorPswd.Text & " "
+            If m_txtTarget = TYPE.USER Then
+                txtUserName.Text = txtUserName.Text & " "
+            ElseIf m_txtTarget = TYPE.CNFMPASSWORD Then
+                ConfirmTextBox.Text = ConfirmTextBox.Text & "*"
+                m_CFm = m_CFm & " "
+            ElseIf m_txtTarget = TYPE.PASSWORD And (m_SetPW Or EnterPwd) Then
+                txtvalorPswd.Text = txtvalorPswd.Text & "*"
+                m_PW = m_PW & " "
+            Else
+                txtvalorPswd.Text = txtvalorPswd.Text & " "
+                If m_txtTarget = TYPE.PASSWORD Then m_PW = m_PW & " "
+            End If
             btnSpace.IsChecked = False
         Catch ex As Exception
             If PublicData.debugMsg_Popup Then PublicData.MsgBox(ex.ToString)
