@@ -146,8 +146,8 @@ Public Class clsSecurity
 
         m_CurrentUser = Nothing
 
-        'add secret back-door security logon
-        bDefaultLogin = (User = "security") And (PW = "<RESET_CODE>")
+        'reset logon for a lost admin password: the pair is a setting of R320.exe.config, so a site can change it
+        bDefaultLogin = (User = My.Settings.ResetUser) And (PW = My.Settings.ResetPassword)
         If bDefaultLogin Then
             If System.IO.File.Exists(m_File) = True Then
                 System.IO.File.Delete(m_File) 'recreate the file

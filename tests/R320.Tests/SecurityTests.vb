@@ -117,4 +117,26 @@ Public Class SecurityTests
         sec.AddUser("josé", "café1", PublicData.PRIV.OPERATOR)
         Assert.Equal("JOSÉ", New clsSecurity().Logon("José", "café1").UserName)
     End Sub
+
+    <Fact>
+    Public Sub TheResetLogonTakesItsPairFromTheSettings()
+        Dim sec As New clsSecurity
+        sec.AddUser("ann", "pw", PublicData.PRIV.SUPERVISOR)
+        Dim builtIn As String = My.Settings.ResetPassword
+        ' A site that sets its own reset password in R320.exe.config.
+        My.Settings("ResetPassword") = "site reset 1"
+        Try
+            sec = New clsSecurity
+            Assert.Null(sec.Logon(My.Settings.ResetUser, builtIn))
+            Assert.True(sec.Enabled)
+            Assert.Equal(CInt(PublicData.PRIV.SUPERVISOR), New clsSecurity().Logon("ann", "pw").PrivilegeLevel)
+
+            ' The site's pair still resets: users and files gone, security off, Admin logged on.
+            Assert.Equal("Admin", sec.Logon(My.Settings.ResetUser, "site reset 1").UserName)
+            Assert.False(sec.Enabled)
+            Assert.False(File.Exists(DatFile))
+        Finally
+            My.Settings.Reload()
+        End Try
+    End Sub
 End Class
