@@ -303,7 +303,7 @@ Module mdlConfiguration
                         lClosePos = InStr(lCurIdx + 1, sData, vbCr, CompareMethod.Binary)
 
                         If lClosePos = 0 Then
-                            lCurIdx = 1
+                            Exit Do
                         Else
                             lCurIdx = lClosePos + 2
                         End If

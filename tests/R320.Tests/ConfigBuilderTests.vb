@@ -24,3 +24,20 @@ Public Class ConfigBuilderTests
         Assert.Equal("", cfg.GetItemVal("NoSuchItem"))
     End Sub
 End Class
+
+''' <summary>
+''' The loop sections of a unit's Active\CONTROLn.CFG ("[01]" header, then Name=Value lines), read with
+''' GetString and written with SaveDBValue.
+''' </summary>
+Public Class ConfigFileTests
+
+    <Fact>
+    Public Sub AnAbsentLabelIsNoMatchWhenTheLastLineHasNoCarriageReturn()
+        Dim result As String = Nothing
+        Dim t As New Threading.Thread(Sub() result = mdlConfiguration.GetString("PGain=1" & vbCrLf & "IGain=2", "DGain"))
+        t.IsBackground = True
+        t.Start()
+        Assert.True(t.Join(5000), "GetString did not return")
+        Assert.Equal("No match", result)
+    End Sub
+End Class
