@@ -187,7 +187,7 @@ Module mdlConfiguration
                     sUnit(1) = Mid(sUnit(0), 1, CInt(i - 1))
                     sUnit(6) = Mid(sUnit(0), CInt(ii))
                     cr = vbCrLf
-                    jj = InStr(1, sUnit(10), sSection, CompareMethod.Text)
+                    jj = InStr(1, sUnit(10), cr & sSection & "=", CompareMethod.Text)
                     If jj > 0 Then
                         kk = InStr(CInt(jj), sUnit(10), "=", CompareMethod.Text)
                         If kk > jj Then

@@ -40,4 +40,20 @@ Public Class ConfigFileTests
         Assert.True(t.Join(5000), "GetString did not return")
         Assert.Equal("No match", result)
     End Sub
+
+    <Fact>
+    Public Sub SavingAFieldChangesThatFieldNotAnEarlierOneContainingItsName()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "r320cfg" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(dir & "Active")
+        Dim oldDrive As String = PublicData.WRITEDRIVE
+        PublicData.WRITEDRIVE = dir
+        Try
+            IO.File.WriteAllText(dir & "Active\CONTROL1.CFG", "[01]" & vbCrLf & "HighSetpoint=80" & vbCrLf & "Setpoint=37" & vbCrLf & "[02]" & vbCrLf & "Setpoint=5" & vbCrLf)
+            mdlConfiguration.SaveDBValue(1, 1, "Setpoint", "40", False)
+            Assert.Equal("[01]" & vbCrLf & "HighSetpoint=80" & vbCrLf & "Setpoint=40" & vbCrLf & "[02]" & vbCrLf & "Setpoint=5" & vbCrLf, IO.File.ReadAllText(dir & "Active\CONTROL1.CFG"))
+        Finally
+            PublicData.WRITEDRIVE = oldDrive
+            IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
