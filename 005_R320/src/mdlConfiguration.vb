@@ -295,6 +295,7 @@ Module mdlConfiguration
                         lCurIdx = lClosePos + 1
                         'search for end of Value
                         lClosePos = InStr(lCurIdx, sData, vbCr, CompareMethod.Binary)
+                        If lClosePos = 0 Then lClosePos = Len(sData) + 1
                         sText = Mid(sData, lCurIdx, lClosePos - lCurIdx)
                         Exit Do
                     Else

@@ -42,6 +42,11 @@ Public Class ConfigFileTests
     End Sub
 
     <Fact>
+    Public Sub ALabelOnTheLastLineWithoutCarriageReturnGivesItsValue()
+        Assert.Equal("2", mdlConfiguration.GetString("PGain=1" & vbCrLf & "IGain=2", "IGain"))
+    End Sub
+
+    <Fact>
     Public Sub SavingAFieldChangesThatFieldNotAnEarlierOneContainingItsName()
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "r320cfg" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(dir & "Active")
