@@ -517,9 +517,6 @@ cl_up:
                     btnCopy.IsChecked = False
                     Return
                 End If
-                ' The writer is opened with append False, so an existing file is replaced by what
-                ' this copy writes.
-                Dim rcpFile As New StreamWriter(s & lstUnitRcp.SelectedItem & ".rcp", False)
                 Dim i As Integer = 0
                 popupMsg = New WinPopupMsg(PublicData.LocRM.GetString("sPlsWait"), WinPopupMsg.MessageType.None, "", 0, 0)
                 popupMsg.Show()
@@ -545,8 +542,17 @@ cl_up:
                 Loop
                 popupMsg.Hide()
                 popupMsg = Nothing
+                If buttonSelect <> lstUnitRcp.SelectedItem Then
+                    Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                    popup.ShowDialog()
+                    btnCopy.IsChecked = False
+                    Return
+                End If
+                ' The writer is opened with append False, so an existing file is replaced by what
+                ' this copy writes.
+                Dim rcpFile As New StreamWriter(s & lstUnitRcp.SelectedItem & ".rcp", False)
                 ' Only the text after the first "|" is written. For example, "MIX1|data" writes
-                ' "data". With no "|", the whole string is written.
+                ' "data".
                 If iSep > 0 Then sRecipe = Right$(sRecipe, Len(sRecipe) - iSep)
                 rcpFile.Write(sRecipe)
                 rcpFile.Flush()
