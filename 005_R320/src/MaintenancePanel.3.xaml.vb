@@ -599,9 +599,12 @@ cl_up:
                             Return
                         End If
                     End If
+                    ' The parentheses pass b as an expression, so a ByRef parameter cannot change b.
+                    _bf315Unit.StoreRecipeFile((b), sRecipe)
+                Else
+                    Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                    popup.ShowDialog()
                 End If
-                ' The parentheses pass b as an expression, so a ByRef parameter cannot change b.
-                _bf315Unit.StoreRecipeFile((b), sRecipe)
             End If
         End If
         btnCopy.IsChecked = False
