@@ -656,15 +656,18 @@ cl_up:
                         popupMsg.Hide()
                         _bf315Unit.ActiveRecipeFile = nam
                         txtActRcp.Text = nam
+                        Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDCFM"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                        popup.ShowDialog()
+                        mbDirty = False
+                        mbVolEdit = False
+                    Else
+                        Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                        popup.ShowDialog()
                     End If
                 End If
             Catch ex As Exception
                 PublicData.MsgBox(ex.ToString)
             End Try
-            Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDCFM"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
-            popup.ShowDialog()
-            mbDirty = False
-            mbVolEdit = False
         Else
             Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
             popup.ShowDialog()
