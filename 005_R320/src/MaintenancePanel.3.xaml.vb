@@ -517,9 +517,6 @@ cl_up:
                     btnCopy.IsChecked = False
                     Return
                 End If
-                ' The writer is opened with append False, so an existing file is replaced by what
-                ' this copy writes.
-                Dim rcpFile As New StreamWriter(s & lstUnitRcp.SelectedItem & ".rcp", False)
                 Dim i As Integer = 0
                 popupMsg = New WinPopupMsg(PublicData.LocRM.GetString("sPlsWait"), WinPopupMsg.MessageType.None, "", 0, 0)
                 popupMsg.Show()
@@ -545,8 +542,17 @@ cl_up:
                 Loop
                 popupMsg.Hide()
                 popupMsg = Nothing
+                If buttonSelect <> lstUnitRcp.SelectedItem Then
+                    Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                    popup.ShowDialog()
+                    btnCopy.IsChecked = False
+                    Return
+                End If
+                ' The writer is opened with append False, so an existing file is replaced by what
+                ' this copy writes.
+                Dim rcpFile As New StreamWriter(s & lstUnitRcp.SelectedItem & ".rcp", False)
                 ' Only the text after the first "|" is written. For example, "MIX1|data" writes
-                ' "data". With no "|", the whole string is written.
+                ' "data".
                 If iSep > 0 Then sRecipe = Right$(sRecipe, Len(sRecipe) - iSep)
                 rcpFile.Write(sRecipe)
                 rcpFile.Flush()
@@ -593,9 +599,12 @@ cl_up:
                             Return
                         End If
                     End If
+                    ' The parentheses pass b as an expression, so a ByRef parameter cannot change b.
+                    _bf315Unit.StoreRecipeFile((b), sRecipe)
+                Else
+                    Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                    popup.ShowDialog()
                 End If
-                ' The parentheses pass b as an expression, so a ByRef parameter cannot change b.
-                _bf315Unit.StoreRecipeFile((b), sRecipe)
             End If
         End If
         btnCopy.IsChecked = False
@@ -647,15 +656,18 @@ cl_up:
                         popupMsg.Hide()
                         _bf315Unit.ActiveRecipeFile = nam
                         txtActRcp.Text = nam
+                        Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDCFM"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                        popup.ShowDialog()
+                        mbDirty = False
+                        mbVolEdit = False
+                    Else
+                        Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
+                        popup.ShowDialog()
                     End If
                 End If
             Catch ex As Exception
                 PublicData.MsgBox(ex.ToString)
             End Try
-            Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDCFM"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
-            popup.ShowDialog()
-            mbDirty = False
-            mbVolEdit = False
         Else
             Dim popup As New WinPopupMsg(PublicData.LocRM.GetString("LDFAIL"), WinPopupMsg.MessageType.OK, "R320", 0, 0)
             popup.ShowDialog()

@@ -187,7 +187,7 @@ Module mdlConfiguration
                     sUnit(1) = Mid(sUnit(0), 1, CInt(i - 1))
                     sUnit(6) = Mid(sUnit(0), CInt(ii))
                     cr = vbCrLf
-                    jj = InStr(1, sUnit(10), sSection, CompareMethod.Text)
+                    jj = InStr(1, sUnit(10), cr & sSection & "=", CompareMethod.Text)
                     If jj > 0 Then
                         kk = InStr(CInt(jj), sUnit(10), "=", CompareMethod.Text)
                         If kk > jj Then
@@ -295,6 +295,7 @@ Module mdlConfiguration
                         lCurIdx = lClosePos + 1
                         'search for end of Value
                         lClosePos = InStr(lCurIdx, sData, vbCr, CompareMethod.Binary)
+                        If lClosePos = 0 Then lClosePos = Len(sData) + 1
                         sText = Mid(sData, lCurIdx, lClosePos - lCurIdx)
                         Exit Do
                     Else
@@ -303,7 +304,7 @@ Module mdlConfiguration
                         lClosePos = InStr(lCurIdx + 1, sData, vbCr, CompareMethod.Binary)
 
                         If lClosePos = 0 Then
-                            lCurIdx = 1
+                            Exit Do
                         Else
                             lCurIdx = lClosePos + 2
                         End If
