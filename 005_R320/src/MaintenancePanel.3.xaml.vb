@@ -361,9 +361,14 @@ Partial Public Class MaintenancePanel
         dateStr = CStr(btnMonth.Tag) & "-" & txtDate.Text & "-" & txtYear.Text
         timeStr = txtHour.Text & ":" & txtMinute.Text & ":00"
 
-        ' The date is set before the time. Seconds are always written as 00.
-        DateString = dateStr
-        TimeString = timeStr
+        ' The date is set before the time. Seconds are always written as 00. A day past the end of
+        ' the chosen month, such as 31 April, cannot be set.
+        If CInt(txtDate.Text) > Date.DaysInMonth(CInt(txtYear.Text), CInt(btnMonth.Tag)) Then
+            PublicData.MsgBox("Enter a valid date.")
+        Else
+            DateString = dateStr
+            TimeString = timeStr
+        End If
 
         DateTimeEditFlag = False
         btnSetDate.IsChecked = False
