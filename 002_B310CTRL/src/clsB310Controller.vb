@@ -1646,6 +1646,7 @@ Public Class clsB310Controller
         ' timer callback, including paused or overlapping ones.
         ConnTick()
         If mbPauseControlThread Then Return  ' don't run the control functions while paused
+        Dim bMutexHeld As Boolean = False
         Try
             Dim fHtrTemp As Single
             Dim iIndex As Integer
@@ -1693,6 +1694,7 @@ Public Class clsB310Controller
             ' mCtrlMutex is held through the loop pass and the alarm handling, including any
             ' e-mail send. Both the normal path and the Catch path release it.
             mCtrlMutex.WaitOne()
+            bMutexHeld = True
             ' Begin on-line control. First we must parse the control mode and set the controller
             ' ControlMode/TestMode properties. Then the associated write special command must
             ' be sent to the communication buffer so that it is ready to send to the controller.
@@ -1980,9 +1982,9 @@ Public Class clsB310Controller
             If Not ActivityLog.Logger Is Nothing Then
                 ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString & " " & ex.StackTrace)
             End If
-            ' The mutex is released and the re-entry flag cleared here too, so the next tick can
-            ' run.
-            mCtrlMutex.ReleaseMutex()
+            ' The mutex is released, if this pass took it, and the re-entry flag cleared here too,
+            ' so the next tick can run.
+            If bMutexHeld Then mCtrlMutex.ReleaseMutex()
             mbControlFlag = False
         End Try
     End Sub
