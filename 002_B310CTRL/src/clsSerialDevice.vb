@@ -1511,7 +1511,7 @@ Public Class clsSerialDevice
             CpyIntToSng(SngValue, RespData(0), 4)
             mfReadValue = SngValue
         Else
-            LongValue = Convert.ToInt32(RespData(1)) * &H10000
+            LongValue = Convert.ToInt32(RespData(1)) << 16
             LongValue = LongValue + Convert.ToInt32(RespData(0))
             mfReadValue = LongValue
         End If

@@ -179,4 +179,19 @@ Public Class SerialLinesTests
         oB.CloseDevice()
     End Sub
 
+    ' A LONG read (FC03, two registers, high word first) of a negative value reaches PV.
+    <Fact>
+    Public Sub ModbusLongReadOfANegativeValue()
+        File.WriteAllText(D.Dir & "devices.txt", DeviceRun.Settings & "hreg 25 102 l -70000" & vbLf)
+        File.WriteAllText(D.Dir & "long.dcf", String.Join(vbCrLf, "[Comm Parameters]", "CommSettings=9600,8,1,N", "CharSpace=0",
+            "[Driver]", "DriverID=T2", "Protocol=Modbus", "DeviceAddress=1",
+            "[Param0]", "ReqString=R", "ReqAddress=102", "ReqDataType=LONG", "Timeout=500", "UpdateInterval=1"))
+        Dim oM As New clsSerialDevice(D.Dir & "long.dcf", 0, 25)
+        Try
+            Assert.True(WaitFor(Function() oM.PV = -70000.0F, 10000), CStr(oM.PV))
+        Finally
+            oM.CloseDevice()
+        End Try
+    End Sub
+
 End Class
