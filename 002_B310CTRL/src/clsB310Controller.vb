@@ -1899,7 +1899,7 @@ Public Class clsB310Controller
                 Dim bNewLvlAlarm As Boolean = moAlmLog.CheckForNewAlarm(33, clsB310Loop.AlarmSource.AL_LVLDRY, 0)
                 If bNewLvlAlarm Then
                     ' repost an alarm
-                    miLvl2RepostCount = 0
+                    miLvl2RepostCount = 300
                     If mbLvl2Notify Then HandleEMailAlarm(clsB310Loop.AlarmSource.AL_LVLDRY, "Level2", "Dry", DateAndTime.Now)
                 End If
                 lLoopShutDnMask = lLoopShutDnMask Or miLvl2ShutDnMask

@@ -43,6 +43,29 @@ Public Class AlarmTests
         oLp.ChangeConfigItem("Active", "False")
     End Sub
 
+    ' A level probe that reads dry in dry alarm mode sounds the buzzer (channel 12 of module 4) on each
+    ' pass until the alarm is acknowledged. Module 2 is not on the bus here, so every probe reads dry.
+    <Theory>
+    <InlineData(2)>
+    Public Sub DryLevelProbeSoundsTheBuzzerUntilAcknowledged(iProbe As Integer)
+        Dim oBuzzer = Ctl().HdwModules(4)
+        Dim Buzzer As Func(Of Integer) = Function() oBuzzer.Outputs(50) + 256 * oBuzzer.Outputs(51)
+        CallByName(Ctl(), "Level" & iProbe & "Audible", CallType.Let, True)
+        CallByName(Ctl(), "Level" & iProbe & "AlarmMode", CallType.Let, "AlarmDry")
+        Ctl().PauseControlThread = False
+        Try
+            Assert.True(WaitFor(Function() AlarmItems(31 + iProbe) IsNot Nothing, 10000))
+            Dim lPass As Long = Ctl().ControlPassCount
+            Assert.True(WaitFor(Function() Ctl().ControlPassCount >= lPass + 3, 10000))
+            Assert.Equal(2000, Buzzer())
+            CallByName(Ctl(), "Level" & iProbe & "AckAlarm", CallType.Let, True)
+            Assert.True(WaitFor(Function() Buzzer() = 0, 10000))
+        Finally
+            CallByName(Ctl(), "Level" & iProbe & "AlarmMode", CallType.Let, "Off")
+            CallByName(Ctl(), "Level" & iProbe & "Audible", CallType.Let, False)
+        End Try
+    End Sub
+
     ' The alarm log file across a restart: an active alarm read back is not logged twice; a corrupt
     ' file is replaced by a log holding one cleared "File Corrupt" alarm (number 41), which keeps its type;
     ' a cut-off file does not keep the log from being saved.
