@@ -1932,7 +1932,7 @@ Public Class clsB310Controller
                 Dim bNewLvlAlarm As Boolean = moAlmLog.CheckForNewAlarm(34, clsB310Loop.AlarmSource.AL_LVLDRY, 0)
                 If bNewLvlAlarm Then
                     ' repost an alarm
-                    miLvl3RepostCount = 0
+                    miLvl3RepostCount = 300
                     If mbLvl3Notify Then HandleEMailAlarm(clsB310Loop.AlarmSource.AL_LVLDRY, "Level3", "Dry", DateAndTime.Now)
                 End If
                 lLoopShutDnMask = lLoopShutDnMask Or miLvl3ShutDnMask

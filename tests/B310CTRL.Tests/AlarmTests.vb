@@ -47,6 +47,7 @@ Public Class AlarmTests
     ' pass until the alarm is acknowledged. Module 2 is not on the bus here, so every probe reads dry.
     <Theory>
     <InlineData(2)>
+    <InlineData(3)>
     Public Sub DryLevelProbeSoundsTheBuzzerUntilAcknowledged(iProbe As Integer)
         Dim oBuzzer = Ctl().HdwModules(4)
         Dim Buzzer As Func(Of Integer) = Function() oBuzzer.Outputs(50) + 256 * oBuzzer.Outputs(51)
