@@ -306,8 +306,6 @@ Public Class clsSerialDevice
                     Else
                         miCharSpace = 20
                     End If
-                Else
-                    miCharSpace = 20
                 End If
                 iPos = InStr(sCommFile, vbCr)
                 If iPos > 0 Then

@@ -179,6 +179,16 @@ Public Class SerialLinesTests
         oB.CloseDevice()
     End Sub
 
+    ' The CharSpace of the Comm section holds whichever line comes after it.
+    <Fact>
+    Public Sub CharSpaceLineFollowedByOtherCommLines()
+        File.WriteAllText(D.Dir & "space.dcf", String.Join(vbCrLf, "[Comm Parameters]", "CharSpace=0", "CommSettings=9600,8,1,N",
+            "[Driver]", "DriverID=T2", "Protocol=ASCII", "[Param0]", "ReqString=R", "Timeout=500", "UpdateInterval=1"))
+        Dim oS As New clsSerialDevice(D.Dir & "space.dcf", 0, 0)
+        Assert.Equal(0, oS.CharSpace)
+        oS.CloseDevice()
+    End Sub
+
     ' A LONG read (FC03, two registers, high word first) of a negative value reaches PV.
     <Fact>
     Public Sub ModbusLongReadOfANegativeValue()
