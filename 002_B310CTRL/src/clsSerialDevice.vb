@@ -306,8 +306,6 @@ Public Class clsSerialDevice
                     Else
                         miCharSpace = 20
                     End If
-                Else
-                    miCharSpace = 20
                 End If
                 iPos = InStr(sCommFile, vbCr)
                 If iPos > 0 Then
@@ -1511,7 +1509,7 @@ Public Class clsSerialDevice
             CpyIntToSng(SngValue, RespData(0), 4)
             mfReadValue = SngValue
         Else
-            LongValue = Convert.ToInt32(RespData(1)) * &H10000
+            LongValue = Convert.ToInt32(RespData(1)) << 16
             LongValue = LongValue + Convert.ToInt32(RespData(0))
             mfReadValue = LongValue
         End If
