@@ -657,6 +657,7 @@ Public Class clsSerialDevice
                     'Now, handle the request command
                     msWorkingString = msReqStr
                     baCmd = Nothing
+                    baResp = Nothing
                     If msWorkingString <> "" Then
                         Do
                             'Note for subsequent delays, use miDelayTime = x to delay x msec

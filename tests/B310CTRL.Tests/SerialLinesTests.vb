@@ -146,6 +146,22 @@ Public Class SerialLinesTests
         End Try
     End Sub
 
+    ' An ASCII instrument (no RcvLength) whose port no longer opens: each pass counts a failure until
+    ' the fault shows and PV goes to 0; its last reply is not read again.
+    <Fact>
+    Public Sub AsciiPortThatStopsOpeningCountsFailures()
+        Dim oA As New clsSerialDevice(Path.Combine(RepoDir(), "002_B310CTRL/SerialCfg/M1297-1210.DCF"), 0, 24)
+        Try
+            Assert.True(WaitFor(Function() oA.PV = 12.3F AndAlso oA.Status = 0, 10000), CStr(oA.PV))
+            File.Move(D.Dir & "COM24", D.Dir & "COM24.off")
+            Dim bFault As Boolean = WaitFor(Function() oA.Status = 1 AndAlso oA.PV = 0, 15000)
+            File.Move(D.Dir & "COM24.off", D.Dir & "COM24")
+            Assert.True(bFault, CStr(oA.PV))
+        Finally
+            oA.CloseDevice()
+        End Try
+    End Sub
+
     ' A Modbus RTU instrument described by a DCF file: FLOAT read (FC03) and command (FC10).
     <Fact>
     Public Sub ModbusInstrumentFromDcfFile()
