@@ -1514,6 +1514,7 @@ Public Class clsSerialDevice
             LongValue = LongValue + Convert.ToInt32(RespData(0))
             mfReadValue = LongValue
         End If
+        miRetries = 0
     End Sub
 
     'Function searches for a ParamName at the begining of a line.  It returns either the

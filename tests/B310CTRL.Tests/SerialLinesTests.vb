@@ -220,4 +220,23 @@ Public Class SerialLinesTests
         End Try
     End Sub
 
+    ' A Modbus instrument that fails long enough to show the fault clears it with its next good reply.
+    <Fact>
+    Public Sub ModbusFaultClearsOnTheNextGoodReply()
+        File.WriteAllText(D.Dir & "again.dcf", String.Join(vbCrLf, "[Comm Parameters]", "CommSettings=9600,8,1,N", "CharSpace=0",
+            "[Driver]", "DriverID=T2", "Protocol=Modbus", "DeviceAddress=1",
+            "[Param0]", "ReqString=R", "ReqAddress=100", "ReqDataType=FLOAT", "Timeout=500", "UpdateInterval=1"))
+        Dim oM As New clsSerialDevice(D.Dir & "again.dcf", 0, 25)
+        Try
+            Assert.True(WaitFor(Function() oM.PV = 12.5F, 10000), CStr(oM.PV))
+            File.Move(D.Dir & "COM25", D.Dir & "COM25.off")
+            Dim bFault As Boolean = WaitFor(Function() oM.Status = 1, 15000)
+            File.Move(D.Dir & "COM25.off", D.Dir & "COM25")
+            Assert.True(bFault)
+            Assert.True(WaitFor(Function() oM.Status = 0, 10000))
+        Finally
+            oM.CloseDevice()
+        End Try
+    End Sub
+
 End Class
