@@ -942,7 +942,11 @@ Partial Public Class AlarmSummaryControl
                                         row.AlarmType = txtAlarmType
                                         row.Timestamp = CDate(txtTimestamp)
                                         row.AlarmValue = valueAlarm
-                                        row.AckTimestamp = CDate(value)
+                                        If IsDate(value) Then
+                                            row.AckTimestamp = CDate(value)
+                                        Else
+                                            row.AckTimestamp = Nothing
+                                        End If
                                         ' LpInd(n) holds the log loop number of the n-th row added
                                         ' to obCurrAlarms, in log order, not in the view's sorted
                                         ' order. RefreshAlHistory refills the same array, so it
