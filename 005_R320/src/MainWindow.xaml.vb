@@ -751,8 +751,8 @@ Public Class MainWindow
                                     intPMAlarmState = ServerUnits(unitnum).PreMaintAlarmState
                                     ' State 3 (due) is set once Time1 reaches UnitPMTime, and
                                     ' state 2 (warning) between the threshold and UnitPMTime. The
-                                    ' acknowledgement counters are read from miselUnit, the
-                                    ' selected unit, for every unit checked. A value of 1 allows
+                                    ' acknowledgement counters are read from the unit checked,
+                                    ' whether or not it is selected. A value of 1 allows
                                     ' the warning popup, which moves it to 2. Any value below 3
                                     ' allows the due popup, which moves it to 3. Each popup
                                     ' therefore shows at most once until the counter is set back
@@ -760,27 +760,27 @@ Public Class MainWindow
                                     If Time1 >= intUnitPMTime Then
                                         intPMAlarmState = 3
                                         ServerUnits(unitnum).PreMaintAlarmState = 3
-                                        If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmrAck < 3 Then
+                                        If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmrAck < 3 Then
                                             Dim Win As New WinAlarmIndicator(Nothing, 100)
                                             Win.AlarmMsg = LocRM.GetString("sPreMaintAlarm")
                                             Win.WindowStartupLocation = WindowStartupLocation.Manual
                                             Win.ShowDialog()
-                                            miselUnit.DelayTmrAck = 3
+                                            ServerUnits(unitnum).DelayTmrAck = 3
 
                                         End If
-                                    ElseIf Time1 >= Time1inper And Time1 < intUnitPMTime And miselUnit.DelayTmrAck = 1 Then
+                                    ElseIf Time1 >= Time1inper And Time1 < intUnitPMTime And ServerUnits(unitnum).DelayTmrAck = 1 Then
                                         ' This warning branch is taken only while DelayTmrAck is
                                         ' 1. Otherwise intPMAlarmState keeps the value read from
                                         ' PreMaintAlarmState above.
                                         intPMAlarmState = 2
                                         ServerUnits(unitnum).PreMaintAlarmState = 2
-                                        If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmrAck = 1 Then
+                                        If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmrAck = 1 Then
                                             Dim win As New WinAlarmIndicator(Nothing, 100)
                                             win.rectPopup.Fill = New SolidColorBrush(Windows.Media.Colors.Yellow)
                                             win.AlarmMsg = LocRM.GetString("sPreMaintWarn")
                                             win.WindowStartupLocation = WindowStartupLocation.Manual
                                             win.ShowDialog()
-                                            miselUnit.DelayTmrAck = 2
+                                            ServerUnits(unitnum).DelayTmrAck = 2
 
                                         End If
                                     End If
@@ -811,22 +811,22 @@ Public Class MainWindow
                                     Else
                                         If Time1 >= Time11 Then
                                             intPMAlarmState = 3
-                                            If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmr1Ack < 3 Then
+                                            If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmr1Ack < 3 Then
                                                 Dim Win As New WinAlarmIndicator(Nothing, 100)
                                                 Win.AlarmMsg = LocRM.GetString("sMainInt1Alarm")
                                                 Win.WindowStartupLocation = WindowStartupLocation.Manual
                                                 Win.ShowDialog()
-                                                miselUnit.DelayTmr1Ack = 3
+                                                ServerUnits(unitnum).DelayTmr1Ack = 3
                                             End If
                                         ElseIf Time1 >= Time1inper And Time1 < Time11 Then
                                             intPMAlarmState = 2
-                                            If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmr1Ack = 1 Then
+                                            If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmr1Ack = 1 Then
                                                 Dim win As New WinAlarmIndicator(Nothing, 100)
                                                 win.rectPopup.Fill = New SolidColorBrush(Windows.Media.Colors.Yellow)
                                                 win.AlarmMsg = LocRM.GetString("sMainInt1Warn")
                                                 win.WindowStartupLocation = WindowStartupLocation.Manual
                                                 win.ShowDialog()
-                                                miselUnit.DelayTmr1Ack = 2
+                                                ServerUnits(unitnum).DelayTmr1Ack = 2
 
                                             End If
 
@@ -851,23 +851,23 @@ Public Class MainWindow
                                         If Time1 >= Time12 Then
                                             intPMAlarmState = 3
 
-                                            If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmr2Ack < 3 Then
+                                            If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmr2Ack < 3 Then
                                                 Dim Win As New WinAlarmIndicator(Nothing, 100)
                                                 Win.AlarmMsg = LocRM.GetString("sMainInt2Alarm")
                                                 Win.WindowStartupLocation = WindowStartupLocation.Manual
                                                 Win.ShowDialog()
-                                                miselUnit.DelayTmr2Ack = 3
+                                                ServerUnits(unitnum).DelayTmr2Ack = 3
                                             End If
                                         ElseIf Time1 >= Time1inper And Time1 < Time12 Then
                                             intPMAlarmState = 2
 
-                                            If ServerUnits(unitnum).EnablePMNotify = True And miselUnit.DelayTmr2Ack = 1 Then
+                                            If ServerUnits(unitnum).EnablePMNotify = True And ServerUnits(unitnum).DelayTmr2Ack = 1 Then
                                                 Dim win As New WinAlarmIndicator(Nothing, 100)
                                                 win.rectPopup.Fill = New SolidColorBrush(Windows.Media.Colors.Yellow)
                                                 win.AlarmMsg = LocRM.GetString("sMainInt2Warn")
                                                 win.WindowStartupLocation = WindowStartupLocation.Manual
                                                 win.ShowDialog()
-                                                miselUnit.DelayTmr2Ack = 2
+                                                ServerUnits(unitnum).DelayTmr2Ack = 2
 
                                             End If
                                         End If
