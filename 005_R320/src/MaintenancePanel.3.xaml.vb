@@ -401,6 +401,8 @@ Partial Public Class MaintenancePanel
         Else
             s = ""
         End If
+        ' A cancelled or empty entry saves nothing, like cancelling the overwrite below.
+        If s = "" Then GoTo cl_up
 
         ' A typed extension is dropped, so "MIX1.rcp" is saved as "MIX1". A name whose first
         ' character is "." gives n = 1, and then nothing is saved.
