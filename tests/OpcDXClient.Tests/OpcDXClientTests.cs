@@ -286,6 +286,45 @@ namespace OpcDXClient.Tests
 		}
 
 		[Fact]
+		public void Subscribe_ValuesOnReturn_ServerAnswersFewerItemsThanRequested()
+		{
+			// a server that answers only the second of the two requested items
+			int port = OpcFixture.FreePort();
+			System.Net.HttpListener l = new System.Net.HttpListener();
+			l.Prefixes.Add("http://127.0.0.1:" + port + "/");
+			l.Start();
+			l.BeginGetContext(ar =>
+			{
+				System.Net.HttpListenerContext c = l.EndGetContext(ar);
+				byte[] b = System.Text.Encoding.UTF8.GetBytes("<?xml version=\"1.0\" encoding=\"utf-8\"?>"
+					+ "<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\""
+					+ " xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"><soap:Body><SubscribeResponse xmlns=\"http://opcfoundation.org/webservices/XMLDA/1.0/\">"
+					+ "<SubscribeResult ServerState=\"running\"/><RItemList><Items><ItemValue ItemName=\"BF315.Loop1.SP\">"
+					+ "<Value xsi:type=\"xsd:string\">37.5</Value></ItemValue></Items></RItemList>"
+					+ "<ServerSubHandle>Sub1</ServerSubHandle></SubscribeResponse></soap:Body></soap:Envelope>");
+				c.Response.ContentType = "text/xml; charset=utf-8";
+				c.Response.OutputStream.Write(b, 0, b.Length);
+				c.Response.Close();
+			}, null);
+			try
+			{
+				SelectUrl("http://127.0.0.1:" + port + "/opcxmldaserver.asmx");
+				AddRow(Get<ListView>("lvSubscriptionAdd"), "BF315.Loop1.PV");
+				AddRow(Get<ListView>("lvSubscriptionAdd"), "BF315.Loop1.SP");
+				Click("buttSubscriptionAdd");
+				Assert.StartsWith("Server State", Text("tbSubscriptionRslt"));
+				ListView lv = Get<ListView>("lvRefresh");
+				Assert.Single(lv.Items);
+				Assert.Equal("BF315.Loop1.SP", lv.Items[0].SubItems[1].Text);
+				Assert.Equal("37.5", lv.Items[0].SubItems[2].Text);
+			}
+			finally
+			{
+				l.Close();
+			}
+		}
+
+		[Fact]
 		public void Properties_GetPropertiesOneRowPerProperty_BrowseSendsChosenIds()
 		{
 			SelectUrl(OpcFixture.InProcUrl);

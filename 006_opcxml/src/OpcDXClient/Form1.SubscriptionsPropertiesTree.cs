@@ -162,24 +162,23 @@ namespace OpcDXClient
 								lvSubscriptionAdd.Items[i].SubItems.Add(itemval.ItemValue.ResultID.Name);
 							if (returnvalues)
 							{
-								// Refresh rows are indexed by i, so this relies on the view having
-								// been cleared above and rows being added in the same order as i
-								// advances.
-								lvRefresh.Items.Add(itemval.ItemValue.ItemPath);
-								lvRefresh.Items[i].SubItems.Add(itemval.ItemValue.ItemName);
+								// One refresh row per returned item: the subitems go to the row
+								// just added, as i follows the requests, not the refresh rows.
+								ListViewItem lvi = lvRefresh.Items.Add(itemval.ItemValue.ItemPath);
+								lvi.SubItems.Add(itemval.ItemValue.ItemName);
 							
 
 								if (itemval.ItemValue.Value != null)
 								{
-									lvRefresh.Items[i].SubItems.Add(itemval.ItemValue.Value.ToString());
+									lvi.SubItems.Add(itemval.ItemValue.Value.ToString());
 									// Quality ...
-									lvRefresh.Items[i].SubItems.Add("");
+									lvi.SubItems.Add("");
 								}
 								else
 								{
-									lvRefresh.Items[i].SubItems.Add("");
+									lvi.SubItems.Add("");
 									if (itemval.ItemValue.ResultID != null)
-										lvRefresh.Items[i].SubItems.Add(itemval.ItemValue.ResultID.Name);
+										lvi.SubItems.Add(itemval.ItemValue.ResultID.Name);
 								}
 							}
 						}
